@@ -131,6 +131,7 @@ Partial Public Class DTVStream
                 Public Function Clone(ByVal newParentPMT As PMT) As PMT.ProgramDefinition
                     Dim nPD As PMT.ProgramDefinition = MemberwiseClone()
                     nPD._ParentPMT = newParentPMT
+                    nPD._Descriptors = _Descriptors.Clone
                     nPD._ECMs = _ECMs.Clone(newParentPMT)
 
                     Dim tmpTag As Object

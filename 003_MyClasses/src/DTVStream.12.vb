@@ -58,18 +58,15 @@ Partial Public Class DTVStream
                     BytesProgEvent(0) = GetBytesFromUInt16(ProgEvent.EventId, True)
                     BytesProgEvent(1) = GetBytesFromUInt16(ProgEvent.EventId, False)
 
-                    Dim MJDDate As UInt16 = GetMJD(ProgEvent.StartTime.Year, ProgEvent.StartTime.Month, ProgEvent.StartTime.Day)
+                    ' GetMJD takes the year since 1900.
+                    Dim MJDDate As UInt16 = GetMJD(ProgEvent.StartTime.Year - 1900, ProgEvent.StartTime.Month, ProgEvent.StartTime.Day)
 
                     BytesProgEvent(2) = GetBytesFromUInt16(MJDDate, True)
                     BytesProgEvent(3) = GetBytesFromUInt16(MJDDate, False)
 
-                    BytesProgEvent(4) = ProgEvent.StartTime.Hour
-                    BytesProgEvent(5) = ProgEvent.StartTime.Minute
-                    BytesProgEvent(6) = ProgEvent.StartTime.Second
-
-                    BytesProgEvent(7) = ProgEvent.Duration.Hours
-                    BytesProgEvent(8) = ProgEvent.Duration.Minutes
-                    BytesProgEvent(9) = ProgEvent.Duration.Seconds
+                    ' Start time and duration are HH MM SS in BCD, as AddTablePart reads them.
+                    Array.Copy(ToBCDbytes(ProgEvent.StartTime, 6), 0, BytesProgEvent, 4, 3)
+                    Array.Copy(ToBCDbytes(ProgEvent.Duration.Hours * 10000 + ProgEvent.Duration.Minutes * 100 + ProgEvent.Duration.Seconds, 6), 0, BytesProgEvent, 7, 3)
 
                     ' Running status takes the top 3 bits, free CA mode bit 4, and the loop
                     ' length's upper part the low nibble. Example: Running (4) with free CA mode

@@ -291,8 +291,8 @@ Partial Public Class DTVStream
                         Return TempNum
                     End Get
                 End Property
-                Private _Descriptors As New Collections.DescriptorCollection
-                Public ReadOnly Property Descriptors() As Collections.DescriptorCollection
+                Private _Descriptors As New DTVStream.Collections.DescriptorCollection
+                Public ReadOnly Property Descriptors() As DTVStream.Collections.DescriptorCollection
                     Get
                         Return _Descriptors
                     End Get
@@ -426,8 +426,8 @@ Partial Public Class DTVStream
                     Return TempNum
                 End Get
             End Property
-            Private _Descriptors As New Collections.DescriptorCollection
-            Public ReadOnly Property Descriptors() As Collections.DescriptorCollection
+            Private _Descriptors As New DTVStream.Collections.DescriptorCollection
+            Public ReadOnly Property Descriptors() As DTVStream.Collections.DescriptorCollection
                 Get
                     Return _Descriptors
                 End Get
@@ -517,7 +517,7 @@ Partial Public Class DTVStream
                     Dim CRCSourceLength As Integer = ((SectionLength + 3) - 4) - 1
                     Dim CRCSource As Byte() = New Byte(CRCSourceLength) {}
                     Array.ConstrainedCopy(SectionStream, 0, CRCSource, 0, SectionLength + 3 - 4)
-                    Dim ComputedCRC As Byte() = Collections.PacketCollection.GetCRC32(CRCSource)
+                    Dim ComputedCRC As Byte() = DTVStream.Collections.PacketCollection.GetCRC32(CRCSource)
 
                     For iCRC As Integer = 0 To 3
                         ' On a mismatch nothing is parsed and IsCompleted stays False. The buffer
@@ -607,8 +607,8 @@ Partial Public Class DTVStream
                     End If
                 End If
             End Sub
-            Public Function GetPackets(ByVal IncrementVersion As Boolean) As Collections.PacketCollection
-                Dim NewPackets As New Collections.PacketCollection()
+            Public Function GetPackets(ByVal IncrementVersion As Boolean) As DTVStream.Collections.PacketCollection
+                Dim NewPackets As New DTVStream.Collections.PacketCollection()
 
                 If IncrementVersion Then
                     ' The version field is 5 bits, so it wraps from 31 back to 0.
@@ -622,7 +622,7 @@ Partial Public Class DTVStream
                 Dim SectionData As Byte()
                 ' Bytes 3 and 4 (the table id extension) are left at 0.
                 SectionData = CType(Array.CreateInstance(GetType(Byte), 11), Byte())
-                SectionData(0) = CByte(Tables.TableType.MasterGuideTableSection) '0xC7
+                SectionData(0) = CByte(TableId.MGT) '0xC7
                 ' The version is shifted into bits 1 to 5, and 193 (11000001) sets the two
                 ' reserved bits and the current/next bit. Example: version 3 gives 6 Or 193 = 199.
                 SectionData(5) = CType((_VersionNumber << CType(1, Byte)) Or CType(193, Byte), Byte) '11XXXXX1
@@ -696,7 +696,7 @@ Partial Public Class DTVStream
                 SectionData(2) = MyMath.GetBytesFromUInt16(CType((SectionData.Length + 1), UInt16), False) 'assign LSB of table length
 
                 ' 8187 (0x1FFB) is the PSIP base PID that carries the MGT.
-                NewPackets.AddRange(Collections.PacketCollection.BuildSection(SectionData, 8187))
+                NewPackets.AddRange(DTVStream.Collections.PacketCollection.BuildSection(SectionData, 8187))
 
                 Return NewPackets
             End Function
@@ -730,7 +730,7 @@ Partial Public Class DTVStream
             Private LastProcessedContinuityCounter As SByte = -1
 
             Private WithEvents _Channels As New TVCTChannelCollection
-            Private _AdditionalDescriptors As New Collections.DescriptorCollection
+            Private _AdditionalDescriptors As New DTVStream.Collections.DescriptorCollection
 
         End Class
 

@@ -424,7 +424,7 @@ Partial Public Class DTVStream
             End Sub
             <Serializable>
             Public Class ApplicationInformationCollection
-                Inherits Collections.CollectionBase
+                Inherits System.Collections.CollectionBase
                 Public Event ItemAdded()
                 '_______________________________________________________________________________________
                 Public Sub Add(AppInfo As ApplicationInformation)

@@ -327,8 +327,8 @@ Partial Public Class DTVStream
                 Set(value As Date)
                     _TimeOfChange = value
                     ' The date goes into bytes 6-7 as a 16-bit MJD, and the first three bytes of
-                    ' the BCD form fill bytes 8-10.
-                    Dim MJD As UInt16 = DTVStream.GetMJD(value.Year, value.Month, value.Day)
+                    ' the BCD form fill bytes 8-10. GetMJD takes the year since 1900.
+                    Dim MJD As UInt16 = DTVStream.GetMJD(value.Year - 1900, value.Month, value.Day)
                     _Data(6) = MyMath.GetBytesFromUInt16(MJD, True)
                     _Data(7) = MyMath.GetBytesFromUInt16(MJD, False)
 
@@ -549,7 +549,7 @@ Partial Public Class DTVStream
                 End Sub
 
                 Public Function Clone() As Service
-                    Return IClone()
+                    Return ICloneable_Clone()
                 End Function
             End Class
         End Class

@@ -9,7 +9,7 @@ Partial Public Class DTVStream
         Public Class SmoothingBufferDescriptor
             Inherits Descriptor
 
-            Public Const DESCRIPTOR_TAG As Byte = &HA
+            Public Const DESCRIPTOR_TAG As Byte = &H10
 
             Public Sub New(ByVal Data() As Byte)
                 MyBase.New(DESCRIPTOR_TAG, Data)
@@ -200,6 +200,12 @@ Partial Public Class DTVStream
         <System.Serializable()>
         Public Class Descriptor
             Implements ICloneable
+
+            ' Code page 20269, which the name descriptors use, is not built into Mono; the
+            ' CodePages provider supplies it.
+            Shared Sub New()
+                Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
+            End Sub
 
             Public Shared Function ReturnNewDescriptor(ByVal DescriptorTag As Byte, ByVal Data As Byte()) As Object
                 Select Case DescriptorTag

@@ -479,7 +479,7 @@ Partial Public Class DTVStream
                 Next
                 For i As UInt16 = 0 To CUShort(AssociationTable.Length - 1)
                     List(i).PID = AssociationTable(i).PID
-                    List(i).lHeader.ProgramNumber = AssociationTable(i).ProgramNumber
+                    List(i).ProgramNumber = AssociationTable(i).ProgramNumber
                 Next
             End Sub
 

@@ -14,7 +14,7 @@ Partial Public Class DTVStream
                 ' The index advances only when nothing is removed, because RemoveAt shifts the
                 ' next packet into the same slot.
                 Do While a < Me.List.Count
-                    If Me.List(a).GetPID = PID Then
+                    If Me.List(a).PID = PID Then
                         Me.List.RemoveAt(a)
                     Else
                         a += 1US
@@ -34,7 +34,7 @@ Partial Public Class DTVStream
                 For b As Integer = 0 To Me.List.Count - 1
                     ' The PID is the low 13 bits of bytes 1 and 2. Returns an empty array when no
                     ' packet matches.
-                    If (FormatUInt16(Me.List.Item(b).Bytes(1), Me.List.Item(b).Bytes(2)) And &H1FFF) = PID Then
+                    If (FormatUInt16(Me.List.Item(b)(1), Me.List.Item(b)(2)) And &H1FFF) = PID Then
                         Array.Resize(a, a.Length + 1)
                         a(a.Length - 1) = b
                     End If
@@ -187,10 +187,7 @@ Partial Public Class DTVStream
                 Next
                 ' Byte order follows GetBytesFromUInt32's index argument. BuildSection reverses it
                 ' before appending.
-                GetCRC32 = {0, 0, 0, GetBytesFromUInt32(crc, 3)}
-                GetCRC32(2) = GetBytesFromUInt32(crc, 2)
-                GetCRC32(1) = GetBytesFromUInt32(crc, 1)
-                GetCRC32(0) = GetBytesFromUInt32(crc, 0)
+                Return {GetBytesFromUInt32(crc, 0), GetBytesFromUInt32(crc, 1), GetBytesFromUInt32(crc, 2), GetBytesFromUInt32(crc, 3)}
             End Function
         End Class
     End Class

@@ -322,7 +322,7 @@
                     End If
                 End If
                 Result = CType(Array.CreateInstance(GetType(Byte), 10), Byte())
-                Result(0) = 200
+                Result(0) = 201
                 Result(3) = BigEndianBitConverter.GetBytes(_TransportStreamId)(0)
                 Result(4) = BigEndianBitConverter.GetBytes(_TransportStreamId)(1)
                 Result(5) = CByte(_VersionNumber << 1 Or 193)
@@ -432,13 +432,16 @@
                     Return _ExtendedTextMessages
                 End Get
             End Property
+            '''<summary>The PID that carries the ETT (the MGT names it); GetPackets builds on it.</summary>
+            Public Property PID As UInt16
             Public Sub AddTablePart(ByVal packet As DTVStream.Packet, Optional ByVal CheckContinuityCounter As Boolean = True)
                 Dim PacketBytes() As Byte = packet.GetBytes
                 Dim ContinuityCounter As Byte = CByte(PacketBytes(3) And 15)
                 If DTVStream.Packet.IsFirstPacketOfTable(packet) Then
+                    PID = packet.PID
                     SectionLength = CUShort(BigEndianBitConverter.ToUInt16(PacketBytes, 6) And 4095)
                     _VersionNumber = CByte((PacketBytes(10) And 62) / 2)
-                    _ProtocolVersion = PacketBytes(8)
+                    _ProtocolVersion = PacketBytes(13)
                     If SectionLength + 8 > 188 Then
                         Array.Resize(SectionStream, 183)
                         Array.Copy(PacketBytes, 5, SectionStream, 0, 183)
@@ -471,13 +474,16 @@
                         If CalculatedCRC(i) <> CRCBytes(i) Then Exit Sub
                     Next
                     _IsCompleted = True
-                    Dim ETMIdValue As UInt32 = BigEndianBitConverter.ToUInt32(SectionStream, 14)
+                    ' Section bytes 3-4 are the table id extension, 8 the protocol version, 9-12
+                    ' the ETM id; the extended text message follows.
+                    _EITTableIdExtension = BigEndianBitConverter.ToUInt16(SectionStream, 3)
+                    Dim ETMIdValue As UInt32 = BigEndianBitConverter.ToUInt32(SectionStream, 9)
                     _ETMid.SourceId = CUShort((ETMIdValue And 4294901760UL) >> 16)
                     If (ETMIdValue And 2UL) <> 0 Then
                         _ETMid.EventId = CUShort((ETMIdValue And 65532UL) >> 2)
                     End If
-                    Dim Position As Integer = 18
-                    Do While Position < 10 + SectionLength - 4
+                    Dim Position As Integer = 13
+                    Do While Position < SectionLength + 3 - 4
                         Dim MessageStructure As New MultipleStringStructure
                         Dim NumberOfStrings As Byte = SectionStream(Position)
                         Position += 1
@@ -498,13 +504,59 @@
                                 For ByteIndex As Integer = 0 To NumberOfBytes - 1
                                     Segment.CompressedStringBytes.Add(SectionStream(Position + ByteIndex))
                                 Next
+                                Position += NumberOfBytes
+                                CurrentString.Segments.Add(Segment)
                             Loop
+                            MessageStructure.Strings.Add(CurrentString)
                         Loop
+                        _ExtendedTextMessages.Add(MessageStructure)
                     Loop
                 End If
             End Sub
             Public Function GetPackets(ByVal IncrementVersion As Boolean) As DTVStream.Collections.PacketCollection
-                Dim Result As DTVStream.Collections.PacketCollection
+                If IncrementVersion Then
+                    If _VersionNumber = 31 Then
+                        _VersionNumber = 0
+                    Else
+                        _VersionNumber += CByte(1)
+                    End If
+                End If
+                Dim Stream(12) As Byte
+                Stream(0) = TableId.ETT
+                Array.Copy(BigEndianBitConverter.GetBytes(_EITTableIdExtension), 0, Stream, 3, 2)
+                Stream(5) = CByte(_VersionNumber << 1 Or 193)
+                Stream(8) = _ProtocolVersion
+                ' The ETM id is the source id, then for an event's text the event id over bits 15-2
+                ' and 10 in bits 1-0 (00 for a channel's text).
+                Dim ETMIdValue As UInt32 = CUInt(_ETMid.SourceId) << 16
+                If _ETMid.EventId <> 0 Then ETMIdValue = ETMIdValue Or CUInt(_ETMid.EventId) << 2 Or 2UI
+                Array.Copy(BigEndianBitConverter.GetBytes(ETMIdValue), 0, Stream, 9, 4)
+                For Each MessageStructure As MultipleStringStructure In _ExtendedTextMessages
+                    Dim Position As Integer = Stream.Length
+                    ReDim Preserve Stream(Position)
+                    Stream(Position) = CByte(MessageStructure.Strings.Count)
+                    For Each CurrentString As MultipleStringStructure.MSSString In MessageStructure.Strings
+                        Position = Stream.Length
+                        ReDim Preserve Stream(Position + 3)
+                        For LanguageIndex As Integer = 0 To 2
+                            Stream(Position + LanguageIndex) = CByte(Asc(CurrentString.ISO639LanguageCode(LanguageIndex)))
+                        Next
+                        Stream(Position + 3) = CByte(CurrentString.Segments.Count)
+                        For Each Segment As MultipleStringStructure.MSSString.MSSStringSegment In CurrentString.Segments
+                            Position = Stream.Length
+                            ReDim Preserve Stream(Position + 2 + Segment.CompressedStringBytes.Count)
+                            Stream(Position) = Segment.CompressionType
+                            Stream(Position + 1) = Segment.Mode
+                            Stream(Position + 2) = CByte(Segment.CompressedStringBytes.Count)
+                            Segment.CompressedStringBytes.CopyTo(Stream, Position + 3)
+                        Next
+                    Next
+                Next
+                Dim LengthBytes() As Byte = BigEndianBitConverter.GetBytes(Stream.Length + 1)
+                LengthBytes(2) = CByte(LengthBytes(2) Or 240)
+                Array.Copy(LengthBytes, 2, Stream, 1, 2)
+                Dim Result As New DTVStream.Collections.PacketCollection
+                Result.AddRange(DTVStream.Collections.PacketCollection.BuildSection(Stream, PID))
                 Return Result
             End Function
         End Class

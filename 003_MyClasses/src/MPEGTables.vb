@@ -587,10 +587,9 @@ Partial Public Class DTVStream
                 NewPMT = MemberwiseClone()
 
                 NewPMT._PCR = _PCR.Clone(NewPMT)
+                NewPMT._ProgramInfo = _ProgramInfo.Clone
                 NewPMT._ProgramDefinitions = _ProgramDefinitions.Clone(NewPMT)
-                If _ContainsCrypted Then
-                    NewPMT._ECMs = _ECMs.Clone(NewPMT)
-                End If
+                NewPMT._ECMs = _ECMs.Clone(NewPMT)
                 If _Tag IsNot Nothing Then
                     Dim newTag As Object = Nothing
                     Cloning.Clone(_Tag, newTag)

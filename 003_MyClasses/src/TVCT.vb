@@ -49,7 +49,7 @@ Partial Public Class DTVStream
                     Return result
                 End Get
             End Property
-            Public ReadOnly Property AdditionalDescriptors As Collections.DescriptorCollection
+            Public ReadOnly Property AdditionalDescriptors As DTVStream.Collections.DescriptorCollection
                 Get
                     Return _AdditionalDescriptors
                 End Get
@@ -97,7 +97,7 @@ Partial Public Class DTVStream
                     Array.Reverse(StreamCRC)
                     Dim SectionData(InputSectionLength + 3 - 4 - 1) As Byte
                     Array.ConstrainedCopy(SectionStream, 0, SectionData, 0, InputSectionLength + 3 - 4)
-                    Dim SectionCRCData As Byte() = Collections.PacketCollection.GetCRC32(SectionData)
+                    Dim SectionCRCData As Byte() = DTVStream.Collections.PacketCollection.GetCRC32(SectionData)
                     For i As Integer = 0 To 3
                         If SectionCRCData(i) <> StreamCRC(i) Then Exit Sub
                     Next i
@@ -169,13 +169,13 @@ Partial Public Class DTVStream
                     End If
                 End If
             End Sub
-            Public Function GetPackets(ByVal IncrementVersion As Boolean) As Collections.PacketCollection
-                Dim res As New Collections.PacketCollection
+            Public Function GetPackets(ByVal IncrementVersion As Boolean) As DTVStream.Collections.PacketCollection
+                Dim res As New DTVStream.Collections.PacketCollection
                 Dim stream As Byte() = GetStream(IncrementVersion)
                 Dim len As Byte() = BigEndianBitConverter.GetBytes(stream.Length + 1)
                 len(2) = len(2) Or 240
                 Array.Copy(len, 2, stream, 1, 2)
-                res.AddRange(Collections.PacketCollection.BuildSection(stream, Packet.Header.ProgramID.TVCT))
+                res.AddRange(DTVStream.Collections.PacketCollection.BuildSection(stream, TablePID.TVCT))
                 Return res
             End Function
             Public Function Clone() As TVCT
@@ -325,8 +325,8 @@ Partial Public Class DTVStream
                         Return res
                     End Get
                 End Property
-                Friend _Descriptors As New Collections.DescriptorCollection
-                Public ReadOnly Property Descriptors As Collections.DescriptorCollection
+                Friend _Descriptors As New DTVStream.Collections.DescriptorCollection
+                Public ReadOnly Property Descriptors As DTVStream.Collections.DescriptorCollection
                     Get
                         Return _Descriptors
                     End Get
