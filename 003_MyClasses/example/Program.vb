@@ -1,10 +1,10 @@
 Imports MyClasses
 Imports MyClasses.DTVStream.Descriptors
 
-''' <summary>Reads a .ts file with the library and prints the tables it finds.</summary>
+''' <summary>Reads a .ts file with the library and prints the tables it finds; with a second path, writes the stream rebuilt from those tables there.</summary>
 Module Program
     Function Main(args As String()) As Integer
-        If args.Length <> 1 Then Console.Error.WriteLine("usage: MyClassesExample file.ts") : Return 2
+        If args.Length < 1 OrElse args.Length > 2 Then Console.Error.WriteLine("usage: MyClassesExample file.ts [rebuilt.ts]") : Return 2
         Dim packets As New DTVStream.Collections.PacketCollection
         packets.FromTSFile(args(0))
         Dim s As New DTVStream.InputStream
@@ -64,6 +64,14 @@ Module Program
             Console.WriteLine("ATSC EIT PID 0x{0:X4}, source {1}", eit.PID, eit.SourceId)
         Next
         If s.STTPresent Then Console.WriteLine("STT present")
+        If args.Length = 2 Then
+            Dim o As DTVStream.OutputStream = s.ExportTablesToOutputDVBStream()
+            ' BuildPacketsStream needs a PAT, and a NIT in DVB mode; an empty one is not written.
+            If o.NIT Is Nothing Then o.NIT = New DTVStream.DVBTables.NIT
+            o.BuildPacketsStream()
+            IO.File.WriteAllBytes(args(1), o.Packets.GetBytes())
+            Console.WriteLine("rebuilt stream: {0} packets written to {1}", o.Packets.Count, args(1))
+        End If
         Return 0
     End Function
 

@@ -320,9 +320,9 @@ Partial Public Class DTVStream
                 ''' </summary>
                 ''' <remarks></remarks>
                 Public Overloads Function Clone() As EMM
-                    ' The new EMM is built from the raw descriptor bytes. The tag is cloned when
-                    ' present and the rate is copied.
-                    Dim ret As New EMM(_Data)
+                    ' The new EMM is built from a copy of the raw descriptor bytes. The tag is
+                    ' cloned when present and the rate is copied.
+                    Dim ret As New EMM(CType(_Data.Clone, Byte()))
 
                     If _Tag IsNot Nothing Then
                         Dim tagclone As Object = Nothing

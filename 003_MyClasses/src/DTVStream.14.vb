@@ -622,6 +622,8 @@ Partial Public Class DTVStream
             Public Sub [Set](ByVal packet As Packet)
                 Dim bytes As Byte() = packet.GetBytes
                 Dim SectionLength As UInt16 = MyMath.FormatUInt16(bytes(6) And &HF, bytes(7))
+                ' Packet bytes 8-9 are the MJD of the UTC time and 10-12 its time in BCD.
+                Me._UTCtime = GetDateFromMJD(MyMath.FormatUInt16(bytes(8), bytes(9))).Add(New TimeSpan(CInt(Hex(bytes(10))), CInt(Hex(bytes(11))), CInt(Hex(bytes(12)))))
 
                 ' A 13-byte body is one local time offset entry. After table_id, the section
                 ' length, the 5-byte UTC time and the loop length, the descriptor tag is at packet
@@ -655,6 +657,11 @@ Partial Public Class DTVStream
                 TOTBytes(1) = &H70
                 ' 26 = 5 bytes UTC time + 2 loop length + 15 descriptor + 4 CRC.
                 TOTBytes(2) = &H1A
+                ' The UTC time: its MJD (GetMJD takes the year since 1900), then HH MM SS in BCD.
+                Dim MJD As UInt16 = GetMJD(Me._UTCtime.Year - 1900, Me._UTCtime.Month, Me._UTCtime.Day)
+                TOTBytes(3) = MyMath.GetBytesFromUInt16(MJD, True)
+                TOTBytes(4) = MyMath.GetBytesFromUInt16(MJD, False)
+                Array.Copy(MyMath.ToBCDbytes(Me._UTCtime, 6), 0, TOTBytes, 5, 3)
                 TOTBytes(8) = &HF0
 
                 If Me._LocalOffsetTimeDescriptor Is Nothing Then

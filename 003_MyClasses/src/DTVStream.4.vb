@@ -257,13 +257,18 @@ Partial Public Class DTVStream
                 _CountryRegionId = (Data(3) And &HFC) >> 2
                 _LocalTimeOffsetPolarity = (Data(3) And &H1) <> 0
                 ' The offset is read as two BCD bytes for hours and minutes, so 0x01 0x30 gives
-                ' 1:30. Only bytes 0-5 are decoded here, and TimeOfChange and NextTimeOffset keep
-                ' their defaults after parsing.
+                ' 1:30.
                 Dim tab3 As Byte = (Data(4) And &HF0) >> 4
                 Dim tab2 As Byte = Data(4) And &HF
                 Dim tac3 As Byte = (Data(5) And &HF0) >> 4
                 Dim tac2 As Byte = Data(5) And &HF
                 _LocalTimeOffset = New TimeSpan(tab3 * 10 + tab2, tac3 * 10 + tac2, 0)
+                ' Bytes 6-7 are the MJD of the time of change, 8-10 its time in BCD and 11-12 the
+                ' next offset in BCD.
+                If Data.Length >= 13 Then
+                    _TimeOfChange = DTVStream.GetDateFromMJD(MyMath.FormatUInt16(Data(6), Data(7))).Add(New TimeSpan(CInt(Hex(Data(8))), CInt(Hex(Data(9))), CInt(Hex(Data(10)))))
+                    _NextTimeOffset = New TimeSpan(CInt(Hex(Data(11))), CInt(Hex(Data(12))), 0)
+                End If
             End Sub
 
             Public Property CountryCode As Char()

@@ -189,7 +189,7 @@ Partial Public Class DTVStream
             End Function
 
             Private Overloads Function ICloneable_Clone() As Object Implements System.ICloneable.Clone
-                Return New DTVStream.Descriptors.ConditionalAccessDescriptor(_Data)
+                Return New DTVStream.Descriptors.ConditionalAccessDescriptor(CType(_Data.Clone, Byte()))
             End Function
 
         End Class
@@ -217,6 +217,8 @@ Partial Public Class DTVStream
                         Return New DTVStream.Descriptors.DataStreamAlignmentDescriptor(Data)
                     Case ConditionalAccessDescriptor.DESCRIPTOR_TAG
                         Return New DTVStream.Descriptors.ConditionalAccessDescriptor(Data)
+                    Case ISO639LanguageDescriptor.DESCRIPTOR_TAG
+                        Return New DTVStream.Descriptors.ISO639LanguageDescriptor(Data)
                     Case SmoothingBufferDescriptor.DESCRIPTOR_TAG
                         Return New DTVStream.Descriptors.SmoothingBufferDescriptor(Data)
                     Case &H13
@@ -304,7 +306,8 @@ Partial Public Class DTVStream
             End Function
 
             Public Function Clone() As Object Implements System.ICloneable.Clone
-                Return ReturnNewDescriptor(_DescriptorTag, _Data)
+                ' A copy of the payload, so that a setter writing into it leaves the original alone.
+                Return ReturnNewDescriptor(_DescriptorTag, CType(_Data.Clone, Byte()))
             End Function
 
         End Class

@@ -6,6 +6,13 @@
         If Month = 1 Or Month = 2 Then L = 1
         Return CUShort(14956 + Day + Int((Year - L) * 365.25) + Int((Month + 1 + L * 12) * 30.6001))
     End Function
+    '''<summary>The reverse of GetMJD: the date of a modified julian date.</summary>
+    Public Shared Function GetDateFromMJD(ByVal MJD As UInt16) As Date
+        Dim Y As Integer = Int((MJD - 15078.2) / 365.25)
+        Dim M As Integer = Int((MJD - 14956.1 - Int(Y * 365.25)) / 30.6001)
+        Dim K As Integer = If(M = 14 Or M = 15, 1, 0)
+        Return New Date(1900 + Y + K, M - 1 - K * 12, MJD - 14956 - Int(Y * 365.25) - Int(M * 30.6001))
+    End Function
     '''<summary>Συγκεντρώνει τις πληροφορίες χαρακτήρων ενός συγκεκριμένου πίνακα του ATSC</summary>
     Partial Public Class ATSCTables
         '''<summary>Συλλογές επιμέρους "δομών" πινάκων του ATSC, όπως για παράδειγμα το EPG</summary>
