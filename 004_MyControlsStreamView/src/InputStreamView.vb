@@ -134,6 +134,9 @@ Partial Public Class InputStreamView
             Return Stream.Standard
         End Get
         Set(ByVal value As MyClasses.DTVStream.DTVStandard)
+            ' ShowStream removes only tables of the current standard, so the other standard's
+            ' nodes are dropped here before the re-parse.
+            Me.Nodes.Clear()
             Stream.Standard = value
         End Set
     End Property
@@ -252,9 +255,9 @@ Partial Public Class InputStreamView
         End If
 
         If lSortOrder = SortOrdering.PIDAscending Then
-            Stream.PAT.AssociationTable.SortByPID(MyClasses.DTVStream.MPEGTables.PAT.SortOrdering.ProgramNumberAscending)
+            Stream.PAT.AssociationTable.SortByPID(MyClasses.DTVStream.MPEGTables.PAT.SortOrdering.Ascending)
         ElseIf lSortOrder = SortOrdering.PIDDescending Then
-            Stream.PAT.AssociationTable.SortByPID(MyClasses.DTVStream.MPEGTables.PAT.SortOrdering.ProgramNumberDescending)
+            Stream.PAT.AssociationTable.SortByPID(MyClasses.DTVStream.MPEGTables.PAT.SortOrdering.Descending)
         End If
 
         ' Update Extiting
@@ -736,9 +739,9 @@ EIT:
 
         ' None is treated as ascending for the CAT.
         If lSortOrder = SortOrdering.PIDAscending OrElse lSortOrder = SortOrdering.None Then
-            Stream.CAT.AccessTable.Sort(MyClasses.DTVStream.MPEGTables.CAT.SortOrdering.PidAscending)
+            Stream.CAT.AccessTable.Sort(MyClasses.DTVStream.MPEGTables.CAT.SortOrdering.Ascending)
         Else
-            Stream.CAT.AccessTable.Sort(MyClasses.DTVStream.MPEGTables.CAT.SortOrdering.PidDescending)
+            Stream.CAT.AccessTable.Sort(MyClasses.DTVStream.MPEGTables.CAT.SortOrdering.Descending)
         End If
         If lOldSortOrder = lSortOrder Then
             For Each catEmm As TreeListNode In Me.Nodes("CAT").Nodes

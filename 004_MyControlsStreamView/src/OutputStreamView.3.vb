@@ -28,7 +28,7 @@ Partial Public Class OutputStreamView
 
             ' The MPEG2 value of Standard selects the DVB SDT and NIT; ATSC uses the MGT and
             ' the virtual channel tables.
-            If Standard = DTVStandard.MPEG2 Then
+            If Standard = DTVStandard.DVB Then
                 If OriginationData.Input.SDT IsNot Nothing Then
                     For Each I As DVBTables.SDT.ServiceDescriptionCls In OriginationData.Input.SDT.Services
                         If I.ServiceId = vPmt.ProgramNumber Then
@@ -173,7 +173,7 @@ Partial Public Class OutputStreamView
             Dim vService As ServiceListDescriptor.Service
             Dim vLCNService As LogicalChannelDescriptor.Service
             Select Case Standard
-                Case DTVStandard.MPEG2
+                Case DTVStandard.DVB
                     If Input.NIT IsNot Nothing Then
                         If Input.NIT.TransportStreams.Count > 0 Then
 
@@ -397,7 +397,7 @@ Partial Public Class OutputStreamView
     Public Sub BuildPackets(ByVal VersionIncrementing As Boolean)
         Stream.Packets.Clear()
 
-        If Standard = DTVStandard.MPEG2 AndAlso Stream.TOT IsNot Nothing Then
+        If Standard = DTVStandard.DVB AndAlso Stream.TOT IsNot Nothing Then
             Stream.Packets.Add(Stream.TOT.GetPacket(VersionIncrementing))
         End If
 
@@ -410,7 +410,7 @@ Partial Public Class OutputStreamView
         End If
 
         Select Case Standard
-            Case DTVStandard.MPEG2
+            Case DTVStandard.DVB
                 If Stream.NIT IsNot Nothing AndAlso Stream.NIT.TransportStreams.Count > 0 Then
                     Stream.Packets.AddRange(Stream.NIT.GetPackets(VersionIncrementing))
                 End If

@@ -263,7 +263,7 @@ Partial Public Class OutputStreamView
                         Next
 
                         ' The PCR PID is added once, even when no elementary stream carries it.
-                        ' When pmtDefinitionPlaceholder returns Nothing for a PID, that PID is
+                        ' When GetByPID returns Nothing for a PID, that PID is
                         ' skipped.
                         If Not delIdx.Contains(streamPmt.PCR.PID) Then delIdx.Add(streamPmt.PCR.PID)
 
@@ -276,7 +276,7 @@ Partial Public Class OutputStreamView
 
                         For i As Integer = 0 To delIdx.Count - 1
                             Dim idx As UShort = delIdx.Item(i)
-                            Dim progdeff As PMT.ProgramDefinition = pmtDefinitionPlaceholder(streamPmt, idx)
+                            Dim progdeff As PMT.ProgramDefinition = streamPmt.ProgramDefinitions.GetByPID(idx)
 
                             If progdeff Is Nothing Then Continue For
 
@@ -753,9 +753,9 @@ Partial Public Class OutputStreamView
                 ' This sorts Stream.CAT.AccessTable itself. Only PIDAscending and the zero value
                 ' of the enum sort ascending; every other ordering sorts descending.
                 If Me._Sorting = SortOrdering.PIDAscending OrElse Me._Sorting = Nothing Then
-                    Stream.CAT.AccessTable.Sort(CAT.SortOrdering.PIDAscending)
+                    Stream.CAT.AccessTable.Sort(CAT.SortOrdering.Ascending)
                 Else
-                    Stream.CAT.AccessTable.Sort(CAT.SortOrdering.PIDDescending)
+                    Stream.CAT.AccessTable.Sort(CAT.SortOrdering.Descending)
                 End If
 
                 ' While the ordering is unchanged, only EMM nodes whose PID and system id pair has
@@ -1398,9 +1398,9 @@ Partial Public Class OutputStreamView
 
                 ' This sorts Stream.Ghosts itself. Only PIDDescending reverses the order.
                 If Me._Sorting = SortOrdering.PIDDescending Then
-                    Stream.Ghosts.Sort(GhostCollection.SortingType.InversePID)
+                    Stream.Ghosts.Sort(GhostCollection.SortingType.Descending)
                 Else
-                    Stream.Ghosts.Sort(GhostCollection.SortingType.PID)
+                    Stream.Ghosts.Sort(GhostCollection.SortingType.Ascending)
                 End If
 
                 For Each g As Ghost In Stream.Ghosts

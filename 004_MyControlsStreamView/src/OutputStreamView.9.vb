@@ -88,26 +88,6 @@ Partial Public Class OutputStreamView
     End Class
 
     ''' <summary>
-    ''' A value type: reading one out of a list gives a copy, so changing its fields does not change
-    ''' the stored entry.
-    ''' </summary>
-    Private Structure Pmt
-        Public ProgN As UShort
-        ''' <summary>
-        ''' Held in 16 bits, but an MPEG transport stream PID is 13 bits, so valid values run 0 to
-        ''' 8191.
-        ''' </summary>
-        Public PID As UShort
-        Public From As String
-
-        Public Sub New(programNumber As UShort, pmtPid As UShort, fromName As String)
-            ProgN = programNumber
-            PID = pmtPid
-            From = fromName
-        End Sub
-    End Structure
-
-    ''' <summary>
     ''' OldValue is a UShort, so it can carry only a numeric previous value.
     ''' </summary>
     Public Delegate Sub AfterEditEventHandler(Item As Object, EditType As EditedItemType, OldValue As UShort)

@@ -1,0 +1,119 @@
+Imports MyClasses
+Imports MyControls.StreamView
+
+''' <summary>
+''' The host of the two stream views: opens a .ts file into the input view (the file named on the
+''' command line first) and lets the user pick the standard and the sort order.
+''' </summary>
+Public Class frmStreamView
+    Inherits Form
+
+    Friend WithEvents InputView As New InputStreamView
+    Friend WithEvents OutputView As New OutputStreamView
+    Private WithEvents mnuOpen As New ToolStripMenuItem("&Open...")
+    Private WithEvents mnuDVB As New ToolStripMenuItem("&DVB")
+    Private WithEvents mnuATSC As New ToolStripMenuItem("&ATSC")
+    Private ReadOnly mnuSort As New ToolStripMenuItem("&Sort")
+    Private ReadOnly split As New SplitContainer With {.Dock = DockStyle.Fill}
+
+    Public Sub New()
+        Text = "Stream views"
+        Size = New Size(1100, 600)
+        InputView.Dock = DockStyle.Fill
+        InputView.ShowRates = True
+        OutputView.Dock = DockStyle.Fill
+        OutputView.AllowDrop = True
+        split.Panel1.Controls.Add(InputView)
+        split.Panel2.Controls.Add(OutputView)
+        Dim menu As New MenuStrip
+        Dim mnuFile As New ToolStripMenuItem("&File")
+        mnuFile.DropDownItems.Add(mnuOpen)
+        mnuFile.DropDownItems.Add("E&xit", Nothing, Sub() Close())
+        Dim mnuStandard As New ToolStripMenuItem("S&tandard")
+        mnuStandard.DropDownItems.AddRange({mnuDVB, mnuATSC})
+        mnuDVB.Checked = True
+        For Each order As InputStreamView.SortOrdering In [Enum].GetValues(GetType(InputStreamView.SortOrdering))
+            Dim item As New ToolStripMenuItem(order.ToString) With {.Tag = order, .Checked = order = InputStreamView.SortOrdering.None}
+            AddHandler item.Click, AddressOf mnuSortOrder_Click
+            mnuSort.DropDownItems.Add(item)
+        Next
+        menu.Items.AddRange({mnuFile, mnuStandard, mnuSort})
+        Controls.Add(split)
+        Controls.Add(menu)
+        MainMenuStrip = menu
+    End Sub
+
+    Private Sub frmStreamView_Shown(sender As Object, e As EventArgs) Handles Me.Shown
+        split.SplitterDistance = split.Width \ 2
+        Dim args() As String = Environment.GetCommandLineArgs()
+        If args.Length > 1 Then OpenStream(args(1))
+    End Sub
+
+    ''' <summary>
+    ''' Reads the file and hands it to the input view. The rates are the host's part: each PID's
+    ''' packets are counted over the file taken as one second of stream, in bit/s.
+    ''' </summary>
+    Private Sub OpenStream(ByVal path As String)
+        Dim packets As New DTVStream.Collections.PacketCollection
+        packets.FromTSFile(path)
+        Dim rates(&H1FFF) As UInt32
+        For Each p As DTVStream.Packet In packets
+            rates(p.PID) += 188UI * 8UI
+        Next
+        InputView.InputStream.Tag = IO.Path.GetFileName(path)
+        InputView.InputStream.Set(packets, True, rates)
+        Text = "Stream views - " & IO.Path.GetFileName(path)
+    End Sub
+
+    ''' <summary>
+    ''' Every new parse of the input (a new file or a standard switch) is shown.
+    ''' </summary>
+    Private Sub InputView_InputChanged(sender As InputStreamView) Handles InputView.InputChanged
+        InputView.ShowStream()
+    End Sub
+
+    Private Sub mnuOpen_Click(sender As Object, e As EventArgs) Handles mnuOpen.Click
+        Using dlg As New OpenFileDialog With {.Filter = "Transport streams (*.ts)|*.ts|All files|*.*"}
+            If dlg.ShowDialog(Me) = DialogResult.OK Then OpenStream(dlg.FileName)
+        End Using
+    End Sub
+
+    Private Sub mnuStandard_Click(sender As Object, e As EventArgs) Handles mnuDVB.Click, mnuATSC.Click
+        mnuDVB.Checked = sender Is mnuDVB
+        mnuATSC.Checked = sender Is mnuATSC
+        Dim standard As DTVStream.DTVStandard = If(mnuATSC.Checked, DTVStream.DTVStandard.ATSC, DTVStream.DTVStandard.DVB)
+        OutputView.Standard = standard
+        InputView.Standard = standard
+    End Sub
+
+    Private Sub mnuSortOrder_Click(sender As Object, e As EventArgs)
+        For Each item As ToolStripMenuItem In mnuSort.DropDownItems
+            item.Checked = item Is sender
+        Next
+        InputView.Sorting = CType(sender, ToolStripMenuItem).Tag
+        InputView.Sort()
+    End Sub
+
+    Private Sub OutputView_DragOver(sender As Object, e As DragEventArgs) Handles OutputView.DragEnter, OutputView.DragOver
+        e.Effect = If(e.Data.GetDataPresent(GetType(DragData)), DragDropEffects.Copy, DragDropEffects.None)
+    End Sub
+
+    ''' <summary>
+    ''' A program is dropped as it is; a stream or an unreferenced PID goes to the program under
+    ''' the drop point.
+    ''' </summary>
+    Private Sub OutputView_DragDrop(sender As Object, e As DragEventArgs) Handles OutputView.DragDrop
+        Dim data As DragData = e.Data.GetData(GetType(DragData))
+        If data Is Nothing Then Exit Sub
+        If Not TypeOf data.Element Is DTVStream.MPEGTables.PMT Then
+            Dim node As MyControls.TreeListView.TreeListNode = OutputView.GetItemAt(OutputView.PointToClient(New Point(e.X, e.Y)))
+            Do While node IsNot Nothing AndAlso Not node.Name.StartsWith("PMT")
+                node = node.ParentNode
+            Loop
+            If node Is Nothing Then Exit Sub
+            data.DataOptions.ToPMT = OutputView.GetDvbItemOf(node)
+        End If
+        OutputView.DoDrop(data)
+    End Sub
+
+End Class
