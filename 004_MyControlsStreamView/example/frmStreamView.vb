@@ -3,7 +3,9 @@ Imports MyControls.StreamView
 
 ''' <summary>
 ''' The host of the two stream views: opens a .ts file into the input view (the file named on the
-''' command line first) and lets the user pick the standard and the sort order.
+''' command line first), lets the user pick the standard and the sort order, compose the output
+''' by dragging programs and streams to the output view, duplicate and remove its programs, and
+''' save it as a .ts file.
 ''' </summary>
 Public Class frmStreamView
     Inherits Form
@@ -11,6 +13,9 @@ Public Class frmStreamView
     Friend WithEvents InputView As New InputStreamView
     Friend WithEvents OutputView As New OutputStreamView
     Private WithEvents mnuOpen As New ToolStripMenuItem("&Open...")
+    Private WithEvents mnuSave As New ToolStripMenuItem("&Save output...")
+    Private WithEvents mnuDuplicate As New ToolStripMenuItem("&Duplicate...")
+    Private WithEvents mnuRemove As New ToolStripMenuItem("&Remove")
     Private WithEvents mnuDVB As New ToolStripMenuItem("&DVB")
     Private WithEvents mnuATSC As New ToolStripMenuItem("&ATSC")
     Private ReadOnly mnuSort As New ToolStripMenuItem("&Sort")
@@ -28,6 +33,7 @@ Public Class frmStreamView
         Dim menu As New MenuStrip
         Dim mnuFile As New ToolStripMenuItem("&File")
         mnuFile.DropDownItems.Add(mnuOpen)
+        mnuFile.DropDownItems.Add(mnuSave)
         mnuFile.DropDownItems.Add("E&xit", Nothing, Sub() Close())
         Dim mnuStandard As New ToolStripMenuItem("S&tandard")
         mnuStandard.DropDownItems.AddRange({mnuDVB, mnuATSC})
@@ -37,7 +43,9 @@ Public Class frmStreamView
             AddHandler item.Click, AddressOf mnuSortOrder_Click
             mnuSort.DropDownItems.Add(item)
         Next
-        menu.Items.AddRange({mnuFile, mnuStandard, mnuSort})
+        Dim mnuProgram As New ToolStripMenuItem("&Program")
+        mnuProgram.DropDownItems.AddRange({mnuDuplicate, mnuRemove})
+        menu.Items.AddRange({mnuFile, mnuStandard, mnuSort, mnuProgram})
         Controls.Add(split)
         Controls.Add(menu)
         MainMenuStrip = menu
@@ -114,6 +122,44 @@ Public Class frmStreamView
             data.DataOptions.ToPMT = OutputView.GetDvbItemOf(node)
         End If
         OutputView.DoDrop(data)
+    End Sub
+
+    ''' <summary>
+    ''' The output view raises these after changing its tables; the host shows the change.
+    ''' </summary>
+    Private Sub OutputView_ElementaryStreamAdded(TargetPMT As DTVStream.MPEGTables.PMT, newProg As DTVStream.MPEGTables.PMT.ProgramDefinition) Handles OutputView.ElementaryStreamAdded
+        OutputView.Refresh(TargetPMT)
+    End Sub
+
+    Private Sub OutputView_AfterEdit(Item As Object, EditType As OutputStreamView.EditedItemType, OldValue As UShort) Handles OutputView.AfterEdit
+        OutputView.Refresh()
+    End Sub
+
+    ''' <summary>
+    ''' Copies the selected output program under the PID and program number the user gives.
+    ''' </summary>
+    Private Sub mnuDuplicate_Click(sender As Object, e As EventArgs) Handles mnuDuplicate.Click
+        Dim pmt As DTVStream.MPEGTables.PMT = TryCast(OutputView.SelectedItem, DTVStream.MPEGTables.PMT)
+        If pmt Is Nothing Then Exit Sub
+        Dim pid, programNumber As UShort
+        If Not UShort.TryParse(InputBox("PID of the copy:", "Duplicate", ""), pid) Then Exit Sub
+        If Not UShort.TryParse(InputBox("Program number of the copy:", "Duplicate", ""), programNumber) Then Exit Sub
+        OutputView.DuplicatePMT(pmt, pid, programNumber)
+    End Sub
+
+    Private Sub mnuRemove_Click(sender As Object, e As EventArgs) Handles mnuRemove.Click
+        If OutputView.SelectedItems.Count > 0 Then OutputView.RemoveSelectedPMT()
+    End Sub
+
+    ''' <summary>
+    ''' Builds the output's packets (PAT, CAT, SI tables and PMTs) and writes them to a .ts file.
+    ''' </summary>
+    Private Sub mnuSave_Click(sender As Object, e As EventArgs) Handles mnuSave.Click
+        Using dlg As New SaveFileDialog With {.Filter = "Transport streams (*.ts)|*.ts|All files|*.*"}
+            If dlg.ShowDialog(Me) <> DialogResult.OK Then Exit Sub
+            OutputView.BuildPackets(False)
+            IO.File.WriteAllBytes(dlg.FileName, OutputView.OutputStream.Packets.GetBytes())
+        End Using
     End Sub
 
 End Class

@@ -129,8 +129,9 @@ Partial Public Class OutputStreamView
                                 Exit For
                             End If
                         Next
-                        Stream.SDT.Services.Add(endDtService)
                     End If
+                    ' The copied entry is added with or without a new name.
+                    If endDtService IsNot Nothing Then Stream.SDT.Services.Add(endDtService)
                 End If
 
                 If Stream.NIT.IsCompleted Then

@@ -55,8 +55,8 @@ Partial Public Class OutputStreamView
                 For Each vEcm As PMT.ECM In OriginationData.Element.ECMs
                     ' Programme-level ECMs only bring in an EMM whose CA system is not yet in
                     ' the output CAT. Elementary-level ECMs below skip that check and rely on
-                    ' Contains alone.
-                    If Stream.CAT.AccessTable.GetBySystemId(vEcm.CASystemId) Is Nothing Then
+                    ' Contains alone. Before the first crypted drop there is no output CAT yet.
+                    If Stream.CAT Is Nothing OrElse Stream.CAT.AccessTable.GetBySystemId(vEcm.CASystemId) Is Nothing Then
                         Dim vEmm As CAT.EMM = Input.CAT.AccessTable.GetBySystemId(vEcm.CASystemId)
                         If vEmm IsNot Nothing Then
                             Dim vEmmA As CAT.EMM = vEmm.Clone
@@ -367,11 +367,11 @@ Partial Public Class OutputStreamView
             Dim vToPmt As PMT = OriginationData.DataOptions.ToPMT
             Dim vGhost As Ghost = OriginationData.Element
 
-            ' This stays 0 when there is no target PMT or its SDT entry has no service
-            ' descriptor; otherwise the last service descriptor found wins.
+            ' This stays 0 when there is no target PMT, no SDT (ATSC) or its SDT entry has no
+            ' service descriptor; otherwise the last service descriptor found wins.
             Dim vDvbServiceType As Byte
 
-            If vToPmt IsNot Nothing Then
+            If vToPmt IsNot Nothing AndAlso Stream.SDT IsNot Nothing Then
                 For Each SDTvs As DVBTables.SDT.ServiceDescriptionCls In Stream.SDT.Services
                     If SDTvs.Tag Is vToPmt Then
                         For Each Desc As MyClasses.DTVStream.Descriptors.Descriptor In SDTvs.Descriptors

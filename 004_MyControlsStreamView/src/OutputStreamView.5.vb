@@ -1130,9 +1130,9 @@ Partial Public Class OutputStreamView
 
                             For Each m_node As TreeListView.TreeListNode In mgt_node.Nodes
                                 Dim pid As UInt16 = CUShort(m_node.SubItems.Item(Me.PidSubItemIndex).Text)
-                                ' MGT children whose PID lookup in MGTTables gives Nothing are
-                                ' collected for removal.
-                                If Stream.MGT.MGTTables.Item(pid) Is Nothing Then
+                                ' MGT children whose PID no MGT table uses any more are collected
+                                ' for removal.
+                                If Stream.MGT.MGTTables.GetByPID(pid).Count = 0 Then
                                     deletedItems.Add(m_node.Index)
                                 End If
                             Next
@@ -1598,9 +1598,9 @@ Partial Public Class OutputStreamView
                                 For Each itm As TreeListView.TreeListNode In pfieldnodes.Item(fidx).Nodes
                                     Dim itemGrandParent As TreeListView.TreeListNode = itm.ParentNode.ParentNode
                                     ' An ECM PID is flagged when its other holder belongs to
-                                    ' another program, unless this program's Tag.DulpicateOf is
+                                    ' another program, unless this program's Tag.DuplicateOf is
                                     ' that program.
-                                    If itemGrandParent.Name <> patNode.Name AndAlso patNode.Tag.DulpicateOf IsNot itemGrandParent Then
+                                    If itemGrandParent.Name <> patNode.Name AndAlso patNode.Tag.DuplicateOf IsNot itemGrandParent Then
                                         scrambleNode.SubItems.Item(Me.PidSubItemIndex).BackColor = Color.Red
                                         itm.SubItems.Item(Me.PidSubItemIndex).BackColor = Color.Red
                                         Me._PidCollisison = True

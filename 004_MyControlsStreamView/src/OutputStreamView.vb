@@ -291,21 +291,21 @@ Partial Public Class OutputStreamView
             For Each t As PMT In OutputStream.PMTs
                 If Not t Is PMT Then
                     For Each ECM As PMT.ECM In t.ECMs
-                        If Not CasIds.Contains(ECM.CASystemId) Then CasIds.Remove(ECM.CASystemId)
+                        If CasIds.Contains(ECM.CASystemId) Then CasIds.Remove(ECM.CASystemId)
                     Next ECM
                     For Each PD As PMT.ProgramDefinition In t.ProgramDefinitions
                         For Each ECM As PMT.ECM In PD.ECMs
-                            If Not CasIds.Contains(ECM.CASystemId) Then CasIds.Remove(ECM.CASystemId)
+                            If CasIds.Contains(ECM.CASystemId) Then CasIds.Remove(ECM.CASystemId)
                         Next ECM
                     Next PD
                 End If
             Next t
-            ' The CAT is replaced by a new one that holds only the entries looked up for the IDs
-            ' left in CasIds.
+            ' CasIds now holds the IDs that no other program uses: the CAT is replaced by a new one
+            ' without their entries.
             Dim NewCat As New CAT
-            For Each Id As UShort In CasIds
-                NewCat.AccessTable.Add(OutputStream.CAT.AccessTable.GetBySystemId(Id))
-            Next Id
+            For Each Emm As CAT.EMM In OutputStream.CAT.AccessTable
+                If Not CasIds.Contains(Emm.CASystemId) Then NewCat.AccessTable.Add(Emm)
+            Next Emm
             OutputStream.CAT = NewCat
         End If
         ' regola il PMT nello stream
