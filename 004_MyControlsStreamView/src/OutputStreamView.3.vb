@@ -350,6 +350,9 @@ Partial Public Class OutputStreamView
                 vFrom = vElement.ParentPMT.Tag.From
             End If
             vProgDef.Tag.From = vFrom
+            Dim vCancelStream As Boolean = False
+            RaiseEvent ElementaryStreamAdding(vProgDef, vFrom, vPmt, vCancelStream)
+            If vCancelStream Then Exit Sub
             vPmt.ProgramDefinitions.Add(vProgDef)
 
             ' If the dragged stream carried its PMT's PCR, the target PMT's PCR moves to it,

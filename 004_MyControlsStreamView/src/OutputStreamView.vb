@@ -275,6 +275,8 @@ Partial Public Class OutputStreamView
                 Exit For
             End If
         Next i
+        ' The PIDs that no program of the output uses once this one is gone, for PMTRemoved.
+        Dim PIDsToDisable As New List(Of UShort)
         ' controllo la CAT se ci sono ECM nel PMT
         If PMT.ContainsCrypted Then
             ' Distinct CA system IDs from both program-level and per-stream ECMs, so each CAT
@@ -304,7 +306,7 @@ Partial Public Class OutputStreamView
             ' without their entries.
             Dim NewCat As New CAT
             For Each Emm As CAT.EMM In OutputStream.CAT.AccessTable
-                If Not CasIds.Contains(Emm.CASystemId) Then NewCat.AccessTable.Add(Emm)
+                If Not CasIds.Contains(Emm.CASystemId) Then NewCat.AccessTable.Add(Emm) Else PIDsToDisable.Add(Emm.CA_PID)
             Next Emm
             OutputStream.CAT = NewCat
         End If
@@ -395,6 +397,20 @@ Redo1:
                     Next Channel
                 End If
         End Select
+        Dim RemovedPIDs As New List(Of UShort) From {PMT.PID, PMT.PCR.PID}
+        For Each ECM As PMT.ECM In PMT.ECMs
+            RemovedPIDs.Add(ECM.PID)
+        Next ECM
+        For Each PD As PMT.ProgramDefinition In PMT.ProgramDefinitions
+            RemovedPIDs.Add(PD.ElementaryPID)
+            For Each ECM As PMT.ECM In PD.ECMs
+                RemovedPIDs.Add(ECM.PID)
+            Next ECM
+        Next PD
+        For Each PID As UShort In RemovedPIDs
+            If Not PIDsToDisable.Contains(PID) AndAlso Not OutputStream.IsPIDPresent(PID) Then PIDsToDisable.Add(PID)
+        Next PID
+        RaiseEvent PMTRemoved(PMT.Tag.From, PMT.PID, PIDsToDisable)
         ' Rebuilds the tree and the packets once all tables are updated.
         Me.Refresh(Nothing)
     End Sub

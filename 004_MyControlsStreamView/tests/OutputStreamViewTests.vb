@@ -22,6 +22,7 @@ Public Class OutputStreamViewTests
                                                   Log.Add("Stream " & d.ElementaryPID & " to " & p.ProgramNumber)
                                                   Refresh(p)
                                               End Sub
+            AddHandler PMTRemoved, Sub(from, pid, pids) Log.Add("Removed " & pid & " from " & from & ": " & String.Join(",", pids))
             AddHandler GhostAdding, Sub(g, from, p, type) Log.Add("Ghost " & g.PID & " from " & from & " to " & p.ProgramNumber & " type " & type)
             AddHandler AfterEdit, Sub(item, type, old)
                                       Log.Add(type.ToString & " of " & item.GetType.Name & ", old " & old)
@@ -159,6 +160,11 @@ Public Class OutputStreamViewTests
     Public Sub DropStreamAndGhost_OnAProgram()
         Dim v As New Host(DTVStandard.DVB), a As InputStream = Input(Dvb(), "a")
         v.Drop(Pmt(a, 1), a)
+        Dim refuse As Boolean = True
+        AddHandler v.ElementaryStreamAdding, Sub(d, from, p, ByRef cancel) cancel = refuse
+        v.Drop(Pmt(a, 2).ProgramDefinitions.GetByPID(&H201), a, v.Prog(0))
+        Assert.Equal(2, v.OutputStream.PMTs(0).ProgramDefinitions.Count)
+        refuse = False
         v.Drop(Pmt(a, 2).ProgramDefinitions.GetByPID(&H201), a, v.Prog(0))
         Assert.Equal("Stream 513 to 1", v.Log.Last)
         Assert.Equal({"ELM0257", "ELM0258", "ELM0513"}, Names(v.Prog(0).Nodes))
@@ -288,6 +294,7 @@ Public Class OutputStreamViewTests
         v.Drop(Pmt(a, 1), a)
         v.Drop(Pmt(a, 2), a)
         v.RemoveSelectedPMT()
+        Assert.Equal("Removed 512 from a: 560,512,528,544,513", v.Log.Last)
         Assert.Equal({"1:256"}, Pat(v.OutputStream))
         Assert.Empty(Emms(v.OutputStream))
         Assert.Equal({"1", "1=5"}, Nit(v.OutputStream))
