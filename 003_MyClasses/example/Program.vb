@@ -48,18 +48,8 @@ Module Program
                 Console.WriteLine("  table type 0x{0:X4} PID 0x{1:X4} version {2}, {3} bytes", t.TableType, t.TableTypePID, t.TableTypeVersionNumber, t.NumberBytes)
             Next
         End If
-        If s.TVCT IsNot Nothing Then
-            Console.WriteLine("TVCT: TSID 0x{0:X4}", s.TVCT.TransportStreamId)
-            For Each c As DTVStream.ATSCTables.TVCT.TVCTChannel In s.TVCT.Channels
-                Console.WriteLine("  {0}.{1} {2}: program {3}, source {4}{5}", c.MajorChannelNumber, c.MinorChannelNumber, c.ShortName.TrimEnd(ChrW(0)), c.ProgramNumber, c.SourceId, Describe(c.Descriptors))
-            Next
-        End If
-        If s.CVCT IsNot Nothing Then
-            Console.WriteLine("CVCT: TSID 0x{0:X4}", s.CVCT.TransportStreamId)
-            For Each c As DTVStream.ATSCTables.CVCT.CVCTChannel In s.CVCT.Channels
-                Console.WriteLine("  {0}.{1} {2}: program {3}, source {4}{5}", c.MajorChannelNumber, c.MinorChannelNumber, c.ShortName.TrimEnd(ChrW(0)), c.ProgramNumber, c.SourceId, Describe(c.Descriptors))
-            Next
-        End If
+        If s.TVCT IsNot Nothing Then PrintChannels("TVCT", s.TVCT.TransportStreamId, s.TVCT.Channels)
+        If s.CVCT IsNot Nothing Then PrintChannels("CVCT", s.CVCT.TransportStreamId, s.CVCT.Channels)
         For Each eit As DTVStream.ATSCTables.EIT In s.EITs
             Console.WriteLine("ATSC EIT PID 0x{0:X4}, source {1}", eit.PID, eit.SourceId)
         Next
@@ -74,6 +64,14 @@ Module Program
         End If
         Return 0
     End Function
+
+    ''' <summary>A virtual channel table's channels (a CVCT channel is a TVCT channel too).</summary>
+    Sub PrintChannels(table As String, tsid As UInt16, channels As IEnumerable)
+        Console.WriteLine("{0}: TSID 0x{1:X4}", table, tsid)
+        For Each c As DTVStream.ATSCTables.TVCT.TVCTChannel In channels
+            Console.WriteLine("  {0}.{1} {2}: program {3}, source {4}{5}", c.MajorChannelNumber, c.MinorChannelNumber, c.ShortName.TrimEnd(ChrW(0)), c.ProgramNumber, c.SourceId, Describe(c.Descriptors))
+        Next
+    End Sub
 
     ''' <summary>The names and languages that typed descriptors carry.</summary>
     Function Describe(ds As DTVStream.Collections.DescriptorCollection) As String
