@@ -72,20 +72,18 @@ Partial Public Class DTVStream
                     currentSectionLength += CType(currentemm.Length, UInt16)
                 Next
                 'Letzte Sektion abschließen
-                If sections.Count = 0 Then
-                    ' 0xB0 sets the top bits of byte 1 above the 4 high length bits. Example:
-                    ' length 13 gives 0xB0, 0x0D.
-                    currentdata(1) = MyMath.GetBytesFromUInt16(currentSectionLength, True) Or &HB0
-                    currentdata(2) = MyMath.GetBytesFromUInt16(currentSectionLength, False)
-                    sections.Add(currentdata)
-                End If
+                ' 0xB0 sets the top bits of byte 1 above the 4 high length bits. Example:
+                ' length 13 gives 0xB0, 0x0D.
+                currentdata(1) = MyMath.GetBytesFromUInt16(currentSectionLength, True) Or &HB0
+                currentdata(2) = MyMath.GetBytesFromUInt16(currentSectionLength, False)
+                sections.Add(currentdata)
                 Dim result As New Collections.PacketCollection
                 ' Section numbers are Bytes counted from 0, and each section carries the index of
                 ' the last one.
                 For fd As Byte = 0 To sections.Count - 1
                     sections(fd)(6) = fd
                     sections(fd)(7) = CByte(sections.Count - 1)
-                    result.AddRange(Collections.PacketCollection.BuildSection(sections(fd), 1))
+                    result.AddRange(Collections.PacketCollection.BuildSection(sections(fd), 1, result.Count))
                 Next
                 Return result
             End Function
@@ -634,16 +632,14 @@ Partial Public Class DTVStream
                     currentSectionLength += CType(temp.Length, UInt16)
                 Next
                 'Letzte Sektion abschließen
-                If sections.Count = 0 Then
-                    currentdata(1) = MyMath.GetBytesFromUInt16(currentSectionLength, True) Or &HB0
-                    currentdata(2) = MyMath.GetBytesFromUInt16(currentSectionLength, False)
-                    sections.Add(currentdata)
-                End If
+                currentdata(1) = MyMath.GetBytesFromUInt16(currentSectionLength, True) Or &HB0
+                currentdata(2) = MyMath.GetBytesFromUInt16(currentSectionLength, False)
+                sections.Add(currentdata)
                 Dim result As New Collections.PacketCollection
                 For fd As Byte = 0 To sections.Count - 1
                     sections(fd)(6) = fd
                     sections(fd)(7) = CByte(sections.Count - 1)
-                    result.AddRange(Collections.PacketCollection.BuildSection(sections(fd), 0))
+                    result.AddRange(Collections.PacketCollection.BuildSection(sections(fd), 0, result.Count))
                 Next
                 Return result
             End Function

@@ -300,6 +300,7 @@ Partial Public Class DTVStream
                 Public Function Clone(ByVal newParent As Object) As PMT.ECM
                     Dim nECM As New PMT.ECM(_PID, _CASystemId)
                     nECM._ParentPMT = CType(newParent, PMT)
+                    nECM._Rate = _Rate
                     Dim tmpTag As Object
                     If _Tag IsNot Nothing Then Cloning.Clone(_Tag, tmpTag) : nECM._Tag = tmpTag
                     Clone = nECM
@@ -368,6 +369,10 @@ Partial Public Class DTVStream
                 Dim tmp As New Collections.PacketCollection
                 For Each section As EventInformationSection In _Sections
                     tmp.AddRange(section.GetPackets(IncrementVersion))
+                Next
+                ' Every section goes on PID 0x12, so the counters run on across them.
+                For i As Integer = 0 To tmp.Count - 1
+                    tmp(i)(3) = &H10 Or (i And &HF)
                 Next
                 Return tmp
             End Function

@@ -104,9 +104,10 @@ Partial Public Class DTVStream
                         Sections.Add(CurrentSection)
 
                         ' Array.Resize allocates a new array, so the section just added keeps its
-                        ' bytes, while the next section starts from a copy of the first 10 bytes.
-                        Array.Resize(CurrentSection, 10)
-                        RemainingLength = 7
+                        ' bytes, while the next section starts from a copy of the 14 header bytes
+                        ' and holds the event that did not fit.
+                        Array.Resize(CurrentSection, 14)
+                        RemainingLength = 8 + BytesProgEvent.Length
                     End If
 
                     Array.Resize(CurrentSection, CurrentSection.Length + BytesProgEvent.Length)
@@ -128,7 +129,7 @@ Partial Public Class DTVStream
 
                 Dim Ret As New Collections.PacketCollection
                 For iSection As Byte = 0 To Sections.Count - 1
-                    Ret.AddRange(DTVStream.Collections.PacketCollection.BuildSection(Sections(iSection), 18))
+                    Ret.AddRange(DTVStream.Collections.PacketCollection.BuildSection(Sections(iSection), 18, Ret.Count))
                 Next
 
                 Return Ret
@@ -364,7 +365,7 @@ Partial Public Class DTVStream
                     End If
 
                     Me.TxInformations.Add(TxInfo)
-                Loop While tindex < 16 + SectionLength
+                Loop While tindex < 21 + SectionLength
             End Sub
 
             Public Function GetPacket() As Packet

@@ -435,35 +435,33 @@ Partial Public Class DTVStream
                     If SectionLength + tsTable.Length > 1021 Then
                         Section(1) = GetBytesFromUInt16(SectionLength, True) Or &HF0
                         Section(2) = GetBytesFromUInt16(SectionLength, False)
-                        Section(TransportStreamLoopLengthPos - 2) = GetBytesFromUInt16(CUShort(tsTable.Length), True) Or &HF0
-                        Section(TransportStreamLoopLengthPos - 1) = GetBytesFromUInt16(CUShort(tsTable.Length), False)
+                        Section(TransportStreamLoopLengthPos - 2) = GetBytesFromUInt16(CUShort(Section.Length - TransportStreamLoopLengthPos), True) Or &HF0
+                        Section(TransportStreamLoopLengthPos - 1) = GetBytesFromUInt16(CUShort(Section.Length - TransportStreamLoopLengthPos), False)
                         Sections.Add(Section)
                         ' Array.Resize allocates a new array, so the section already stored keeps
                         ' its bytes. The next section starts from the shared header and network
-                        ' descriptors.
+                        ' descriptors: the bytes after the length field plus the CRC.
                         Array.Resize(Section, TransportStreamLoopLengthPos)
-                        SectionLength = TransportStreamLoopLengthPos - 3
+                        SectionLength = TransportStreamLoopLengthPos + 1
                     End If
                     Array.Resize(Section, Section.Length + tsTable.Length)
                     Array.Copy(tsTable, 0, Section, Section.Length - tsTable.Length, tsTable.Length)
                     SectionLength += tsTable.Length
                 Next
-                If Sections.Count = 0 Then
-                    Section(1) = GetBytesFromUInt16(SectionLength, True) Or &HF0
-                    Section(2) = GetBytesFromUInt16(SectionLength, False)
-                    ' The loop length is every byte after its own field, which means all the
-                    ' stream entries.
-                    Section(TransportStreamLoopLengthPos - 2) = GetBytesFromUInt16(CUShort(Section.Length - TransportStreamLoopLengthPos), True) Or &HF0
-                    Section(TransportStreamLoopLengthPos - 1) = GetBytesFromUInt16(CUShort(Section.Length - TransportStreamLoopLengthPos), False)
-                    Sections.Add(Section)
-                End If
+                Section(1) = GetBytesFromUInt16(SectionLength, True) Or &HF0
+                Section(2) = GetBytesFromUInt16(SectionLength, False)
+                ' The loop length is every byte after its own field, which means all the
+                ' stream entries.
+                Section(TransportStreamLoopLengthPos - 2) = GetBytesFromUInt16(CUShort(Section.Length - TransportStreamLoopLengthPos), True) Or &HF0
+                Section(TransportStreamLoopLengthPos - 1) = GetBytesFromUInt16(CUShort(Section.Length - TransportStreamLoopLengthPos), False)
+                Sections.Add(Section)
                 Dim NewPackets As New Collections.PacketCollection
                 ' Section numbers are bytes, so at most 256 sections. Each section records its own
                 ' number and the last number.
                 For i As Byte = 0 To Sections.Count - 1
                     Sections(i)(6) = i
                     Sections(i)(7) = Sections.Count - 1
-                    NewPackets.AddRange(Collections.PacketCollection.BuildSection(Sections(i), 16))
+                    NewPackets.AddRange(Collections.PacketCollection.BuildSection(Sections(i), 16, NewPackets.Count))
                 Next
                 Return NewPackets
             End Function

@@ -476,7 +476,7 @@ Partial Public Class DTVStream
                 For i As Byte = 0 To TableParts.Count - 1
                     TableParts.Item(i)(6) = i
                     TableParts.Item(i)(7) = TableParts.Count - 1
-                    RetVal.AddRange(Collections.PacketCollection.BuildSection(TableParts.Item(i), TablePID.SDT))
+                    RetVal.AddRange(Collections.PacketCollection.BuildSection(TableParts.Item(i), TablePID.SDT, RetVal.Count))
                 Next
 
                 Return RetVal

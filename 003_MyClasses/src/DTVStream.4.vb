@@ -291,9 +291,8 @@ Partial Public Class DTVStream
                 End Get
                 Set(value As Byte)
                     _CountryRegionId = value
-                    ' The shifted id is ORed into the existing byte, so bits 1 and 0 keep their
-                    ' values.
-                    _Data(3) = (value << 2) Or _Data(3)
+                    ' The shifted id replaces bits 7 to 2, and bits 1 and 0 keep their values.
+                    _Data(3) = (value << 2) Or (_Data(3) And &H3)
                 End Set
             End Property
 

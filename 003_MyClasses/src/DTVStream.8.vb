@@ -117,7 +117,7 @@ Partial Public Class DTVStream
                 End If
                 Return CByte(a)
             End Function
-            Public Shared Function BuildSection(ByVal Data() As Byte, ByVal PID As UInt16) As PacketCollection
+            Public Shared Function BuildSection(ByVal Data() As Byte, ByVal PID As UInt16, Optional ByVal FirstCounter As Integer = 0) As PacketCollection
                 Dim d As Byte
                 ' Up to 179 data bytes plus the 4-byte CRC fit in the 183 bytes of one packet.
                 If Data.Length <= 179 Then
@@ -146,10 +146,10 @@ Partial Public Class DTVStream
                     e.Add(New Packet(c))
                     e(a)(0) = &H47
                     e(a)(2) = GetBytesFromUInt16(PID, False)
-                    ' 16 sets adaptation_field_control to payload only, and a is the continuity
-                    ' counter, starting at 0 on each call. It fits the low nibble only for up to
-                    ' 16 packets.
-                    e(a)(3) = 16 + a
+                    ' 16 sets adaptation_field_control to payload only. The continuity counter
+                    ' runs on from FirstCounter, the packets the table already has on this PID,
+                    ' and wraps in the low nibble.
+                    e(a)(3) = 16 Or ((FirstCounter + a) And &HF)
                     If a = 0 Then
                         ' 0x40 sets payload_unit_start_indicator on the first packet only. Byte 4
                         ' is a zero pointer field.

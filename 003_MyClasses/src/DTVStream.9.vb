@@ -627,6 +627,7 @@ Partial Public Class DTVStream
             Private _IsCompleted As Boolean
             Private BytesTable() As Byte
             Private LastProcessedContinuityCounter As Byte
+            Private SectionLength As UInt16
             ''' <summary>
             ''' BeginWriteFrom is the next write offset in BytesTable. InsertedBytes counts the
             ''' section bytes copied so far, including the table id and length bytes.
@@ -697,10 +698,11 @@ Partial Public Class DTVStream
                 ' This is updated only for packets that pass, so after one lost packet every
                 ' later continuation packet fails until the next start packet of section 0.
                 LastProcessedContinuityCounter = ContinuityCounter
-                ' The section length is the low 12 bits of bytes 6 and 7. The section holds
+                ' The section length is the low 12 bits of bytes 6 and 7 of the section's first
+                ' packet, kept for its continuation packets. The section holds
                 ' SectionLength + 3 bytes, counting the table id and the two length bytes. For
                 ' example, 400 gives 403 bytes.
-                Dim SectionLength As UInt16 = FormatUInt16(Packet(6), Packet(7)) And &HFFF
+                If Packet.IsFirstPacketOfSection(Packet) Then SectionLength = FormatUInt16(Packet(6), Packet(7)) And &HFFF
 
                 If Packet.IsFirstPacketOfSection(Packet) Then
                     If BytesTable Is Nothing Then Exit Sub

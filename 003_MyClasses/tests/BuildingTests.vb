@@ -106,8 +106,10 @@ Public Class BuildingTests
         tx.Functions.Add(New DVBTables.MIP.TransmitterInformations.TimeOffsetFunction(-100))
         tx.Functions.Add(New DVBTables.MIP.TransmitterInformations.FrequencyOffsetFunction(-2))
         mip.TxInformations.Add(tx)
+        mip.TxInformations.Add(New DVBTables.MIP.TransmitterInformations(10))
         Dim mipBack As New DVBTables.MIP
         mipBack.SetMIP(mip.GetPacket())
+        Assert.Equal(2, mipBack.TxInformations.Count)
         Dim txBack As DVBTables.MIP.TransmitterInformations = mipBack.TxInformations(0)
         Assert.Equal(9, txBack.TxIdentifier)
         Assert.Equal(-100, CType(txBack.Functions(0), DVBTables.MIP.TransmitterInformations.TimeOffsetFunction).TimeOffset)
@@ -179,6 +181,71 @@ Public Class BuildingTests
         Assert.Equal({&H10, &H11, &H12}, pc.Cast(Of Packet)().Select(Function(p) CInt(p(3))))
         Dim s = Parse(pc)
         Assert.Equal("Service number 8", CType(s.SDT.Services(7).Descriptors(0), ServiceDescriptor).ServiceName)
+        ' A CAT section over two packets: its length comes from the first.
+        Dim cat As New MPEGTables.CAT
+        For i = 1 To 40
+            cat.AccessTable.Add(New MPEGTables.CAT.EMM(B.U16(&H500).Concat(B.U16(&HE000 + i)).ToArray()))
+        Next
+        Assert.Equal(2, cat.GetPackets(False).Count)
+        Assert.Equal(Enumerable.Range(1, 40), Parse(cat.GetPackets(False)).CAT.AccessTable.Cast(Of MPEGTables.CAT.EMM)().Select(Function(x) CInt(x.CA_PID)))
+    End Sub
+
+    ''' <summary>The sections in one table's packets, each checked against its CRC, after checking that the counters run on.</summary>
+    Private Shared Function Sections(pc As Collections.PacketCollection) As List(Of Byte())
+        Assert.Equal(Enumerable.Range(0, pc.Count).Select(Function(i) &H10 Or (i And 15)), pc.Cast(Of Packet)().Select(Function(p) CInt(p(3))))
+        Dim parts As New List(Of List(Of Byte))
+        For Each p As Packet In pc
+            If p.PayloadUnitStartIndicator Then parts.Add(p.GetBytes().Skip(5).ToList()) Else parts.Last().AddRange(p.GetBytes().Skip(4))
+        Next
+        Dim result = parts.Select(Function(x) x.Take(3 + ((x(1) And &HF) << 8 Or x(2))).ToArray()).ToList()
+        Assert.All(result, Sub(x) Assert.Equal(0UI, B.Crc(x)))
+        Assert.Equal(Enumerable.Range(0, result.Count).SelectMany(Function(i) Ints(i, result.Count - 1)), result.SelectMany(Function(x) Ints(x(6), x(7))))
+        Return result
+    End Function
+
+    <Fact>
+    Public Sub TablesOfSeveralSections_KeepEverySectionWithItsLengthsCrcsAndCounters()
+        Dim pat As New MPEGTables.PAT
+        For i = 1 To 300
+            pat.AssociationTable.Add(CUShort(i), CUShort(&H100 + i))
+        Next
+        Assert.Equal({253, 47}, Sections(pat.GetPackets(False)).Select(Function(x) (x.Length - 12) \ 4))
+        Dim cat As New MPEGTables.CAT
+        For i = 1 To 200
+            cat.AccessTable.Add(New MPEGTables.CAT.EMM(B.U16(&H500).Concat(B.U16(&HE000 + i)).ToArray()))
+        Next
+        Assert.Equal({168, 32}, Sections(cat.GetPackets(False)).Select(Function(x) (x.Length - 12) \ 6))
+        ' NIT: each section's transport stream loop length gives the entries it holds.
+        Dim nit As New DVBTables.NIT
+        For i = 1 To 400
+            nit.TransportStreams.Add(New DVBTables.NIT.TransportStream With {.TransportStreamId = CUShort(i)})
+        Next
+        Dim nitSections = Sections(nit.GetPackets(False))
+        Assert.Equal({168, 168, 64}, nitSections.Select(Function(x) ((x(10) And &HF) << 8 Or x(11)) \ 6))
+        Assert.All(nitSections, Sub(x) Assert.Equal(x.Length - 16, (x(10) And &HF) << 8 Or x(11)))
+        ' EIT: every section has the 14-byte header before its 12-byte events.
+        Dim eit As New DVBTables.EventInformationSection With {.ServiceId = 5}
+        For i = 1 To 200
+            eit.ProgramEvents.Add(New DVBTables.EventInformationSection.ProgramEvent With {.EventId = CUShort(i), .StartTime = New Date(2024, 1, 1)})
+        Next
+        Dim eitSections = Sections(eit.GetPackets(False))
+        Assert.Equal({84, 84, 32}, eitSections.Select(Function(x) (x.Length - 18) \ 12))
+        Assert.Equal(85, CInt(eitSections(1)(15)))                  ' the event that did not fit opens the second section
+        ' The EIT of two services: their sections share PID 0x12 and its counters.
+        Dim eits As New DVBTables.EIT
+        For i = 1 To 2
+            eits.Sections.AddSection().ProgramEvents.Add(New DVBTables.EventInformationSection.ProgramEvent With {.StartTime = New Date(2024, 1, 1)})
+        Next
+        Assert.Equal({&H10, &H11}, eits.GetPackets(False).Cast(Of Packet)().Select(Function(p) CInt(p(3))))
+        ' The SDT reader follows the counters across the sections and reads every service.
+        Dim sdt As New DVBTables.SDT
+        For i = 1 To 40
+            Dim sv As New DVBTables.SDT.ServiceDescriptionCls With {.ServiceId = CUShort(i)}
+            sv.Descriptors.Add(New ServiceDescriptor(1, "A provider with a long name", "Service number " & i))
+            sdt.Services.Add(sv)
+        Next
+        Assert.Equal(3, Sections(sdt.GetPackets(False)).Count)
+        Assert.Equal(40, Parse(sdt.GetPackets(False)).SDT.Services.Count)
     End Sub
 #End Region
 
@@ -242,6 +309,7 @@ Public Class BuildingTests
                                                            TerrestrialDeliverySystemDescriptor.GuardIntervalEnum._1_8, TerrestrialDeliverySystemDescriptor.TransmissionModeEnum._2k, 1)
         Dim lto As New LocalTimeOffsetDescriptor With {.CountryCode = "DEU".ToCharArray(), .CountryRegionId = 5, .LocalTimeOffsetPolarity = True, .LocalTimeOffset = New TimeSpan(1, 30, 0),
             .TimeOfChange = New Date(2025, 3, 30, 1, 0, 0), .NextTimeOffset = New TimeSpan(2, 0, 0)}
+        lto.CountryRegionId = 2                                      ' replaces the region bits
         Dim slc As New ServiceLocationDescriptor({&HE1, 0, 1, 2, &HE1, 1, &H65, &H6E, &H67})
         slc.PcrPID = &H123
         Dim ca As New ConditionalAccessDescriptor({&HB, 0, &HE1, 0, 7})

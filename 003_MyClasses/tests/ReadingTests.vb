@@ -94,6 +94,7 @@ Public Class ReadingTests
         s.Set(B.Dvb().Packets(), True, rates)
         Assert.Equal(1000UI, s.PMTs(0).ProgramDefinitions(0).Rate)
         Assert.Equal(10UI, s.PMTs(1).ECMs(0).Rate)
+        Assert.Equal(10UI, s.PMTs(1).Clone().ECMs(0).Rate)         ' as the output view copies a program
         Assert.Equal({&H777, &H1FFB}, s.Ghosts.Cast(Of Ghost)().Select(Function(g) CInt(g.PID)))
         Assert.True(s.IsRateChanged)
         Assert.Equal({1, 1}, {afterSet, rateChanged})
