@@ -1169,12 +1169,13 @@ CVCT:
                     If Stream.MGT.MGTTables.Count > 0 Then
                         For Each mgtPid As MyClasses.DTVStream.ATSCTables.MGT.MGTTable In Stream.MGT.MGTTables
                             ' set MGT subnodes (Type item)
-
+                            Dim MGTChildNode As TreeListNode = Nothing
                             If mgtPid.TableType <> &H4 AndAlso mgtPid.TableType <> &H5 Then
                                 ' decode Table type
                                 If mgtPid.TableType >= &H100 AndAlso mgtPid.TableType <= &H17F Then
-
-
+                                    ' EIT slots, numbered from 0: table type 0x100 is "EIT-0", key "EIT0".
+                                    MGTChildNode = MGTNode.Nodes("EIT" & (mgtPid.TableType - &H100))
+                                    If MGTChildNode Is Nothing Then MGTChildNode = New TreeListView.TreeListNode With {.Text = "EIT-" & (mgtPid.TableType - &H100), .Name = "EIT" & (mgtPid.TableType - &H100)}
                                 ElseIf mgtPid.TableType >= &H200 AndAlso mgtPid.TableType <= &H27F Then
 
                                 ElseIf mgtPid.TableType >= &H301 AndAlso mgtPid.TableType <= &H3FF Then
@@ -1184,7 +1185,6 @@ CVCT:
                                 End If
                             End If
 
-                            Dim MGTChildNode As TreeListNode
                             If Not MGTChildNode Is Nothing Then
 
                                 If MGTNode.Nodes.IndexOfKey(MGTChildNode.Name) = -1 Then

@@ -71,6 +71,20 @@ Public Class InputStreamViewTests
         Assert.Equal({"PAT"}, Names(v.Nodes))
     End Sub
 
+    <Fact>
+    Public Sub Mgt_ShowsTheEitItListsAndUpdatesItsRow()
+        Dim v As InputStreamView = Host(Atsc(eit:=True), Rates(&H31, 1000, &H1D00, 5000, &H1FFB, 2000), Nothing)
+        v.Standard = DTVStandard.ATSC
+        Assert.Equal({"EIT0"}, Names(v.Nodes("MGT").Nodes))
+        Dim eit As TreeListNode = v.Nodes("MGT").Nodes("EIT0")
+        Assert.Equal({"EIT-0", "7424", Format(0.005, "0.000")}, {eit.Text, eit.SubItems(0).Text, eit.SubItems(1).Text})
+        Assert.Equal(Color.Black, eit.SubItems(1).ForeColor)
+        v.InputStream.Set(v.InputStream.Packets, True, Rates(&H31, 1000, &H1FFB, 2000))
+        Assert.Equal({"EIT0"}, Names(v.Nodes("MGT").Nodes))
+        Assert.Equal(Format(0, "0.000"), eit.SubItems(1).Text)
+        Assert.Equal(Color.Gray, eit.SubItems(1).ForeColor)
+    End Sub
+
     '''<summary>A test view that presses the left button on a row and moves past the drag threshold.</summary>
     Private Class MouseView
         Inherits InputStreamView

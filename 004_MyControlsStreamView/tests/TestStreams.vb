@@ -48,13 +48,15 @@ Friend Module TestStreams
 
     ''' <summary>
     ''' ATSC, TS id 1: program prog (PMT 0x30, video 0x31 with PCR); on 0x1FFB an MGT listing the
-    ''' TVCT, a TVCT with channel "ABCDEFG" 7.1, source id 1, for the program, and an STT.
+    ''' TVCT (with eit, first EIT-0 on 0x1D00), a TVCT with channel "ABCDEFG" 7.1, source id 1,
+    ''' for the program, and an STT.
     ''' </summary>
-    Function Atsc(Optional prog As Integer = 1) As Collections.PacketCollection
+    Function Atsc(Optional prog As Integer = 1, Optional eit As Boolean = False) As Collections.PacketCollection
         Dim pk As New Collections.PacketCollection
         Add(pk, 0, Section(0, 1, B(0, prog, &HE0, &H30)))
         Add(pk, &H30, Section(2, prog, B(&HE0, &H31, &HF0, 0, 2, &HE0, &H31, &HF0, 0)))
-        Add(pk, &H1FFB, Section(&HC7, 0, B(0, 0, 1, 0, 0, &HFF, &HFB, &HE0, 0, 0, 0, &H40, &HF0, 0, &HF0, 0)))
+        Dim eitTable() As Byte = If(eit, B(1, 0, &HFD, 0, &HE0, 0, 0, 0, &H40, &HF0, 0), B())
+        Add(pk, &H1FFB, Section(&HC7, 0, B(0, 0, 1 + eitTable.Length \ 11).Concat(eitTable).Concat(B(0, 0, &HFF, &HFB, &HE0, 0, 0, 0, &H40, &HF0, 0, &HF0, 0)).ToArray()))
         Dim channel As New List(Of Byte)(Text.Encoding.BigEndianUnicode.GetBytes("ABCDEFG"))
         channel.AddRange(B(&HF0, 7 << 2, 1, 4, 0, 0, 0, 0, 0, 1, 0, prog, &HD, &HC2, 0, 1, &HFC, 0))
         Add(pk, &H1FFB, Section(&HC8, 1, B(0, 1).Concat(channel).Concat(B(&HFC, 0)).ToArray()))
