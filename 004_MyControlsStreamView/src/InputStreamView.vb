@@ -621,7 +621,9 @@ LoopCont:                               If Not ExpandNodesSec.Contains(parent.In
                                 pcrNode.SubItems(1).TextAlign = HorizontalAlignment.Center
                                 pcrNode.Name = "PCR" & CUInt(pmt.PCR.PID)
                                 pcrNode.UseItemStyleForSubItems = False
-                                Dim InsertIndex As Integer = 0
+                                ' Unsorted, the PCR goes first; in a PID order, before the first row
+                                ' it precedes, or last when it precedes none.
+                                Dim InsertIndex As Integer = If(Sorting = SortOrdering.None, 0, parent.Nodes.Count)
                                 If Sorting = SortOrdering.PIDAscending Then
                                     For n As Integer = 0 To parent.Nodes.Count - 1
                                         If CUInt(pmt.PCR.PID) < CUShort(parent.Nodes(n).SubItems(0).Text) Then
@@ -634,9 +636,9 @@ LoopCont:                               If Not ExpandNodesSec.Contains(parent.In
                                         Dim tmpPid = CUShort(parent.Nodes(n).SubItems(0).Text)
                                         If CUInt(pmt.PCR.PID) > CUShort(parent.Nodes(n).SubItems(0).Text) Then
                                             InsertIndex = n
+                                            Exit For
                                         End If
                                     Next
-                                    InsertIndex = parent.Nodes.Count
                                 End If
                                 parent.Nodes.Insert(InsertIndex, pcrNode)
                                 If Not ExpandNodesSec.Contains(parent.Index) Then

@@ -72,6 +72,19 @@ Public Class InputStreamViewTests
     End Sub
 
     <Fact>
+    Public Sub Sort_PlacesAPcrOnItsOwnPidInPidOrder()
+        Dim v As InputStreamView = Host(PcrApart(), Rates(), Nothing)
+        v.Sorting = InputStreamView.SortOrdering.PIDAscending
+        v.Sort()
+        Assert.Equal({"ELM1297", "ELM1298", "PCR1312"}, Names(v.Nodes("PAT").Nodes("PMT1").Nodes))
+        Assert.Equal({"PCR1552", "ELM1553", "ELM1554"}, Names(v.Nodes("PAT").Nodes("PMT2").Nodes))
+        v.Sorting = InputStreamView.SortOrdering.PIDDescending
+        v.Sort()
+        Assert.Equal({"PCR1312", "ELM1298", "ELM1297"}, Names(v.Nodes("PAT").Nodes("PMT1").Nodes))
+        Assert.Equal({"ELM1554", "ELM1553", "PCR1552"}, Names(v.Nodes("PAT").Nodes("PMT2").Nodes))
+    End Sub
+
+    <Fact>
     Public Sub Mgt_ShowsTheEitItListsAndUpdatesItsRow()
         Dim v As InputStreamView = Host(Atsc(eit:=True), Rates(&H31, 1000, &H1D00, 5000, &H1FFB, 2000), Nothing)
         v.Standard = DTVStandard.ATSC

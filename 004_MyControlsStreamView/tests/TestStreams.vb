@@ -64,6 +64,19 @@ Friend Module TestStreams
         Return pk
     End Function
 
+    ''' <summary>
+    ''' DVB, TS id 1, each program's PCR on a PID of its own: program 1 (PMT 0x500: video 0x511,
+    ''' audio 0x512, PCR 0x520 above them), program 2 (PMT 0x600: video 0x611, audio 0x612, PCR
+    ''' 0x610 below them).
+    ''' </summary>
+    Function PcrApart() As Collections.PacketCollection
+        Dim pk As New Collections.PacketCollection
+        Add(pk, 0, Section(0, 1, B(0, 1, &HE5, 0, 0, 2, &HE6, 0)))
+        Add(pk, &H500, Section(2, 1, B(&HE5, &H20, &HF0, 0, 2, &HE5, &H11, &HF0, 0, 4, &HE5, &H12, &HF0, 0)))
+        Add(pk, &H600, Section(2, 2, B(&HE6, &H10, &HF0, 0, 2, &HE6, &H11, &HF0, 0, 4, &HE6, &H12, &HF0, 0)))
+        Return pk
+    End Function
+
     ''' <summary>Rates in bit/s by PID, as a host passes them.</summary>
     Function Rates(ParamArray pidRate() As Integer) As UInt32()
         Dim r(&H1FFF) As UInt32
