@@ -58,7 +58,8 @@ Public Class frmStreamView
     End Sub
 
     ''' <summary>
-    ''' Reads the file and hands it to the input view. The rates are the host's part: each PID's
+    ''' Reads the file and hands it to the input view, emptied first: a new file is a new stream,
+    ''' so no row of the previous file stays. The rates are the host's part: each PID's
     ''' packets are counted over the file taken as one second of stream, in bit/s.
     ''' </summary>
     Private Sub OpenStream(ByVal path As String)
@@ -69,6 +70,7 @@ Public Class frmStreamView
             rates(p.PID) += 188UI * 8UI
         Next
         InputView.InputStream.Tag = IO.Path.GetFileName(path)
+        InputView.Nodes.Clear()
         InputView.InputStream.Set(packets, True, rates)
         Text = "Stream views - " & IO.Path.GetFileName(path)
     End Sub

@@ -98,6 +98,43 @@ Public Class InputStreamViewTests
         Assert.Equal(Color.Gray, eit.SubItems(1).ForeColor)
     End Sub
 
+    ''' <summary>The example host: opens the packets as a .ts file through its File > Open code; returns its two views.</summary>
+    Private Shared Function Open(f As StreamViewExample.frmStreamView, packets As Collections.PacketCollection) As (Input As InputStreamView, Output As OutputStreamView)
+        Dim file As String = IO.Path.GetTempFileName()
+        IO.File.WriteAllBytes(file, packets.GetBytes())
+        f.GetType.GetMethod("OpenStream", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, {file})
+        Dim split As SplitContainer = f.Controls.OfType(Of SplitContainer).First()
+        Return (split.Panel1.Controls(0), split.Panel2.Controls(0))
+    End Function
+
+    <Fact>
+    Public Sub FileOpen_ShowsOnlyTheNewFilesRows()
+        Dim first, second As New Collections.PacketCollection
+        For Each p As Packet In Dvb()
+            If p.PID <> &H200 Then first.Add(p)
+            If p.PID <> &H200 AndAlso p.PID <> &H11 Then second.Add(p)
+        Next
+        ' Program 2 carries MPEG-2 video 0x201, crypted in the first file and in clear in the
+        ' second, which has no SDT; unreferenced 0x400 and 0x401 in the first, 0x401 at twice the
+        ' rate in the second.
+        Add(first, &H200, Section(2, 2, B(&HE2, &H10, &HF0, 6, 9, 4, &HB, 0, &HE2, &H20, 2, &HE2, 1, &HF0, 0)))
+        Add(second, &H200, Section(2, 2, B(&HE2, &H10, &HF0, 0, 2, &HE2, 1, &HF0, 0)))
+        Add(first, &H400, B(0))
+        Add(first, &H401, B(0))
+        Add(second, &H401, B(0))
+        Add(second, &H401, B(0))
+        Using f As New StreamViewExample.frmStreamView
+            Open(f, first)
+            Dim v As InputStreamView = Open(f, second).Input
+            Assert.Equal({"PAT", "CAT", "NIT", "GHT1025"}, Names(v.Nodes))
+            Assert.Equal(Format(2 * 188 * 8 / 1000000, "0.000"), v.Nodes("GHT1025").SubItems(1).Text)
+            Dim p1 As TreeListNode = v.Nodes("PAT").Nodes("PMT1"), p2 As TreeListNode = v.Nodes("PAT").Nodes("PMT2")
+            Assert.Equal({"Prog. 1", ""}, {p1.Text, p1.SubItems(2).Text})
+            Assert.Equal({"PCR528", "ELM513"}, Names(p2.Nodes))
+            Assert.Equal("MPEG-2 stream", p2.Nodes("ELM513").SubItems(2).Text)
+        End Using
+    End Sub
+
     '''<summary>A test view that presses the left button on a row and moves past the drag threshold.</summary>
     Private Class MouseView
         Inherits InputStreamView
