@@ -102,6 +102,8 @@ Public Class frmStreamView
         Next
         InputView.Sorting = CType(sender, ToolStripMenuItem).Tag
         InputView.Sort()
+        OutputView.Sorting = CType(sender, ToolStripMenuItem).Tag
+        OutputView.Sort()
     End Sub
 
     Private Sub OutputView_DragOver(sender As Object, e As DragEventArgs) Handles OutputView.DragEnter, OutputView.DragOver

@@ -135,6 +135,17 @@ Public Class InputStreamViewTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub SortMenu_OrdersBothViews()
+        Using f As New StreamViewExample.frmStreamView
+            Dim views = Open(f, Dvb())
+            views.Output.DoDrop(New DragData With {.Element = views.Input.InputStream.PMTs.GetByProgramN(1)(0), .Input = views.Input.InputStream})
+            CType(f.MainMenuStrip.Items(2), ToolStripMenuItem).DropDownItems(InputStreamView.SortOrdering.PIDDescending).PerformClick()
+            Assert.Equal({"ELM258", "ELM257"}, Names(views.Input.Nodes("PAT").Nodes("PMT1").Nodes))
+            Assert.Equal({"ELM0258", "ELM0257"}, Names(views.Output.Nodes("PAT").Nodes(0).Nodes))
+        End Using
+    End Sub
+
     '''<summary>A test view that presses the left button on a row and moves past the drag threshold.</summary>
     Private Class MouseView
         Inherits InputStreamView
