@@ -621,7 +621,9 @@ LoopCont:                               If Not ExpandNodesSec.Contains(parent.In
                                 pcrNode.SubItems(1).TextAlign = HorizontalAlignment.Center
                                 pcrNode.Name = "PCR" & CUInt(pmt.PCR.PID)
                                 pcrNode.UseItemStyleForSubItems = False
-                                Dim InsertIndex As Integer = 0
+                                ' Unsorted, the PCR goes first; in a PID order, before the first row
+                                ' it precedes, or last when it precedes none.
+                                Dim InsertIndex As Integer = If(Sorting = SortOrdering.None, 0, parent.Nodes.Count)
                                 If Sorting = SortOrdering.PIDAscending Then
                                     For n As Integer = 0 To parent.Nodes.Count - 1
                                         If CUInt(pmt.PCR.PID) < CUShort(parent.Nodes(n).SubItems(0).Text) Then
@@ -634,9 +636,9 @@ LoopCont:                               If Not ExpandNodesSec.Contains(parent.In
                                         Dim tmpPid = CUShort(parent.Nodes(n).SubItems(0).Text)
                                         If CUInt(pmt.PCR.PID) > CUShort(parent.Nodes(n).SubItems(0).Text) Then
                                             InsertIndex = n
+                                            Exit For
                                         End If
                                     Next
-                                    InsertIndex = parent.Nodes.Count
                                 End If
                                 parent.Nodes.Insert(InsertIndex, pcrNode)
                                 If Not ExpandNodesSec.Contains(parent.Index) Then
@@ -1169,12 +1171,13 @@ CVCT:
                     If Stream.MGT.MGTTables.Count > 0 Then
                         For Each mgtPid As MyClasses.DTVStream.ATSCTables.MGT.MGTTable In Stream.MGT.MGTTables
                             ' set MGT subnodes (Type item)
-
+                            Dim MGTChildNode As TreeListNode = Nothing
                             If mgtPid.TableType <> &H4 AndAlso mgtPid.TableType <> &H5 Then
                                 ' decode Table type
                                 If mgtPid.TableType >= &H100 AndAlso mgtPid.TableType <= &H17F Then
-
-
+                                    ' EIT slots, numbered from 0: table type 0x100 is "EIT-0", key "EIT0".
+                                    MGTChildNode = MGTNode.Nodes("EIT" & (mgtPid.TableType - &H100))
+                                    If MGTChildNode Is Nothing Then MGTChildNode = New TreeListView.TreeListNode With {.Text = "EIT-" & (mgtPid.TableType - &H100), .Name = "EIT" & (mgtPid.TableType - &H100)}
                                 ElseIf mgtPid.TableType >= &H200 AndAlso mgtPid.TableType <= &H27F Then
 
                                 ElseIf mgtPid.TableType >= &H301 AndAlso mgtPid.TableType <= &H3FF Then
@@ -1184,7 +1187,6 @@ CVCT:
                                 End If
                             End If
 
-                            Dim MGTChildNode As TreeListNode
                             If Not MGTChildNode Is Nothing Then
 
                                 If MGTNode.Nodes.IndexOfKey(MGTChildNode.Name) = -1 Then

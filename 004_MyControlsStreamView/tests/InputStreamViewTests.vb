@@ -71,6 +71,81 @@ Public Class InputStreamViewTests
         Assert.Equal({"PAT"}, Names(v.Nodes))
     End Sub
 
+    <Fact>
+    Public Sub Sort_PlacesAPcrOnItsOwnPidInPidOrder()
+        Dim v As InputStreamView = Host(PcrApart(), Rates(), Nothing)
+        v.Sorting = InputStreamView.SortOrdering.PIDAscending
+        v.Sort()
+        Assert.Equal({"ELM1297", "ELM1298", "PCR1312"}, Names(v.Nodes("PAT").Nodes("PMT1").Nodes))
+        Assert.Equal({"PCR1552", "ELM1553", "ELM1554"}, Names(v.Nodes("PAT").Nodes("PMT2").Nodes))
+        v.Sorting = InputStreamView.SortOrdering.PIDDescending
+        v.Sort()
+        Assert.Equal({"PCR1312", "ELM1298", "ELM1297"}, Names(v.Nodes("PAT").Nodes("PMT1").Nodes))
+        Assert.Equal({"ELM1554", "ELM1553", "PCR1552"}, Names(v.Nodes("PAT").Nodes("PMT2").Nodes))
+    End Sub
+
+    <Fact>
+    Public Sub Mgt_ShowsTheEitItListsAndUpdatesItsRow()
+        Dim v As InputStreamView = Host(Atsc(eit:=True), Rates(&H31, 1000, &H1D00, 5000, &H1FFB, 2000), Nothing)
+        v.Standard = DTVStandard.ATSC
+        Assert.Equal({"EIT0"}, Names(v.Nodes("MGT").Nodes))
+        Dim eit As TreeListNode = v.Nodes("MGT").Nodes("EIT0")
+        Assert.Equal({"EIT-0", "7424", Format(0.005, "0.000")}, {eit.Text, eit.SubItems(0).Text, eit.SubItems(1).Text})
+        Assert.Equal(Color.Black, eit.SubItems(1).ForeColor)
+        v.InputStream.Set(v.InputStream.Packets, True, Rates(&H31, 1000, &H1FFB, 2000))
+        Assert.Equal({"EIT0"}, Names(v.Nodes("MGT").Nodes))
+        Assert.Equal(Format(0, "0.000"), eit.SubItems(1).Text)
+        Assert.Equal(Color.Gray, eit.SubItems(1).ForeColor)
+    End Sub
+
+    ''' <summary>The example host: opens the packets as a .ts file through its File > Open code; returns its two views.</summary>
+    Private Shared Function Open(f As StreamViewExample.frmStreamView, packets As Collections.PacketCollection) As (Input As InputStreamView, Output As OutputStreamView)
+        Dim file As String = IO.Path.GetTempFileName()
+        IO.File.WriteAllBytes(file, packets.GetBytes())
+        f.GetType.GetMethod("OpenStream", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, {file})
+        Dim split As SplitContainer = f.Controls.OfType(Of SplitContainer).First()
+        Return (split.Panel1.Controls(0), split.Panel2.Controls(0))
+    End Function
+
+    <Fact>
+    Public Sub FileOpen_ShowsOnlyTheNewFilesRows()
+        Dim first, second As New Collections.PacketCollection
+        For Each p As Packet In Dvb()
+            If p.PID <> &H200 Then first.Add(p)
+            If p.PID <> &H200 AndAlso p.PID <> &H11 Then second.Add(p)
+        Next
+        ' Program 2 carries MPEG-2 video 0x201, crypted in the first file and in clear in the
+        ' second, which has no SDT; unreferenced 0x400 and 0x401 in the first, 0x401 at twice the
+        ' rate in the second.
+        Add(first, &H200, Section(2, 2, B(&HE2, &H10, &HF0, 6, 9, 4, &HB, 0, &HE2, &H20, 2, &HE2, 1, &HF0, 0)))
+        Add(second, &H200, Section(2, 2, B(&HE2, &H10, &HF0, 0, 2, &HE2, 1, &HF0, 0)))
+        Add(first, &H400, B(0))
+        Add(first, &H401, B(0))
+        Add(second, &H401, B(0))
+        Add(second, &H401, B(0))
+        Using f As New StreamViewExample.frmStreamView
+            Open(f, first)
+            Dim v As InputStreamView = Open(f, second).Input
+            Assert.Equal({"PAT", "CAT", "NIT", "GHT1025"}, Names(v.Nodes))
+            Assert.Equal(Format(2 * 188 * 8 / 1000000, "0.000"), v.Nodes("GHT1025").SubItems(1).Text)
+            Dim p1 As TreeListNode = v.Nodes("PAT").Nodes("PMT1"), p2 As TreeListNode = v.Nodes("PAT").Nodes("PMT2")
+            Assert.Equal({"Prog. 1", ""}, {p1.Text, p1.SubItems(2).Text})
+            Assert.Equal({"PCR528", "ELM513"}, Names(p2.Nodes))
+            Assert.Equal("MPEG-2 stream", p2.Nodes("ELM513").SubItems(2).Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SortMenu_OrdersBothViews()
+        Using f As New StreamViewExample.frmStreamView
+            Dim views = Open(f, Dvb())
+            views.Output.DoDrop(New DragData With {.Element = views.Input.InputStream.PMTs.GetByProgramN(1)(0), .Input = views.Input.InputStream})
+            CType(f.MainMenuStrip.Items(2), ToolStripMenuItem).DropDownItems(InputStreamView.SortOrdering.PIDDescending).PerformClick()
+            Assert.Equal({"ELM258", "ELM257"}, Names(views.Input.Nodes("PAT").Nodes("PMT1").Nodes))
+            Assert.Equal({"ELM0258", "ELM0257"}, Names(views.Output.Nodes("PAT").Nodes(0).Nodes))
+        End Using
+    End Sub
+
     '''<summary>A test view that presses the left button on a row and moves past the drag threshold.</summary>
     Private Class MouseView
         Inherits InputStreamView
