@@ -131,6 +131,26 @@ Public Class frmStreamView
         OutputView.Refresh(TargetPMT)
     End Sub
 
+    ''' <summary>
+    ''' An unreferenced PID dropped on a program is added to it under the stream type the user gives.
+    ''' </summary>
+    Private Sub OutputView_GhostAdding(Ghost As DTVStream.Ghost, From As String, TargetPMT As DTVStream.MPEGTables.PMT, ServiceType As Byte) Handles OutputView.GhostAdding
+        Dim streamType As Byte
+        If Not Byte.TryParse(InputBox("Stream type of PID " & Ghost.PID & ":", "Add PID", ""), streamType) Then Exit Sub
+        AddGhost(OutputView, Ghost, From, TargetPMT, streamType)
+    End Sub
+
+    ''' <summary>
+    ''' Adds the ghost's PID to the program as an elementary stream of the given type, tagged with its
+    ''' source as dropped streams are, and shows the program again.
+    ''' </summary>
+    Public Shared Sub AddGhost(View As OutputStreamView, Ghost As DTVStream.Ghost, From As String, TargetPMT As DTVStream.MPEGTables.PMT, StreamType As Byte)
+        Dim definition As New DTVStream.MPEGTables.PMT.ProgramDefinition With {.ElementaryPID = Ghost.PID, .StreamType = StreamType, .Rate = Ghost.Rate}
+        definition.Tag = New DTVStream.MPEGTables.PMT.DefinitonTag With {.From = From, .SourcePID = Ghost.PID}
+        TargetPMT.ProgramDefinitions.Add(definition)
+        View.Refresh(TargetPMT)
+    End Sub
+
     Private Sub OutputView_AfterEdit(Item As Object, EditType As OutputStreamView.EditedItemType, OldValue As UShort) Handles OutputView.AfterEdit
         OutputView.Refresh()
     End Sub

@@ -246,6 +246,7 @@ Partial Public Class OutputStreamView
                         End If
                     End If
 
+                    If Stream.SDT Is Nothing Then Stream.SDT = New DVBTables.SDT
                     If Input.SDT IsNot Nothing Then
                         For Each vSDTvs As DVBTables.SDT.ServiceDescriptionCls In Input.SDT.Services
                             If vSDTvs.ServiceId = vPID Then
@@ -273,7 +274,6 @@ Partial Public Class OutputStreamView
                                 ' Tag links this SDT entry to its PMT by reference; the ghost
                                 ' branch below finds the target service's type through it.
                                 vNewServDescr.Tag = vPmt
-                                If Stream.SDT Is Nothing Then Stream.SDT = New DVBTables.SDT
                                 Stream.SDT.Services.Add(vNewServDescr)
 
                                 Exit For
@@ -422,6 +422,9 @@ Partial Public Class OutputStreamView
                     Stream.Packets.AddRange(Stream.SDT.GetPackets(VersionIncrementing))
                 End If
             Case DTVStandard.ATSC
+                ' The MGT gives each VCT's size as built now, after any duplicate or removal.
+                If Stream.TVCT IsNot Nothing Then Stream.MGT.MGTTables.GetByTableType(MGT.TableArray.TableType.TVCT).NumberBytes = Stream.TVCT.SectionLength + 3
+                If Stream.CVCT IsNot Nothing Then Stream.MGT.MGTTables.GetByTableType(MGT.TableArray.TableType.CVCT_CADS_ON).NumberBytes = Stream.CVCT.SectionLength + 3
                 If Stream.MGT IsNot Nothing AndAlso Stream.MGT.MGTTables.Count <> 0 Then Stream.Packets.AddRange(Stream.MGT.GetPackets(VersionIncrementing))
                 If Stream.TVCT IsNot Nothing AndAlso Stream.TVCT.Channels.Count <> 0 Then Stream.Packets.AddRange(Stream.TVCT.GetPackets(VersionIncrementing))
                 If Stream.CVCT IsNot Nothing AndAlso Stream.CVCT.Channels.Count <> 0 Then Stream.Packets.AddRange(Stream.CVCT.GetPackets(VersionIncrementing))

@@ -128,6 +128,16 @@ Partial Public Class OutputStreamView
                         If serv.Tag IsNot Nothing Then
                             progNode.Tag.From = serv.Tag.From
                             progNode.Tag.OriginalProgramNumber = serv.Tag.OriginalProgramNumber
+                            ' A copy made by DuplicatePMT has no From; its original is the first
+                            ' program with a source and the same original program number.
+                            If serv.Tag.From Is Nothing Then
+                                For Each n As TreeListView.TreeListNode In Me.Nodes.Item("PAT").Nodes
+                                    If n.Tag.From IsNot Nothing AndAlso n.Tag.OriginalProgramNumber = serv.Tag.OriginalProgramNumber Then
+                                        progNode.Tag.DuplicateOf = n
+                                        Exit For
+                                    End If
+                                Next
+                            End If
                         End If
 
                         ' The sorted position is clamped to the current child count, so Insert
@@ -1534,9 +1544,11 @@ Partial Public Class OutputStreamView
                                 If pitemtext <> progdefnodetext Then
                                     issue = True
 
-                                ElseIf itemParent.Name <> patNode.Name OrElse itemParent.Tag.From <> patNode.Tag.From Then
-                                    ' Two Data, two DSM-CC or two Private Sections nodes with the
-                                    ' same PID are never flagged, even across programs or sources.
+                                ElseIf (itemParent.Name <> patNode.Name OrElse itemParent.Tag.From <> patNode.Tag.From) AndAlso patNode.Tag.DuplicateOf IsNot itemParent Then
+                                    ' A copy shares its original's PIDs, so it is not checked
+                                    ' against that program. Two Data, two DSM-CC or two Private
+                                    ' Sections nodes with the same PID are never flagged, even
+                                    ' across programs or sources.
                                     If Not (progdefnodetext.Contains("Data") And pitemtext.Contains("Data")) AndAlso _
                                         Not (progdefnodetext.Contains("DSM-CC") And pitemtext.Contains("DSM-CC")) AndAlso _
                                         Not (progdefnodetext.Contains("Private Sections") And pitemtext.Contains("Private Sections")) Then

@@ -334,6 +334,16 @@ Public Class OutputStreamViewTests
         Assert.Equal({"PMT05120002", "PMT02560001"}, Names(v.Nodes("PAT").Nodes))
     End Sub
 
+    ''' <summary>The output as File > Save output writes it, read back from the file.</summary>
+    Private Shared Function Saved(v As OutputStreamView) As InputStream
+        Dim file As String = IO.Path.GetTempFileName()
+        IO.File.WriteAllBytes(file, Built(v))
+        Dim packets As New Collections.PacketCollection
+        packets.FromTSFile(file)
+        IO.File.Delete(file)
+        Return Input(packets, "back", v.Standard)
+    End Function
+
     <Fact>
     Public Sub BuildPackets_ReadBackToTheComposedTables()
         Dim v As New Host(DTVStandard.DVB), a As InputStream = Input(Dvb(), "a")
@@ -341,19 +351,68 @@ Public Class OutputStreamViewTests
         v.Drop(Pmt(a, 2), a)
         v.BeginEditPID(v.Prog(1))
         v.Type("768")
-        Dim file As String = IO.Path.GetTempFileName()
-        IO.File.WriteAllBytes(file, Built(v))
-        Dim packets As New Collections.PacketCollection
-        packets.FromTSFile(file)
-        IO.File.Delete(file)
-        Dim back As InputStream = Input(packets, "back")
-        Assert.Equal({0, 1, &H10, &H11, &H100, &H300}, packets.Cast(Of Packet).Select(Function(p) CInt(p.PID)).Distinct().OrderBy(Function(p) p))
+        Dim back As InputStream = Saved(v)
+        Assert.Equal({0, 1, &H10, &H11, &H100, &H300}, back.Packets.Cast(Of Packet).Select(Function(p) CInt(p.PID)).Distinct().OrderBy(Function(p) p))
         Assert.Equal({"1:256", "2:768"}, back.PAT.AssociationTable.Cast(Of PAT.ProgramAssociationCls).Select(Function(x) x.ProgramNumber & ":" & x.PID))
         Assert.Equal({&H230}, back.CAT.AccessTable.Cast(Of CAT.EMM).Select(Function(e) CInt(e.CA_PID)))
         Assert.Equal({&H101, &H102}, Pmt(back, 1).ProgramDefinitions.Cast(Of PMT.ProgramDefinition).Select(Function(d) CInt(d.ElementaryPID)))
         Assert.Equal(&H220, Pmt(back, 2).ECMs(0).PID)
         Assert.Equal("One", back.SDT.Services(0).Descriptors.OfType(Of ServiceDescriptor).First().ServiceName)
         Assert.Equal(5, back.NIT.TransportStreams(0).Descriptors.OfType(Of LogicalChannelDescriptor).First().Services(0).LogicalChannelNumber)
+    End Sub
+
+    <Fact>
+    Public Sub DropGhost_TheHostAddsItsPidToTheProgram_ShownAndSavedInItsPmt()
+        Dim v As New Host(DTVStandard.DVB), a As InputStream = Input(Dvb(), "a")
+        AddHandler v.GhostAdding, Sub(g, from, p, type) StreamViewExample.frmStreamView.AddGhost(v, g, from, p, 6)
+        v.Drop(Pmt(a, 1), a)
+        v.Drop(a.Ghosts(0), a, v.Prog(0))
+        Assert.Equal({"ELM0257", "ELM0258", "ELM1024"}, Names(v.Prog(0).Nodes))
+        Assert.Equal({"Data", "1024", "a"}, {v.Prog(0).Nodes(2).Text, v.Prog(0).Nodes(2).SubItems(0).Text, v.Prog(0).Nodes(2).SubItems(3).Text})
+        Assert.Equal(6, Pmt(Saved(v), 1).ProgramDefinitions.GetByPID(&H400).StreamType)
+    End Sub
+
+    <Fact>
+    Public Sub Edits_Dvb_InputWithoutSdt_ProgramNumberNameAndDuplicateGoToANewSdt()
+        Dim v As New Host(DTVStandard.DVB), a As InputStream = Input(Atsc(1), "a")
+        v.Drop(Pmt(a, 1), a)
+        v.BeginEditProgramNumber(v.Prog(0))
+        Assert.Null(v.Type("9"))
+        v.BeginEditServiceName(v.Prog(0))
+        Assert.Null(v.Type("Uno"))
+        v.DuplicatePMT(v.OutputStream.PMTs(0), &H700, 10)
+        Assert.Equal({"9:Uno", "10:Uno"}, Sdt(v.OutputStream))
+        Assert.Equal({"Uno", "Uno"}, {v.Prog(0).Text, v.Prog(1).Text})
+    End Sub
+
+    <Fact>
+    Public Sub Collisions_ADuplicateSharesItsOriginalsEcms_TheSameProgramFromTwoInputsClashes()
+        Dim v As New Host(DTVStandard.DVB), a As InputStream = Input(Dvb(True), "a"), b As InputStream = Input(Dvb(True), "b")
+        v.Drop(Pmt(a, 2), a)
+        v.DuplicatePMT(v.SelectedItem, &H700, 9)
+        ' The program's own ECM and its data stream's ECM.
+        Dim ecms As Func(Of TreeListNode, Color()) = Function(n) {n.Nodes("ECM0544").SubItems(0).BackColor, n.Nodes("ELM0513").Nodes("ECM0545").SubItems(0).BackColor}
+        Assert.False(v.PidCollision)
+        Assert.Equal({Color.Transparent, Color.Transparent, Color.Transparent, Color.Transparent}, ecms(v.Prog(0)).Concat(ecms(v.Prog(1))))
+        v.Drop(Pmt(b, 2), b)
+        Assert.True(v.PidCollision)
+        Assert.Equal({Color.Red, Color.Red}, {ecms(v.Prog(0))(0), ecms(v.Prog(2))(0)})
+    End Sub
+
+    <Fact>
+    Public Sub BuildPackets_Atsc_TheMgtGivesTheTvctSizeAfterRemoveAndDuplicate()
+        Dim v As New Host(DTVStandard.ATSC), a As InputStream = Input(Atsc(1), "a", DTVStandard.ATSC), b As InputStream = Input(Atsc(3), "b", DTVStandard.ATSC)
+        Dim saves As Action(Of Integer) = Sub(channels)
+                                              Dim back As InputStream = Saved(v)
+                                              Assert.Equal(channels, back.TVCT.Channels.Count)
+                                              Assert.Equal(back.TVCT.SectionLength + 3UI, back.MGT.MGTTables.GetByTableType(ATSCTables.MGT.TableArray.TableType.TVCT).NumberBytes)
+                                          End Sub
+        v.Drop(Pmt(a, 1), a)
+        v.Drop(Pmt(b, 3), b)
+        v.RemovePMT(v.OutputStream.PMTs(1))
+        saves(1)
+        v.DuplicatePMT(v.OutputStream.PMTs(0), &H700, 9)
+        saves(2)
     End Sub
 
 End Class

@@ -33,13 +33,14 @@ Friend Module TestStreams
     ''' DVB, TS id 1: program 1 (PMT 0x100: video 0x101 with PCR, audio 0x102) named "One" by
     ''' provider "P" in the SDT, LCN 5 in the NIT; program 2 (PMT 0x200: private data 0x201,
     ''' PCR 0x210, ECM 0x220 of CA system 0x0B00); CAT with EMM 0x230. PID 0x400 is announced
-    ''' nowhere (it shows as unreferenced when the rates carry it).
+    ''' nowhere (it shows as unreferenced when the rates carry it). With esEcm, the data stream
+    ''' 0x201 has an ECM of its own, 0x221.
     ''' </summary>
-    Function Dvb() As Collections.PacketCollection
+    Function Dvb(Optional esEcm As Boolean = False) As Collections.PacketCollection
         Dim pk As New Collections.PacketCollection
         Add(pk, 0, Section(0, 1, B(0, 1, &HE1, 0, 0, 2, &HE2, 0)))
         Add(pk, &H100, Section(2, 1, B(&HE1, 1, &HF0, 0, 2, &HE1, 1, &HF0, 0, 3, &HE1, 2, &HF0, 0)))
-        Add(pk, &H200, Section(2, 2, B(&HE2, &H10, &HF0, 6, 9, 4, &HB, 0, &HE2, &H20, 6, &HE2, 1, &HF0, 0)))
+        Add(pk, &H200, Section(2, 2, B(&HE2, &H10, &HF0, 6, 9, 4, &HB, 0, &HE2, &H20, 6, &HE2, 1, &HF0).Concat(If(esEcm, B(6, 9, 4, &HB, 0, &HE2, &H21), B(0))).ToArray()))
         Add(pk, 1, Section(1, &HFFFF, B(9, 4, &HB, 0, &HE2, &H30)))
         Add(pk, &H10, Section(&H40, 5, B(&HF0, 0, &HF0, 20, 0, 1, 0, 1, &HF0, 14, &H41, 6, 0, 1, 1, 0, 2, 1, &H83, 4, 0, 1, &HFC, 5)))
         Add(pk, &H11, Section(&H42, 1, B(0, 1, &HFF, 0, 1, &HFC, &H80, 9, &H48, 7, 1, 1, AscW("P"), 3, AscW("O"), AscW("n"), AscW("e"))))
