@@ -821,7 +821,7 @@ dontadd:
                                 Dim newprog As New ProgramAssociationCls(CType(List(i).ProgramNumber, UInt16), sortedPid)
                                 newprog.Tag = List(i).Tag
                                 For Each p As ProgramAssociationCls In sortedCollection
-                                    If p.PID = newprog.PID AndAlso p.ProgramNumber = newprog.ProgramNumber AndAlso p.Tag = newprog.Tag Then GoTo dontadd
+                                    If p.PID = newprog.PID AndAlso p.ProgramNumber = newprog.ProgramNumber AndAlso p.Tag Is newprog.Tag Then GoTo dontadd
                                 Next
                                 sortedCollection.Add(newprog)
                                 Exit For

@@ -128,16 +128,6 @@ Partial Public Class OutputStreamView
                         If serv.Tag IsNot Nothing Then
                             progNode.Tag.From = serv.Tag.From
                             progNode.Tag.OriginalProgramNumber = serv.Tag.OriginalProgramNumber
-                            ' A copy made by DuplicatePMT has no From; its original is the first
-                            ' program with a source and the same original program number.
-                            If serv.Tag.From Is Nothing Then
-                                For Each n As TreeListView.TreeListNode In Me.Nodes.Item("PAT").Nodes
-                                    If n.Tag.From IsNot Nothing AndAlso n.Tag.OriginalProgramNumber = serv.Tag.OriginalProgramNumber Then
-                                        progNode.Tag.DuplicateOf = n
-                                        Exit For
-                                    End If
-                                Next
-                            End If
                         End If
 
                         ' The sorted position is clamped to the current child count, so Insert
@@ -727,6 +717,11 @@ Partial Public Class OutputStreamView
                         End If
                     End If
 
+                Next
+                ' A copy made by DuplicatePMT has no From; its original is the first program with
+                ' a source and the same original program number, wherever the sorting puts it.
+                For Each vCopy As TreeListView.TreeListNode In Me.Nodes.Item("PAT").Nodes
+                    If vCopy.Tag.From Is Nothing Then vCopy.Tag.DuplicateOf = Me.Nodes.Item("PAT").Nodes.Cast(Of TreeListView.TreeListNode).FirstOrDefault(Function(n) n.Tag.From IsNot Nothing AndAlso n.Tag.OriginalProgramNumber = vCopy.Tag.OriginalProgramNumber)
                 Next
             Else
                 If Me.Nodes.IndexOfKey("PAT") <> -1 Then
@@ -1544,9 +1539,9 @@ Partial Public Class OutputStreamView
                                 If pitemtext <> progdefnodetext Then
                                     issue = True
 
-                                ElseIf (itemParent.Name <> patNode.Name OrElse itemParent.Tag.From <> patNode.Tag.From) AndAlso patNode.Tag.DuplicateOf IsNot itemParent Then
-                                    ' A copy shares its original's PIDs, so it is not checked
-                                    ' against that program. Two Data, two DSM-CC or two Private
+                                ElseIf (itemParent.Name <> patNode.Name OrElse itemParent.Tag.From <> patNode.Tag.From) AndAlso patNode.Tag.DuplicateOf IsNot itemParent AndAlso itemParent.Tag.DuplicateOf IsNot patNode Then
+                                    ' A copy shares its original's PIDs, so the two are not
+                                    ' checked against each other, in either order. Two Data, two DSM-CC or two Private
                                     ' Sections nodes with the same PID are never flagged, even
                                     ' across programs or sources.
                                     If Not (progdefnodetext.Contains("Data") And pitemtext.Contains("Data")) AndAlso _
@@ -1610,9 +1605,9 @@ Partial Public Class OutputStreamView
                                 For Each itm As TreeListView.TreeListNode In pfieldnodes.Item(fidx).Nodes
                                     Dim itemGrandParent As TreeListView.TreeListNode = itm.ParentNode.ParentNode
                                     ' An ECM PID is flagged when its other holder belongs to
-                                    ' another program, unless this program's Tag.DuplicateOf is
-                                    ' that program.
-                                    If itemGrandParent.Name <> patNode.Name AndAlso patNode.Tag.DuplicateOf IsNot itemGrandParent Then
+                                    ' another program, unless one of the two is a copy of the
+                                    ' other (Tag.DuplicateOf).
+                                    If itemGrandParent.Name <> patNode.Name AndAlso patNode.Tag.DuplicateOf IsNot itemGrandParent AndAlso itemGrandParent.Tag.DuplicateOf IsNot patNode Then
                                         scrambleNode.SubItems.Item(Me.PidSubItemIndex).BackColor = Color.Red
                                         itm.SubItems.Item(Me.PidSubItemIndex).BackColor = Color.Red
                                         Me._PidCollisison = True

@@ -394,18 +394,28 @@ Public Class OutputStreamViewTests
         Dim ecms As Func(Of TreeListNode, Color()) = Function(n) {n.Nodes("ECM0544").SubItems(0).BackColor, n.Nodes("ELM0513").Nodes("ECM0545").SubItems(0).BackColor}
         Assert.False(v.PidCollision)
         Assert.Equal({Color.Transparent, Color.Transparent, Color.Transparent, Color.Transparent}, ecms(v.Prog(0)).Concat(ecms(v.Prog(1))))
+        v.Sorting = OutputStreamView.SortOrdering.PIDDescending        ' the copy's row now comes first
+        v.Sort()
+        Assert.False(v.PidCollision)
+        v.Sorting = OutputStreamView.SortOrdering.None
+        v.Sort()
         v.Drop(Pmt(b, 2), b)
         Assert.True(v.PidCollision)
         Assert.Equal({Color.Red, Color.Red}, {ecms(v.Prog(0))(0), ecms(v.Prog(2))(0)})
+        v.Sorting = OutputStreamView.SortOrdering.PIDAscending         ' two programs on one PMT PID sort too
+        v.Sort()
+        Assert.Equal({&H200, &H200, &H700}, v.Nodes("PAT").Nodes.Cast(Of TreeListNode).Select(Function(n) CInt(n.SubItems(0).Text)))
     End Sub
 
     <Fact>
-    Public Sub BuildPackets_Atsc_TheMgtGivesTheTvctSizeAfterRemoveAndDuplicate()
+    Public Sub BuildPackets_Atsc_TheMgtGivesTheTvctSizeAfterRemoveAndDuplicate_AndPsipCountersRunOn()
         Dim v As New Host(DTVStandard.ATSC), a As InputStream = Input(Atsc(1), "a", DTVStandard.ATSC), b As InputStream = Input(Atsc(3), "b", DTVStandard.ATSC)
         Dim saves As Action(Of Integer) = Sub(channels)
                                               Dim back As InputStream = Saved(v)
                                               Assert.Equal(channels, back.TVCT.Channels.Count)
                                               Assert.Equal(back.TVCT.SectionLength + 3UI, back.MGT.MGTTables.GetByTableType(ATSCTables.MGT.TableArray.TableType.TVCT).NumberBytes)
+                                              Dim counters = back.Packets.Cast(Of Packet).Where(Function(p) p.PID = &H1FFB).Select(Function(p) p(3) And &HF).ToArray()
+                                              Assert.Equal(Enumerable.Range(0, counters.Length), counters)
                                           End Sub
         v.Drop(Pmt(a, 1), a)
         v.Drop(Pmt(b, 3), b)
