@@ -371,9 +371,7 @@ Partial Public Class DTVStream
                     tmp.AddRange(section.GetPackets(IncrementVersion))
                 Next
                 ' Every section goes on PID 0x12, so the counters run on across them.
-                For i As Integer = 0 To tmp.Count - 1
-                    tmp(i)(3) = &H10 Or (i And &HF)
-                Next
+                tmp.RunOnContinuityCounters(TablePID.EIT)
                 Return tmp
             End Function
         End Class

@@ -41,6 +41,16 @@ Partial Public Class DTVStream
                 Next
                 Return a
             End Function
+            ''' <summary>
+            ''' Numbers the continuity counters of the packets on this PID from 0 in their order
+            ''' (payload only), so tables built apart that share the PID count on across each other.
+            ''' </summary>
+            Public Sub RunOnContinuityCounters(ByVal PID As UInt16)
+                Dim indices() As Integer = GetAllIndicesOf(PID)
+                For i As Integer = 0 To indices.Length - 1
+                    Item(indices(i))(3) = &H10 Or (i And &HF)
+                Next
+            End Sub
             Public Function GetBytes() As Byte()
                 Dim a(-1) As Byte
                 For Each b As Packet In Me.List

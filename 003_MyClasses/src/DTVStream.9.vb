@@ -698,13 +698,12 @@ Partial Public Class DTVStream
                 ' This is updated only for packets that pass, so after one lost packet every
                 ' later continuation packet fails until the next start packet of section 0.
                 LastProcessedContinuityCounter = ContinuityCounter
-                ' The section length is the low 12 bits of bytes 6 and 7 of the section's first
-                ' packet, kept for its continuation packets. The section holds
-                ' SectionLength + 3 bytes, counting the table id and the two length bytes. For
-                ' example, 400 gives 403 bytes.
-                If Packet.IsFirstPacketOfSection(Packet) Then SectionLength = FormatUInt16(Packet(6), Packet(7)) And &HFFF
-
                 If Packet.IsFirstPacketOfSection(Packet) Then
+                    ' The section length is the low 12 bits of bytes 6 and 7 of the section's
+                    ' first packet, kept for its continuation packets. The section holds
+                    ' SectionLength + 3 bytes, counting the table id and the two length bytes. For
+                    ' example, 400 gives 403 bytes.
+                    SectionLength = FormatUInt16(Packet(6), Packet(7)) And &HFFF
                     If BytesTable Is Nothing Then Exit Sub
                     ' BytesTable grows by the full section size on top of whatever ClearTable
                     ' left.

@@ -429,10 +429,7 @@ Partial Public Class OutputStreamView
                 If Stream.TVCT IsNot Nothing AndAlso Stream.TVCT.Channels.Count <> 0 Then Stream.Packets.AddRange(Stream.TVCT.GetPackets(VersionIncrementing))
                 If Stream.CVCT IsNot Nothing AndAlso Stream.CVCT.Channels.Count <> 0 Then Stream.Packets.AddRange(Stream.CVCT.GetPackets(VersionIncrementing))
                 ' The MGT, TVCT and CVCT share PID 0x1FFB, so their counters run on across them.
-                Dim vPsipIndices() As Integer = Stream.Packets.GetAllIndicesOf(TablePID.MGT)
-                For i As Integer = 0 To vPsipIndices.Length - 1
-                    Stream.Packets(vPsipIndices(i))(3) = &H10 Or (i And &HF)
-                Next
+                Stream.Packets.RunOnContinuityCounters(TablePID.MGT)
         End Select
 
         If Stream.PMTs.Count > 0 Then

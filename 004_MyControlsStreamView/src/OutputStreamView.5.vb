@@ -1541,9 +1541,9 @@ Partial Public Class OutputStreamView
 
                                 ElseIf (itemParent.Name <> patNode.Name OrElse itemParent.Tag.From <> patNode.Tag.From) AndAlso patNode.Tag.DuplicateOf IsNot itemParent AndAlso itemParent.Tag.DuplicateOf IsNot patNode Then
                                     ' A copy shares its original's PIDs, so the two are not
-                                    ' checked against each other, in either order. Two Data, two DSM-CC or two Private
-                                    ' Sections nodes with the same PID are never flagged, even
-                                    ' across programs or sources.
+                                    ' checked against each other, in either order. Two Data,
+                                    ' two DSM-CC or two Private Sections nodes with the same PID
+                                    ' are never flagged, even across programs or sources.
                                     If Not (progdefnodetext.Contains("Data") And pitemtext.Contains("Data")) AndAlso _
                                         Not (progdefnodetext.Contains("DSM-CC") And pitemtext.Contains("DSM-CC")) AndAlso _
                                         Not (progdefnodetext.Contains("Private Sections") And pitemtext.Contains("Private Sections")) Then
