@@ -595,8 +595,8 @@ Partial Public Class OutputStreamView
                             pcrNode.UseItemStyleForSubItems = False
 
                             ' With any ordering other than the two PID orders, the PCR node goes
-                            ' first.
-                            Dim insIdx As Integer = 0
+                            ' first; in a PID order, before the first row it precedes, or last.
+                            Dim insIdx As Integer = If(Me.Sorting = SortOrdering.PIDAscending OrElse Me.Sorting = SortOrdering.PIDDescending, progNode.Nodes.Count, 0)
 
                             If Me.Sorting = SortOrdering.PIDAscending Then
 
@@ -612,9 +612,9 @@ Partial Public Class OutputStreamView
                                     Dim temp As UShort = CUShort(progNode.Nodes.Item(k).SubItems.Item(Me.PidSubItemIndex).Text)
                                     If streamPmt.PCR.PID > temp Then
                                         insIdx = k
+                                        Exit For
                                     End If
                                 Next
-                                insIdx = progNode.Nodes.Count
                             End If
 
                             progNode.Nodes.Insert(insIdx, pcrNode)

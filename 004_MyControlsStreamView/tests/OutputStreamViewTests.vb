@@ -334,6 +334,21 @@ Public Class OutputStreamViewTests
         Assert.Equal({"PMT05120002", "PMT02560001"}, Names(v.Nodes("PAT").Nodes))
     End Sub
 
+    <Fact>
+    Public Sub Sort_PlacesAPcrOnItsOwnPidInPidOrder()
+        Dim v As New Host(DTVStandard.DVB), a As InputStream = Input(PcrApart(), "a")
+        v.Drop(Pmt(a, 1), a)
+        v.Drop(Pmt(a, 2), a)
+        v.Sorting = OutputStreamView.SortOrdering.PIDAscending
+        v.Sort()
+        Assert.Equal({"ELM1297", "ELM1298", "PCR1312"}, Names(v.Prog(0).Nodes))
+        Assert.Equal({"PCR1552", "ELM1553", "ELM1554"}, Names(v.Prog(1).Nodes))
+        v.Sorting = OutputStreamView.SortOrdering.PIDDescending
+        v.Sort()
+        Assert.Equal({"ELM1554", "ELM1553", "PCR1552"}, Names(v.Prog(0).Nodes))
+        Assert.Equal({"PCR1312", "ELM1298", "ELM1297"}, Names(v.Prog(1).Nodes))
+    End Sub
+
     ''' <summary>The output as File > Save output writes it, read back from the file.</summary>
     Private Shared Function Saved(v As OutputStreamView) As InputStream
         Dim file As String = IO.Path.GetTempFileName()
