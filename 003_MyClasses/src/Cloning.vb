@@ -3,9 +3,10 @@ Imports System.Reflection
 Friend Module Cloning
     ''' <summary>
     ''' Copy a source (object orig) to a destination (object copy),
-    ''' recursively if necessary.
+    ''' recursively if necessary. An object met again on the way, as in a cycle, gets the copy
+    ''' already made of it.
     ''' </summary>
-    Public Sub Clone(orig As Object, ByRef copy As Object)
+    Public Sub Clone(orig As Object, ByRef copy As Object, Optional copies As Runtime.CompilerServices.ConditionalWeakTable(Of Object, Object) = Nothing)
         ' A null source gives a null copy.
         If orig Is Nothing Then
             copy = Nothing
@@ -16,18 +17,28 @@ Friend Module Cloning
         If orig.GetType.IsValueType OrElse orig.GetType Is Type.GetType("System.String") Then
             copy = orig
             Exit Sub
+        ElseIf copies IsNot Nothing AndAlso copies.TryGetValue(orig, copy) Then
+            Exit Sub
         Else
             ' Needs a parameterless constructor, which may be private. A type without one makes
             ' CreateInstance throw.
             copy = Activator.CreateInstance(orig.GetType, True)
         End If
+        If copies Is Nothing Then copies = New Runtime.CompilerServices.ConditionalWeakTable(Of Object, Object)
+        copies.Add(orig, copy)
 
-        ' Get fields, including private ones.
-        Dim flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+        ' Get fields, including private ones; a base class's private fields come only from that
+        ' class itself, so each class of the chain is asked.
+        Dim flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.DeclaredOnly
         Dim fld As FieldInfo = Nothing
         ' Public fields are left to the second loop below.
-        Dim fields As FieldInfo() = orig.GetType().GetFields(flags)
-        For i As Integer = 0 To fields.Length - 1
+        Dim fields As New List(Of FieldInfo)
+        Dim declaring As Type = orig.GetType()
+        Do While declaring IsNot Nothing
+            fields.AddRange(declaring.GetFields(flags))
+            declaring = declaring.BaseType
+        Loop
+        For i As Integer = 0 To fields.Count - 1
             fld = fields(i)
             If (fld.FieldType.GetInterface("ICloneable") IsNot Nothing) Then
                 ' If the field inherits from ICloneable, use native cloning function
@@ -45,14 +56,13 @@ Friend Module Cloning
                 ' If the field is not inherited from ICloneable, call this function
                 Dim copy_val As New Object()
                 copy_val = fld.GetValue(orig)
-                Clone(fld.GetValue(orig), copy_val)
+                Clone(fld.GetValue(orig), copy_val, copies)
                 fld.SetValue(copy, copy_val)
             End If
         Next
 
-        ' With no flags, GetFields returns public static and instance fields, so public statics
-        ' are written too.
-        Dim public_fields As FieldInfo() = orig.GetType.GetFields()
+        ' Public instance fields only: constants and other statics belong to no copy.
+        Dim public_fields As FieldInfo() = orig.GetType.GetFields(BindingFlags.Public Or BindingFlags.Instance)
         For Each pfld As FieldInfo In public_fields
             If (pfld.FieldType.GetInterface("ICloneable") IsNot Nothing) Then
                 ' If the field inherits from ICloneable, use native cloning function
@@ -70,7 +80,7 @@ Friend Module Cloning
                 ' If the field is not inherited from ICloneable, call this function
                 Dim copy_val As New Object()
                 copy_val = pfld.GetValue(orig)
-                Clone(pfld.GetValue(orig), copy_val)
+                Clone(pfld.GetValue(orig), copy_val, copies)
                 pfld.SetValue(copy, copy_val)
             End If
 

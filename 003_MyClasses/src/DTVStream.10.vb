@@ -446,8 +446,8 @@ Partial Public Class DTVStream
                 If DTVStream.Packet.IsFirstPacketOfTable(Packet) Then
                     ' Sections that are not currently applicable are dropped entirely, so they
                     ' never reset the buffer or overwrite the stream id and version. Programs read
-                    ' from earlier tables stay in AssociationTable; only the buffer, the byte
-                    ' counters and the NIT flag are reset.
+                    ' from an earlier table are dropped with the buffer, the byte counters and the
+                    ' NIT flag, so a table received again is not added twice.
                     If DTVStream.Packet.IsCurrentlyApplicable(Packet) Then
                         _TransportStreamId = MyMath.FormatUInt16(Packet(8), Packet(9))
                         ' The transport stream id comes from bytes 8 and 9, and the version from
@@ -456,6 +456,7 @@ Partial Public Class DTVStream
                         Array.Resize(BytesTable, 0)
                         InsertedBytes = 0
                         _NITreferenced = False
+                        _AssociationTable.Clear()
                         BeginWriteFrom = 0
                     Else
                         Exit Sub

@@ -495,6 +495,7 @@ Partial Public Class DTVStream
                     End If
 
                 End If
+                LastProcessedContinuityCounter = Continuity
 
                 'check if completed
                 If InsertedBytes = lSectionLength + 3 Then

@@ -249,41 +249,41 @@ Partial Public Class DTVStream
             End Sub
 
             ''' <summary>
-            ''' Byte 0 holds still picture in bit 7, constrained parameter in bit 6, MPEG-1 only in
-            ''' bit 5, frame rate code in bits 4-1 and this flag in bit 0. An empty payload makes
+            ''' Byte 0 holds this flag in bit 7, frame rate code in bits 6-3, MPEG-1 only in bit 2,
+            ''' constrained parameter in bit 1 and still picture in bit 0. An empty payload makes
             ''' every accessor throw.
             ''' </summary>
             Public ReadOnly Property MultipleFrameRateFlag() As Boolean
                 Get
-                    Return CBool(Me.Data(0) And &H1)
+                    Return CBool(Me.Data(0) And &H80)
                 End Get
             End Property
 
             Public ReadOnly Property FrameRateCode() As FrameRateCodes
                 Get
-                    Return CType((Me.Data(0) And &H1E) >> 1, FrameRateCodes)
+                    Return CType((Me.Data(0) And &H78) >> 3, FrameRateCodes)
                 End Get
             End Property
             Public ReadOnly Property MPEG1OnlyFlag() As Boolean
                 Get
-                    Return CBool(Me.Data(0) And &H20)
+                    Return CBool(Me.Data(0) And &H4)
                 End Get
             End Property
             Public ReadOnly Property ConstrainedParameterFlag() As Boolean
                 Get
-                    Return CBool(Me.Data(0) And &H40)
+                    Return CBool(Me.Data(0) And &H2)
                 End Get
             End Property
             Public ReadOnly Property StillPictureFlag() As Boolean
                 Get
-                    Return CBool(Me.Data(0) And &H80)
+                    Return CBool(Me.Data(0) And &H1)
                 End Get
             End Property
             Public ReadOnly Property ProfileAndLevelIndication() As Byte
                 Get
                     ' For a one-byte payload, the accessors below return 0, Reserved or False. Any
                     ' other length is read as if bytes 1 and 2 exist, so a two-byte payload makes
-                    ' ChromaFormat throw.
+                    ' ChromaFormat and FrameRateExtensionFlag throw.
                     If Me.Data.Length = 1 Then Return 0 Else Return Me.Data(1)
                 End Get
             End Property
@@ -295,7 +295,7 @@ Partial Public Class DTVStream
             End Property
             Public ReadOnly Property FrameRateExtensionFlag() As Boolean
                 Get
-                    If Me.Data.Length = 1 Then Return False Else Return CBool(Me.Data(1) And &H20)
+                    If Me.Data.Length = 1 Then Return False Else Return CBool(Me.Data(2) And &H20)
                 End Get
             End Property
 

@@ -712,7 +712,7 @@ Partial Public Class DTVStream
 
                     ' A start packet carries at most 183 section bytes: 188 minus the 4 header
                     ' bytes and the pointer field.
-                    If SectionLength + 3 > 188 Then
+                    If SectionLength + 3 > 183 Then
                         Array.Copy(Packet.GetBytes, 5, BytesTable, BeginWriteFrom, 183)
                         InsertedBytes = 183
                         BeginWriteFrom = 183

@@ -427,6 +427,7 @@ Partial Public Class DTVStream
                         End If
                     Next
                     _IsCompleted = True
+                    _ProgramInfo.Clear() : _ECMs.Clear() : _ProgramDefinitions.Clear() : _ContainsCrypted = False
                     _PCR.PID = FormatUInt16(BytesTable(8), BytesTable(9)) And &H1FFF
                     Dim ProgInfoL As UShort = (FormatUInt16(BytesTable(10), BytesTable(11)) And &HFFF)
                     If ProgInfoL > 0 Then

@@ -77,12 +77,15 @@ Public Class BuildingTests
             .RunningStatus = DVBTables.EventInformationSection.ProgramEvent.RunningState.Running, .FreeCAmode = True}
         ev.Descriptors.Add(New StreamIdentifierDescriptor(3))
         eit.ProgramEvents.Add(ev)
+        For i = 1 To 15                                              ' the section runs over two packets
+            eit.ProgramEvents.Add(New DVBTables.EventInformationSection.ProgramEvent With {.StartTime = ev.StartTime})
+        Next
         Dim eitBack As New DVBTables.EventInformationSection
         For Each pk As Packet In eit.GetPackets(False)
             eitBack.AddTablePart(pk)
         Next
         Dim e = eitBack.ProgramEvents(0)
-        Assert.Equal(Ints(5, &H1234, &H2001, 77, 1), Ints(eitBack.ServiceId, eitBack.TransportStreamId, eitBack.OriginalNetworkId, e.EventId, e.Descriptors.Count))
+        Assert.Equal(Ints(5, &H1234, &H2001, 77, 1, 16), Ints(eitBack.ServiceId, eitBack.TransportStreamId, eitBack.OriginalNetworkId, e.EventId, e.Descriptors.Count, eitBack.ProgramEvents.Count))
         Assert.Equal(ev.StartTime, e.StartTime)
         Assert.Equal(ev.Duration, e.Duration)
         Assert.Equal(ev.RunningStatus, e.RunningStatus)
@@ -188,6 +191,9 @@ Public Class BuildingTests
         Next
         Assert.Equal(2, cat.GetPackets(False).Count)
         Assert.Equal(Enumerable.Range(1, 40), Parse(cat.GetPackets(False)).CAT.AccessTable.Cast(Of MPEGTables.CAT.EMM)().Select(Function(x) CInt(x.CA_PID)))
+        ' 29 EMMs make a section of 186 bytes, 3 more than its first packet holds.
+        Do While cat.AccessTable.Count > 29 : cat.AccessTable.RemoveAt(0) : Loop
+        Assert.Equal(29, Parse(cat.GetPackets(False)).CAT.AccessTable.Count)
     End Sub
 
     ''' <summary>The sections in one table's packets, each checked against its CRC, after checking that the counters run on.</summary>
@@ -289,6 +295,29 @@ Public Class BuildingTests
         f.PAT.AssociationTable.Add(1, &H100)
         f.BuildPacketsStream()
         Assert.Equal(Ints(0), f.Packets.Cast(Of Packet)().Select(Function(p) CInt(p.PID)))
+    End Sub
+
+    Public Class TagBase
+        Public Property From As String
+    End Class
+    ''' <summary>A host's tag: a constant, a link back to itself, and a field private to its base class.</summary>
+    Public Class LinkedTag
+        Inherits TagBase
+        Public Const Kind As Integer = 1
+        Public Owner As LinkedTag
+    End Class
+
+    <Fact>
+    Public Sub Clone_CopiesTagsWithConstantsCyclesAndBaseClassFields()
+        Dim pat As New MPEGTables.PAT
+        pat.AssociationTable.Add(1, &H100)
+        Dim tag As New LinkedTag With {.From = "input"}
+        tag.Owner = tag
+        pat.AssociationTable(0).Tag = tag
+        Dim copy As LinkedTag = pat.Clone().AssociationTable(0).Tag
+        Assert.NotSame(tag, copy)
+        Assert.Same(copy, copy.Owner)
+        Assert.Equal("input", copy.From)
     End Sub
 
     <Fact>

@@ -73,6 +73,11 @@ Public Class ReadingTests
         Assert.Equal(3, p1.ProgramDefinitions(1).StreamType)
         Assert.True(p2.ContainsCrypted)
         Assert.Equal(&H210, p2.ECMs(0).PID) : Assert.Equal(&HB00, p2.ECMs(0).CASystemId)
+        ' The PAT and a PMT received once more hold their entries once.
+        For Each pk As Packet In B.Dvb().Packets()
+            If pk.PID = 0 Then s.PAT.AddTablePart(pk) Else If pk.PID = &H200 Then p2.AddTablePart(pk)
+        Next
+        Assert.Equal({2, 1, 1, 1}, {s.PAT.AssociationTable.Count, p2.ProgramInfo.Count, p2.ECMs.Count, p2.ProgramDefinitions.Count})
         Assert.Equal(&H300, s.CAT.AccessTable(0).CA_PID) : Assert.Equal(&H500, s.CAT.AccessTable(0).CASystemId)
         Assert.Equal(&H3001, s.NIT.NetworkId)
         Assert.Equal("Test Net", Assert.IsType(Of NetworkNameDescriptor)(s.NIT.NetworkDescriptors(0)).NetworkName)
@@ -148,6 +153,15 @@ Public Class ReadingTests
         s.Set(t.Packets())
         Assert.Equal(80, s.PMTs(0).ProgramDefinitions.Count)
         Assert.Equal(&H44F, s.PMTs(0).ProgramDefinitions(79).ElementaryPID)
+    End Sub
+
+    <Fact>
+    Public Sub Pmt_VideoStreamDescriptor_ReadsItsFlagsFromTheirBits()
+        Dim s As New InputStream
+        s.Set(New B().Psi(&H100, B.Pmt(1, &H101, {}, B.Stream(2, &H101, B.Desc(2, {&H9A, &H48, &H7F})))).Packets())
+        Dim v = Assert.IsType(Of VideoStreamDescriptor)(s.PMTs(0).ProgramDefinitions(0).Descriptors(0))
+        Assert.Equal({True, False, True, False, True}, {v.MultipleFrameRateFlag, v.MPEG1OnlyFlag, v.ConstrainedParameterFlag, v.StillPictureFlag, v.FrameRateExtensionFlag})
+        Assert.Equal(VideoStreamDescriptor.FrameRateCodes.FR25, v.FrameRateCode)
     End Sub
 
     <Fact>
