@@ -358,9 +358,11 @@ Partial Public Class DTVStream
                 If Packet.IsFirstPacketOfTable(packet) Then 'if is first packet of table
                     If Not Packet.IsCurrentlyApplicable(packet) Then Exit Sub
                     _Sections.AddSection.AddTablePart(packet, CheckContinuityCounter)
-                Else
+                ElseIf _Sections.Count > 0 Then
                     If CheckContinuityCounter AndAlso Not (Continuity = LastProcessedContinuityCounter + 1 Or (Continuity = 0 And LastProcessedContinuityCounter = 15)) Then Exit Sub
                     _Sections(_Sections.Count - 1).AddTablePart(packet, CheckContinuityCounter)
+                Else
+                    Exit Sub
                 End If
 
                 LastProcessedContinuityCounter = Continuity

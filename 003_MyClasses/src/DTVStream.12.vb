@@ -716,7 +716,7 @@ Partial Public Class DTVStream
                         MyBase.New()
 
                         Me.lFunctionTag = 3
-                        Me.lFunctionLength = Data.Length + 4
+                        Me.lFunctionLength = Data.Length + 2
 
                         Array.Resize(Me.lData, Data.Length)
                         If Data.Length > 0 Then

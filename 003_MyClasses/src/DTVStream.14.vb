@@ -627,7 +627,8 @@ Partial Public Class DTVStream
 
                 ' A 13-byte body is one local time offset entry. After table_id, the section
                 ' length, the 5-byte UTC time and the loop length, the descriptor tag is at packet
-                ' byte 15, its length at 16 and its body from 17.
+                ' byte 15, its length at 16 and its body from 17. An empty loop holds none.
+                If bytes(14) = 0 Then Me._LocalOffsetTimeDescriptor = Nothing : Exit Sub
                 Dim LocalOffsetTimeDescriptorBytes(12) As Byte
                 Array.Copy(bytes, 17, LocalOffsetTimeDescriptorBytes, 0, LocalOffsetTimeDescriptorBytes.Length)
                 Me._LocalOffsetTimeDescriptor = Descriptors.Descriptor.ReturnNewDescriptor(bytes(15), LocalOffsetTimeDescriptorBytes)
@@ -666,6 +667,8 @@ Partial Public Class DTVStream
 
                 If Me._LocalOffsetTimeDescriptor Is Nothing Then
                     TOTBytes(9) = 0
+                    ' 11 = 5 bytes UTC time + 2 loop length + 4 CRC.
+                    TOTBytes(2) = &HB
                 Else
                     ' The descriptor is taken as 15 bytes: tag, length and a 13-byte body.
                     TOTBytes(9) = &HF

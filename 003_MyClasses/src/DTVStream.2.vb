@@ -532,14 +532,16 @@ Partial Public Class DTVStream
                     ' DataEnd still reports completed and keeps whatever was parsed up to that
                     ' point.
                     _IsCompleted = True
+                    ' A section received again replaces what an earlier one gave.
+                    _MGTTables.Clear()
+                    _Descriptors.Clear()
 
                     ' Parsing must stop before the trailing 4 CRC bytes.
                     Dim DataEnd As Integer = SectionStream.Length - 4
                     Dim NumTablesDefined As UInt16 = MyMath.FormatUInt16(SectionStream(9), SectionStream(10))
                     Dim index_SectionStream As Integer = 11
                     If Not NumTablesDefined = 0 Then
-                        ' Tables already in the collection count toward NumTablesDefined, so
-                        ' entries are only added until the collection reaches that size.
+                        ' Entries are added until the collection holds NumTablesDefined tables.
                         While _MGTTables.Count < NumTablesDefined
                             If index_SectionStream + 11 > DataEnd Then Exit Sub
                             Dim NewTable As New MGTTable

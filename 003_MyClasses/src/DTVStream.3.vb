@@ -212,6 +212,13 @@ Partial Public Class DTVStream
                     _TransmissionMode = CType((data(5) And &H1C) >> 2, T2TransmissionMode)
                     _OtherFrequencyFlag = CByte((data(5) And &H2) >> 1)
                     _TfsFlag = CByte(data(5) And &H1)
+                    ' The cells follow; each Add rebuilds _Data from the cells read so far.
+                    Dim pos As Integer = 6
+                    Do While pos < data.Length
+                        Dim cell As New T2Cell(data.Skip(pos).ToArray(), _TfsFlag = 1)
+                        pos += 2 + _TfsFlag + cell.CenterFrequency.Length * 4 + 1 + cell.SubCellInfoLoopLength
+                        _Cells.Add(cell)
+                    Loop
                 End If
             End Sub
             ''' <summary>
@@ -237,13 +244,13 @@ Partial Public Class DTVStream
                         _Data(idx) = GetBytesFromUInt16(cell.CellId, True)
                         _Data(idx + 1) = GetBytesFromUInt16(cell.CellId, False)
                         idx = idx + 2
-                        ' The frequency-loop length byte is written only for more than one
-                        ' frequency, and the count must be at most 255. One cell with two
-                        ' frequencies and no sub-cells adds 2 + 1 + 8 + 1 = 12 bytes, for 18 in
-                        ' all.
-                        If cell.CenterFrequency.Length > 1 Then
+                        ' The frequency-loop length byte, 4 bytes per frequency, is written only
+                        ' when the TFS flag is set, and at most 63 frequencies fit in it. One cell
+                        ' with two frequencies and no sub-cells adds 2 + 1 + 8 + 1 = 12 bytes, for
+                        ' 18 in all.
+                        If _TfsFlag = 1 Then
                             Array.Resize(Of Byte)(_Data, _Data.Length + 1)
-                            _Data(idx) = CByte(cell.CenterFrequency.Length)
+                            _Data(idx) = CByte(cell.CenterFrequency.Length * 4)
                             idx += 1
                         End If
                         For Each cf As UInteger In cell.CenterFrequency
@@ -255,12 +262,17 @@ Partial Public Class DTVStream
                             idx += 4
                         Next
                         Array.Resize(Of Byte)(_Data, _Data.Length + 1)
-                        ' Each sub-cell is counted as 5 bytes, so at most 51 sub-cells fit before
-                        ' CByte overflows (52 × 5 = 260). Only this length byte is appended. The
-                        ' byte goes at the end of the buffer, and idx advances so the next cell
-                        ' starts after it.
+                        ' Each sub-cell is 5 bytes, so at most 51 sub-cells fit before CByte
+                        ' overflows (52 × 5 = 260). The length byte goes at the end of the buffer
+                        ' and the sub-cells follow it, so the next cell starts after them.
                         _Data(_Data.Length - 1) = CByte(cell.SubCells.Count * 5)
                         idx += 1
+                        For Each sc As T2Cell.T2SubCell In cell.SubCells
+                            Array.Resize(Of Byte)(_Data, _Data.Length + 5)
+                            _Data(idx) = sc.CellIdExtension
+                            Array.Copy(BigEndianBitConverter.GetBytes(sc.TransponserFrequency), 0, _Data, idx + 1, 4)
+                            idx += 5
+                        Next
                     Next
                 End If
             End Sub
@@ -328,15 +340,28 @@ Partial Public Class DTVStream
 
                 Public Sub New(CellId As UShort, CenterFrequency As UInteger)
                     _CellId = CellId
-                    ' A single-frequency cell is serialised without a frequency-loop length byte.
+                    ' One frequency; the frequency-loop length byte is written only with the TFS flag.
                     Array.Resize(Of UInteger)(_CenterFrequency, 1)
                     _CenterFrequency(0) = CenterFrequency
                 End Sub
                 Public Sub New(data() As Byte, TfsFlag As Boolean)
                     _CellId = FormatUInt16(data(0), data(1))
+                    Dim pos As Integer = 2
                     If TfsFlag = True Then
                         Dim FrequencyLoopLength As Byte = data(2)
+                        Array.Resize(Of UInteger)(_CenterFrequency, FrequencyLoopLength \ 4)
+                        pos = 3
+                    Else
+                        Array.Resize(Of UInteger)(_CenterFrequency, 1)
                     End If
+                    For i As Integer = 0 To _CenterFrequency.Length - 1
+                        _CenterFrequency(i) = FormatUInt32(data(pos), data(pos + 1), data(pos + 2), data(pos + 3))
+                        pos += 4
+                    Next
+                    _SubCellInfoLoopLength = data(pos)
+                    For k As Integer = pos + 1 To pos + _SubCellInfoLoopLength - 1 Step 5
+                        _SubCells.Add(New T2SubCell With {.CellIdExtension = data(k), .TransponserFrequency = FormatUInt32(data(k + 1), data(k + 2), data(k + 3), data(k + 4))})
+                    Next
                 End Sub
                 Public Structure T2SubCell
                     Public CellIdExtension As Byte

@@ -60,6 +60,7 @@ Partial Public Class DTVStream
                 ' the transaction id and the timeout read from bytes 5-8 and 9-12.
                 lAssociationTag = MyMath.FormatUInt16(Data(0), Data(1))
                 lUse = MyMath.FormatUInt16(Data(2), Data(3))
+                lSelectorBytes = Data.Skip(5).Take(Data(4)).ToArray()
                 If lUse = 0 Then
                     lTransactionId = MyMath.FormatUInt32(Data(5), Data(6), Data(7), Data(8))
                     lTimeout = MyMath.FormatUInt32(Data(9), Data(10), Data(11), Data(12))
@@ -106,6 +107,7 @@ Partial Public Class DTVStream
                 _Data(10) = MyMath.GetBytesFromUInt32(lTimeout, 2)
                 _Data(11) = MyMath.GetBytesFromUInt32(lTimeout, 1)
                 _Data(12) = MyMath.GetBytesFromUInt32(lTimeout, 0)
+                lSelectorBytes = _Data.Skip(5).ToArray()
             End Sub
 
             Public Sub New(AssociationTag As UInt16, Use As UInt16, SelectorBytes() As Byte)
@@ -114,6 +116,14 @@ Partial Public Class DTVStream
                 Me.lAssociationTag = AssociationTag
                 Me.lUse = Use
                 Me.lSelectorBytes = SelectorBytes
+                ' The 5 header bytes, then the selector bytes.
+                ReDim Preserve _Data(4 + SelectorBytes.Length)
+                _Data(0) = MyMath.GetBytesFromUInt16(lAssociationTag, True)
+                _Data(1) = MyMath.GetBytesFromUInt16(lAssociationTag, False)
+                _Data(2) = MyMath.GetBytesFromUInt16(lUse, True)
+                _Data(3) = MyMath.GetBytesFromUInt16(lUse, False)
+                _Data(4) = CByte(SelectorBytes.Length)
+                SelectorBytes.CopyTo(_Data, 5)
             End Sub
         End Class
 

@@ -183,7 +183,8 @@ Partial Public Class DTVStream
 
                 ' Data needs at least 7 bytes, or this throws IndexOutOfRangeException. Bytes past
                 ' index 6 are never read.
-                Me._CenterFrequency = MyMath.FormatUInt32(data(0), data(1), data(2), data(3)) * 10
+                ' The field counts 10 Hz steps; the value is in MHz, as the constructor takes it.
+                Me._CenterFrequency = MyMath.FormatUInt32(data(0), data(1), data(2), data(3)) / 100000D
                 Me._BandWidth = CType((data(4) And &HE0) >> 5, BandWidthEnum)
                 Me._Priority = CType((data(4) And &H10) >> 4, PriorityEnum)
                 ' CBool turns any set bit into True.

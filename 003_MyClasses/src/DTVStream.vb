@@ -456,7 +456,7 @@
                         Array.Resize(SectionStream, SectionLength + 3)
                         Array.Copy(PacketBytes, 5, SectionStream, 0, SectionLength + 3)
                     End If
-                Else
+                ElseIf SectionStream IsNot Nothing Then
                     If CheckContinuityCounter AndAlso Not (ContinuityCounter = LastProcessedContinuityCounter + 1 Or ContinuityCounter = 0 And LastProcessedContinuityCounter = 15) Then
                         Exit Sub
                     End If
@@ -468,6 +468,8 @@
                         Array.Resize(SectionStream, SectionStream.Length + RemainingBytes)
                         Array.Copy(PacketBytes, 4, SectionStream, SectionStream.Length - RemainingBytes, RemainingBytes)
                     End If
+                Else
+                    Exit Sub
                 End If
                 LastProcessedContinuityCounter = CSByte(ContinuityCounter)
                 If SectionStream.Length = SectionLength + 3 Then
@@ -481,6 +483,7 @@
                         If CalculatedCRC(i) <> CRCBytes(i) Then Exit Sub
                     Next
                     _IsCompleted = True
+                    _ExtendedTextMessages.Clear()
                     ' Section bytes 3-4 are the table id extension, 8 the protocol version, 9-12
                     ' the ETM id; the extended text message follows.
                     _EITTableIdExtension = BigEndianBitConverter.ToUInt16(SectionStream, 3)

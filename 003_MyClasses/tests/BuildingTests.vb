@@ -87,6 +87,11 @@ Public Class BuildingTests
         Assert.Equal(ev.Duration, e.Duration)
         Assert.Equal(ev.RunningStatus, e.RunningStatus)
         Assert.True(e.FreeCAmode)
+        Dim eits As New DVBTables.EIT, midTable As New B
+        midTable.Add(&H12, False, {1, 2})                               ' a capture that starts mid-table
+        eits.AddTablePart(midTable.Packets()(0), False)
+        eits.AddTablePart(eit.GetPackets(False)(0))
+        Assert.Equal(1, eits.Sections(0).ProgramEvents.Count)
 
         ' TOT with its local time offset descriptor; MIP.
         Dim tot As New DVBTables.TOT With {.UTCtime = New Date(1993, 10, 13, 12, 45, 0), .LocalOffsetTimeDescriptor = New LocalTimeOffsetDescriptor With {
@@ -100,11 +105,16 @@ Public Class BuildingTests
         Assert.Equal("GRC", New String(lto.CountryCode))
         Assert.Equal(Ints(3, 2, 3), Ints(lto.CountryRegionId, lto.LocalTimeOffset.Hours, lto.NextTimeOffset.Hours))
         Assert.Equal(tot.LocalOffsetTimeDescriptor.TimeOfChange, lto.TimeOfChange)
+        Dim bareTot = New DVBTables.TOT With {.UTCtime = tot.UTCtime}.GetPacket(False)      ' no descriptor: an 11-byte section
+        Assert.Equal(0UI, B.Crc(bareTot.GetBytes().Skip(5).Take(3 + bareTot(7))))
+        totBack.Set(bareTot)
+        Assert.Null(totBack.LocalOffsetTimeDescriptor)
 
         Dim mip As New DVBTables.MIP
         Dim tx As New DVBTables.MIP.TransmitterInformations(9)
         tx.Functions.Add(New DVBTables.MIP.TransmitterInformations.TimeOffsetFunction(-100))
         tx.Functions.Add(New DVBTables.MIP.TransmitterInformations.FrequencyOffsetFunction(-2))
+        tx.Functions.Add(New DVBTables.MIP.TransmitterInformations.PrivateDataFunction("ab"))
         mip.TxInformations.Add(tx)
         mip.TxInformations.Add(New DVBTables.MIP.TransmitterInformations(10))
         Dim mipBack As New DVBTables.MIP
@@ -114,6 +124,7 @@ Public Class BuildingTests
         Assert.Equal(9, txBack.TxIdentifier)
         Assert.Equal(-100, CType(txBack.Functions(0), DVBTables.MIP.TransmitterInformations.TimeOffsetFunction).TimeOffset)
         Assert.Equal(-2, CType(txBack.Functions(1), DVBTables.MIP.TransmitterInformations.FrequencyOffsetFunction).FrequencyOffset)
+        Assert.Equal(B.Ascii("ab"), txBack.Functions(2).Data)
     End Sub
 
     <Fact>
@@ -129,6 +140,14 @@ Public Class BuildingTests
         Dim s = Parse(Join(mgt.GetPackets(False), tvct.GetPackets(False), cvct.GetPackets(False)))
         Dim t = s.MGT.MGTTables(0)
         Assert.Equal(Ints(&H100, &H1D00, 4, 500), Ints(t.TableType, t.TableTypePID, t.TableTypeVersionNumber, t.NumberBytes))
+        ' The MGT received again, changed, holds the new values once.
+        mgt.Descriptors.Add(New StreamIdentifierDescriptor(1))
+        Dim mgtBack As New ATSCTables.MGT
+        For Each n In {500, 600}
+            mgt.MGTTables(0).NumberBytes = n
+            mgtBack.AddTablePart(mgt.GetPackets(False)(0))
+        Next
+        Assert.Equal(Ints(1, 600, 1), Ints(mgtBack.MGTTables.Count, mgtBack.MGTTables(0).NumberBytes, mgtBack.Descriptors.Count))
         Dim c = s.TVCT.Channels(0)
         Assert.Equal("KABC", c.ShortName.TrimEnd(ChrW(0)))
         Assert.Equal(Ints(&HABC, 700, 513, 57000000, 1, 2, 11), Ints(s.TVCT.TransportStreamId, c.MajorChannelNumber, c.MinorChannelNumber, c.CarrierFrequency, c.ProgramNumber, c.ServiceType, c.SourceId))
@@ -149,8 +168,10 @@ Public Class BuildingTests
             mss.Strings.Add(str)
         Next
         ett.ExtendedTextMessages.Add(mss)
-        Dim ettBack As New ATSCTables.ETT
-        For Each pk As Packet In ett.GetPackets(False)
+        Dim ettBack As New ATSCTables.ETT, midTable As New B
+        midTable.Add(&H1E00, False, {1, 2})                             ' a capture that starts mid-table
+        ettBack.AddTablePart(midTable.Packets()(0))
+        For Each pk As Packet In Join(ett.GetPackets(False), ett.GetPackets(False))          ' sent twice
             Assert.Equal(&H1E00, pk.PID)
             ettBack.AddTablePart(pk)
         Next
@@ -316,8 +337,14 @@ Public Class BuildingTests
         ca.CA_PID = &H222
         Dim lang As New ISO639LanguageDescriptor
         lang.Languages.Add(New ISO639LanguageDescriptor.Language("ell".ToCharArray(), 1))
+        Dim t2 As New T2DeliverySystemDescriptor(1, &H203, T2DeliverySystemDescriptor.T2SisoMiso.MISO, T2DeliverySystemDescriptor.T2Bandwidth.B_8MHz,
+                                                 T2DeliverySystemDescriptor.T2GuardInterval.GI_1d8, T2DeliverySystemDescriptor.T2TransmissionMode.TM_8k, 0, 1)
+        Dim cell As New T2DeliverySystemDescriptor.T2Cell(5, 47400000)
+        cell.SubCells.Add(New T2DeliverySystemDescriptor.T2Cell.T2SubCell With {.CellIdExtension = 9, .TransponserFrequency = 49000000})
+        t2.Cells.Add(cell)
+        Dim assoc As New AssociationTagDescriptor(7, 2, {1, 2, 3})
 
-        Dim built As Descriptor() = {sd, lcn, sl, sat, ter, lto, slc, ca, lang}
+        Dim built As Descriptor() = {sd, lcn, sl, sat, ter, lto, slc, ca, lang, t2, assoc}
         For Each d In built
             Dim back As Descriptor = Descriptor.ReturnNewDescriptor(d.DescriptorTag, d.GetBytes().Skip(2).ToArray())
             Assert.IsType(d.GetType(), back)
@@ -331,6 +358,15 @@ Public Class BuildingTests
         Dim lcnBack = New LogicalChannelDescriptor(lcn.Data).Services(0)
         Assert.Equal(Ints(7, 1, 900, &H123, &H222), Ints(lcnBack.ServiceId, lcnBack.VisibleServiceFlag, lcnBack.LogicalChannelNumber, New ServiceLocationDescriptor(slc.Data).PcrPID, New ConditionalAccessDescriptor(ca.Data).CA_PID))
         Assert.Equal(Ints(7, 1, 9, 2), New ServiceListDescriptor(sl.Data).Services.Cast(Of ServiceListDescriptor.Service)().SelectMany(Function(v) Ints(v.ServiceId, v.ServiceType)))
-        Assert.Equal({11.77775D, 19.2D, 27.5D}, {sat.Frequency, sat.OrbitalPosition, sat.SymbolRate})
+        Assert.Equal({11.77775D, 19.2D, 27.5D, 474D}, {sat.Frequency, sat.OrbitalPosition, sat.SymbolRate, ter.CenterFrequency})
+        ' A cell added to a received T2 descriptor joins the received ones.
+        Dim t2Back = New T2DeliverySystemDescriptor(t2.Data)
+        t2Back.Cells.Add(New T2DeliverySystemDescriptor.T2Cell(6, 48200000))
+        Dim cells = New T2DeliverySystemDescriptor(t2Back.Data).Cells
+        Assert.Equal(Ints(5, 47400000, 9, 49000000, 6, 48200000, 0), Ints(cells(0).CellId, cells(0).CenterFrequency(0), cells(0).SubCells(0).CellIdExtension,
+            cells(0).SubCells(0).TransponserFrequency, cells(1).CellId, cells(1).CenterFrequency(0), cells(1).SubCells.Count))
+        ' Private data follows the selector, whose length the payload gives.
+        Assert.Equal({CByte(9)}, New AssociationTagDescriptor({0, 7, 0, 0, 8, 0, 0, 0, 1, 0, 0, 1, 0, 9}).PrivateDataBytes)
+        Assert.Empty(New AssociationTagDescriptor(7, 1, 2).PrivateDataBytes)
     End Sub
 End Class
