@@ -775,6 +775,7 @@ Partial Public Class DTVStream
                     Array.Sort(sortedProgNums)
                     If SortOrder = PAT.SortOrdering.Descending Then Array.Reverse(sortedProgNums)
                     Dim sortedCollection As New List(Of ProgramAssociationCls)
+                    Dim copied(List.Count - 1) As Boolean
                     ' An empty list still gives a zero-length array above. The exit has to come
                     ' before the UInt16 loop, whose bound would be -1.
                     If List.Count = 0 Then Exit Sub
@@ -787,10 +788,9 @@ Partial Public Class DTVStream
                             If List(i).ProgramNumber = ProgNum Then
                                 Dim newprog As New ProgramAssociationCls(ProgNum, CType(List(i).PID, UInt16))
                                 newprog.Tag = List(i).Tag
-                                For Each p As ProgramAssociationCls In sortedCollection
-                                    If p.PID = newprog.PID AndAlso p.ProgramNumber = newprog.ProgramNumber AndAlso p.Tag Is newprog.Tag Then GoTo dontadd
-                                Next
+                                If copied(i) Then GoTo dontadd
                                 sortedCollection.Add(newprog)
+                                copied(i) = True
                                 Exit For
 dontadd:
                             End If
@@ -811,6 +811,7 @@ dontadd:
                     Array.Sort(sortedpids)
                     If SortOrder = PAT.SortOrdering.Descending Then Array.Reverse(sortedpids)
                     Dim sortedCollection As New List(Of ProgramAssociationCls)
+                    Dim copied(List.Count - 1) As Boolean
                     If List.Count = 0 Then Exit Sub
                     For n As UInt16 = 0 To CType(List.Count - 1, UInt16)
                         Dim sortedPid As UInt16 = sortedpids(n)
@@ -820,10 +821,9 @@ dontadd:
                             If List(i).PID = sortedPid Then
                                 Dim newprog As New ProgramAssociationCls(CType(List(i).ProgramNumber, UInt16), sortedPid)
                                 newprog.Tag = List(i).Tag
-                                For Each p As ProgramAssociationCls In sortedCollection
-                                    If p.PID = newprog.PID AndAlso p.ProgramNumber = newprog.ProgramNumber AndAlso p.Tag Is newprog.Tag Then GoTo dontadd
-                                Next
+                                If copied(i) Then GoTo dontadd
                                 sortedCollection.Add(newprog)
+                                copied(i) = True
                                 Exit For
 dontadd:
                             End If

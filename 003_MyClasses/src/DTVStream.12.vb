@@ -50,7 +50,7 @@ Partial Public Class DTVStream
                 CurrentSection(10) = GetBytesFromUInt16(lOriginalNetworkId, True)
                 CurrentSection(11) = GetBytesFromUInt16(lOriginalNetworkId, False)
 
-                For iProgEvent As UShort = 0 To lProgramEvents.Count - 1
+                For iProgEvent As Integer = 0 To lProgramEvents.Count - 1
                     Dim ProgEvent As ProgramEvent = lProgramEvents.Item(iProgEvent)
 
                     Dim BytesProgEvent(11) As Byte
@@ -437,7 +437,7 @@ Partial Public Class DTVStream
                         SectionData(tIndex + 1) = Me._TxInformations.Item(iii).Functions.Item(iiiii).FunctionLength
 
                         tIndex += 2
-                        For Offset As Byte = 0 To Me._TxInformations.Item(iii).Functions.Item(iiiii).Data.Length - 1
+                        For Offset As Integer = 0 To Me._TxInformations.Item(iii).Functions.Item(iiiii).Data.Length - 1
                             SectionData(tIndex + Offset) = Me._TxInformations.Item(iii).Functions.Item(iiiii).Data(Offset)
                         Next
                         tIndex += Me._TxInformations.Item(iii).Functions.Item(iiiii).Data.Length
@@ -584,7 +584,7 @@ Partial Public Class DTVStream
                                 ' Each byte becomes one character through Chr, which maps bytes
                                 ' above 127 through the current ANSI code page.
                                 Dim str As String = ""
-                                For x As Byte = 0 To data.Length - 1
+                                For x As Integer = 0 To data.Length - 1
                                     str &= Chr(data(x))
                                 Next
                                 Dim newFunction As New PrivateDataFunction(str)

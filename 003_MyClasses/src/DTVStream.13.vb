@@ -248,7 +248,9 @@ Partial Public Class DTVStream
                     SectionLength = FormatUInt16(Packet(6), Packet(7)) And &HFFF
                     _NetworkID = MyMath.FormatUInt16(Packet(8), Packet(9))
                     'Da errore se la lunghezza è maggiore a quella del pid internamente
-                    Array.Resize(BytesTable, BytesTable.Length + SectionLength + 3)
+                    ' Each section is gathered and parsed on its own from offset 0.
+                    Array.Resize(BytesTable, SectionLength + 3)
+                    BeginWriteFrom = 0
                     ' The first packet carries at most 183 section bytes, after the 4-byte header
                     ' and the pointer field. For SectionLength 200 the section is 203 bytes; 203 +
                     ' 5 = 208 > 188, so 183 bytes go here and 20 follow.
@@ -261,7 +263,7 @@ Partial Public Class DTVStream
                         InsertedBytes = SectionLength + 3
                         BeginWriteFrom = SectionLength + 3
                     End If
-                Else
+                ElseIf BytesTable IsNot Nothing Then
                     ' Continuation packets have no pointer field, so each carries up to 184 bytes.
                     ' In the example above the second packet supplies the remaining 203 - 183 =
                     ' 20.
@@ -274,6 +276,8 @@ Partial Public Class DTVStream
                         InsertedBytes += SectionLength + 3 - InsertedBytes
                         BeginWriteFrom = SectionLength + 3
                     End If
+                Else
+                    Exit Sub
                 End If
                 If InsertedBytes = SectionLength + 3 Then
                     ' 16 bytes is the smallest section that holds the fixed fields, both loop
@@ -300,13 +304,15 @@ Partial Public Class DTVStream
                         End If
                     Next
                     ' Set before parsing, so it stays True even if the descriptor or stream loops
-                    ' stop early on malformed lengths.
+                    ' stop early on malformed lengths. After parsing only the last section keeps it.
                     _IsTableCompleted = True
                     _NetworkDescriptorsLength = FormatUInt16(BytesTable(8), BytesTable(9)) And &HFFF
                     ' Parsing stops at the CRC. This uses the buffer length, which equals
-                    ' SectionLength + 3 for a single section.
+                    ' SectionLength + 3.
                     Dim TableDataEnd As Integer = BytesTable.Length - 4
-                    If _NetworkDescriptorsLength > 0 Then
+                    ' GetPackets repeats the network descriptors in every section, so they are
+                    ' taken from section 0 only.
+                    If _NetworkDescriptorsLength > 0 AndAlso BytesTable(6) = 0 Then
                         Dim byteCounter As Integer = 10
                         ' Capping at the data end keeps an oversized declared length from reading
                         ' into the CRC or past the buffer.
@@ -367,6 +373,9 @@ Partial Public Class DTVStream
                         ' Adding raises TransportStreamAdded, which also sets IsCompleted.
                         TransportStreams.Add(NewTS)
                     Loop
+                    ' Only the last section completes the table, so the sections after this one
+                    ' are still read.
+                    _IsTableCompleted = (BytesTable(6) = BytesTable(7))
                     Exit Sub
                 End If
                 ' Reached while the section is still only partly received.
@@ -477,15 +486,16 @@ Partial Public Class DTVStream
                 Return Table
             End Function
             ''' <summary>
-            ''' Only the raw buffer, the write count and the continuity counter are reset.
-            ''' Descriptors and transport streams already held are kept, and new parsing appends to
-            ''' them.
+            ''' The raw buffer, the write count, the continuity counter, the descriptors and the
+            ''' transport streams are reset, so a table received again replaces the one held.
             ''' </summary>
             Private Sub ClearTable(ByVal FirstPacket As Packet)
                 'Set Variables
                 LastProcessedContinuityCounter = FirstPacket(3) And &HF
                 Array.Resize(BytesTable, 0)
                 InsertedBytes = Nothing
+                _NetworkDescriptors.Clear()
+                _TransportStreams.Clear()
             End Sub
 #End Region
 #Region " Events "

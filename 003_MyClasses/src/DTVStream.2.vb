@@ -451,7 +451,7 @@ Partial Public Class DTVStream
                     ' The masked value is always even, so dividing by 2 is exact. Example: byte
                     ' 0xC7 And 0x3E = 6, which gives version 3.
                     _VersionNumber = CType(((byData(10) And &H3E) / 2), Byte) '00111110 (mask for version number & '00001111 / 00000010 (excludes first bit)
-                    _ProtocolVersion = CType(byData(8), Byte)
+                    _ProtocolVersion = CType(byData(13), Byte)
 
                     ' The first packet spends 4 header bytes and a pointer byte, so at most 183
                     ' section bytes fit in it. SectionLength + 3 is the whole section, and adding

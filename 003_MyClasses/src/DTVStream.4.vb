@@ -460,6 +460,8 @@ Partial Public Class DTVStream
                 End Sub
 
                 Public Overloads Sub Remove(service As Service)
+                    RemoveHandler service.ServiceIdChanged, AddressOf item_ServiceIdChanged
+                    RemoveHandler service.LogicalChannelNumberChanged, AddressOf item_LogicalChannelNumberChanged
                     ' ServiceRemoved is raised even when the item was not in the list.
                     List.Remove(service)
                     RaiseEvent ServiceRemoved()
@@ -473,7 +475,7 @@ Partial Public Class DTVStream
                     For Each item As Service In InnerList
                         If item.ServiceId = serviceId Then
                             If tag Is Nothing Then Return item
-                            If tag = item.Tag Then Return item
+                            If Object.Equals(tag, item.Tag) Then Return item
                         End If
                     Next
                     Return Nothing

@@ -211,6 +211,7 @@ Partial Public Class DTVStream
                     RaiseEvent ServiceAdded()
                 End Sub
                 Public Sub Remove(ByVal service As Service)
+                    RemoveHandler service.ServiceIdChanged, AddressOf item_ServiceIdChanged
                     List.Remove(service)
                     RaiseEvent ServiceRemoved()
                 End Sub

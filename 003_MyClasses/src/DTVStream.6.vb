@@ -234,7 +234,7 @@ Partial Public Class DTVStream
                     Case ServiceDescriptor.DESCRIPTOR_TAG
                         Return New DTVStream.Descriptors.ServiceDescriptor(Data)
                     Case TeletextDescriptor.DESCRIPTOR_TAG
-                        If Data.Length < 4 Then
+                        If Data.Length < 5 Then
                             Return Nothing
                         Else
                             Return New DTVStream.Descriptors.TeletextDescriptor(Data)
@@ -674,13 +674,13 @@ Partial Public Class DTVStream
                 Else
                     symbolR += CDec(Hex(data(9)).Substring(0, 1)) * 0.01 + CDec(Hex(data(9)).Substring(1, 1)) * 0.001
                 End If
-                If data(10).ToString.Length = 2 Then symbolR += CDec(Hex(data(10)).Substring(0, 1)) * 0.0001
+                If data(10) > 15 Then symbolR += CDec(Hex(data(10)).Substring(0, 1)) * 0.0001
                 _SymbolRate = symbolR
 
                 If data(10).ToString.Length < 2 Then ' only some DTVStreamers map FEC without the 0000 at the beggining
                     _FEC = data(10)
                 Else
-                    _FEC = Hex(data(10)).Substring(1, 1)
+                    _FEC = data(10) And &HF
                 End If
             End Sub
 

@@ -62,9 +62,9 @@ Partial Public Class DTVStream
             Public Sub FromFile(ByVal Path As String)
                 Me.List.Clear()
                 Dim a() As Byte = IO.File.ReadAllBytes(Path)
-                ' Records are 256 bytes apart and only the first 188 bytes of each are used. The
-                ' Byte counter allows at most 256 records.
-                For b As Byte = 0 To CByte(CInt(a.Length / 256) - 1)
+                ' Records are 256 bytes apart and only the first 188 bytes of each are used, so a
+                ' record counts once those 188 bytes are in the file.
+                For b As Integer = 0 To (a.Length + 68) \ 256 - 1
                     Dim c(187) As Byte
                     Array.Copy(a, b * 256, c, 0, 188)
                     ' Swaps each byte pair, so stored bytes 00 47 become 47 00.
@@ -475,13 +475,13 @@ Partial Public Class DTVStream
                         If Me._PAT Is Nothing Then Me._PAT = New PAT
                         If Me._PAT.IsCompleted Then
                         Else
-                            Me._PAT.AddTablePart(Me._Packets(X), True)
+                            Me._PAT.AddTablePart(Me._Packets(X), checkContinuityCounter)
                         End If
                     ElseIf Me._Packets(X).PID = 1 Then
                         If Me._CAT Is Nothing Then Me._CAT = New CAT
                         If Me._CAT.IsCompleted Then
                         Else
-                            Me._CAT.AddTablePart(Me._Packets(X), True)
+                            Me._CAT.AddTablePart(Me._Packets(X), checkContinuityCounter)
                         End If
                     ElseIf Me._Packets(X).PID = &H10US Then
                         If Me._NIT Is Nothing Then Me._NIT = New NIT
@@ -492,7 +492,7 @@ Partial Public Class DTVStream
                         If If(Me._Packets(X).PayloadUnitStartIndicator, Me._Packets(X)(5) = &H40, True) Then
                             If Me._NIT.IsCompleted Then
                             Else
-                                Me._NIT.AddTablePart(Me._Packets(X), True)
+                                Me._NIT.AddTablePart(Me._Packets(X), checkContinuityCounter)
                             End If
                         End If
                     ElseIf Me._Packets(X).PID = &H11US Then
@@ -509,13 +509,13 @@ Partial Public Class DTVStream
                         ' and CVCT that is started and still incomplete, in that order.
                         If If(Me._Packets(X).PayloadUnitStartIndicator, Me._Packets(X)(5) = &HC7 AndAlso Me._MGT Is Nothing, Me._MGT Is Nothing = False AndAlso Me._MGT.IsCompleted = False) Then
                             If Me._MGT Is Nothing Then Me._MGT = New MGT
-                            Me._MGT.AddTablePart(Me._Packets(X), True)
+                            Me._MGT.AddTablePart(Me._Packets(X), checkContinuityCounter)
                         ElseIf If(Me._Packets(X).PayloadUnitStartIndicator, Me._Packets(X)(5) = &HC8 AndAlso Me._TVCT Is Nothing, Me._TVCT Is Nothing = False AndAlso Me._TVCT.IsCompleted = False) Then
                             If Me._TVCT Is Nothing Then Me._TVCT = New TVCT
-                            Me._TVCT.AddTablePart(Me._Packets(X), True)
+                            Me._TVCT.AddTablePart(Me._Packets(X), checkContinuityCounter)
                         ElseIf If(Me._Packets(X).PayloadUnitStartIndicator, Me._Packets(X)(5) = &HC9 AndAlso Me._CVCT Is Nothing, Me._CVCT Is Nothing = False AndAlso Me._CVCT.IsCompleted = False) Then
                             If Me._CVCT Is Nothing Then Me._CVCT = New CVCT
-                            Me._CVCT.AddTablePart(Me._Packets(X), True)
+                            Me._CVCT.AddTablePart(Me._Packets(X), checkContinuityCounter)
                         ElseIf If(Me._Packets(X).PayloadUnitStartIndicator, Me._Packets(X)(5) = &HCD, False) Then
                             Me._STTPresent = True
                         End If
@@ -535,7 +535,7 @@ Partial Public Class DTVStream
                             End If
                             If pm._IsCompleted Then
                             Else
-                                pm.AddTablePart(Me._Packets(X), True)
+                                pm.AddTablePart(Me._Packets(X), checkContinuityCounter)
                             End If
                         ElseIf Me._Packets(X).PayloadUnitStartIndicator AndAlso Me._Packets(X)(5) = &HCB Then
                             Dim num As UInt16 = BigEndianBitConverter.ToUInt16(Me._Packets(X).GetBytes, 8)
@@ -543,11 +543,11 @@ Partial Public Class DTVStream
                         End If
                     End If
                 Next
-                ' These flags come only from the rates of PIDs 18 and 33. Without rates both stay
+                ' These flags come only from the rates of PIDs 18 and 21. Without rates both stay
                 ' False.
                 If rates Is Nothing = False Then
                     Me._EITPresent = If(rates(18) > 0, True, False)
-                    Me._MIPPresent = If(rates(33) > 0, True, False)
+                    Me._MIPPresent = If(rates(21) > 0, True, False)
                 End If
             End If
             Dim israte As Boolean = False

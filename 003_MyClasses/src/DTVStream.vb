@@ -194,7 +194,7 @@
                 If DTVStream.Packet.IsFirstPacketOfTable(packet) Then
                     InputSectionLength = CUShort(BigEndianBitConverter.ToUInt16(PacketBytes, 6) And 4095)
                     _VersionNumber = CByte((PacketBytes(10) And 62) / 2)
-                    _ProtocolVersion = PacketBytes(8)
+                    _ProtocolVersion = PacketBytes(13)
                     If InputSectionLength + 8 > 188 Then
                         Array.Resize(SectionStream, 183)
                         Array.Copy(PacketBytes, 5, SectionStream, 0, 183)
@@ -202,7 +202,7 @@
                         Array.Resize(SectionStream, InputSectionLength + 3)
                         Array.Copy(PacketBytes, 5, SectionStream, 0, InputSectionLength + 3)
                     End If
-                Else
+                ElseIf SectionStream IsNot Nothing Then
                     If CheckContinuityCounter AndAlso Not (ContinuityCounter = LastProcessedContinuityCounter + 1 Or ContinuityCounter = 0 And LastProcessedContinuityCounter = 15) Then
                         Exit Sub
                     End If
@@ -214,6 +214,8 @@
                         Array.Resize(SectionStream, SectionStream.Length + RemainingBytes)
                         Array.Copy(PacketBytes, 4, SectionStream, SectionStream.Length - RemainingBytes, RemainingBytes)
                     End If
+                Else
+                    Exit Sub
                 End If
                 LastProcessedContinuityCounter = CSByte(ContinuityCounter)
                 If SectionStream.Length = InputSectionLength + 3 Then
@@ -456,7 +458,7 @@
                         Array.Resize(SectionStream, SectionLength + 3)
                         Array.Copy(PacketBytes, 5, SectionStream, 0, SectionLength + 3)
                     End If
-                Else
+                ElseIf SectionStream IsNot Nothing Then
                     If CheckContinuityCounter AndAlso Not (ContinuityCounter = LastProcessedContinuityCounter + 1 Or ContinuityCounter = 0 And LastProcessedContinuityCounter = 15) Then
                         Exit Sub
                     End If
@@ -468,6 +470,8 @@
                         Array.Resize(SectionStream, SectionStream.Length + RemainingBytes)
                         Array.Copy(PacketBytes, 4, SectionStream, SectionStream.Length - RemainingBytes, RemainingBytes)
                     End If
+                Else
+                    Exit Sub
                 End If
                 LastProcessedContinuityCounter = CSByte(ContinuityCounter)
                 If SectionStream.Length = SectionLength + 3 Then

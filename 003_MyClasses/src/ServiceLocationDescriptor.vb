@@ -67,10 +67,12 @@ Partial Public Class DTVStream
                     RaiseEvent CollectionChanged()
                 End Sub
                 Public Overloads Sub Remove(ByVal Element As ServiceLocationElement)
+                    RemoveHandler Element.PropertyChanged, AddressOf Item_PropertyChanged
                     InnerList.Remove(Element)
                     RaiseEvent CollectionChanged()
                 End Sub
                 Public Overloads Sub RemoveAt(ByVal index As Integer)
+                    RemoveHandler Item(index).PropertyChanged, AddressOf Item_PropertyChanged
                     InnerList.RemoveAt(index)
                     RaiseEvent CollectionChanged()
                 End Sub

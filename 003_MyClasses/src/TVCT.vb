@@ -66,7 +66,7 @@ Partial Public Class DTVStream
                 If DTVStream.Packet.IsFirstPacketOfTable(packet) Then
                     InputSectionLength = BigEndianBitConverter.ToUInt16(PacketData, 6) And 4095
                     _VersionNumber = (PacketData(10) And 62) / 2
-                    _ProtocolVersion = PacketData(8)
+                    _ProtocolVersion = PacketData(13)
                     If InputSectionLength + 8 > 188 Then
                         ReDim Preserve SectionStream(182)
                         Array.Copy(PacketData, 5, SectionStream, 0, 183)
@@ -74,7 +74,7 @@ Partial Public Class DTVStream
                         ReDim Preserve SectionStream(InputSectionLength + 2)
                         Array.Copy(PacketData, 5, SectionStream, 0, InputSectionLength + 3)
                     End If
-                Else
+                ElseIf SectionStream IsNot Nothing Then
                     If CheckContinuityCounter Then
                         If Not (PacketContinuityCounter = LastProcessedContinuityCounter + 1 Or (PacketContinuityCounter = 0 And LastProcessedContinuityCounter = 15)) Then
                             Exit Sub
@@ -88,6 +88,8 @@ Partial Public Class DTVStream
                         ReDim Preserve SectionStream(SectionStream.Length + CopyLength - 1)
                         Array.Copy(PacketData, 4, SectionStream, SectionStream.Length - CopyLength, CopyLength)
                     End If
+                Else
+                    Exit Sub
                 End If
                 LastProcessedContinuityCounter = PacketContinuityCounter
                 If SectionStream.Length = InputSectionLength + 3 Then

@@ -49,6 +49,11 @@ Public Class BuildingTests
         Assert.Equal(7, Assert.IsType(Of StreamIdentifierDescriptor)(p.ProgramDefinitions(0).Descriptors(0)).ComponentTag)
         Dim emm = s.CAT.AccessTable(0)
         Assert.Equal(Ints(&H500, &H300, 9), Ints(emm.CASystemId, emm.CA_PID, emm.PrivateDataBytes(0)))
+        ' Sorting keeps entries that are alike.
+        pat.AssociationTable.Add(2, &H200)
+        pat.AssociationTable.SortByProgramNumber(MPEGTables.PAT.SortOrdering.Descending)
+        pat.AssociationTable.SortByPID(MPEGTables.PAT.SortOrdering.Ascending)
+        Assert.Equal(Ints(1, 2, 2), pat.AssociationTable.Cast(Of MPEGTables.PAT.ProgramAssociationCls)().Select(Function(a) CInt(a.ProgramNumber)))
     End Sub
 
     <Fact>
@@ -87,6 +92,7 @@ Public Class BuildingTests
         Assert.Equal(ev.Duration, e.Duration)
         Assert.Equal(ev.RunningStatus, e.RunningStatus)
         Assert.True(e.FreeCAmode)
+        Assert.Equal(1, New DVBTables.EventInformationSection().GetPackets(False).Count)     ' a section without events
 
         ' TOT with its local time offset descriptor; MIP.
         Dim tot As New DVBTables.TOT With {.UTCtime = New Date(1993, 10, 13, 12, 45, 0), .LocalOffsetTimeDescriptor = New LocalTimeOffsetDescriptor With {
@@ -114,6 +120,14 @@ Public Class BuildingTests
         Assert.Equal(9, txBack.TxIdentifier)
         Assert.Equal(-100, CType(txBack.Functions(0), DVBTables.MIP.TransmitterInformations.TimeOffsetFunction).TimeOffset)
         Assert.Equal(-2, CType(txBack.Functions(1), DVBTables.MIP.TransmitterInformations.FrequencyOffsetFunction).FrequencyOffset)
+        ' A private data function of an empty string builds, and one read from a stream (its lengths 2) parses.
+        Dim txEmpty As New DVBTables.MIP.TransmitterInformations(1), mipEmpty As New DVBTables.MIP
+        txEmpty.Functions.Add(New DVBTables.MIP.TransmitterInformations.PrivateDataFunction(""))
+        mipEmpty.TxInformations.Add(txEmpty)
+        Dim mipBytes = mipEmpty.GetPacket().GetBytes()
+        mipBytes(20) = 5 : mipBytes(23) = 2 : mipBytes(25) = 2
+        mipBack.SetMIP(New Packet(mipBytes))
+        Assert.Equal(3, CType(mipBack.TxInformations(0), DVBTables.MIP.TransmitterInformations).Functions(0).FunctionTag)
     End Sub
 
     <Fact>
@@ -223,6 +237,14 @@ Public Class BuildingTests
         Dim nitSections = Sections(nit.GetPackets(False))
         Assert.Equal({168, 168, 64}, nitSections.Select(Function(x) ((x(10) And &HF) << 8 Or x(11)) \ 6))
         Assert.All(nitSections, Sub(x) Assert.Equal(x.Length - 16, (x(10) And &HF) << 8 Or x(11)))
+        ' Read back, every section's streams are kept, and the table received again replaces them.
+        nit.NetworkDescriptors.Add(New NetworkNameDescriptor("Net"))
+        Dim nitBack = Parse(nit.GetPackets(False)).NIT
+        Dim firstCount = nitBack.TransportStreams.Count
+        For Each pk As Packet In nit.GetPackets(False)
+            nitBack.AddTablePart(pk)
+        Next
+        Assert.Equal(Ints(400, 400, 1), Ints(firstCount, nitBack.TransportStreams.Count, nitBack.NetworkDescriptors.Count))
         ' EIT: every section has the 14-byte header before its 12-byte events.
         Dim eit As New DVBTables.EventInformationSection With {.ServiceId = 5}
         For i = 1 To 200
@@ -298,12 +320,16 @@ Public Class BuildingTests
         Dim lcn As New LogicalChannelDescriptor
         lcn.Services.Add(New LogicalChannelDescriptor.Service(7, 1, 100))
         lcn.Services(0).LogicalChannelNumber = 900
+        lcn.Services(0).Tag = sd
+        Assert.Same(lcn.Services(0), lcn.Services.GetById(7, sd))
         Dim sl As New ServiceListDescriptor
         sl.Services.Add(New ServiceListDescriptor.Service(7, 1))
         sl.Services.Add(New ServiceListDescriptor.Service(8, 2))
         sl.Services(1).ServiceId = 9
         Dim sat As New SatelliteDeliverySystemDescriptor(11.77775D, 19.2D, 1, SatelliteDeliverySystemDescriptor.Polarizations.Linear_Vertical, 1, SatelliteDeliverySystemDescriptor.ModulationSystems.DVBS2,
                                                          SatelliteDeliverySystemDescriptor.ModulationTypes._8PSK, 27.5D, 3)
+        Dim sat15 As New SatelliteDeliverySystemDescriptor(12.5D, 13D, 0, SatelliteDeliverySystemDescriptor.Polarizations.Linear_Vertical, 0, SatelliteDeliverySystemDescriptor.ModulationSystems.DVBS2,
+                                                           SatelliteDeliverySystemDescriptor.ModulationTypes._8PSK, 22D, 15)       ' FEC 15: no convolutional coding
         Dim ter As New TerrestrialDeliverySystemDescriptor(474, TerrestrialDeliverySystemDescriptor.BandWidthEnum._8MHZ, TerrestrialDeliverySystemDescriptor.PriorityEnum.High, False, True,
                                                            TerrestrialDeliverySystemDescriptor.ConstellationEnum._64QAM, 1, TerrestrialDeliverySystemDescriptor.CodeRate._2_3, TerrestrialDeliverySystemDescriptor.CodeRate._3_4,
                                                            TerrestrialDeliverySystemDescriptor.GuardIntervalEnum._1_8, TerrestrialDeliverySystemDescriptor.TransmissionModeEnum._2k, 1)
@@ -317,7 +343,7 @@ Public Class BuildingTests
         Dim lang As New ISO639LanguageDescriptor
         lang.Languages.Add(New ISO639LanguageDescriptor.Language("ell".ToCharArray(), 1))
 
-        Dim built As Descriptor() = {sd, lcn, sl, sat, ter, lto, slc, ca, lang}
+        Dim built As Descriptor() = {sd, lcn, sl, sat, sat15, ter, lto, slc, ca, lang}
         For Each d In built
             Dim back As Descriptor = Descriptor.ReturnNewDescriptor(d.DescriptorTag, d.GetBytes().Skip(2).ToArray())
             Assert.IsType(d.GetType(), back)
@@ -331,6 +357,6 @@ Public Class BuildingTests
         Dim lcnBack = New LogicalChannelDescriptor(lcn.Data).Services(0)
         Assert.Equal(Ints(7, 1, 900, &H123, &H222), Ints(lcnBack.ServiceId, lcnBack.VisibleServiceFlag, lcnBack.LogicalChannelNumber, New ServiceLocationDescriptor(slc.Data).PcrPID, New ConditionalAccessDescriptor(ca.Data).CA_PID))
         Assert.Equal(Ints(7, 1, 9, 2), New ServiceListDescriptor(sl.Data).Services.Cast(Of ServiceListDescriptor.Service)().SelectMany(Function(v) Ints(v.ServiceId, v.ServiceType)))
-        Assert.Equal({11.77775D, 19.2D, 27.5D}, {sat.Frequency, sat.OrbitalPosition, sat.SymbolRate})
+        Assert.Equal({11.77775D, 19.2D, 27.5D, 22D, 15D}, {sat.Frequency, sat.OrbitalPosition, sat.SymbolRate, sat15.SymbolRate, sat15.FEC})
     End Sub
 End Class

@@ -90,13 +90,13 @@ Public Class ReadingTests
         AddHandler s.AfterSet, Sub() afterSet += 1
         AddHandler s.RateChanged, Sub() rateChanged += 1
         Dim rates(&H1FFF) As UInteger
-        rates(&H101) = 1000 : rates(&H210) = 10 : rates(&H777) = 500 : rates(&H1FFB) = 300
+        rates(&H101) = 1000 : rates(&H210) = 10 : rates(&H777) = 500 : rates(&H1FFB) = 300 : rates(&H15) = 5
         s.Set(B.Dvb().Packets(), True, rates)
         Assert.Equal(1000UI, s.PMTs(0).ProgramDefinitions(0).Rate)
         Assert.Equal(10UI, s.PMTs(1).ECMs(0).Rate)
         Assert.Equal(10UI, s.PMTs(1).Clone().ECMs(0).Rate)         ' as the output view copies a program
         Assert.Equal({&H777, &H1FFB}, s.Ghosts.Cast(Of Ghost)().Select(Function(g) CInt(g.PID)))
-        Assert.True(s.IsRateChanged)
+        Assert.True(s.IsRateChanged And s.MIPPresent)
         Assert.Equal({1, 1}, {afterSet, rateChanged})
         s.Standard = DTVStandard.ATSC                                ' 0x1FFB is the PSIP base PID there
         Assert.Equal({&H777}, s.Ghosts.Cast(Of Ghost)().Select(Function(g) CInt(g.PID)))
@@ -126,6 +126,7 @@ Public Class ReadingTests
         Assert.Equal({"KABC", "KB", "KC", "KD", "KE"}, s.TVCT.Channels.Cast(Of ATSCTables.TVCT.TVCTChannel)().Select(Function(c) c.ShortName.TrimEnd(ChrW(0))))
         Assert.Equal({7, 5, 5}, {s.TVCT.Channels(4).MajorChannelNumber, s.TVCT.Channels(4).MinorChannelNumber, s.TVCT.Channels(4).SourceId}.Select(Function(x) CInt(x)))
         Assert.Equal({50, 1, 9}, {s.CVCT.Channels(0).MajorChannelNumber, s.CVCT.Channels(0).MinorChannelNumber, s.CVCT.Channels(0).SourceId}.Select(Function(x) CInt(x)))
+        Assert.Equal({0, 0}, {s.TVCT.ProtocolVersion, s.CVCT.ProtocolVersion}.Select(Function(x) CInt(x)))
         Assert.NotNull(s.EITs(&H1D00US, 9US))
         Assert.True(s.STTPresent)
     End Sub
@@ -160,5 +161,10 @@ Public Class ReadingTests
         Assert.False(s.SDT.IsCompleted)
         s.Set(t.Packets(), False)
         Assert.True(s.SDT.IsCompleted)
+        ' A continuation packet that comes before any first packet is ignored.
+        Dim cont As New Packet(sdt(1))
+        Dim nit As New DVBTables.NIT, tvct As New ATSCTables.TVCT, cvct As New ATSCTables.CVCT, ett As New ATSCTables.ETT
+        nit.AddTablePart(cont, False) : tvct.AddTablePart(cont, False) : cvct.AddTablePart(cont, False) : ett.AddTablePart(cont, False)
+        Assert.Equal(0, nit.TransportStreams.Count + tvct.Channels.Count + cvct.Channels.Count + ett.ExtendedTextMessages.Count)
     End Sub
 End Class
