@@ -355,7 +355,7 @@ Partial Public Class DTVStream
             End Property
             Public Sub AddTablePart(ByVal packet As Packet, Optional ByVal CheckContinuityCounter As Boolean = True)
                 Dim Continuity As Byte = packet(3) And &HF 'get the Continuity Counter
-                If Packet.IsFirstPacketOfTable(packet) Then 'if is first packet of table
+                If Packet.IsFirstPacketOfSection(packet) Then 'each section, present, following or schedule, is one EventInformationSection
                     If Not Packet.IsCurrentlyApplicable(packet) Then Exit Sub
                     _Sections.AddSection.AddTablePart(packet, CheckContinuityCounter)
                 ElseIf _Sections.Count > 0 Then
@@ -461,7 +461,7 @@ Partial Public Class DTVStream
             Public Sub AddTablePart(ByVal packet As Packet, Optional ByVal CheckContinuityCounter As Boolean = True)
                 Dim bytes() As Byte = packet.GetBytes
                 Dim Continuity As Byte = bytes(3) And &HF 'get the Continuity Counter
-                If Packet.IsFirstPacketOfTable(packet) Then 'if is first packet of table
+                If Packet.IsFirstPacketOfSection(packet) Then 'if is first packet of the section
 
                     lTableId = bytes(5)
                     lSectionLength = MyMath.FormatUInt16(bytes(6), bytes(7)) And 4095

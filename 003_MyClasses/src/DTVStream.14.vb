@@ -290,7 +290,7 @@ Partial Public Class DTVStream
                         BeginWriteFrom = Me._SectionLength + 3
 
                     End If
-                Else
+                ElseIf BytesTable IsNot Nothing Then
                     'we do not need to checki if we already have 188 bytes in table
                     'as this would already have been checked in the first part
 
@@ -303,6 +303,8 @@ Partial Public Class DTVStream
                         InsertedBytes += (Me._SectionLength + 3) - InsertedBytes
                         BeginWriteFrom = Me._SectionLength + 3
                     End If
+                Else
+                    Exit Sub
                 End If
 
                 'capture complete

@@ -286,6 +286,12 @@ Public Class BuildingTests
             eits.Sections.AddSection().ProgramEvents.Add(New DVBTables.EventInformationSection.ProgramEvent With {.StartTime = New Date(2024, 1, 1)})
         Next
         Assert.Equal({&H10, &H11}, eits.GetPackets(False).Cast(Of Packet)().Select(Function(p) CInt(p(3))))
+        ' Read back, each section keeps its own events.
+        Dim eitBack As New DVBTables.EIT
+        For Each pk As Packet In eit.GetPackets(False)
+            eitBack.AddTablePart(pk)
+        Next
+        Assert.Equal({84, 84, 32}, eitBack.Sections.Cast(Of DVBTables.EventInformationSection)().Select(Function(x) x.ProgramEvents.Count))
         ' The SDT reader follows the counters across the sections and reads every service.
         Dim sdt As New DVBTables.SDT
         For i = 1 To 40

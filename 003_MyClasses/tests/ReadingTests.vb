@@ -177,8 +177,8 @@ Public Class ReadingTests
         Assert.True(s.SDT.IsCompleted)
         ' A continuation packet that comes before any first packet is ignored.
         Dim cont As New Packet(sdt(1))
-        Dim nit As New DVBTables.NIT, tvct As New ATSCTables.TVCT, cvct As New ATSCTables.CVCT, ett As New ATSCTables.ETT
-        nit.AddTablePart(cont, False) : tvct.AddTablePart(cont, False) : cvct.AddTablePart(cont, False) : ett.AddTablePart(cont, False)
-        Assert.Equal(0, nit.TransportStreams.Count + tvct.Channels.Count + cvct.Channels.Count + ett.ExtendedTextMessages.Count)
+        Dim nit As New DVBTables.NIT, tvct As New ATSCTables.TVCT, cvct As New ATSCTables.CVCT, ett As New ATSCTables.ETT, sdtFromCont As New DVBTables.SDT
+        nit.AddTablePart(cont, False) : tvct.AddTablePart(cont, False) : cvct.AddTablePart(cont, False) : ett.AddTablePart(cont, False) : sdtFromCont.AddTablePart(cont, False)
+        Assert.Equal(0, nit.TransportStreams.Count + tvct.Channels.Count + cvct.Channels.Count + ett.ExtendedTextMessages.Count + sdtFromCont.Services.Count)
     End Sub
 End Class
