@@ -349,7 +349,7 @@ NextPatNode:
             ' ignored.
             If Stream.PAT.AssociationTable.GetByProgramNumber(pmt.ProgramNumber).Count Then
                 If pmt.IsCompleted Then
-                    Dim parent As TreeListNode
+                    Dim parent As TreeListNode = Nothing
                     For Each p As TreeListNode In Me.Nodes("PAT").Nodes
                         If CUShort(p.SubItems(0).Text) = pmt.PID AndAlso CUShort(p.Name.Substring(3)) = pmt.ProgramNumber Then
                             parent = p
@@ -818,7 +818,7 @@ NIT:
 
         Select Case Stream.Standard
             Case MyClasses.DTVStream.DTVStandard.DVB
-                If Not Stream.NIT Is Nothing AndAlso Stream.NIT.IsCompleted AndAlso Stream.PAT.IsCompleted Then
+                If Not Stream.NIT Is Nothing AndAlso Stream.NIT.IsCompleted AndAlso Stream.PAT IsNot Nothing AndAlso Stream.PAT.IsCompleted Then
                     If Me.Nodes.IndexOfKey("NIT") = -1 Then
                         newNode = New TreeListView.TreeListNode()
                         newNode.Text = "NIT"
@@ -909,8 +909,8 @@ NIT:
                                     Dim Provider As TreeListNode
                                     ' find pmt index of the component
                                     pmtIndex = Stream.PMTs.GetFirstIndexByProgramN(s.ServiceId)
-                                    ' if -1, the service does not contains in our input
-                                    If pmtIndex <> -1 Then
+                                    ' if -1, the service does not contains in our input; a program the PAT does not list has no row
+                                    If pmtIndex <> -1 AndAlso Me.Nodes("PAT").Nodes("PMT" & s.ServiceId) IsNot Nothing Then
                                         pno = Stream.PMTs.Item(pmtIndex).ProgramNumber
                                         Provider = Me.Nodes("PAT").Nodes("PMT" & pno.ToString)
                                         Select Case .ServiceType
@@ -988,7 +988,7 @@ NIT:
 
             Case MyClasses.DTVStream.DTVStandard.ATSC
                 ' ******* TVCT **************
-                If Not Stream.TVCT Is Nothing AndAlso Stream.TVCT.IsCompleted AndAlso Stream.PAT.IsCompleted Then
+                If Not Stream.TVCT Is Nothing AndAlso Stream.TVCT.IsCompleted AndAlso Stream.PAT IsNot Nothing AndAlso Stream.PAT.IsCompleted Then
 
                     If Me.Nodes.IndexOfKey("TVCT") = -1 Then
                         newNode = New TreeListView.TreeListNode()
@@ -1067,7 +1067,7 @@ NIT:
 
                     ' ******* CVCT **************
 
-                    If Not Stream.CVCT Is Nothing AndAlso Stream.CVCT.IsCompleted AndAlso Stream.PAT.IsCompleted Then
+                    If Not Stream.CVCT Is Nothing AndAlso Stream.CVCT.IsCompleted AndAlso Stream.PAT IsNot Nothing AndAlso Stream.PAT.IsCompleted Then
 
                         If Me.Nodes.IndexOfKey("CVCT") = -1 Then
                             newNode = New TreeListView.TreeListNode()
@@ -1134,7 +1134,7 @@ NIT:
                     End If
                 End If
 CVCT:
-                If Not Stream.MGT Is Nothing AndAlso Stream.MGT.IsCompleted AndAlso Stream.PAT.IsCompleted Then
+                If Not Stream.MGT Is Nothing AndAlso Stream.MGT.IsCompleted AndAlso Stream.PAT IsNot Nothing AndAlso Stream.PAT.IsCompleted Then
                     Dim MGTNode As TreeListView.TreeListNode
                     If Me.Nodes.IndexOfKey("MGT") = -1 Then
                         MGTNode = New TreeListView.TreeListNode()
@@ -1245,7 +1245,7 @@ LoopNewMGT:                             If Not ExpandNodesRoot.Contains("MGT") T
                 End If
                 'STT
                 ' Decodificato ma non ancora utilizzato
-                If Stream.STTPresent AndAlso Stream.PAT.IsCompleted Then
+                If Stream.STTPresent AndAlso Stream.PAT IsNot Nothing AndAlso Stream.PAT.IsCompleted Then
                     If Me.Nodes.IndexOfKey("STT") = -1 Then
                         newNode = New TreeListView.TreeListNode
                         newNode.Text = "STT"
@@ -1308,14 +1308,14 @@ LoopNewMGT:                             If Not ExpandNodesRoot.Contains("MGT") T
         Next
         ' With an unchanged order, ExpandNodesSec holds the indices of programs that gained
         ' children this pass. After a rebuild, programs are reopened by the names saved before
-        ' clearing.
+        ' clearing, those the PAT still lists.
         If lOldSortOrder = lSortOrder Then
             For Each i As Integer In ExpandNodesSec
                 Me.Nodes("PAT").Nodes(i).Expand()
             Next
         Else
             For Each str As String In LastExpandedNodesSec
-                Me.Nodes("PAT").Nodes(str).Expand()
+                If Me.Nodes.IndexOfKey("PAT") <> -1 AndAlso Me.Nodes("PAT").Nodes(str) IsNot Nothing Then Me.Nodes("PAT").Nodes(str).Expand()
             Next
         End If
         ' Mantengo la larghezza di autodimensionamento della prima colonna per dare spazio 

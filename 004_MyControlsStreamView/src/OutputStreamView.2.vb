@@ -53,7 +53,7 @@ Partial Public Class OutputStreamView
             For Each definition As PMT.ProgramDefinition In DupPmt.ProgramDefinitions
                 If definition.Tag Is Nothing Then definition.Tag = New PMT.DefinitonTag
                 definition.Tag.From = PmtToDuplicate.Tag.From
-                definition.Tag.SourcePID = definition.Tag.SourcePID
+                If definition.Tag.SourcePID = 0 Then definition.Tag.SourcePID = definition.ElementaryPID
             Next
         End If
 
@@ -118,7 +118,7 @@ Partial Public Class OutputStreamView
                             Exit For
                         End If
                     Next
-                    If endDtService IsNot Nothing AndAlso DupFileds IsNot Nothing AndAlso DupFileds.ServiceName IsNot Nothing Then
+                    If endDtService IsNot Nothing AndAlso DupFileds IsNot Nothing AndAlso DupFileds.ServiceName IsNot Nothing AndAlso DupFileds.ServiceName.Length Then
                         For Each d As Descriptor In endDtService.Descriptors
                             If TypeOf d Is ServiceDescriptor Then
                                 Dim ServDesc As ServiceDescriptor = d

@@ -91,9 +91,9 @@ Partial Public Class OutputStreamView
 
             If vCancel Then Exit Sub
 
-            ' This is the program number read after PMTAdding. It is used below as the service
-            ' id when matching the input SDT.
-            Dim vPID As UShort = vPmt.ProgramNumber
+            ' This is the program number in the input, recorded before PMTAdding, which may have
+            ' renumbered vPmt. It is used below as the service id when matching the input tables.
+            Dim vPID As UShort = vPmt.Tag.OriginalProgramNumber
             Dim vPIDs As New List(Of UShort)
 
             ' vPIDs collects every PID the new service occupies and is passed to PMTAdded. For
@@ -111,7 +111,7 @@ Partial Public Class OutputStreamView
 
             Dim vTag As New ServiceTag
             vTag.From = vFrom
-            vTag.OriginalProgramNumber = vPmt.ProgramNumber
+            vTag.OriginalProgramNumber = vPmt.Tag.OriginalProgramNumber
             vPAss.Tag = vTag
 
             ' PAT, CAT, NIT, SDT, MGT and the VCTs are created on the first drop that needs
@@ -185,8 +185,8 @@ Partial Public Class OutputStreamView
                                 If TypeOf Descr Is ServiceListDescriptor Then
                                     Dim vSLDesc As ServiceListDescriptor = Descr
                                     For Each Serv As ServiceListDescriptor.Service In vSLDesc.Services
-                                        If Serv.ServiceId = vPmt.ProgramNumber Then
-                                            vService = New ServiceListDescriptor.Service(Serv.ServiceId, Serv.ServiceType)
+                                        If Serv.ServiceId = vPID Then
+                                            vService = New ServiceListDescriptor.Service(vPmt.ProgramNumber, Serv.ServiceType)
                                             vService.Tag = vPmt
                                             Exit For
                                         End If
@@ -194,9 +194,9 @@ Partial Public Class OutputStreamView
                                 ElseIf TypeOf Descr Is LogicalChannelDescriptor Then
                                     Dim vLCNDesc As LogicalChannelDescriptor = Descr
                                     For Each serv As LogicalChannelDescriptor.Service In vLCNDesc.Services
-                                        If serv.ServiceId = vPmt.ProgramNumber Then
+                                        If serv.ServiceId = vPID Then
                                             vPmt.Tag.LCN = serv.LogicalChannelNumber
-                                            vLCNService = New LogicalChannelDescriptor.Service(serv.ServiceId, serv.VisibleServiceFlag, serv.LogicalChannelNumber)
+                                            vLCNService = New LogicalChannelDescriptor.Service(vPmt.ProgramNumber, serv.VisibleServiceFlag, serv.LogicalChannelNumber)
                                             vLCNService.Tag = vPmt
                                             Exit For
                                         End If
@@ -270,7 +270,7 @@ Partial Public Class OutputStreamView
                                 vNewServDescr.EIT_ScheduleFlag = vSDTvs.EIT_ScheduleFlag
                                 vNewServDescr.FreeCAmode = vSDTvs.FreeCAmode
                                 vNewServDescr.RunningStatus = vSDTvs.RunningStatus
-                                vNewServDescr.ServiceId = vSDTvs.ServiceId
+                                vNewServDescr.ServiceId = vPmt.ProgramNumber
                                 ' Tag links this SDT entry to its PMT by reference; the ghost
                                 ' branch below finds the target service's type through it.
                                 vNewServDescr.Tag = vPmt
@@ -286,9 +286,10 @@ Partial Public Class OutputStreamView
 
                     If Input.TVCT IsNot Nothing Then
                         If Stream.TVCT Is Nothing Then Stream.TVCT = New TVCT
-                        Dim vTChannel As TVCT.TVCTChannel = Input.TVCT.Channels.GetByProgramNumber(vPmt.ProgramNumber)
+                        Dim vTChannel As TVCT.TVCTChannel = Input.TVCT.Channels.GetByProgramNumber(vPID)
                         If vTChannel IsNot Nothing Then
                             Dim vNewTChannel As TVCT.TVCTChannel = vTChannel.Clone
+                            vNewTChannel.ProgramNumber = vPmt.ProgramNumber
                             vPmt.Tag.MajorChannelNumber = vTChannel.MajorChannelNumber
                             vPmt.Tag.MinorChannelNumber = vTChannel.MinorChannelNumber
                             vNewTChannel.Tag = vPmt
@@ -306,9 +307,10 @@ Partial Public Class OutputStreamView
                         Stream.MGT.MGTTables.GetByTableType(MGT.TableArray.TableType.TVCT).NumberBytes = Stream.TVCT.SectionLength + 3
                     ElseIf Input.CVCT IsNot Nothing Then
                         If Stream.CVCT Is Nothing Then Stream.CVCT = New CVCT
-                        Dim vCChannel As CVCT.CVCTChannel = Input.CVCT.Channels.GetByProgramNumber(vPmt.ProgramNumber)
+                        Dim vCChannel As CVCT.CVCTChannel = Input.CVCT.Channels.GetByProgramNumber(vPID)
                         If vCChannel IsNot Nothing Then
                             Dim vNewCChannel As CVCT.CVCTChannel = vCChannel.Clone
+                            vNewCChannel.ProgramNumber = vPmt.ProgramNumber
                             vPmt.Tag.MajorChannelNumber = vCChannel.MajorChannelNumber
                             vPmt.Tag.MinorChannelNumber = vCChannel.MinorChannelNumber
                             vNewCChannel.Tag = vPmt

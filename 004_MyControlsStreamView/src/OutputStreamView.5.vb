@@ -1259,7 +1259,7 @@ Partial Public Class OutputStreamView
                         If Stream.TVCT.Channels.Count > 0 Then
                             For Each tvctCh As TVCT.TVCTChannel In Stream.TVCT.Channels
                                 For Each pat_node As TreeListView.TreeListNode In Me.Nodes.Item("PAT").Nodes
-                                    Dim program As UInt16 = CUShort(pat_node.Name.Substring(7, 4))
+                                    Dim program As UInt16 = CUShort(pat_node.Name.Substring(7))
 
                                     ' Only the first program node with this program number takes
                                     ' the channel data.
@@ -1341,7 +1341,7 @@ Partial Public Class OutputStreamView
 
                                     If tvctCh.ChannelTSID = Stream.PAT.TransportStreamId Then
                                         For Each pat_node As TreeListView.TreeListNode In Me.Nodes.Item("PAT").Nodes
-                                            Dim program As UInt16 = CUShort(pat_node.Name.Substring(7, 4))
+                                            Dim program As UInt16 = CUShort(pat_node.Name.Substring(7))
 
                                             If tvctCh.ProgramNumber = program Then
 

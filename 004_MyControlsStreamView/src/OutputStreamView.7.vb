@@ -34,8 +34,9 @@ Partial Public Class OutputStreamView
             Exit Sub
         End If
 
-        ' Every branch below needs the previous value to locate the object being changed.
-        If aE.OldValue Is Nothing Then Exit Sub
+        ' Every branch below needs the previous value to locate the object being changed, but for
+        ' a DVB LCN typed into an empty cell, which is new.
+        If aE.OldValue Is Nothing AndAlso Not (Stream.Standard = DTVStandard.DVB AndAlso edSbItInd = LcnSubItemIndex AndAlso item.SubItems(LcnSubItemIndex).Text.Length > 0) Then Exit Sub
 
         ' Despite its name, this holds the previous cell value, whichever column was edited.
         ' For program number, LCN and source id edits it is the old number. An empty or
@@ -54,10 +55,10 @@ Partial Public Class OutputStreamView
             editedType = EditedItemType.ServiceName
 
             Dim pid As UShort
-            ' The PID cell is parsed only to find the PMT. If it is not a number, the PID cell
+            ' The PID cell is parsed only to find the PMT. If it is not a number, the old name
             ' is restored and the name change is dropped.
             If Not UInt16.TryParse(item.SubItems(PidSubItemIndex).Text, pid) Then
-                item.SubItems(PidSubItemIndex).Text = aE.OldValue
+                item.Text = aE.OldValue
                 Exit Sub
             End If
 
@@ -440,7 +441,7 @@ Partial Public Class OutputStreamView
                         ' The PID cell is only used to find the PMT; the edited value is the
                         ' LCN.
                         If Not UInt16.TryParse(item.SubItems(PidSubItemIndex).Text, newPid) Then
-                            item.SubItems(PidSubItemIndex).Text = aE.OldValue
+                            item.SubItems(LcnSubItemIndex).Text = If(aE.OldValue, "")
                             Exit Sub
                         Else
                             If item.Name.Substring(0, 3) = "PMT" Then
@@ -451,15 +452,15 @@ Partial Public Class OutputStreamView
                                 ' the channel number. A typed "0" is rejected. Other values
                                 ' must be 1 to 1023 and unused in the stream.
                                 If item.SubItems(LcnSubItemIndex).Text.Length > 0 AndAlso Not Integer.TryParse(item.SubItems(LcnSubItemIndex).Text, newLcn) Then
-                                    item.SubItems(LcnSubItemIndex).Text = aE.OldValue
+                                    item.SubItems(LcnSubItemIndex).Text = If(aE.OldValue, "")
                                     Exit Sub
                                 ElseIf newLcn < 0 OrElse newLcn > 1023 OrElse item.SubItems(LcnSubItemIndex).Text = "0" Then
                                     MsgBox("The LCN value must be within 1 and 1023.", MsgBoxStyle.Information)
-                                    item.SubItems(LcnSubItemIndex).Text = aE.OldValue
+                                    item.SubItems(LcnSubItemIndex).Text = If(aE.OldValue, "")
                                     Exit Sub
                                 ElseIf Stream.IsLcnPresent(CType(newLcn, UInt16)) Then
                                     MsgBox("The LCN with value " & CStr(newLcn) & " is already presents on the output stream.", MsgBoxStyle.Exclamation)
-                                    item.SubItems(LcnSubItemIndex).Text = aE.OldValue
+                                    item.SubItems(LcnSubItemIndex).Text = If(aE.OldValue, "")
                                     Exit Sub
                                 End If
 
@@ -497,7 +498,7 @@ Partial Public Class OutputStreamView
                                     tsDesc = New Descriptors.LogicalChannelDescriptor
                                     Stream.NIT.TransportStreams(0).Descriptors.Add(tsDesc)
 
-                                Else
+                                ElseIf Stream.NIT.TransportStreams.Count > 0 Then
 
                                     ' Only the first transport stream of the NIT is searched.
                                     ' A service matches on the old LCN and on being tagged
@@ -529,14 +530,14 @@ Partial Public Class OutputStreamView
 
                                 ' No existing entry was found, so a new service is added for
                                 ' the PMT's program number and tagged with the PMT for later
-                                ' lookups.
-                                If srvDesc Is Nothing Then
+                                ' lookups; a zero LCN with no transport stream has none to clear.
+                                If srvDesc Is Nothing AndAlso tsDesc IsNot Nothing Then
 
                                     srvDesc = New Descriptors.LogicalChannelDescriptor.Service(changedObj.ProgramNumber, CType(1, Byte), newLcn)
                                     srvDesc.Tag = changedObj
                                     tsDesc.Services.Add(srvDesc)
 
-                                Else
+                                ElseIf srvDesc IsNot Nothing Then
 
                                     srvDesc.LogicalChannelNumber = newLcn
 
@@ -553,7 +554,7 @@ Partial Public Class OutputStreamView
                         ' As with LCN, the PID cell only locates the PMT; the edited column is
                         ' the provider name.
                         If Not UInt16.TryParse(item.SubItems(PidSubItemIndex).Text, newPid) Then
-                            item.SubItems(PidSubItemIndex).Text = aE.OldValue
+                            item.SubItems(DetailsSubItemIndex).Text = "Provider: " & aE.OldValue
                             Exit Sub
                         Else
 

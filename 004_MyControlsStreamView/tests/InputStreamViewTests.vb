@@ -46,6 +46,16 @@ Public Class InputStreamViewTests
         Assert.False(v.Columns(2).Hidden)
         v.ShowDetails = False
         Assert.True(v.Columns(3).Hidden)
+        ' Cut before its PAT, the stream shows the tables that need none.
+        Assert.Equal({"CAT", "GHT1024"}, Names(Host(Without(Dvb(), 0), DvbRates, Nothing).Nodes))
+        ' PMTs the PAT does not list (as after a PAT change), of program 1 on 0x300 and of program
+        ' 3, which the SDT names, change no program's rows.
+        Dim stray As Collections.PacketCollection = Dvb(sdtService:=3)
+        Add(stray, &H300, Section(2, 1, B(&HE3, 1, &HF0, 0, 2, &HE3, 1, &HF0, 0)))
+        Add(stray, &H310, Section(2, 3, B(&HE3, &H11, &HF0, 0, 2, &HE3, &H11, &HF0, 0)))
+        pat = Host(stray, DvbRates, Nothing).Nodes("PAT")
+        Assert.Equal({"PCR528", "ELM513", "ECM544"}, Names(pat.Nodes("PMT2").Nodes))
+        Assert.Equal({"PMT1", "PMT2"}, Names(pat.Nodes))
     End Sub
 
     <Fact>
@@ -58,6 +68,13 @@ Public Class InputStreamViewTests
         v.Sorting = InputStreamView.SortOrdering.PIDAscending
         v.Sort()
         Assert.Equal({"PMT1", "PMT2"}, Names(v.Nodes("PAT").Nodes))
+        ' The next pass, in a new order, shows an input whose PAT no longer lists the expanded
+        ' program 1.
+        Dim only2 As Collections.PacketCollection = Without(Dvb(), 0)
+        Add(only2, 0, Section(0, 1, B(0, 2, &HE2, 0)))
+        v.Sorting = InputStreamView.SortOrdering.PIDDescending
+        v.InputStream.Set(only2, True, DvbRates)
+        Assert.Equal({"PMT2"}, Names(v.Nodes("PAT").Nodes))
     End Sub
 
     <Fact>
@@ -69,6 +86,12 @@ Public Class InputStreamViewTests
         Assert.Equal({"Prog. 1: ABCDEFG", "Digital TV"}, {v.Nodes("PAT").Nodes("PMT1").Text, v.Nodes("PAT").Nodes("PMT1").SubItems(2).Text})
         v.Standard = DTVStandard.DVB
         Assert.Equal({"PAT"}, Names(v.Nodes))
+        ' Cut before its PAT, an ATSC stream, with a TVCT or a CVCT, shows no table that needs one.
+        For Each vct As Integer In {&HC8, &HC9}
+            v = Host(Without(Atsc(vct:=vct), 0), Rates(&H31, 1000), Nothing)
+            v.Standard = DTVStandard.ATSC
+            Assert.Empty(v.Nodes)
+        Next
     End Sub
 
     <Fact>

@@ -115,10 +115,11 @@ Public Class OutputStreamViewTests
 
     <Fact>
     Public Sub DropProgram_ClonesItIntoPatCatSdtNitAndSelectsIt()
-        Dim v As New Host(DTVStandard.DVB), a As InputStream = Input(Dvb(), "a"), refuse As Boolean = True
+        Dim v As New Host(DTVStandard.DVB), a As InputStream = Input(Dvb(), "a"), refuse As Boolean = True, renumber As UShort
         AddHandler v.PMTAdding, Sub(from, p, e, ByRef cancel)
                                     v.Log.Add("Adding " & from & " " & p.ProgramNumber & ", EMMs " & e.Count)
                                     cancel = refuse
+                                    If renumber Then p.ProgramNumber = renumber
                                 End Sub
         v.Drop(Pmt(a, 2), a)
         Assert.Empty(v.OutputStream.PMTs)
@@ -136,6 +137,16 @@ Public Class OutputStreamViewTests
         Assert.Equal({"PMT02560001", "PMT05120002"}, Names(v.Nodes("PAT").Nodes))
         Assert.Equal({"One", "5", "a"}, {v.Prog(0).Text, v.Prog(0).SubItems(2).Text, v.Prog(0).SubItems(3).Text})
         Assert.Same(v.Prog(1), v.SelectedItems(0))
+        ' A handler that renumbers the program: its service is still found in the input, and its
+        ' rows and tables take the new number.
+        Dim b As InputStream = Input(Dvb(), "b")
+        renumber = 9
+        v.Drop(Pmt(b, 1), b)
+        Assert.Equal({"1:One", "9:One"}, Sdt(v.OutputStream))
+        Assert.Equal({"1", "2", "9", "1=5", "9=5"}, Nit(v.OutputStream))
+        Assert.Equal({"One", "ELM0257", "ELM0258"}, {v.Prog(2).Text}.Concat(Names(v.Prog(2).Nodes)))
+        v.RemovePMT(v.OutputStream.PMTs(2))
+        Assert.Equal({"1:256", "2:512"}, Pat(v.OutputStream))
     End Sub
 
     <Fact>
@@ -154,6 +165,11 @@ Public Class OutputStreamViewTests
         ' An unreferenced PID dropped on an ATSC program raises GhostAdding with no DVB service type.
         v.Drop(a.Ghosts(0), a, v.Prog(0))
         Assert.Equal("Ghost 1024 from a to 1 type 0", v.Log.Last)
+        ' A PMTAdding handler renumbers a program: its channel is still found, under the new number.
+        AddHandler v.PMTAdding, Sub(from, p, e, ByRef cancel) p.ProgramNumber = 5
+        Dim c As InputStream = Input(Atsc(4), "c", DTVStandard.ATSC)
+        v.Drop(Pmt(c, 4), c)
+        Assert.Equal("5 ABCDEFG 7.1 1", Tvct(v.OutputStream).Last)
     End Sub
 
     <Fact>
@@ -211,6 +227,11 @@ Public Class OutputStreamViewTests
         Assert.Equal({"9", "9=7"}, Nit(v.OutputStream))
         Assert.Equal({"9:256"}, Pat(v.OutputStream))
         Assert.Equal({"Uno", "9", "7", "Provider: Q"}, {v.Prog(0).Text, v.Prog(0).SubItems(1).Text, v.Prog(0).SubItems(2).Text, v.Prog(0).SubItems(4).Text})
+        ' Program 2 has no LCN: one typed into its empty cell goes into the NIT.
+        v.Drop(Pmt(a, 2), a)
+        v.BeginEditLCN(v.Prog(1))
+        Assert.Null(v.Type("8"))
+        Assert.Equal({"9", "2", "9=7", "2=8"}, Nit(v.OutputStream))
     End Sub
 
     <Fact>
@@ -256,6 +277,7 @@ Public Class OutputStreamViewTests
                       {"2", "Program Number 2 already presents on the output stream."}})
         AssertRefused(v, AddressOf v.BeginEditLCN, v.Prog(0), 2, {{"0", "The LCN value must be within 1 and 1023."}, {"1024", "The LCN value must be within 1 and 1023."},
                       {"5", "The LCN with value 5 is already presents on the output stream."}})
+        AssertRefused(v, AddressOf v.BeginEditLCN, v.Prog(1), 2, {{"0", "The LCN value must be within 1 and 1023."}})
         Assert.Empty(v.Log.Where(Function(x) x.Contains("old")))
     End Sub
 
@@ -286,6 +308,8 @@ Public Class OutputStreamViewTests
         Assert.Equal("Nine", v.Prog(1).Text)
         v.DuplicatePMT(v.OutputStream.PMTs(0), &H800, 10)
         Assert.Equal("10:One", Sdt(v.OutputStream).Last)
+        v.DuplicatePMT(v.OutputStream.PMTs(0), &H900, 11, New OutputStreamView.DuplicationFields With {.ServiceName = ""})
+        Assert.Equal("11:One", Sdt(v.OutputStream).Last)
     End Sub
 
     <Fact>
@@ -293,6 +317,11 @@ Public Class OutputStreamViewTests
         Dim v As New Host(DTVStandard.DVB), a As InputStream = Input(Dvb(), "a")
         v.Drop(Pmt(a, 1), a)
         v.Drop(Pmt(a, 2), a)
+        ' A copy shares the CA system of program 2: removing it keeps the EMM.
+        v.DuplicatePMT(v.OutputStream.PMTs(1), &H700, 9)
+        v.RemovePMT(v.OutputStream.PMTs(2))
+        Assert.Equal({&H230}, Emms(v.OutputStream))
+        v.Prog(1).Selected = True
         v.RemoveSelectedPMT()
         Assert.Equal("Removed 512 from a: 560,512,528,544,513", v.Log.Last)
         Assert.Equal({"1:256"}, Pat(v.OutputStream))
