@@ -54,6 +54,7 @@ Partial Public Class DTVStream
                 End Get
                 Set(ByVal value As UShort)
                     _DataBroadcastId = value
+                    ItemAdded()
                 End Set
             End Property
             Public ReadOnly Property ApplicationTypes() As ApplicationTypeCollection

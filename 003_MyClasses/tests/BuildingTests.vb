@@ -404,8 +404,9 @@ Public Class BuildingTests
         cell.SubCells.Add(New T2DeliverySystemDescriptor.T2Cell.T2SubCell With {.CellIdExtension = 9, .TransponserFrequency = 49000000})
         t2.Cells.Add(cell)
         Dim assoc As New AssociationTagDescriptor(7, 2, {1, 2, 3})
+        Dim mhp As New MHPDataBroadcastIdDescriptor With {.DataBroadcastId = &HF0}
 
-        Dim built As Descriptor() = {sd, lcn, sl, sat, sat15, ter, lto, slc, ca, lang, t2, assoc}
+        Dim built As Descriptor() = {sd, lcn, sl, sat, sat15, ter, lto, slc, ca, lang, t2, assoc, mhp}
         For Each d In built
             Dim back As Descriptor = Descriptor.ReturnNewDescriptor(d.DescriptorTag, d.GetBytes().Skip(2).ToArray())
             Assert.IsType(d.GetType(), back)
