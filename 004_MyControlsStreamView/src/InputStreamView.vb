@@ -815,10 +815,12 @@ NextCatNode:
 
         'NIT
 NIT:
+        ' The tables below are shown once the PAT is complete; a capture may hold no PAT yet.
+        Dim patCompleted As Boolean = Stream.PAT IsNot Nothing AndAlso Stream.PAT.IsCompleted
 
         Select Case Stream.Standard
             Case MyClasses.DTVStream.DTVStandard.DVB
-                If Not Stream.NIT Is Nothing AndAlso Stream.NIT.IsCompleted AndAlso Stream.PAT IsNot Nothing AndAlso Stream.PAT.IsCompleted Then
+                If Not Stream.NIT Is Nothing AndAlso Stream.NIT.IsCompleted AndAlso patCompleted Then
                     If Me.Nodes.IndexOfKey("NIT") = -1 Then
                         newNode = New TreeListView.TreeListNode()
                         newNode.Text = "NIT"
@@ -988,7 +990,7 @@ NIT:
 
             Case MyClasses.DTVStream.DTVStandard.ATSC
                 ' ******* TVCT **************
-                If Not Stream.TVCT Is Nothing AndAlso Stream.TVCT.IsCompleted AndAlso Stream.PAT IsNot Nothing AndAlso Stream.PAT.IsCompleted Then
+                If Not Stream.TVCT Is Nothing AndAlso Stream.TVCT.IsCompleted AndAlso patCompleted Then
 
                     If Me.Nodes.IndexOfKey("TVCT") = -1 Then
                         newNode = New TreeListView.TreeListNode()
@@ -1067,7 +1069,7 @@ NIT:
 
                     ' ******* CVCT **************
 
-                    If Not Stream.CVCT Is Nothing AndAlso Stream.CVCT.IsCompleted AndAlso Stream.PAT IsNot Nothing AndAlso Stream.PAT.IsCompleted Then
+                    If Not Stream.CVCT Is Nothing AndAlso Stream.CVCT.IsCompleted AndAlso patCompleted Then
 
                         If Me.Nodes.IndexOfKey("CVCT") = -1 Then
                             newNode = New TreeListView.TreeListNode()
@@ -1134,7 +1136,7 @@ NIT:
                     End If
                 End If
 CVCT:
-                If Not Stream.MGT Is Nothing AndAlso Stream.MGT.IsCompleted AndAlso Stream.PAT IsNot Nothing AndAlso Stream.PAT.IsCompleted Then
+                If Not Stream.MGT Is Nothing AndAlso Stream.MGT.IsCompleted AndAlso patCompleted Then
                     Dim MGTNode As TreeListView.TreeListNode
                     If Me.Nodes.IndexOfKey("MGT") = -1 Then
                         MGTNode = New TreeListView.TreeListNode()
@@ -1245,7 +1247,7 @@ LoopNewMGT:                             If Not ExpandNodesRoot.Contains("MGT") T
                 End If
                 'STT
                 ' Decodificato ma non ancora utilizzato
-                If Stream.STTPresent AndAlso Stream.PAT IsNot Nothing AndAlso Stream.PAT.IsCompleted Then
+                If Stream.STTPresent AndAlso patCompleted Then
                     If Me.Nodes.IndexOfKey("STT") = -1 Then
                         newNode = New TreeListView.TreeListNode
                         newNode.Text = "STT"
