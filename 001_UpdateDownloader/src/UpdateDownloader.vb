@@ -90,8 +90,6 @@ Public Class UpdateDownloader
     End Property
 
     Public Sub New()
-        Me.ProgressBar1 = New ProgressBar
-        Me.Label1 = New Label
         '
         'ProgressBar1
         '
@@ -131,14 +129,13 @@ Public Class UpdateDownloader
 
     Public Sub SearchNewVersion(ByVal CurrentVersion As String, ByVal ProgramsPath As String)
         If FtpAddress.EndsWith("/") Then FtpAddress = FtpAddress.TrimEnd("/"c)
-        Dim s As String = CurrentVersion
-        Dim arr() As String = s.Split(".")
+        Dim arr() As String = CurrentVersion.Split(".")
         Dim currentMajor As Integer = CInt(arr(0))
         Dim currentMinor As Integer = CInt(arr(1))
         Dim currentBuild As Integer = CInt(arr(2))
         FTP.DataConnectionType = FtpDataConnectionType.PASV
         FTP.Host = FtpAddress
-        FTP.Port = CInt(FtpPort)
+        FTP.Port = FtpPort
         FTP.Credentials = New NetworkCredential(Username, Password)
         Dim ftpList() As FtpListItem
         Dim remoteName As String
@@ -198,7 +195,6 @@ Public Class UpdateDownloader
                     ftpMinor = investigatedMinor
                     ftpBuild = investigatedBuild
                     remoteName = fileInfo.Name
-                    Dim dimension As Double = fileInfo.Size
                 End If
             End If
         Next fileInfo
