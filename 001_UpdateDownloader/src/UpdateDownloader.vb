@@ -212,15 +212,15 @@ Public Class UpdateDownloader
         Form1.Show()
         Application.DoEvents()
         _SetupFilePath = My.Computer.FileSystem.SpecialDirectories.Temp & "\" & My.Computer.FileSystem.GetName(RemoteFileName)
-        Dim t As Integer = 2
-RETRY:  t -= 1
+        Dim attemptsLeft As Integer = 2
+RETRY:  attemptsLeft -= 1
         FTP.DownloadFileAsync(RemoteFileName, _SetupFilePath)
         Do
             ProgressBar1.Value = FTP.ProgressPercentage
             Application.DoEvents()
         Loop Until FTP.ProgressPercentage = 100 OrElse FTP.AsyncException IsNot Nothing
         If FTP.AsyncException IsNot Nothing Then
-            If t Then GoTo RETRY
+            If attemptsLeft Then GoTo RETRY
             MsgBox("Error while downloading " & RemoteFileName & ": " & FTP.AsyncException.Message, MsgBoxStyle.Exclamation)
             GoTo END_SUB
         End If
