@@ -1,17 +1,17 @@
 Public Class frmCalculator
-    Private Sub NumericUpDown1_ValueChanged(sender As Object, e As EventArgs) Handles nudSymbolRate.ValueChanged
+    Private Sub nudSymbolRate_ValueChanged(sender As Object, e As EventArgs) Handles nudSymbolRate.ValueChanged
         Calculate()
     End Sub
 
-    Private Sub ReadOnlyComboBox1_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbViterbiRate.SelectedIndexChanged
+    Private Sub cmbViterbiRate_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbViterbiRate.SelectedIndexChanged
         Calculate()
     End Sub
 
-    Private Sub ReadOnlyComboBox2_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbConstellation.SelectedIndexChanged
+    Private Sub cmbConstellation_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbConstellation.SelectedIndexChanged
         Calculate()
     End Sub
 
-    Private Sub cmbGuardInterval_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbRollOff.SelectedIndexChanged
+    Private Sub cmbRollOff_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbRollOff.SelectedIndexChanged
         Calculate()
     End Sub
 
