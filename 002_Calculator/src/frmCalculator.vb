@@ -16,21 +16,21 @@ Public Class frmCalculator
     End Sub
 
     Private Sub Calculate()
-        Dim intBPS, sngViterbi, sngBandwidth, sngBitrate As Single
+        Dim sngBitsPerSymbol, sngViterbi, sngBandwidth, sngBitrate As Single
         ' An item with no matching case leaves the factor at 0, so the bitrate shows 0.00.
         Select Case cmbConstellation.SelectedItem
             Case "QPSK"
-                intBPS = 2
+                sngBitsPerSymbol = 2
             Case "16-QAM"
-                intBPS = 4
+                sngBitsPerSymbol = 4
             Case "32-QAM"
-                intBPS = 5
+                sngBitsPerSymbol = 5
             Case "64-QAM"
-                intBPS = 6
+                sngBitsPerSymbol = 6
             Case "128-QAM"
-                intBPS = 7
+                sngBitsPerSymbol = 7
             Case "256-QAM"
-                intBPS = 8
+                sngBitsPerSymbol = 8
         End Select
         Select Case cmbViterbiRate.SelectedItem
             Case "1/2"
@@ -54,7 +54,7 @@ Public Class frmCalculator
         ' system locale; with no selection this yields 0.
         Dim sngAlpha As Single = Convert.ToSingle(cmbRollOff.SelectedItem, New System.Globalization.CultureInfo("En-US"))
         ' Example: 2.5 MSym/s, QPSK, rate 1/2 gives 2.5 × 235/255 × 0.5 × 2 ≈ 2.30 Mb/s.
-        sngBitrate = nudSymbolRate.Value * (235 / 255) * sngViterbi * intBPS
+        sngBitrate = nudSymbolRate.Value * (235 / 255) * sngViterbi * sngBitsPerSymbol
         ' Example: 2.5 MSym/s with roll-off 0.15 gives 2.875, shown as 2.9 MHz.
         sngBandwidth = nudSymbolRate.Value * (1 + sngAlpha)
 
