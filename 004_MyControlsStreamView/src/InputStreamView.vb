@@ -405,62 +405,62 @@ NextPatNode:
                                 Dim streamTypeName2 As String = ""
                                 Dim ImageIndex As Integer
                                 Select Case streamType
-                                    Case 0
+                                    Case MyClasses.DTVStream.StreamType.ITUT_ISO_IEC_Reserved
                                         ' Pid nascosto dall'utente
                                         Continue For
-                                    Case &H1
+                                    Case MyClasses.DTVStream.StreamType.ITUT_A_ISO_IEC_11172_2_Video
                                         streamTypeName = "Video"
                                         streamTypeName2 = "MPEG-1 stream"
                                         ImageIndex = 4
-                                    Case &H2
+                                    Case MyClasses.DTVStream.StreamType.ITUT_REC_H_262_ISO_IEC_13818_2_Video_or_ISO_IEC_11172_2_Constrained_parameter_video_stream
                                         streamTypeName = "Video"
                                         streamTypeName2 = "MPEG-2 stream"
                                         ImageIndex = 4
-                                    Case &H3
+                                    Case MyClasses.DTVStream.StreamType.ISO_IEC_11172_3_Audio
                                         streamTypeName = "Audio"
                                         streamTypeName2 = "MPEG-1 stream"
                                         ImageIndex = 12
-                                    Case &H4
+                                    Case MyClasses.DTVStream.StreamType.ISO_IEC_13818_3_Audio
                                         streamTypeName = "Audio"
                                         streamTypeName2 = "MPEG-2 stream"
                                         ImageIndex = 12
-                                    Case &H5
+                                    Case MyClasses.DTVStream.StreamType.ITUT_REC_H_222_0_ISO_IEC_13818_1_private_sections
                                         streamTypeName = "Private Sections"
                                         streamTypeName2 = ""
                                         ImageIndex = 38
-                                    Case &H6
+                                    Case MyClasses.DTVStream.StreamType.ITUT_REC_H_222_0_ISO_IEC_13818_1_PES_packets_containing_private_data
                                         streamTypeName = "Data"
                                         streamTypeName2 = "PES carrying Private Data"
                                         ImageIndex = 20
-                                    Case &HA
+                                    Case MyClasses.DTVStream.StreamType.ISO_IEC_13818_6_type_A
                                         streamTypeName = "DSM-CC"
                                         streamTypeName2 = "Multiprotocol Encapsulation"
                                         ImageIndex = 36
-                                    Case &HB
+                                    Case MyClasses.DTVStream.StreamType.ISO_IEC_13818_6_type_B
                                         streamTypeName = "DSM-CC"
                                         streamTypeName2 = "User-Network Messages"
                                         ImageIndex = 36
-                                    Case &HC
+                                    Case MyClasses.DTVStream.StreamType.ISO_IEC_13818_6_type_C
                                         streamTypeName = "DSM-CC"
                                         streamTypeName2 = "Stream Descriptors"
                                         ImageIndex = 36
-                                    Case &HD
+                                    Case MyClasses.DTVStream.StreamType.ISO_IEC_13818_6_type_D
                                         streamTypeName = "DSM-CC"
                                         streamTypeName2 = "Sections of any types"
                                         ImageIndex = 36
-                                    Case &HF
+                                    Case MyClasses.DTVStream.StreamType.ISO_IEC_13818_7_Audio_with_ADTS_transport_syntax
                                         streamTypeName = "Audio"
                                         streamTypeName2 = "AAC stream"
                                         ImageIndex = 12
-                                    Case &H1B
+                                    Case MyClasses.DTVStream.StreamType.ITUT_REC_H_264_ISO_IEC_14496_10
                                         streamTypeName = "Video"
                                         streamTypeName2 = "H.264 stream"
                                         ImageIndex = 4
-                                    Case &H81
+                                    Case MyClasses.DTVStream.StreamType.AC_3_Audio_stream
                                         streamTypeName = "Audio"
                                         streamTypeName2 = "AC-3 stream"
                                         ImageIndex = 12
-                                    Case &H87
+                                    Case MyClasses.DTVStream.StreamType.E_AC_3
                                         streamTypeName = "Audio"
                                         streamTypeName2 = "E-AC-3 stream"
                                         ImageIndex = 12
@@ -858,7 +858,7 @@ NIT:
                                                     Select Case s.ServiceType
                                                         Case &H1
                                                             'TV
-                                                        Case &H2
+                                                        Case MyClasses.DTVStream.DVBServiceType.Digital_Radio_Sound_Service
                                                             ' Radio
                                                             If pno.ImageIndex = 2 Then
                                                                 pno.ImageIndex = 34
@@ -918,7 +918,7 @@ NIT:
                                         Select Case .ServiceType
                                             Case &H1
                                                 ' nothing to be done
-                                            Case &H2
+                                            Case MyClasses.DTVStream.DVBServiceType.Digital_Radio_Sound_Service
                                                 ' Radio
                                                 If Provider.ImageIndex = 2 Then
                                                     Provider.ImageIndex = 34
@@ -1017,12 +1017,12 @@ NIT:
                                         ' Audio services (0x03) get the same radio image swap
                                         ' as DVB radio.
                                         Select Case ts.ServiceType
-                                            Case &H1
+                                            Case MyClasses.DTVStream.ATSCCodes.ServiceType.TV_ANALOG_picture_and_EAS_and_CC_and_can_contain_TS_and_I_or_SI_and_AC_3
                                                 pno.SubItems(2).Text = ("Analog TV")
 
-                                            Case &H2
+                                            Case MyClasses.DTVStream.ATSCCodes.ServiceType.TV_DIGITAL_picture_and_EAS_and_CC_and_can_contain_TS_and_I_or_SI_and_AC_3
                                                 pno.SubItems(2).Text = ("Digital TV")
-                                            Case &H3
+                                            Case MyClasses.DTVStream.ATSCCodes.ServiceType.Audio_Service
                                                 pno.SubItems(2).Text = ("Audio Service")
                                                 If pno.ImageIndex = 2 Then
                                                     pno.ImageIndex = 34
@@ -1031,9 +1031,9 @@ NIT:
                                                     pno.ImageIndex = 35
                                                     pno.SelectedImageIndex = 35
                                                 End If
-                                            Case &H4
+                                            Case MyClasses.DTVStream.ATSCCodes.ServiceType.Data_Only_Service
                                                 pno.SubItems(2).Text = ("Data Only Service")
-                                            Case &H5
+                                            Case MyClasses.DTVStream.ATSCCodes.ServiceType.Software_Download_Service
                                                 pno.SubItems(2).Text = ("Software Download Service")
                                         End Select
                                         ' Same name scheme as the SDT branch, using the
@@ -1093,12 +1093,12 @@ NIT:
                                         If ts.ProgramNumber = pno2 Then
 
                                             Select Case ts.ServiceType
-                                                Case &H1
+                                                Case MyClasses.DTVStream.ATSCCodes.ServiceType.TV_ANALOG_picture_and_EAS_and_CC_and_can_contain_TS_and_I_or_SI_and_AC_3
                                                     pno.SubItems(2).Text = ("Analog TV")
 
-                                                Case &H2
+                                                Case MyClasses.DTVStream.ATSCCodes.ServiceType.TV_DIGITAL_picture_and_EAS_and_CC_and_can_contain_TS_and_I_or_SI_and_AC_3
                                                     pno.SubItems(2).Text = ("Digital TV")
-                                                Case &H3
+                                                Case MyClasses.DTVStream.ATSCCodes.ServiceType.Audio_Service
                                                     pno.SubItems(2).Text = ("Audio Service")
                                                     If pno.ImageIndex = 2 Then
                                                         pno.ImageIndex = 34
@@ -1107,9 +1107,9 @@ NIT:
                                                         pno.ImageIndex = 35
                                                         pno.SelectedImageIndex = 35
                                                     End If
-                                                Case &H4
+                                                Case MyClasses.DTVStream.ATSCCodes.ServiceType.Data_Only_Service
                                                     pno.SubItems(2).Text = ("Data Only Service")
-                                                Case &H5
+                                                Case MyClasses.DTVStream.ATSCCodes.ServiceType.Software_Download_Service
                                                     pno.SubItems(2).Text = ("Software Download Service")
                                             End Select
                                             Dim Index1 As Integer = pno.Text.IndexOf(":")
