@@ -564,18 +564,18 @@ LoopCont:                               If Not ExpandNodesSec.Contains(parent.In
 
                                                 ' ECM nodes under a stream are keyed by CA PID, so
                                                 ' descriptors repeating a PID share one node.
-                                                Dim ecmNode As TreeListNode = parent.Nodes("ELM" & CUInt(lPid)).Nodes("ECM" & CUInt(PID))
+                                                Dim ecmNode As TreeListNode = parent.Nodes("ELM" & lPid).Nodes("ECM" & PID)
                                                 If ecmNode Is Nothing Then
                                                     ecmNode = New TreeListView.TreeListNode
                                                     ecmNode.Text = "ECM"
-                                                    ecmNode.SubItems.Add(CUInt(PID))
+                                                    ecmNode.SubItems.Add(PID)
                                                     ecmNode.SubItems.Add("")
                                                     ecmNode.SubItems(1).TextAlign = HorizontalAlignment.Center
-                                                    ecmNode.SubItems.Add("System Id: " & CUInt(SystemID))
+                                                    ecmNode.SubItems.Add("System Id: " & SystemID)
                                                     ecmNode.SubItems(2).TextAlign = HorizontalAlignment.Left
-                                                    ecmNode.Name = "ECM" & CUInt(PID)
+                                                    ecmNode.Name = "ECM" & PID
                                                     ecmNode.UseItemStyleForSubItems = False
-                                                    parent.Nodes("ELM" & CUInt(lPid)).Nodes.Add(ecmNode)
+                                                    parent.Nodes("ELM" & lPid).Nodes.Add(ecmNode)
                                                 End If
                                                 ' The ECM rate comes from the stream's ECM
                                                 ' collection by CA PID, not from the descriptor.
@@ -593,7 +593,7 @@ LoopCont:                               If Not ExpandNodesSec.Contains(parent.In
                                                 For Each sItem As TreeListView.ContainerListViewObject.ContainerListViewSubItem In ecmNode.SubItems
                                                     sItem.ForeColor = rateColor
                                                 Next
-                                                parent.Nodes("ELM" & CUInt(lPid)).Nodes("ECM" & CUInt(PID)).SubItems(1).Text = Format(ecmRate / 1000000, "0.000")
+                                                parent.Nodes("ELM" & lPid).Nodes("ECM" & PID).SubItems(1).Text = Format(ecmRate / 1000000, "0.000")
                                             End With
                                         End If
                                     Next
@@ -610,31 +610,30 @@ LoopCont:                               If Not ExpandNodesSec.Contains(parent.In
                         If Remove AndAlso pmt.PCR.PID <> 8191 Then
                             ' the pid of the parent program doesn't contan the pcr and this pid is different from 8191
                             Dim pcrNode As TreeListNode
-                            pcrNode = parent.Nodes("PCR" & CUInt(pmt.PCR.PID))
+                            pcrNode = parent.Nodes("PCR" & pmt.PCR.PID)
                             If pcrNode Is Nothing Then
                                 ' the program does not contains this PCR, so add it
                                 pcrNode = New TreeListView.TreeListNode
                                 pcrNode.Text = "PCR"
-                                pcrNode.SubItems.Add(CUInt(pmt.PCR.PID))
+                                pcrNode.SubItems.Add(pmt.PCR.PID)
                                 pcrNode.SubItems.Add("")
                                 pcrNode.SubItems.Add("")
                                 pcrNode.SubItems(1).TextAlign = HorizontalAlignment.Center
-                                pcrNode.Name = "PCR" & CUInt(pmt.PCR.PID)
+                                pcrNode.Name = "PCR" & pmt.PCR.PID
                                 pcrNode.UseItemStyleForSubItems = False
                                 ' Unsorted, the PCR goes first; in a PID order, before the first row
                                 ' it precedes, or last when it precedes none.
                                 Dim InsertIndex As Integer = If(Sorting = SortOrdering.None, 0, parent.Nodes.Count)
                                 If Sorting = SortOrdering.PIDAscending Then
                                     For n As Integer = 0 To parent.Nodes.Count - 1
-                                        If CUInt(pmt.PCR.PID) < CUShort(parent.Nodes(n).SubItems(0).Text) Then
+                                        If pmt.PCR.PID < CUShort(parent.Nodes(n).SubItems(0).Text) Then
                                             InsertIndex = n
                                             Exit For
                                         End If
                                     Next
                                 ElseIf Sorting = SortOrdering.PIDDescending Then
                                     For n As Integer = 0 To parent.Nodes.Count - 1
-                                        Dim tmpPid = CUShort(parent.Nodes(n).SubItems(0).Text)
-                                        If CUInt(pmt.PCR.PID) > CUShort(parent.Nodes(n).SubItems(0).Text) Then
+                                        If pmt.PCR.PID > CUShort(parent.Nodes(n).SubItems(0).Text) Then
                                             InsertIndex = n
                                             Exit For
                                         End If
@@ -659,13 +658,13 @@ LoopCont:                               If Not ExpandNodesSec.Contains(parent.In
                             For Each sItem As TreeListView.ContainerListViewObject.ContainerListViewSubItem In pcrNode.SubItems
                                 sItem.ForeColor = rateColor
                             Next
-                            parent.Nodes("PCR" & CUInt(pmt.PCR.PID)).SubItems(1).Text = Format(pmt.PCR.Rate / 1000000, "0.000")
+                            parent.Nodes("PCR" & pmt.PCR.PID).SubItems(1).Text = Format(pmt.PCR.Rate / 1000000, "0.000")
                         Else
                             ' Reached when the PCR rides on an elementary stream, or when its
                             ' PID is 8191 (0x1FFF, the MPEG-TS null PID, used when a program
                             ' has no PCR). Any separate PCR node is dropped.
                             Dim pcrNode As TreeListNode
-                            pcrNode = parent.Nodes("PCR" & CUInt(pmt.PCR.PID))
+                            pcrNode = parent.Nodes("PCR" & pmt.PCR.PID)
                             If pcrNode IsNot Nothing Then pcrNode.Remove()
                         End If
 
@@ -677,16 +676,16 @@ LoopCont:                               If Not ExpandNodesSec.Contains(parent.In
                                         Dim PID As UInt16 = .CA_PID
                                         Dim SystemID As UInt16 = .CASystemId
 
-                                        Dim ecmNode As TreeListNode = parent.Nodes("ECM" & CUInt(PID))
+                                        Dim ecmNode As TreeListNode = parent.Nodes("ECM" & PID)
                                         If ecmNode Is Nothing Then
                                             ecmNode = New TreeListView.TreeListNode
                                             ecmNode.Text = "ECM"
-                                            ecmNode.SubItems.Add(CUInt(PID))
+                                            ecmNode.SubItems.Add(PID)
                                             ecmNode.SubItems.Add("")
                                             ecmNode.SubItems(1).TextAlign = HorizontalAlignment.Center
-                                            ecmNode.SubItems.Add("System Id: " & CUInt(SystemID))
+                                            ecmNode.SubItems.Add("System Id: " & SystemID)
                                             ecmNode.SubItems(2).TextAlign = HorizontalAlignment.Left
-                                            ecmNode.Name = "ECM" & CUInt(PID)
+                                            ecmNode.Name = "ECM" & PID
                                             ecmNode.UseItemStyleForSubItems = False
                                             parent.Nodes.Add(ecmNode)
                                         End If
@@ -704,7 +703,7 @@ LoopCont:                               If Not ExpandNodesSec.Contains(parent.In
                                         For Each sItem As TreeListView.ContainerListViewObject.ContainerListViewSubItem In ecmNode.SubItems
                                             sItem.ForeColor = rateColor
                                         Next
-                                        parent.Nodes("ECM" & CUInt(PID)).SubItems(1).Text = Format(ecmRate / 1000000, "0.000")
+                                        parent.Nodes("ECM" & PID).SubItems(1).Text = Format(ecmRate / 1000000, "0.000")
                                     End With
                                 End If
                             Next
