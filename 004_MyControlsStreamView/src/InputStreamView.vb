@@ -262,13 +262,13 @@ Partial Public Class InputStreamView
 
         ' Update Extiting
         If lOldSortOrder = lSortOrder Then
-            Dim lps As MyClasses.DTVStream.MPEGTables.PAT.ProgramAssociationCls
+            Dim program As MyClasses.DTVStream.MPEGTables.PAT.ProgramAssociationCls
             ' Drops program nodes whose PMT PID and program number pair is no longer in the
             ' PAT. This is skipped after a rebuild, since the tree was just cleared.
             For Each patNode As TreeListNode In Me.Nodes("PAT").Nodes
-                For Each lps In Stream.PAT.AssociationTable
-                    If patNode.SubItems(0).Text = lps.PID.ToString AndAlso _
-                        patNode.Name.Substring(3) = lps.ProgramNumber.ToString Then
+                For Each program In Stream.PAT.AssociationTable
+                    If patNode.SubItems(0).Text = program.PID.ToString AndAlso _
+                        patNode.Name.Substring(3) = program.ProgramNumber.ToString Then
                         GoTo NextPatNode
                     End If
                 Next
@@ -287,28 +287,28 @@ NextPatNode:
         End If
 
         ' Update and insert new node
-        For Each lps As MyClasses.DTVStream.MPEGTables.PAT.ProgramAssociationCls In Stream.PAT.AssociationTable
-            Dim lPid As UInt16 = lps.PID
+        For Each program As MyClasses.DTVStream.MPEGTables.PAT.ProgramAssociationCls In Stream.PAT.AssociationTable
+            Dim lPid As UInt16 = program.PID
             Dim parentNode As TreeListNode = Nothing
             ' search parent
             For Each tNode As TreeListNode In Me.Nodes("PAT").Nodes
                 ' Programs are matched on both the PMT PID (sub-item 0) and the program number
                 ' (name after "PMT"). A program whose PMT moves to another PID therefore gets
                 ' a fresh node, and the old one is removed above.
-                If CUShort(tNode.SubItems(0).Text) = lps.PID AndAlso _
-                    CUShort(tNode.Name.Substring(3)) = lps.ProgramNumber Then
+                If CUShort(tNode.SubItems(0).Text) = program.PID AndAlso _
+                    CUShort(tNode.Name.Substring(3)) = program.ProgramNumber Then
                     parentNode = tNode
                 End If
             Next
 
             If parentNode Is Nothing Then
                 newNode = New TreeListView.TreeListNode
-                newNode.Text = "Prog. " & CStr(lps.ProgramNumber)
+                newNode.Text = "Prog. " & CStr(program.ProgramNumber)
                 newNode.SubItems.Add(CStr(lPid))
                 newNode.SubItems.Add("")
                 newNode.SubItems.Add("")
                 newNode.SubItems(2).TextAlign = HorizontalAlignment.Left
-                newNode.Name = "PMT" & CStr(lps.ProgramNumber)
+                newNode.Name = "PMT" & CStr(program.ProgramNumber)
                 newNode.ForeColor = Color.Black
                 newNode.UseItemStyleForSubItems = False
                 newNode.ImageIndex = 2
@@ -327,7 +327,7 @@ NextPatNode:
             ' A program listed in the PAT with no PMT received is greyed with image 3. This
             ' runs on every pass and resets any radio image set further down, which the
             ' service tables then apply again.
-            If Stream.PMTs.GetIndicesByProgramN(lps.ProgramNumber).Length > 0 Then
+            If Stream.PMTs.GetIndicesByProgramN(program.ProgramNumber).Length > 0 Then
                 foreColor = Color.Black
                 imageIndex = 2
             Else
@@ -377,7 +377,7 @@ NextPatNode:
                         nodeRemove.Clear()
                         ' Stays True unless one of the program's streams carries the PCR, in
                         ' which case no separate PCR node is shown.
-                        Dim Remove As Boolean = True
+                        Dim showPcrNode As Boolean = True
                         If pmt.ProgramDefinitions.Count > 0 Then
                             ' sort pid list
                             Dim ProgramPid As New List(Of UInt16)
@@ -477,7 +477,7 @@ NextPatNode:
                                     ' Si tratta di un pid che contiene PCR
                                     streamTypeName = streamTypeName & " with PCR"
                                     ImageIndex += 2
-                                    Remove = False
+                                    showPcrNode = False
                                 End If
 
                                 If pmt.ContainsCrypted Then
@@ -607,7 +607,7 @@ LoopCont:                               If Not ExpandNodesSec.Contains(parent.In
 
 
                         ' ****** PCR ******
-                        If Remove AndAlso pmt.PCR.PID <> 8191 Then
+                        If showPcrNode AndAlso pmt.PCR.PID <> 8191 Then
                             ' the pid of the parent program doesn't contan the pcr and this pid is different from 8191
                             Dim pcrNode As TreeListNode
                             pcrNode = parent.Nodes("PCR" & pmt.PCR.PID)
@@ -775,8 +775,8 @@ NextCatNode:
             ' EMM keys are "EMM" + CA PID padded to four characters + system id. For example,
             ' PID 35 with system 256 gives "EMM  35256". The fixed width lets the name be
             ' split back into both numbers.
-            Dim parent As TreeListNode = Me.Nodes("CAT").Nodes("EMM" & emm.CA_PID.ToString.PadLeft(4) & emm.CASystemId.ToString)
-            If parent Is Nothing Then
+            Dim emmNode As TreeListNode = Me.Nodes("CAT").Nodes("EMM" & emm.CA_PID.ToString.PadLeft(4) & emm.CASystemId.ToString)
+            If emmNode Is Nothing Then
                 newNode = New TreeListView.TreeListNode
                 newNode.Text = "EMM"
                 newNode.SubItems.Add(CStr(emm.CA_PID))
@@ -792,24 +792,24 @@ NextCatNode:
                 If ExpandNodesRoot.IndexOf("CAT") = -1 Then
                     ExpandNodesRoot.Add("CAT")
                 End If
-                parent = newNode
+                emmNode = newNode
             End If
             ' Update rate
             Dim rate As UInt32 = emm.Rate
             Dim rateColor As Color = Color.Black
             If rate = 0 Then
                 rateColor = Color.Gray
-                parent.ImageIndex = 25
-                parent.SelectedImageIndex = 25
+                emmNode.ImageIndex = 25
+                emmNode.SelectedImageIndex = 25
             Else
-                parent.ImageIndex = 24
-                parent.SelectedImageIndex = 24
+                emmNode.ImageIndex = 24
+                emmNode.SelectedImageIndex = 24
             End If
-            parent.ForeColor = rateColor
-            For Each sItem As TreeListView.ContainerListViewObject.ContainerListViewSubItem In parent.SubItems
+            emmNode.ForeColor = rateColor
+            For Each sItem As TreeListView.ContainerListViewObject.ContainerListViewSubItem In emmNode.SubItems
                 sItem.ForeColor = rateColor
             Next
-            parent.SubItems(1).Text = Format(rate / 1000000, "0.000")
+            emmNode.SubItems(1).Text = Format(rate / 1000000, "0.000")
         Next
 
         'NIT
@@ -846,11 +846,11 @@ NIT:
                             If ts.TransportStreamId = Stream.PAT.TransportStreamId Then
                                 For Each d As MyClasses.DTVStream.Descriptors.Descriptor In ts.Descriptors
                                     If TypeOf (d) Is MyClasses.DTVStream.Descriptors.ServiceListDescriptor Then
-                                        Dim d1 As MyClasses.DTVStream.Descriptors.ServiceListDescriptor = CType(d, MyClasses.DTVStream.Descriptors.ServiceListDescriptor)
-                                        For Each s As MyClasses.DTVStream.Descriptors.ServiceListDescriptor.Service In d1.Services
-                                            For Each pno As TreeListNode In Me.Nodes("PAT").Nodes
-                                                Dim Pno2 As UInt16 = CUShort(pno.Name.Substring(3))
-                                                If s.ServiceId = Pno2 Then
+                                        Dim serviceList As MyClasses.DTVStream.Descriptors.ServiceListDescriptor = CType(d, MyClasses.DTVStream.Descriptors.ServiceListDescriptor)
+                                        For Each s As MyClasses.DTVStream.Descriptors.ServiceListDescriptor.Service In serviceList.Services
+                                            For Each programNode As TreeListNode In Me.Nodes("PAT").Nodes
+                                                Dim programNumber As UInt16 = CUShort(programNode.Name.Substring(3))
+                                                If s.ServiceId = programNumber Then
                                                     ' DVB service type 0x02 is a digital radio service.
                                                     ' Image 2 or 3 is swapped for 34 or 35, keeping the
                                                     ' PMT-present/absent distinction.
@@ -859,12 +859,12 @@ NIT:
                                                             'TV
                                                         Case MyClasses.DTVStream.DVBServiceType.Digital_Radio_Sound_Service
                                                             ' Radio
-                                                            If pno.ImageIndex = 2 Then
-                                                                pno.ImageIndex = 34
-                                                                pno.SelectedImageIndex = 34
-                                                            ElseIf pno.ImageIndex = 3 Then
-                                                                pno.ImageIndex = 35
-                                                                pno.SelectedImageIndex = 35
+                                                            If programNode.ImageIndex = 2 Then
+                                                                programNode.ImageIndex = 34
+                                                                programNode.SelectedImageIndex = 34
+                                                            ElseIf programNode.ImageIndex = 3 Then
+                                                                programNode.ImageIndex = 35
+                                                                programNode.SelectedImageIndex = 35
                                                             End If
                                                         Case Else
                                                     End Select
@@ -905,26 +905,26 @@ NIT:
                             If TypeOf (d) Is MyClasses.DTVStream.Descriptors.ServiceDescriptor Then
                                 With CType(d, MyClasses.DTVStream.Descriptors.ServiceDescriptor)
 
-                                    Dim pno As UInt16
+                                    Dim programNumber As UInt16
                                     Dim pmtIndex As Integer
-                                    Dim Provider As TreeListNode
+                                    Dim programNode As TreeListNode
                                     ' find pmt index of the component
                                     pmtIndex = Stream.PMTs.GetFirstIndexByProgramN(s.ServiceId)
                                     ' if -1, the service does not contains in our input; a program the PAT does not list has no row
                                     If pmtIndex <> -1 AndAlso Me.Nodes("PAT").Nodes("PMT" & s.ServiceId) IsNot Nothing Then
-                                        pno = Stream.PMTs.Item(pmtIndex).ProgramNumber
-                                        Provider = Me.Nodes("PAT").Nodes("PMT" & pno.ToString)
+                                        programNumber = Stream.PMTs.Item(pmtIndex).ProgramNumber
+                                        programNode = Me.Nodes("PAT").Nodes("PMT" & programNumber.ToString)
                                         Select Case .ServiceType
                                             Case &H1
                                                 ' nothing to be done
                                             Case MyClasses.DTVStream.DVBServiceType.Digital_Radio_Sound_Service
                                                 ' Radio
-                                                If Provider.ImageIndex = 2 Then
-                                                    Provider.ImageIndex = 34
-                                                    Provider.SelectedImageIndex = 34
-                                                ElseIf Provider.ImageIndex = 3 Then
-                                                    Provider.ImageIndex = 35
-                                                    Provider.SelectedImageIndex = 35
+                                                If programNode.ImageIndex = 2 Then
+                                                    programNode.ImageIndex = 34
+                                                    programNode.SelectedImageIndex = 34
+                                                ElseIf programNode.ImageIndex = 3 Then
+                                                    programNode.ImageIndex = 35
+                                                    programNode.SelectedImageIndex = 35
                                                 End If
                                             Case Else
                                         End Select
@@ -934,19 +934,19 @@ NIT:
                                         ' + 2. For example, "Prog. 5: News" gives index 7 and
                                         ' old name "News". The text is rewritten only when the
                                         ' name changed.
-                                        Dim Index1 As Integer = Provider.Text.IndexOf(":")
-                                        If Index1 = -1 Then
+                                        Dim colonIndex As Integer = programNode.Text.IndexOf(":")
+                                        If colonIndex = -1 Then
                                             If .ServiceName.Length > 0 Then
-                                                Provider.Text &= ": " & .ServiceName
+                                                programNode.Text &= ": " & .ServiceName
                                             End If
                                         Else
-                                            Dim oldServiceName As String = Provider.Text.Substring(Index1 + 2)
+                                            Dim oldServiceName As String = programNode.Text.Substring(colonIndex + 2)
                                             If Not .ServiceName = oldServiceName Then
-                                                Provider.Text = Provider.Text.Remove(Index1)
-                                                Provider.Text &= ": " & .ServiceName
+                                                programNode.Text = programNode.Text.Remove(colonIndex)
+                                                programNode.Text &= ": " & .ServiceName
                                             End If
                                         End If
-                                        Dim SubItem As TreeListView.ContainerListViewObject.ContainerListViewSubItem = Provider.SubItems(2)
+                                        Dim SubItem As TreeListView.ContainerListViewObject.ContainerListViewSubItem = programNode.SubItems(2)
                                         If .ServiceProviderName.Length > 0 Then
                                             SubItem.Text = "Provider: " & .ServiceProviderName
                                         Else
@@ -1006,47 +1006,47 @@ NIT:
                         Me.Nodes.Insert(index, newNode)
                     End If
                     If Stream.TVCT.Channels.Count > 0 Then
-                        For Each ts As MyClasses.DTVStream.ATSCTables.TVCT.TVCTChannel In Stream.TVCT.Channels
-                            If ts.ChannelTSID = Stream.PAT.TransportStreamId Then
-                                For Each pno As TreeListNode In Me.Nodes("PAT").Nodes
-                                    Dim pno2 As UInt16 = CUShort(pno.Name.Substring(3))
-                                    If ts.ProgramNumber = pno2 Then
+                        For Each channel As MyClasses.DTVStream.ATSCTables.TVCT.TVCTChannel In Stream.TVCT.Channels
+                            If channel.ChannelTSID = Stream.PAT.TransportStreamId Then
+                                For Each programNode As TreeListNode In Me.Nodes("PAT").Nodes
+                                    Dim programNumber As UInt16 = CUShort(programNode.Name.Substring(3))
+                                    If channel.ProgramNumber = programNumber Then
 
                                         ' ATSC channel service types set the details text.
                                         ' Audio services (0x03) get the same radio image swap
                                         ' as DVB radio.
-                                        Select Case ts.ServiceType
+                                        Select Case channel.ServiceType
                                             Case MyClasses.DTVStream.ATSCCodes.ServiceType.TV_ANALOG_picture_and_EAS_and_CC_and_can_contain_TS_and_I_or_SI_and_AC_3
-                                                pno.SubItems(2).Text = ("Analog TV")
+                                                programNode.SubItems(2).Text = ("Analog TV")
 
                                             Case MyClasses.DTVStream.ATSCCodes.ServiceType.TV_DIGITAL_picture_and_EAS_and_CC_and_can_contain_TS_and_I_or_SI_and_AC_3
-                                                pno.SubItems(2).Text = ("Digital TV")
+                                                programNode.SubItems(2).Text = ("Digital TV")
                                             Case MyClasses.DTVStream.ATSCCodes.ServiceType.Audio_Service
-                                                pno.SubItems(2).Text = ("Audio Service")
-                                                If pno.ImageIndex = 2 Then
-                                                    pno.ImageIndex = 34
-                                                    pno.SelectedImageIndex = 34
-                                                ElseIf pno.ImageIndex = 3 Then
-                                                    pno.ImageIndex = 35
-                                                    pno.SelectedImageIndex = 35
+                                                programNode.SubItems(2).Text = ("Audio Service")
+                                                If programNode.ImageIndex = 2 Then
+                                                    programNode.ImageIndex = 34
+                                                    programNode.SelectedImageIndex = 34
+                                                ElseIf programNode.ImageIndex = 3 Then
+                                                    programNode.ImageIndex = 35
+                                                    programNode.SelectedImageIndex = 35
                                                 End If
                                             Case MyClasses.DTVStream.ATSCCodes.ServiceType.Data_Only_Service
-                                                pno.SubItems(2).Text = ("Data Only Service")
+                                                programNode.SubItems(2).Text = ("Data Only Service")
                                             Case MyClasses.DTVStream.ATSCCodes.ServiceType.Software_Download_Service
-                                                pno.SubItems(2).Text = ("Software Download Service")
+                                                programNode.SubItems(2).Text = ("Software Download Service")
                                         End Select
                                         ' Same name scheme as the SDT branch, using the
                                         ' channel's short name.
-                                        Dim Index1 As Integer = pno.Text.IndexOf(":")
-                                        If Index1 = -1 Then
-                                            If ts.ShortName.Length > 0 Then
-                                                pno.Text &= ": " & ts.ShortName
+                                        Dim colonIndex As Integer = programNode.Text.IndexOf(":")
+                                        If colonIndex = -1 Then
+                                            If channel.ShortName.Length > 0 Then
+                                                programNode.Text &= ": " & channel.ShortName
                                             End If
                                         Else
-                                            Dim oldServiceName As String = pno.Text.Substring(Index1 + 2)
-                                            If Not ts.ShortName = oldServiceName Then
-                                                pno.Text = pno.Text.Remove(Index1)
-                                                pno.Text &= ": " & ts.ShortName
+                                            Dim oldServiceName As String = programNode.Text.Substring(colonIndex + 2)
+                                            If Not channel.ShortName = oldServiceName Then
+                                                programNode.Text = programNode.Text.Remove(colonIndex)
+                                                programNode.Text &= ": " & channel.ShortName
                                             End If
                                         End If
                                         Exit For
@@ -1085,42 +1085,42 @@ NIT:
                             Me.Nodes.Insert(index, newNode)
                         End If
                         If Stream.CVCT.Channels.Count > 0 Then
-                            For Each ts As MyClasses.DTVStream.ATSCTables.TVCT.TVCTChannel In Stream.CVCT.Channels
-                                If ts.ChannelTSID = Stream.PAT.TransportStreamId Then
-                                    For Each pno As TreeListNode In Me.Nodes("PAT").Nodes
-                                        Dim pno2 As UInt16 = CUShort(pno.Name.Substring(3))
-                                        If ts.ProgramNumber = pno2 Then
+                            For Each channel As MyClasses.DTVStream.ATSCTables.TVCT.TVCTChannel In Stream.CVCT.Channels
+                                If channel.ChannelTSID = Stream.PAT.TransportStreamId Then
+                                    For Each programNode As TreeListNode In Me.Nodes("PAT").Nodes
+                                        Dim programNumber As UInt16 = CUShort(programNode.Name.Substring(3))
+                                        If channel.ProgramNumber = programNumber Then
 
-                                            Select Case ts.ServiceType
+                                            Select Case channel.ServiceType
                                                 Case MyClasses.DTVStream.ATSCCodes.ServiceType.TV_ANALOG_picture_and_EAS_and_CC_and_can_contain_TS_and_I_or_SI_and_AC_3
-                                                    pno.SubItems(2).Text = ("Analog TV")
+                                                    programNode.SubItems(2).Text = ("Analog TV")
 
                                                 Case MyClasses.DTVStream.ATSCCodes.ServiceType.TV_DIGITAL_picture_and_EAS_and_CC_and_can_contain_TS_and_I_or_SI_and_AC_3
-                                                    pno.SubItems(2).Text = ("Digital TV")
+                                                    programNode.SubItems(2).Text = ("Digital TV")
                                                 Case MyClasses.DTVStream.ATSCCodes.ServiceType.Audio_Service
-                                                    pno.SubItems(2).Text = ("Audio Service")
-                                                    If pno.ImageIndex = 2 Then
-                                                        pno.ImageIndex = 34
-                                                        pno.SelectedImageIndex = 34
-                                                    ElseIf pno.ImageIndex = 3 Then
-                                                        pno.ImageIndex = 35
-                                                        pno.SelectedImageIndex = 35
+                                                    programNode.SubItems(2).Text = ("Audio Service")
+                                                    If programNode.ImageIndex = 2 Then
+                                                        programNode.ImageIndex = 34
+                                                        programNode.SelectedImageIndex = 34
+                                                    ElseIf programNode.ImageIndex = 3 Then
+                                                        programNode.ImageIndex = 35
+                                                        programNode.SelectedImageIndex = 35
                                                     End If
                                                 Case MyClasses.DTVStream.ATSCCodes.ServiceType.Data_Only_Service
-                                                    pno.SubItems(2).Text = ("Data Only Service")
+                                                    programNode.SubItems(2).Text = ("Data Only Service")
                                                 Case MyClasses.DTVStream.ATSCCodes.ServiceType.Software_Download_Service
-                                                    pno.SubItems(2).Text = ("Software Download Service")
+                                                    programNode.SubItems(2).Text = ("Software Download Service")
                                             End Select
-                                            Dim Index1 As Integer = pno.Text.IndexOf(":")
-                                            If Index1 = -1 Then
-                                                If ts.ShortName.Length > 0 Then
-                                                    pno.Text &= ": " & ts.ShortName
+                                            Dim colonIndex As Integer = programNode.Text.IndexOf(":")
+                                            If colonIndex = -1 Then
+                                                If channel.ShortName.Length > 0 Then
+                                                    programNode.Text &= ": " & channel.ShortName
                                                 End If
                                             Else
-                                                Dim oldServiceName As String = pno.Text.Substring(Index1 + 2)
-                                                If Not ts.ShortName = oldServiceName Then
-                                                    pno.Text = pno.Text.Remove(Index1)
-                                                    pno.Text &= ": " & ts.ShortName
+                                                Dim oldServiceName As String = programNode.Text.Substring(colonIndex + 2)
+                                                If Not channel.ShortName = oldServiceName Then
+                                                    programNode.Text = programNode.Text.Remove(colonIndex)
+                                                    programNode.Text &= ": " & channel.ShortName
                                                 End If
                                             End If
                                             Exit For
@@ -1155,10 +1155,10 @@ CVCT:
                     Else
                         MGTNode = Me.Nodes("MGT")
                         ' Delete
-                        For Each MGTtable As TreeListNode In MGTNode.Nodes
-                            Dim pid As UInt16 = CUShort(MGTtable.SubItems(0).Text)
+                        For Each tableNode As TreeListNode In MGTNode.Nodes
+                            Dim pid As UInt16 = CUShort(tableNode.SubItems(0).Text)
                             If Stream.MGT.MGTTables.GetByPID(pid).Count = 0 Then
-                                nodeRemove.Add(MGTtable.Index)
+                                nodeRemove.Add(tableNode.Index)
                             End If
                         Next
                         nodeRemove.Sort()
@@ -1170,20 +1170,20 @@ CVCT:
 
                     End If
                     If Stream.MGT.MGTTables.Count > 0 Then
-                        For Each mgtPid As MyClasses.DTVStream.ATSCTables.MGT.MGTTable In Stream.MGT.MGTTables
+                        For Each listedTable As MyClasses.DTVStream.ATSCTables.MGT.MGTTable In Stream.MGT.MGTTables
                             ' set MGT subnodes (Type item)
                             Dim MGTChildNode As TreeListNode = Nothing
-                            If mgtPid.TableType <> &H4 AndAlso mgtPid.TableType <> &H5 Then
+                            If listedTable.TableType <> &H4 AndAlso listedTable.TableType <> &H5 Then
                                 ' decode Table type
-                                If mgtPid.TableType >= &H100 AndAlso mgtPid.TableType <= &H17F Then
+                                If listedTable.TableType >= &H100 AndAlso listedTable.TableType <= &H17F Then
                                     ' EIT slots, numbered from 0: table type 0x100 is "EIT-0", key "EIT0".
-                                    MGTChildNode = MGTNode.Nodes("EIT" & (mgtPid.TableType - &H100))
-                                    If MGTChildNode Is Nothing Then MGTChildNode = New TreeListView.TreeListNode With {.Text = "EIT-" & (mgtPid.TableType - &H100), .Name = "EIT" & (mgtPid.TableType - &H100)}
-                                ElseIf mgtPid.TableType >= &H200 AndAlso mgtPid.TableType <= &H27F Then
+                                    MGTChildNode = MGTNode.Nodes("EIT" & (listedTable.TableType - &H100))
+                                    If MGTChildNode Is Nothing Then MGTChildNode = New TreeListView.TreeListNode With {.Text = "EIT-" & (listedTable.TableType - &H100), .Name = "EIT" & (listedTable.TableType - &H100)}
+                                ElseIf listedTable.TableType >= &H200 AndAlso listedTable.TableType <= &H27F Then
 
-                                ElseIf mgtPid.TableType >= &H301 AndAlso mgtPid.TableType <= &H3FF Then
+                                ElseIf listedTable.TableType >= &H301 AndAlso listedTable.TableType <= &H3FF Then
 
-                                ElseIf mgtPid.TableType >= &H301 Then
+                                ElseIf listedTable.TableType >= &H301 Then
 
                                 End If
                             End If
@@ -1196,7 +1196,7 @@ CVCT:
                                     With MGTChildNode
                                         .SubItems.Add("") 'PID
                                         .SubItems(0).TextAlign = HorizontalAlignment.Center
-                                        .SubItems(0).Text = CStr(mgtPid.TableTypePID)
+                                        .SubItems(0).Text = CStr(listedTable.TableTypePID)
                                         .SubItems.Add("") 'rate
                                         .SubItems(1).TextAlign = HorizontalAlignment.Center
                                         .SubItems.Add("") 'details
@@ -1204,19 +1204,19 @@ CVCT:
                                     Select Case lSortOrder
                                         Case SortOrdering.PIDDescending
 
-                                            For Each sMgtpid As TreeListNode In MGTNode.Nodes
-                                                Dim pid2 As UInt16 = CUShort(sMgtpid.SubItems(0).Text)
-                                                If mgtPid.TableTypePID > pid2 Then
-                                                    MGTNode.Nodes.Insert(sMgtpid.Index, MGTChildNode)
+                                            For Each sibling As TreeListNode In MGTNode.Nodes
+                                                Dim pid2 As UInt16 = CUShort(sibling.SubItems(0).Text)
+                                                If listedTable.TableTypePID > pid2 Then
+                                                    MGTNode.Nodes.Insert(sibling.Index, MGTChildNode)
                                                     GoTo LoopNewMGT
                                                 End If
                                             Next
                                             MGTNode.Nodes.Add(MGTChildNode)
                                         Case Else
-                                            For Each sMgtpid As TreeListNode In MGTNode.Nodes
-                                                Dim pid2 As UInt16 = CUShort(sMgtpid.SubItems(0).Text)
-                                                If mgtPid.TableTypePID < pid2 Then
-                                                    MGTNode.Nodes.Insert(sMgtpid.Index, MGTChildNode)
+                                            For Each sibling As TreeListNode In MGTNode.Nodes
+                                                Dim pid2 As UInt16 = CUShort(sibling.SubItems(0).Text)
+                                                If listedTable.TableTypePID < pid2 Then
+                                                    MGTNode.Nodes.Insert(sibling.Index, MGTChildNode)
                                                     GoTo LoopNewMGT
                                                 End If
                                             Next
@@ -1230,14 +1230,14 @@ LoopNewMGT:                             If Not ExpandNodesRoot.Contains("MGT") T
 
                                 ' Update
                                 Dim foreColor As Color = Color.Black
-                                If mgtPid.Rate = 0 Then
+                                If listedTable.Rate = 0 Then
                                     foreColor = Color.Gray
                                 End If
                                 MGTChildNode.ForeColor = foreColor
                                 For Each sb As TreeListView.ContainerListViewObject.ContainerListViewSubItem In MGTChildNode.SubItems
                                     sb.ForeColor = foreColor
                                 Next
-                                MGTChildNode.SubItems(1).Text = Format(mgtPid.Rate / 1000000, "0.000")
+                                MGTChildNode.SubItems(1).Text = Format(listedTable.Rate / 1000000, "0.000")
                             End If
                         Next
                     End If
@@ -1271,28 +1271,28 @@ LoopNewMGT:                             If Not ExpandNodesRoot.Contains("MGT") T
                 Stream.Ghosts.Sort(MyClasses.DTVStream.Collections.GhostCollection.SortingType.Ascending)
             End If
             For Each element As MyClasses.DTVStream.Ghost In Stream.Ghosts
-                Dim parent As TreeListNode = Nothing
+                Dim ghostNode As TreeListNode = Nothing
                 For Each g As TreeListNode In Me.Nodes
                     ' Ghost keys are "GHT" + four-digit PID, e.g. PID 35 gives "GHT0035". The
                     ' drag handler rebuilds the same key.
                     If g.Name = "GHT" & Format(element.PID, "0000") Then
-                        parent = g
+                        ghostNode = g
                         Exit For
                     End If
                 Next
-                If parent Is Nothing Then
-                    parent = New TreeListView.TreeListNode
-                    parent.Text = "Unreferenced"
-                    parent.Name = "GHT" & Format(element.PID, "0000")
-                    parent.ImageIndex = 40
-                    parent.SelectedImageIndex = 40
-                    parent.SubItems.Add(CStr(element.PID))
-                    parent.SubItems(0).TextAlign = HorizontalAlignment.Center
+                If ghostNode Is Nothing Then
+                    ghostNode = New TreeListView.TreeListNode
+                    ghostNode.Text = "Unreferenced"
+                    ghostNode.Name = "GHT" & Format(element.PID, "0000")
+                    ghostNode.ImageIndex = 40
+                    ghostNode.SelectedImageIndex = 40
+                    ghostNode.SubItems.Add(CStr(element.PID))
+                    ghostNode.SubItems(0).TextAlign = HorizontalAlignment.Center
                     ' The ghost rate is written only when its node is created.
-                    parent.SubItems.Add(Format(element.Rate / 1000000, "0.000"))
-                    parent.SubItems(1).TextAlign = HorizontalAlignment.Center
-                    parent.UseItemStyleForSubItems = False
-                    Me.Nodes.Add(parent)
+                    ghostNode.SubItems.Add(Format(element.Rate / 1000000, "0.000"))
+                    ghostNode.SubItems(1).TextAlign = HorizontalAlignment.Center
+                    ghostNode.UseItemStyleForSubItems = False
+                    Me.Nodes.Add(ghostNode)
                 End If
             Next
         Else
@@ -1329,15 +1329,15 @@ LoopNewMGT:                             If Not ExpandNodesRoot.Contains("MGT") T
             ' Modifica alla larghezza della colonna dello Stream Container
             ' + 2 lane sopra il bordo + 2 lane sotto.
             Me.PerformeAutoSizeOfColumn(3)
-            Dim PatWidth As Integer
+            Dim rateWidth As Integer
             If Not Me.Columns(2).Hidden Then
-                PatWidth = Me.Columns(2).Width
+                rateWidth = Me.Columns(2).Width
             End If
             ' Stretches column 3 so the columns fill the control, keeping 4 pixels for the
             ' border. For example, width 448, column 0 at 202, PID at 38 and rates hidden
             ' gives 448 - 202 - 38 - 0 - 4 = 204.
             If Me.Columns(3).Bounds.Right < Me.Width - 4 Then
-                Me.Columns(3).Width = Me.Width - Me.Columns(0).Width - Me.Columns(1).Width - PatWidth - 4
+                Me.Columns(3).Width = Me.Width - Me.Columns(0).Width - Me.Columns(1).Width - rateWidth - 4
             End If
         End If
         Me.Cursor = Cursors.Default
@@ -1365,18 +1365,18 @@ LoopNewMGT:                             If Not ExpandNodesRoot.Contains("MGT") T
         ' Skips the resize raised from the constructor, which happens before OldWidth is set
         ' and before any column exists.
         If bResizeEnable AndAlso OldWidth <> 0 AndAlso Me.Width <> 0 Then
-            Dim resizingAlgoritm As Double
+            Dim widthRatio As Double
             ' Column 0 scales by how much the width left after the PID column and border
             ' changed. For example, Fixed3D going from 448 to 548 with PID 38: (548 - 42) /
             ' (448 - 42) is about 1.246, so 202 becomes 252.
             If MyBase.BorderStyle = Enums.BorderStyle_PA.Fixed3D Then
-                resizingAlgoritm = (Me.Width - ContainerColumnHeader2.Width - 4) / (OldWidth - ContainerColumnHeader2.Width - 4)
+                widthRatio = (Me.Width - ContainerColumnHeader2.Width - 4) / (OldWidth - ContainerColumnHeader2.Width - 4)
             ElseIf MyBase.BorderStyle = Enums.BorderStyle_PA.FixedSingle Then
-                resizingAlgoritm = (Me.Width - ContainerColumnHeader2.Width - 2) / (OldWidth - ContainerColumnHeader2.Width - 2)
+                widthRatio = (Me.Width - ContainerColumnHeader2.Width - 2) / (OldWidth - ContainerColumnHeader2.Width - 2)
             End If
             ' With any other border style the ratio stays 0, so column 0 takes its auto width,
             ' or 0 when the tree is empty.
-            Dim newWidth As Integer = CInt(Me.Columns(0).Width * resizingAlgoritm)
+            Dim newWidth As Integer = CInt(Me.Columns(0).Width * widthRatio)
 
             If Nodes.Count Then
                 ' Keeps column 0 at least as wide as its content needs.
@@ -1394,7 +1394,7 @@ LoopNewMGT:                             If Not ExpandNodesRoot.Contains("MGT") T
     ''' <summary>
     ''' Only forwards the stream's AfterSet as InputChanged; the tree is not refreshed here.
     ''' </summary>
-    Private Sub InputStream_PacketsChanged() Handles Stream.AfterSet
+    Private Sub InputStream_AfterSet() Handles Stream.AfterSet
         RaiseEvent InputChanged(Me)
     End Sub
 
