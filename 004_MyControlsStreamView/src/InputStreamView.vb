@@ -248,9 +248,9 @@ Partial Public Class InputStreamView
         ElseIf Stream.PAT Is Nothing OrElse (Stream.PAT IsNot Nothing AndAlso Not Stream.PAT.IsCompleted) Then
             If Me.Nodes.IndexOfKey("PAT") <> -1 Then
                 Me.Nodes("PAT").Remove()
-                GoTo EIT
+                GoTo CAT
             Else
-                GoTo EIT
+                GoTo CAT
             End If
         End If
 
@@ -714,7 +714,7 @@ LoopCont:                               If Not ExpandNodesSec.Contains(parent.In
         Next
 
         'CAT
-EIT:
+CAT:
         If Not Stream.CAT Is Nothing AndAlso Stream.CAT.IsCompleted Then
             If Me.Nodes.IndexOfKey("CAT") = -1 Then
                 newNode = New TreeListView.TreeListNode()
@@ -1062,7 +1062,7 @@ NIT:
                     If Stream.TVCT Is Nothing OrElse Not Stream.TVCT.IsCompleted Then
                         If Me.Nodes.IndexOfKey("TVCT") <> -1 Then
                             Me.Nodes("TVCT").Remove()
-                            GoTo CVCT
+                            GoTo MGT
                         End If
                     End If
 
@@ -1134,7 +1134,7 @@ NIT:
                         If Me.Nodes.IndexOfKey("CVCT") <> -1 Then Me.Nodes("CVCT").Remove()
                     End If
                 End If
-CVCT:
+MGT:
                 If Not Stream.MGT Is Nothing AndAlso Stream.MGT.IsCompleted AndAlso patCompleted Then
                     Dim MGTNode As TreeListView.TreeListNode
                     If Me.Nodes.IndexOfKey("MGT") = -1 Then
