@@ -154,18 +154,18 @@ Partial Public Class InputStreamView
         VisualStyles = False
         ' Set the Initial Column Headers 
         If Me.Columns.Count = 0 Then
-            ContainerColumnHeader1 = New TreeListView.ContainerColumnHeader()
+            ContainerColumnHeader1 = New ContainerColumnHeader()
             ContainerColumnHeader1.Width = 202
 
-            ContainerColumnHeader2 = New TreeListView.ContainerColumnHeader()
+            ContainerColumnHeader2 = New ContainerColumnHeader()
             ContainerColumnHeader2.Text = "PID"
             ContainerColumnHeader2.Width = 38
 
-            ContainerColumnHeader3 = New TreeListView.ContainerColumnHeader()
+            ContainerColumnHeader3 = New ContainerColumnHeader()
             ContainerColumnHeader3.Text = "Rate [Mb/s]"
             ContainerColumnHeader3.Width = 64
 
-            ContainerColumnHeader4 = New TreeListView.ContainerColumnHeader()
+            ContainerColumnHeader4 = New ContainerColumnHeader()
             ContainerColumnHeader4.TextAlign = HorizontalAlignment.Left
             ContainerColumnHeader4.Text = " Details"
             ContainerColumnHeader4.Width = 140
@@ -233,7 +233,7 @@ Partial Public Class InputStreamView
 
         ' PAT --------------------------------------------------------------------------------
         If Stream.PAT IsNot Nothing AndAlso Stream.PAT.IsCompleted AndAlso Me.Nodes.IndexOfKey("PAT") = -1 Then
-            newNode = New TreeListView.TreeListNode()
+            newNode = New TreeListNode()
             newNode.Text = "PAT"
             newNode.Name = "PAT"
             newNode.ImageIndex = 1
@@ -302,7 +302,7 @@ NextPatNode:
             Next
 
             If parentNode Is Nothing Then
-                newNode = New TreeListView.TreeListNode
+                newNode = New TreeListNode
                 newNode.Text = "Prog. " & CStr(program.ProgramNumber)
                 newNode.SubItems.Add(CStr(lPid))
                 newNode.SubItems.Add("")
@@ -335,7 +335,7 @@ NextPatNode:
                 imageIndex = 3
             End If
             parentNode.ForeColor = foreColor
-            For Each sItem As TreeListView.ContainerListViewObject.ContainerListViewSubItem In parentNode.SubItems
+            For Each sItem As ContainerListViewObject.ContainerListViewSubItem In parentNode.SubItems
                 sItem.ForeColor = foreColor
             Next
             parentNode.ImageIndex = imageIndex
@@ -490,7 +490,7 @@ NextPatNode:
                                 Dim newSubNode As TreeListNode
 
                                 If parent.Nodes.IndexOfKey("ELM" & CStr(lPid)) = -1 Then
-                                    newSubNode = New TreeListView.TreeListNode
+                                    newSubNode = New TreeListNode
 
                                     newSubNode.SubItems.Add(CStr(programElement.ElementaryPID))
                                     newSubNode.SubItems.Add("")
@@ -541,7 +541,7 @@ LoopCont:                               If Not ExpandNodesSec.Contains(parent.In
                                     rateColor = Color.Gray
                                 End If
                                 newSubNode.ForeColor = rateColor
-                                For Each sItem As TreeListView.ContainerListViewObject.ContainerListViewSubItem In newSubNode.SubItems
+                                For Each sItem As ContainerListViewObject.ContainerListViewSubItem In newSubNode.SubItems
                                     sItem.ForeColor = rateColor
                                 Next
                                 newSubNode.ImageIndex = ImageIndex
@@ -566,7 +566,7 @@ LoopCont:                               If Not ExpandNodesSec.Contains(parent.In
                                                 ' descriptors repeating a PID share one node.
                                                 Dim ecmNode As TreeListNode = parent.Nodes("ELM" & lPid).Nodes("ECM" & PID)
                                                 If ecmNode Is Nothing Then
-                                                    ecmNode = New TreeListView.TreeListNode
+                                                    ecmNode = New TreeListNode
                                                     ecmNode.Text = "ECM"
                                                     ecmNode.SubItems.Add(PID)
                                                     ecmNode.SubItems.Add("")
@@ -590,7 +590,7 @@ LoopCont:                               If Not ExpandNodesSec.Contains(parent.In
                                                     ecmNode.SelectedImageIndex = 26
                                                 End If
                                                 ecmNode.ForeColor = rateColor
-                                                For Each sItem As TreeListView.ContainerListViewObject.ContainerListViewSubItem In ecmNode.SubItems
+                                                For Each sItem As ContainerListViewObject.ContainerListViewSubItem In ecmNode.SubItems
                                                     sItem.ForeColor = rateColor
                                                 Next
                                                 parent.Nodes("ELM" & lPid).Nodes("ECM" & PID).SubItems(1).Text = Format(ecmRate / 1000000, "0.000")
@@ -613,7 +613,7 @@ LoopCont:                               If Not ExpandNodesSec.Contains(parent.In
                             pcrNode = parent.Nodes("PCR" & pmt.PCR.PID)
                             If pcrNode Is Nothing Then
                                 ' the program does not contains this PCR, so add it
-                                pcrNode = New TreeListView.TreeListNode
+                                pcrNode = New TreeListNode
                                 pcrNode.Text = "PCR"
                                 pcrNode.SubItems.Add(pmt.PCR.PID)
                                 pcrNode.SubItems.Add("")
@@ -655,7 +655,7 @@ LoopCont:                               If Not ExpandNodesSec.Contains(parent.In
                                 pcrNode.SelectedImageIndex = 28
                             End If
                             pcrNode.ForeColor = rateColor
-                            For Each sItem As TreeListView.ContainerListViewObject.ContainerListViewSubItem In pcrNode.SubItems
+                            For Each sItem As ContainerListViewObject.ContainerListViewSubItem In pcrNode.SubItems
                                 sItem.ForeColor = rateColor
                             Next
                             parent.Nodes("PCR" & pmt.PCR.PID).SubItems(1).Text = Format(pmt.PCR.Rate / 1000000, "0.000")
@@ -678,7 +678,7 @@ LoopCont:                               If Not ExpandNodesSec.Contains(parent.In
 
                                         Dim ecmNode As TreeListNode = parent.Nodes("ECM" & PID)
                                         If ecmNode Is Nothing Then
-                                            ecmNode = New TreeListView.TreeListNode
+                                            ecmNode = New TreeListNode
                                             ecmNode.Text = "ECM"
                                             ecmNode.SubItems.Add(PID)
                                             ecmNode.SubItems.Add("")
@@ -700,7 +700,7 @@ LoopCont:                               If Not ExpandNodesSec.Contains(parent.In
                                             ecmNode.SelectedImageIndex = 26
                                         End If
                                         ecmNode.ForeColor = rateColor
-                                        For Each sItem As TreeListView.ContainerListViewObject.ContainerListViewSubItem In ecmNode.SubItems
+                                        For Each sItem As ContainerListViewObject.ContainerListViewSubItem In ecmNode.SubItems
                                             sItem.ForeColor = rateColor
                                         Next
                                         parent.Nodes("ECM" & PID).SubItems(1).Text = Format(ecmRate / 1000000, "0.000")
@@ -717,7 +717,7 @@ LoopCont:                               If Not ExpandNodesSec.Contains(parent.In
 CAT:
         If Not Stream.CAT Is Nothing AndAlso Stream.CAT.IsCompleted Then
             If Me.Nodes.IndexOfKey("CAT") = -1 Then
-                newNode = New TreeListView.TreeListNode()
+                newNode = New TreeListNode()
                 newNode.Text = "CAT"
                 newNode.Name = "CAT"
                 newNode.ImageIndex = 1
@@ -777,7 +777,7 @@ NextCatNode:
             ' split back into both numbers.
             Dim emmNode As TreeListNode = Me.Nodes("CAT").Nodes("EMM" & emm.CA_PID.ToString.PadLeft(4) & emm.CASystemId.ToString)
             If emmNode Is Nothing Then
-                newNode = New TreeListView.TreeListNode
+                newNode = New TreeListNode
                 newNode.Text = "EMM"
                 newNode.SubItems.Add(CStr(emm.CA_PID))
                 newNode.SubItems.Add("")
@@ -806,7 +806,7 @@ NextCatNode:
                 emmNode.SelectedImageIndex = 24
             End If
             emmNode.ForeColor = rateColor
-            For Each sItem As TreeListView.ContainerListViewObject.ContainerListViewSubItem In emmNode.SubItems
+            For Each sItem As ContainerListViewObject.ContainerListViewSubItem In emmNode.SubItems
                 sItem.ForeColor = rateColor
             Next
             emmNode.SubItems(1).Text = Format(rate / 1000000, "0.000")
@@ -821,7 +821,7 @@ NIT:
             Case MyClasses.DTVStream.DTVStandard.DVB
                 If Not Stream.NIT Is Nothing AndAlso Stream.NIT.IsCompleted AndAlso patCompleted Then
                     If Me.Nodes.IndexOfKey("NIT") = -1 Then
-                        newNode = New TreeListView.TreeListNode()
+                        newNode = New TreeListNode()
                         newNode.Text = "NIT"
                         newNode.Name = "NIT"
                         newNode.ImageIndex = 1
@@ -887,7 +887,7 @@ NIT:
                 'SDT
                 If Not Stream.SDT Is Nothing AndAlso Stream.SDT.IsCompleted AndAlso Stream.SDT.Services.Count > 0 AndAlso Not Me.Nodes("PAT") Is Nothing Then
                     If Me.Nodes.IndexOfKey("SDT") = -1 Then
-                        newNode = New TreeListView.TreeListNode()
+                        newNode = New TreeListNode()
                         newNode.Text = "SDT"
                         newNode.Name = "SDT"
                         newNode.ImageIndex = 1
@@ -946,7 +946,7 @@ NIT:
                                                 programNode.Text &= ": " & .ServiceName
                                             End If
                                         End If
-                                        Dim SubItem As TreeListView.ContainerListViewObject.ContainerListViewSubItem = programNode.SubItems(2)
+                                        Dim SubItem As ContainerListViewObject.ContainerListViewSubItem = programNode.SubItems(2)
                                         If .ServiceProviderName.Length > 0 Then
                                             SubItem.Text = "Provider: " & .ServiceProviderName
                                         Else
@@ -976,7 +976,7 @@ NIT:
 
                 If Not Me.Nodes("PAT") Is Nothing AndAlso Stream.EITPresent Then
                     If Me.Nodes.IndexOfKey("EIT") = -1 Then
-                        newNode = New TreeListView.TreeListNode()
+                        newNode = New TreeListNode()
                         newNode.Text = "EIT"
                         newNode.Name = "EIT"
                         newNode.ImageIndex = 1
@@ -992,7 +992,7 @@ NIT:
                 If Not Stream.TVCT Is Nothing AndAlso Stream.TVCT.IsCompleted AndAlso patCompleted Then
 
                     If Me.Nodes.IndexOfKey("TVCT") = -1 Then
-                        newNode = New TreeListView.TreeListNode()
+                        newNode = New TreeListNode()
                         newNode.Text = "TVCT"
                         newNode.Name = "TVCT"
                         newNode.ImageIndex = 1
@@ -1071,7 +1071,7 @@ NIT:
                     If Not Stream.CVCT Is Nothing AndAlso Stream.CVCT.IsCompleted AndAlso patCompleted Then
 
                         If Me.Nodes.IndexOfKey("CVCT") = -1 Then
-                            newNode = New TreeListView.TreeListNode()
+                            newNode = New TreeListNode()
                             newNode.Text = "CVCT"
                             newNode.Name = "CVCT"
                             newNode.ImageIndex = 1
@@ -1136,9 +1136,9 @@ NIT:
                 End If
 MGT:
                 If Not Stream.MGT Is Nothing AndAlso Stream.MGT.IsCompleted AndAlso patCompleted Then
-                    Dim MGTNode As TreeListView.TreeListNode
+                    Dim MGTNode As TreeListNode
                     If Me.Nodes.IndexOfKey("MGT") = -1 Then
-                        MGTNode = New TreeListView.TreeListNode()
+                        MGTNode = New TreeListNode()
                         MGTNode.Text = "MGT"
                         MGTNode.Name = "MGT"
                         MGTNode.ImageIndex = 1
@@ -1178,7 +1178,7 @@ MGT:
                                 If listedTable.TableType >= &H100 AndAlso listedTable.TableType <= &H17F Then
                                     ' EIT slots, numbered from 0: table type 0x100 is "EIT-0", key "EIT0".
                                     MGTChildNode = MGTNode.Nodes("EIT" & (listedTable.TableType - &H100))
-                                    If MGTChildNode Is Nothing Then MGTChildNode = New TreeListView.TreeListNode With {.Text = "EIT-" & (listedTable.TableType - &H100), .Name = "EIT" & (listedTable.TableType - &H100)}
+                                    If MGTChildNode Is Nothing Then MGTChildNode = New TreeListNode With {.Text = "EIT-" & (listedTable.TableType - &H100), .Name = "EIT" & (listedTable.TableType - &H100)}
                                 ElseIf listedTable.TableType >= &H200 AndAlso listedTable.TableType <= &H27F Then
 
                                 ElseIf listedTable.TableType >= &H301 AndAlso listedTable.TableType <= &H3FF Then
@@ -1234,7 +1234,7 @@ LoopNewMGT:                             If Not ExpandNodesRoot.Contains("MGT") T
                                     foreColor = Color.Gray
                                 End If
                                 MGTChildNode.ForeColor = foreColor
-                                For Each sb As TreeListView.ContainerListViewObject.ContainerListViewSubItem In MGTChildNode.SubItems
+                                For Each sb As ContainerListViewObject.ContainerListViewSubItem In MGTChildNode.SubItems
                                     sb.ForeColor = foreColor
                                 Next
                                 MGTChildNode.SubItems(1).Text = Format(listedTable.Rate / 1000000, "0.000")
@@ -1248,7 +1248,7 @@ LoopNewMGT:                             If Not ExpandNodesRoot.Contains("MGT") T
                 ' Decodificato ma non ancora utilizzato
                 If Stream.STTPresent AndAlso patCompleted Then
                     If Me.Nodes.IndexOfKey("STT") = -1 Then
-                        newNode = New TreeListView.TreeListNode
+                        newNode = New TreeListNode
                         newNode.Text = "STT"
                         newNode.Name = "STT"
                         newNode.ImageIndex = 1
@@ -1281,7 +1281,7 @@ LoopNewMGT:                             If Not ExpandNodesRoot.Contains("MGT") T
                     End If
                 Next
                 If ghostNode Is Nothing Then
-                    ghostNode = New TreeListView.TreeListNode
+                    ghostNode = New TreeListNode
                     ghostNode.Text = "Unreferenced"
                     ghostNode.Name = "GHT" & Format(element.PID, "0000")
                     ghostNode.ImageIndex = 40
@@ -1404,7 +1404,7 @@ LoopNewMGT:                             If Not ExpandNodesRoot.Contains("MGT") T
         RaiseEvent RateChanged(Me)
     End Sub
 
-    Private Sub StreamView_ItemDrag(ByVal sender As Object, ByVal e As TreeListView.EventArgClasses.TreeListViewItemDragEventArgs) Handles Me.ItemDrag
+    Private Sub StreamView_ItemDrag(ByVal sender As Object, ByVal e As EventArgClasses.TreeListViewItemDragEventArgs) Handles Me.ItemDrag
         If e.Button = MouseButtons.Left Then
             ' The node decides what is dragged. "PMT" drags the program's PMT, image 20 or 21
             ' drags a private-data stream, and "GHT" drags an unreferenced PID. Each payload
