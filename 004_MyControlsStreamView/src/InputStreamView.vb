@@ -154,18 +154,18 @@ Partial Public Class InputStreamView
         VisualStyles = False
         ' Set the Initial Column Headers 
         If Me.Columns.Count = 0 Then
-            ContainerColumnHeader1 = New TreeListView.ContainerColumnHeader()
+            ContainerColumnHeader1 = New ContainerColumnHeader()
             ContainerColumnHeader1.Width = 202
 
-            ContainerColumnHeader2 = New TreeListView.ContainerColumnHeader()
+            ContainerColumnHeader2 = New ContainerColumnHeader()
             ContainerColumnHeader2.Text = "PID"
             ContainerColumnHeader2.Width = 38
 
-            ContainerColumnHeader3 = New TreeListView.ContainerColumnHeader()
+            ContainerColumnHeader3 = New ContainerColumnHeader()
             ContainerColumnHeader3.Text = "Rate [Mb/s]"
             ContainerColumnHeader3.Width = 64
 
-            ContainerColumnHeader4 = New TreeListView.ContainerColumnHeader()
+            ContainerColumnHeader4 = New ContainerColumnHeader()
             ContainerColumnHeader4.TextAlign = HorizontalAlignment.Left
             ContainerColumnHeader4.Text = " Details"
             ContainerColumnHeader4.Width = 140
@@ -233,7 +233,7 @@ Partial Public Class InputStreamView
 
         ' PAT --------------------------------------------------------------------------------
         If Stream.PAT IsNot Nothing AndAlso Stream.PAT.IsCompleted AndAlso Me.Nodes.IndexOfKey("PAT") = -1 Then
-            newNode = New TreeListView.TreeListNode()
+            newNode = New TreeListNode()
             newNode.Text = "PAT"
             newNode.Name = "PAT"
             newNode.ImageIndex = 1
@@ -248,9 +248,9 @@ Partial Public Class InputStreamView
         ElseIf Stream.PAT Is Nothing OrElse (Stream.PAT IsNot Nothing AndAlso Not Stream.PAT.IsCompleted) Then
             If Me.Nodes.IndexOfKey("PAT") <> -1 Then
                 Me.Nodes("PAT").Remove()
-                GoTo EIT
+                GoTo CAT
             Else
-                GoTo EIT
+                GoTo CAT
             End If
         End If
 
@@ -262,13 +262,13 @@ Partial Public Class InputStreamView
 
         ' Update Extiting
         If lOldSortOrder = lSortOrder Then
-            Dim lps As MyClasses.DTVStream.MPEGTables.PAT.ProgramAssociationCls
+            Dim program As MyClasses.DTVStream.MPEGTables.PAT.ProgramAssociationCls
             ' Drops program nodes whose PMT PID and program number pair is no longer in the
             ' PAT. This is skipped after a rebuild, since the tree was just cleared.
             For Each patNode As TreeListNode In Me.Nodes("PAT").Nodes
-                For Each lps In Stream.PAT.AssociationTable
-                    If patNode.SubItems(0).Text = lps.PID.ToString AndAlso _
-                        patNode.Name.Substring(3) = lps.ProgramNumber.ToString Then
+                For Each program In Stream.PAT.AssociationTable
+                    If patNode.SubItems(0).Text = program.PID.ToString AndAlso _
+                        patNode.Name.Substring(3) = program.ProgramNumber.ToString Then
                         GoTo NextPatNode
                     End If
                 Next
@@ -287,28 +287,28 @@ NextPatNode:
         End If
 
         ' Update and insert new node
-        For Each lps As MyClasses.DTVStream.MPEGTables.PAT.ProgramAssociationCls In Stream.PAT.AssociationTable
-            Dim lPid As UInt16 = lps.PID
+        For Each program As MyClasses.DTVStream.MPEGTables.PAT.ProgramAssociationCls In Stream.PAT.AssociationTable
+            Dim lPid As UInt16 = program.PID
             Dim parentNode As TreeListNode = Nothing
             ' search parent
             For Each tNode As TreeListNode In Me.Nodes("PAT").Nodes
                 ' Programs are matched on both the PMT PID (sub-item 0) and the program number
                 ' (name after "PMT"). A program whose PMT moves to another PID therefore gets
                 ' a fresh node, and the old one is removed above.
-                If CUShort(tNode.SubItems(0).Text) = lps.PID AndAlso _
-                    CUShort(tNode.Name.Substring(3)) = lps.ProgramNumber Then
+                If CUShort(tNode.SubItems(0).Text) = program.PID AndAlso _
+                    CUShort(tNode.Name.Substring(3)) = program.ProgramNumber Then
                     parentNode = tNode
                 End If
             Next
 
             If parentNode Is Nothing Then
-                newNode = New TreeListView.TreeListNode
-                newNode.Text = "Prog. " & CStr(lps.ProgramNumber)
+                newNode = New TreeListNode
+                newNode.Text = "Prog. " & CStr(program.ProgramNumber)
                 newNode.SubItems.Add(CStr(lPid))
                 newNode.SubItems.Add("")
                 newNode.SubItems.Add("")
                 newNode.SubItems(2).TextAlign = HorizontalAlignment.Left
-                newNode.Name = "PMT" & CStr(lps.ProgramNumber)
+                newNode.Name = "PMT" & CStr(program.ProgramNumber)
                 newNode.ForeColor = Color.Black
                 newNode.UseItemStyleForSubItems = False
                 newNode.ImageIndex = 2
@@ -327,7 +327,7 @@ NextPatNode:
             ' A program listed in the PAT with no PMT received is greyed with image 3. This
             ' runs on every pass and resets any radio image set further down, which the
             ' service tables then apply again.
-            If Stream.PMTs.GetIndicesByProgramN(lps.ProgramNumber).Length > 0 Then
+            If Stream.PMTs.GetIndicesByProgramN(program.ProgramNumber).Length > 0 Then
                 foreColor = Color.Black
                 imageIndex = 2
             Else
@@ -335,7 +335,7 @@ NextPatNode:
                 imageIndex = 3
             End If
             parentNode.ForeColor = foreColor
-            For Each sItem As TreeListView.ContainerListViewObject.ContainerListViewSubItem In parentNode.SubItems
+            For Each sItem As ContainerListViewObject.ContainerListViewSubItem In parentNode.SubItems
                 sItem.ForeColor = foreColor
             Next
             parentNode.ImageIndex = imageIndex
@@ -377,7 +377,7 @@ NextPatNode:
                         nodeRemove.Clear()
                         ' Stays True unless one of the program's streams carries the PCR, in
                         ' which case no separate PCR node is shown.
-                        Dim Remove As Boolean = True
+                        Dim showPcrNode As Boolean = True
                         If pmt.ProgramDefinitions.Count > 0 Then
                             ' sort pid list
                             Dim ProgramPid As New List(Of UInt16)
@@ -405,62 +405,62 @@ NextPatNode:
                                 Dim streamTypeName2 As String = ""
                                 Dim ImageIndex As Integer
                                 Select Case streamType
-                                    Case 0
+                                    Case MyClasses.DTVStream.StreamType.ITUT_ISO_IEC_Reserved
                                         ' Pid nascosto dall'utente
                                         Continue For
-                                    Case &H1
+                                    Case MyClasses.DTVStream.StreamType.ITUT_A_ISO_IEC_11172_2_Video
                                         streamTypeName = "Video"
                                         streamTypeName2 = "MPEG-1 stream"
                                         ImageIndex = 4
-                                    Case &H2
+                                    Case MyClasses.DTVStream.StreamType.ITUT_REC_H_262_ISO_IEC_13818_2_Video_or_ISO_IEC_11172_2_Constrained_parameter_video_stream
                                         streamTypeName = "Video"
                                         streamTypeName2 = "MPEG-2 stream"
                                         ImageIndex = 4
-                                    Case &H3
+                                    Case MyClasses.DTVStream.StreamType.ISO_IEC_11172_3_Audio
                                         streamTypeName = "Audio"
                                         streamTypeName2 = "MPEG-1 stream"
                                         ImageIndex = 12
-                                    Case &H4
+                                    Case MyClasses.DTVStream.StreamType.ISO_IEC_13818_3_Audio
                                         streamTypeName = "Audio"
                                         streamTypeName2 = "MPEG-2 stream"
                                         ImageIndex = 12
-                                    Case &H5
+                                    Case MyClasses.DTVStream.StreamType.ITUT_REC_H_222_0_ISO_IEC_13818_1_private_sections
                                         streamTypeName = "Private Sections"
                                         streamTypeName2 = ""
                                         ImageIndex = 38
-                                    Case &H6
+                                    Case MyClasses.DTVStream.StreamType.ITUT_REC_H_222_0_ISO_IEC_13818_1_PES_packets_containing_private_data
                                         streamTypeName = "Data"
                                         streamTypeName2 = "PES carrying Private Data"
                                         ImageIndex = 20
-                                    Case &HA
+                                    Case MyClasses.DTVStream.StreamType.ISO_IEC_13818_6_type_A
                                         streamTypeName = "DSM-CC"
                                         streamTypeName2 = "Multiprotocol Encapsulation"
                                         ImageIndex = 36
-                                    Case &HB
+                                    Case MyClasses.DTVStream.StreamType.ISO_IEC_13818_6_type_B
                                         streamTypeName = "DSM-CC"
                                         streamTypeName2 = "User-Network Messages"
                                         ImageIndex = 36
-                                    Case &HC
+                                    Case MyClasses.DTVStream.StreamType.ISO_IEC_13818_6_type_C
                                         streamTypeName = "DSM-CC"
                                         streamTypeName2 = "Stream Descriptors"
                                         ImageIndex = 36
-                                    Case &HD
+                                    Case MyClasses.DTVStream.StreamType.ISO_IEC_13818_6_type_D
                                         streamTypeName = "DSM-CC"
                                         streamTypeName2 = "Sections of any types"
                                         ImageIndex = 36
-                                    Case &HF
+                                    Case MyClasses.DTVStream.StreamType.ISO_IEC_13818_7_Audio_with_ADTS_transport_syntax
                                         streamTypeName = "Audio"
                                         streamTypeName2 = "AAC stream"
                                         ImageIndex = 12
-                                    Case &H1B
+                                    Case MyClasses.DTVStream.StreamType.ITUT_REC_H_264_ISO_IEC_14496_10
                                         streamTypeName = "Video"
                                         streamTypeName2 = "H.264 stream"
                                         ImageIndex = 4
-                                    Case &H81
+                                    Case MyClasses.DTVStream.StreamType.AC_3_Audio_stream
                                         streamTypeName = "Audio"
                                         streamTypeName2 = "AC-3 stream"
                                         ImageIndex = 12
-                                    Case &H87
+                                    Case MyClasses.DTVStream.StreamType.E_AC_3
                                         streamTypeName = "Audio"
                                         streamTypeName2 = "E-AC-3 stream"
                                         ImageIndex = 12
@@ -477,7 +477,7 @@ NextPatNode:
                                     ' Si tratta di un pid che contiene PCR
                                     streamTypeName = streamTypeName & " with PCR"
                                     ImageIndex += 2
-                                    Remove = False
+                                    showPcrNode = False
                                 End If
 
                                 If pmt.ContainsCrypted Then
@@ -490,7 +490,7 @@ NextPatNode:
                                 Dim newSubNode As TreeListNode
 
                                 If parent.Nodes.IndexOfKey("ELM" & CStr(lPid)) = -1 Then
-                                    newSubNode = New TreeListView.TreeListNode
+                                    newSubNode = New TreeListNode
 
                                     newSubNode.SubItems.Add(CStr(programElement.ElementaryPID))
                                     newSubNode.SubItems.Add("")
@@ -541,7 +541,7 @@ LoopCont:                               If Not ExpandNodesSec.Contains(parent.In
                                     rateColor = Color.Gray
                                 End If
                                 newSubNode.ForeColor = rateColor
-                                For Each sItem As TreeListView.ContainerListViewObject.ContainerListViewSubItem In newSubNode.SubItems
+                                For Each sItem As ContainerListViewObject.ContainerListViewSubItem In newSubNode.SubItems
                                     sItem.ForeColor = rateColor
                                 Next
                                 newSubNode.ImageIndex = ImageIndex
@@ -564,18 +564,18 @@ LoopCont:                               If Not ExpandNodesSec.Contains(parent.In
 
                                                 ' ECM nodes under a stream are keyed by CA PID, so
                                                 ' descriptors repeating a PID share one node.
-                                                Dim ecmNode As TreeListNode = parent.Nodes("ELM" & CUInt(lPid)).Nodes("ECM" & CUInt(PID))
+                                                Dim ecmNode As TreeListNode = parent.Nodes("ELM" & lPid).Nodes("ECM" & PID)
                                                 If ecmNode Is Nothing Then
-                                                    ecmNode = New TreeListView.TreeListNode
+                                                    ecmNode = New TreeListNode
                                                     ecmNode.Text = "ECM"
-                                                    ecmNode.SubItems.Add(CUInt(PID))
+                                                    ecmNode.SubItems.Add(PID)
                                                     ecmNode.SubItems.Add("")
                                                     ecmNode.SubItems(1).TextAlign = HorizontalAlignment.Center
-                                                    ecmNode.SubItems.Add("System Id: " & CUInt(SystemID))
+                                                    ecmNode.SubItems.Add("System Id: " & SystemID)
                                                     ecmNode.SubItems(2).TextAlign = HorizontalAlignment.Left
-                                                    ecmNode.Name = "ECM" & CUInt(PID)
+                                                    ecmNode.Name = "ECM" & PID
                                                     ecmNode.UseItemStyleForSubItems = False
-                                                    parent.Nodes("ELM" & CUInt(lPid)).Nodes.Add(ecmNode)
+                                                    parent.Nodes("ELM" & lPid).Nodes.Add(ecmNode)
                                                 End If
                                                 ' The ECM rate comes from the stream's ECM
                                                 ' collection by CA PID, not from the descriptor.
@@ -590,10 +590,10 @@ LoopCont:                               If Not ExpandNodesSec.Contains(parent.In
                                                     ecmNode.SelectedImageIndex = 26
                                                 End If
                                                 ecmNode.ForeColor = rateColor
-                                                For Each sItem As TreeListView.ContainerListViewObject.ContainerListViewSubItem In ecmNode.SubItems
+                                                For Each sItem As ContainerListViewObject.ContainerListViewSubItem In ecmNode.SubItems
                                                     sItem.ForeColor = rateColor
                                                 Next
-                                                parent.Nodes("ELM" & CUInt(lPid)).Nodes("ECM" & CUInt(PID)).SubItems(1).Text = Format(ecmRate / 1000000, "0.000")
+                                                parent.Nodes("ELM" & lPid).Nodes("ECM" & PID).SubItems(1).Text = Format(ecmRate / 1000000, "0.000")
                                             End With
                                         End If
                                     Next
@@ -607,34 +607,33 @@ LoopCont:                               If Not ExpandNodesSec.Contains(parent.In
 
 
                         ' ****** PCR ******
-                        If Remove AndAlso pmt.PCR.PID <> 8191 Then
+                        If showPcrNode AndAlso pmt.PCR.PID <> 8191 Then
                             ' the pid of the parent program doesn't contan the pcr and this pid is different from 8191
                             Dim pcrNode As TreeListNode
-                            pcrNode = parent.Nodes("PCR" & CUInt(pmt.PCR.PID))
+                            pcrNode = parent.Nodes("PCR" & pmt.PCR.PID)
                             If pcrNode Is Nothing Then
                                 ' the program does not contains this PCR, so add it
-                                pcrNode = New TreeListView.TreeListNode
+                                pcrNode = New TreeListNode
                                 pcrNode.Text = "PCR"
-                                pcrNode.SubItems.Add(CUInt(pmt.PCR.PID))
+                                pcrNode.SubItems.Add(pmt.PCR.PID)
                                 pcrNode.SubItems.Add("")
                                 pcrNode.SubItems.Add("")
                                 pcrNode.SubItems(1).TextAlign = HorizontalAlignment.Center
-                                pcrNode.Name = "PCR" & CUInt(pmt.PCR.PID)
+                                pcrNode.Name = "PCR" & pmt.PCR.PID
                                 pcrNode.UseItemStyleForSubItems = False
                                 ' Unsorted, the PCR goes first; in a PID order, before the first row
                                 ' it precedes, or last when it precedes none.
                                 Dim InsertIndex As Integer = If(Sorting = SortOrdering.None, 0, parent.Nodes.Count)
                                 If Sorting = SortOrdering.PIDAscending Then
                                     For n As Integer = 0 To parent.Nodes.Count - 1
-                                        If CUInt(pmt.PCR.PID) < CUShort(parent.Nodes(n).SubItems(0).Text) Then
+                                        If pmt.PCR.PID < CUShort(parent.Nodes(n).SubItems(0).Text) Then
                                             InsertIndex = n
                                             Exit For
                                         End If
                                     Next
                                 ElseIf Sorting = SortOrdering.PIDDescending Then
                                     For n As Integer = 0 To parent.Nodes.Count - 1
-                                        Dim tmpPid = CUShort(parent.Nodes(n).SubItems(0).Text)
-                                        If CUInt(pmt.PCR.PID) > CUShort(parent.Nodes(n).SubItems(0).Text) Then
+                                        If pmt.PCR.PID > CUShort(parent.Nodes(n).SubItems(0).Text) Then
                                             InsertIndex = n
                                             Exit For
                                         End If
@@ -656,16 +655,16 @@ LoopCont:                               If Not ExpandNodesSec.Contains(parent.In
                                 pcrNode.SelectedImageIndex = 28
                             End If
                             pcrNode.ForeColor = rateColor
-                            For Each sItem As TreeListView.ContainerListViewObject.ContainerListViewSubItem In pcrNode.SubItems
+                            For Each sItem As ContainerListViewObject.ContainerListViewSubItem In pcrNode.SubItems
                                 sItem.ForeColor = rateColor
                             Next
-                            parent.Nodes("PCR" & CUInt(pmt.PCR.PID)).SubItems(1).Text = Format(pmt.PCR.Rate / 1000000, "0.000")
+                            parent.Nodes("PCR" & pmt.PCR.PID).SubItems(1).Text = Format(pmt.PCR.Rate / 1000000, "0.000")
                         Else
                             ' Reached when the PCR rides on an elementary stream, or when its
                             ' PID is 8191 (0x1FFF, the MPEG-TS null PID, used when a program
                             ' has no PCR). Any separate PCR node is dropped.
                             Dim pcrNode As TreeListNode
-                            pcrNode = parent.Nodes("PCR" & CUInt(pmt.PCR.PID))
+                            pcrNode = parent.Nodes("PCR" & pmt.PCR.PID)
                             If pcrNode IsNot Nothing Then pcrNode.Remove()
                         End If
 
@@ -677,16 +676,16 @@ LoopCont:                               If Not ExpandNodesSec.Contains(parent.In
                                         Dim PID As UInt16 = .CA_PID
                                         Dim SystemID As UInt16 = .CASystemId
 
-                                        Dim ecmNode As TreeListNode = parent.Nodes("ECM" & CUInt(PID))
+                                        Dim ecmNode As TreeListNode = parent.Nodes("ECM" & PID)
                                         If ecmNode Is Nothing Then
-                                            ecmNode = New TreeListView.TreeListNode
+                                            ecmNode = New TreeListNode
                                             ecmNode.Text = "ECM"
-                                            ecmNode.SubItems.Add(CUInt(PID))
+                                            ecmNode.SubItems.Add(PID)
                                             ecmNode.SubItems.Add("")
                                             ecmNode.SubItems(1).TextAlign = HorizontalAlignment.Center
-                                            ecmNode.SubItems.Add("System Id: " & CUInt(SystemID))
+                                            ecmNode.SubItems.Add("System Id: " & SystemID)
                                             ecmNode.SubItems(2).TextAlign = HorizontalAlignment.Left
-                                            ecmNode.Name = "ECM" & CUInt(PID)
+                                            ecmNode.Name = "ECM" & PID
                                             ecmNode.UseItemStyleForSubItems = False
                                             parent.Nodes.Add(ecmNode)
                                         End If
@@ -701,10 +700,10 @@ LoopCont:                               If Not ExpandNodesSec.Contains(parent.In
                                             ecmNode.SelectedImageIndex = 26
                                         End If
                                         ecmNode.ForeColor = rateColor
-                                        For Each sItem As TreeListView.ContainerListViewObject.ContainerListViewSubItem In ecmNode.SubItems
+                                        For Each sItem As ContainerListViewObject.ContainerListViewSubItem In ecmNode.SubItems
                                             sItem.ForeColor = rateColor
                                         Next
-                                        parent.Nodes("ECM" & CUInt(PID)).SubItems(1).Text = Format(ecmRate / 1000000, "0.000")
+                                        parent.Nodes("ECM" & PID).SubItems(1).Text = Format(ecmRate / 1000000, "0.000")
                                     End With
                                 End If
                             Next
@@ -715,10 +714,10 @@ LoopCont:                               If Not ExpandNodesSec.Contains(parent.In
         Next
 
         'CAT
-EIT:
+CAT:
         If Not Stream.CAT Is Nothing AndAlso Stream.CAT.IsCompleted Then
             If Me.Nodes.IndexOfKey("CAT") = -1 Then
-                newNode = New TreeListView.TreeListNode()
+                newNode = New TreeListNode()
                 newNode.Text = "CAT"
                 newNode.Name = "CAT"
                 newNode.ImageIndex = 1
@@ -776,9 +775,9 @@ NextCatNode:
             ' EMM keys are "EMM" + CA PID padded to four characters + system id. For example,
             ' PID 35 with system 256 gives "EMM  35256". The fixed width lets the name be
             ' split back into both numbers.
-            Dim parent As TreeListNode = Me.Nodes("CAT").Nodes("EMM" & emm.CA_PID.ToString.PadLeft(4) & emm.CASystemId.ToString)
-            If parent Is Nothing Then
-                newNode = New TreeListView.TreeListNode
+            Dim emmNode As TreeListNode = Me.Nodes("CAT").Nodes("EMM" & emm.CA_PID.ToString.PadLeft(4) & emm.CASystemId.ToString)
+            If emmNode Is Nothing Then
+                newNode = New TreeListNode
                 newNode.Text = "EMM"
                 newNode.SubItems.Add(CStr(emm.CA_PID))
                 newNode.SubItems.Add("")
@@ -793,24 +792,24 @@ NextCatNode:
                 If ExpandNodesRoot.IndexOf("CAT") = -1 Then
                     ExpandNodesRoot.Add("CAT")
                 End If
-                parent = newNode
+                emmNode = newNode
             End If
             ' Update rate
             Dim rate As UInt32 = emm.Rate
             Dim rateColor As Color = Color.Black
             If rate = 0 Then
                 rateColor = Color.Gray
-                parent.ImageIndex = 25
-                parent.SelectedImageIndex = 25
+                emmNode.ImageIndex = 25
+                emmNode.SelectedImageIndex = 25
             Else
-                parent.ImageIndex = 24
-                parent.SelectedImageIndex = 24
+                emmNode.ImageIndex = 24
+                emmNode.SelectedImageIndex = 24
             End If
-            parent.ForeColor = rateColor
-            For Each sItem As TreeListView.ContainerListViewObject.ContainerListViewSubItem In parent.SubItems
+            emmNode.ForeColor = rateColor
+            For Each sItem As ContainerListViewObject.ContainerListViewSubItem In emmNode.SubItems
                 sItem.ForeColor = rateColor
             Next
-            parent.SubItems(1).Text = Format(rate / 1000000, "0.000")
+            emmNode.SubItems(1).Text = Format(rate / 1000000, "0.000")
         Next
 
         'NIT
@@ -822,7 +821,7 @@ NIT:
             Case MyClasses.DTVStream.DTVStandard.DVB
                 If Not Stream.NIT Is Nothing AndAlso Stream.NIT.IsCompleted AndAlso patCompleted Then
                     If Me.Nodes.IndexOfKey("NIT") = -1 Then
-                        newNode = New TreeListView.TreeListNode()
+                        newNode = New TreeListNode()
                         newNode.Text = "NIT"
                         newNode.Name = "NIT"
                         newNode.ImageIndex = 1
@@ -847,25 +846,25 @@ NIT:
                             If ts.TransportStreamId = Stream.PAT.TransportStreamId Then
                                 For Each d As MyClasses.DTVStream.Descriptors.Descriptor In ts.Descriptors
                                     If TypeOf (d) Is MyClasses.DTVStream.Descriptors.ServiceListDescriptor Then
-                                        Dim d1 As MyClasses.DTVStream.Descriptors.ServiceListDescriptor = CType(d, MyClasses.DTVStream.Descriptors.ServiceListDescriptor)
-                                        For Each s As MyClasses.DTVStream.Descriptors.ServiceListDescriptor.Service In d1.Services
-                                            For Each pno As TreeListNode In Me.Nodes("PAT").Nodes
-                                                Dim Pno2 As UInt16 = CUShort(pno.Name.Substring(3))
-                                                If s.ServiceId = Pno2 Then
+                                        Dim serviceList As MyClasses.DTVStream.Descriptors.ServiceListDescriptor = CType(d, MyClasses.DTVStream.Descriptors.ServiceListDescriptor)
+                                        For Each s As MyClasses.DTVStream.Descriptors.ServiceListDescriptor.Service In serviceList.Services
+                                            For Each programNode As TreeListNode In Me.Nodes("PAT").Nodes
+                                                Dim programNumber As UInt16 = CUShort(programNode.Name.Substring(3))
+                                                If s.ServiceId = programNumber Then
                                                     ' DVB service type 0x02 is a digital radio service.
                                                     ' Image 2 or 3 is swapped for 34 or 35, keeping the
                                                     ' PMT-present/absent distinction.
                                                     Select Case s.ServiceType
                                                         Case &H1
                                                             'TV
-                                                        Case &H2
+                                                        Case MyClasses.DTVStream.DVBServiceType.Digital_Radio_Sound_Service
                                                             ' Radio
-                                                            If pno.ImageIndex = 2 Then
-                                                                pno.ImageIndex = 34
-                                                                pno.SelectedImageIndex = 34
-                                                            ElseIf pno.ImageIndex = 3 Then
-                                                                pno.ImageIndex = 35
-                                                                pno.SelectedImageIndex = 35
+                                                            If programNode.ImageIndex = 2 Then
+                                                                programNode.ImageIndex = 34
+                                                                programNode.SelectedImageIndex = 34
+                                                            ElseIf programNode.ImageIndex = 3 Then
+                                                                programNode.ImageIndex = 35
+                                                                programNode.SelectedImageIndex = 35
                                                             End If
                                                         Case Else
                                                     End Select
@@ -888,7 +887,7 @@ NIT:
                 'SDT
                 If Not Stream.SDT Is Nothing AndAlso Stream.SDT.IsCompleted AndAlso Stream.SDT.Services.Count > 0 AndAlso Not Me.Nodes("PAT") Is Nothing Then
                     If Me.Nodes.IndexOfKey("SDT") = -1 Then
-                        newNode = New TreeListView.TreeListNode()
+                        newNode = New TreeListNode()
                         newNode.Text = "SDT"
                         newNode.Name = "SDT"
                         newNode.ImageIndex = 1
@@ -906,26 +905,26 @@ NIT:
                             If TypeOf (d) Is MyClasses.DTVStream.Descriptors.ServiceDescriptor Then
                                 With CType(d, MyClasses.DTVStream.Descriptors.ServiceDescriptor)
 
-                                    Dim pno As UInt16
+                                    Dim programNumber As UInt16
                                     Dim pmtIndex As Integer
-                                    Dim Provider As TreeListNode
+                                    Dim programNode As TreeListNode
                                     ' find pmt index of the component
                                     pmtIndex = Stream.PMTs.GetFirstIndexByProgramN(s.ServiceId)
                                     ' if -1, the service does not contains in our input; a program the PAT does not list has no row
                                     If pmtIndex <> -1 AndAlso Me.Nodes("PAT").Nodes("PMT" & s.ServiceId) IsNot Nothing Then
-                                        pno = Stream.PMTs.Item(pmtIndex).ProgramNumber
-                                        Provider = Me.Nodes("PAT").Nodes("PMT" & pno.ToString)
+                                        programNumber = Stream.PMTs.Item(pmtIndex).ProgramNumber
+                                        programNode = Me.Nodes("PAT").Nodes("PMT" & programNumber.ToString)
                                         Select Case .ServiceType
                                             Case &H1
                                                 ' nothing to be done
-                                            Case &H2
+                                            Case MyClasses.DTVStream.DVBServiceType.Digital_Radio_Sound_Service
                                                 ' Radio
-                                                If Provider.ImageIndex = 2 Then
-                                                    Provider.ImageIndex = 34
-                                                    Provider.SelectedImageIndex = 34
-                                                ElseIf Provider.ImageIndex = 3 Then
-                                                    Provider.ImageIndex = 35
-                                                    Provider.SelectedImageIndex = 35
+                                                If programNode.ImageIndex = 2 Then
+                                                    programNode.ImageIndex = 34
+                                                    programNode.SelectedImageIndex = 34
+                                                ElseIf programNode.ImageIndex = 3 Then
+                                                    programNode.ImageIndex = 35
+                                                    programNode.SelectedImageIndex = 35
                                                 End If
                                             Case Else
                                         End Select
@@ -935,19 +934,19 @@ NIT:
                                         ' + 2. For example, "Prog. 5: News" gives index 7 and
                                         ' old name "News". The text is rewritten only when the
                                         ' name changed.
-                                        Dim Index1 As Integer = Provider.Text.IndexOf(":")
-                                        If Index1 = -1 Then
+                                        Dim colonIndex As Integer = programNode.Text.IndexOf(":")
+                                        If colonIndex = -1 Then
                                             If .ServiceName.Length > 0 Then
-                                                Provider.Text &= ": " & .ServiceName
+                                                programNode.Text &= ": " & .ServiceName
                                             End If
                                         Else
-                                            Dim oldServiceName As String = Provider.Text.Substring(Index1 + 2)
+                                            Dim oldServiceName As String = programNode.Text.Substring(colonIndex + 2)
                                             If Not .ServiceName = oldServiceName Then
-                                                Provider.Text = Provider.Text.Remove(Index1)
-                                                Provider.Text &= ": " & .ServiceName
+                                                programNode.Text = programNode.Text.Remove(colonIndex)
+                                                programNode.Text &= ": " & .ServiceName
                                             End If
                                         End If
-                                        Dim SubItem As TreeListView.ContainerListViewObject.ContainerListViewSubItem = Provider.SubItems(2)
+                                        Dim SubItem As ContainerListViewObject.ContainerListViewSubItem = programNode.SubItems(2)
                                         If .ServiceProviderName.Length > 0 Then
                                             SubItem.Text = "Provider: " & .ServiceProviderName
                                         Else
@@ -977,7 +976,7 @@ NIT:
 
                 If Not Me.Nodes("PAT") Is Nothing AndAlso Stream.EITPresent Then
                     If Me.Nodes.IndexOfKey("EIT") = -1 Then
-                        newNode = New TreeListView.TreeListNode()
+                        newNode = New TreeListNode()
                         newNode.Text = "EIT"
                         newNode.Name = "EIT"
                         newNode.ImageIndex = 1
@@ -993,7 +992,7 @@ NIT:
                 If Not Stream.TVCT Is Nothing AndAlso Stream.TVCT.IsCompleted AndAlso patCompleted Then
 
                     If Me.Nodes.IndexOfKey("TVCT") = -1 Then
-                        newNode = New TreeListView.TreeListNode()
+                        newNode = New TreeListNode()
                         newNode.Text = "TVCT"
                         newNode.Name = "TVCT"
                         newNode.ImageIndex = 1
@@ -1007,47 +1006,47 @@ NIT:
                         Me.Nodes.Insert(index, newNode)
                     End If
                     If Stream.TVCT.Channels.Count > 0 Then
-                        For Each ts As MyClasses.DTVStream.ATSCTables.TVCT.TVCTChannel In Stream.TVCT.Channels
-                            If ts.ChannelTSID = Stream.PAT.TransportStreamId Then
-                                For Each pno As TreeListNode In Me.Nodes("PAT").Nodes
-                                    Dim pno2 As UInt16 = CUShort(pno.Name.Substring(3))
-                                    If ts.ProgramNumber = pno2 Then
+                        For Each channel As MyClasses.DTVStream.ATSCTables.TVCT.TVCTChannel In Stream.TVCT.Channels
+                            If channel.ChannelTSID = Stream.PAT.TransportStreamId Then
+                                For Each programNode As TreeListNode In Me.Nodes("PAT").Nodes
+                                    Dim programNumber As UInt16 = CUShort(programNode.Name.Substring(3))
+                                    If channel.ProgramNumber = programNumber Then
 
                                         ' ATSC channel service types set the details text.
                                         ' Audio services (0x03) get the same radio image swap
                                         ' as DVB radio.
-                                        Select Case ts.ServiceType
-                                            Case &H1
-                                                pno.SubItems(2).Text = ("Analog TV")
+                                        Select Case channel.ServiceType
+                                            Case MyClasses.DTVStream.ATSCCodes.ServiceType.TV_ANALOG_picture_and_EAS_and_CC_and_can_contain_TS_and_I_or_SI_and_AC_3
+                                                programNode.SubItems(2).Text = ("Analog TV")
 
-                                            Case &H2
-                                                pno.SubItems(2).Text = ("Digital TV")
-                                            Case &H3
-                                                pno.SubItems(2).Text = ("Audio Service")
-                                                If pno.ImageIndex = 2 Then
-                                                    pno.ImageIndex = 34
-                                                    pno.SelectedImageIndex = 34
-                                                ElseIf pno.ImageIndex = 3 Then
-                                                    pno.ImageIndex = 35
-                                                    pno.SelectedImageIndex = 35
+                                            Case MyClasses.DTVStream.ATSCCodes.ServiceType.TV_DIGITAL_picture_and_EAS_and_CC_and_can_contain_TS_and_I_or_SI_and_AC_3
+                                                programNode.SubItems(2).Text = ("Digital TV")
+                                            Case MyClasses.DTVStream.ATSCCodes.ServiceType.Audio_Service
+                                                programNode.SubItems(2).Text = ("Audio Service")
+                                                If programNode.ImageIndex = 2 Then
+                                                    programNode.ImageIndex = 34
+                                                    programNode.SelectedImageIndex = 34
+                                                ElseIf programNode.ImageIndex = 3 Then
+                                                    programNode.ImageIndex = 35
+                                                    programNode.SelectedImageIndex = 35
                                                 End If
-                                            Case &H4
-                                                pno.SubItems(2).Text = ("Data Only Service")
-                                            Case &H5
-                                                pno.SubItems(2).Text = ("Software Download Service")
+                                            Case MyClasses.DTVStream.ATSCCodes.ServiceType.Data_Only_Service
+                                                programNode.SubItems(2).Text = ("Data Only Service")
+                                            Case MyClasses.DTVStream.ATSCCodes.ServiceType.Software_Download_Service
+                                                programNode.SubItems(2).Text = ("Software Download Service")
                                         End Select
                                         ' Same name scheme as the SDT branch, using the
                                         ' channel's short name.
-                                        Dim Index1 As Integer = pno.Text.IndexOf(":")
-                                        If Index1 = -1 Then
-                                            If ts.ShortName.Length > 0 Then
-                                                pno.Text &= ": " & ts.ShortName
+                                        Dim colonIndex As Integer = programNode.Text.IndexOf(":")
+                                        If colonIndex = -1 Then
+                                            If channel.ShortName.Length > 0 Then
+                                                programNode.Text &= ": " & channel.ShortName
                                             End If
                                         Else
-                                            Dim oldServiceName As String = pno.Text.Substring(Index1 + 2)
-                                            If Not ts.ShortName = oldServiceName Then
-                                                pno.Text = pno.Text.Remove(Index1)
-                                                pno.Text &= ": " & ts.ShortName
+                                            Dim oldServiceName As String = programNode.Text.Substring(colonIndex + 2)
+                                            If Not channel.ShortName = oldServiceName Then
+                                                programNode.Text = programNode.Text.Remove(colonIndex)
+                                                programNode.Text &= ": " & channel.ShortName
                                             End If
                                         End If
                                         Exit For
@@ -1063,7 +1062,7 @@ NIT:
                     If Stream.TVCT Is Nothing OrElse Not Stream.TVCT.IsCompleted Then
                         If Me.Nodes.IndexOfKey("TVCT") <> -1 Then
                             Me.Nodes("TVCT").Remove()
-                            GoTo CVCT
+                            GoTo MGT
                         End If
                     End If
 
@@ -1072,7 +1071,7 @@ NIT:
                     If Not Stream.CVCT Is Nothing AndAlso Stream.CVCT.IsCompleted AndAlso patCompleted Then
 
                         If Me.Nodes.IndexOfKey("CVCT") = -1 Then
-                            newNode = New TreeListView.TreeListNode()
+                            newNode = New TreeListNode()
                             newNode.Text = "CVCT"
                             newNode.Name = "CVCT"
                             newNode.ImageIndex = 1
@@ -1086,42 +1085,42 @@ NIT:
                             Me.Nodes.Insert(index, newNode)
                         End If
                         If Stream.CVCT.Channels.Count > 0 Then
-                            For Each ts As MyClasses.DTVStream.ATSCTables.TVCT.TVCTChannel In Stream.CVCT.Channels
-                                If ts.ChannelTSID = Stream.PAT.TransportStreamId Then
-                                    For Each pno As TreeListNode In Me.Nodes("PAT").Nodes
-                                        Dim pno2 As UInt16 = CUShort(pno.Name.Substring(3))
-                                        If ts.ProgramNumber = pno2 Then
+                            For Each channel As MyClasses.DTVStream.ATSCTables.TVCT.TVCTChannel In Stream.CVCT.Channels
+                                If channel.ChannelTSID = Stream.PAT.TransportStreamId Then
+                                    For Each programNode As TreeListNode In Me.Nodes("PAT").Nodes
+                                        Dim programNumber As UInt16 = CUShort(programNode.Name.Substring(3))
+                                        If channel.ProgramNumber = programNumber Then
 
-                                            Select Case ts.ServiceType
-                                                Case &H1
-                                                    pno.SubItems(2).Text = ("Analog TV")
+                                            Select Case channel.ServiceType
+                                                Case MyClasses.DTVStream.ATSCCodes.ServiceType.TV_ANALOG_picture_and_EAS_and_CC_and_can_contain_TS_and_I_or_SI_and_AC_3
+                                                    programNode.SubItems(2).Text = ("Analog TV")
 
-                                                Case &H2
-                                                    pno.SubItems(2).Text = ("Digital TV")
-                                                Case &H3
-                                                    pno.SubItems(2).Text = ("Audio Service")
-                                                    If pno.ImageIndex = 2 Then
-                                                        pno.ImageIndex = 34
-                                                        pno.SelectedImageIndex = 34
-                                                    ElseIf pno.ImageIndex = 3 Then
-                                                        pno.ImageIndex = 35
-                                                        pno.SelectedImageIndex = 35
+                                                Case MyClasses.DTVStream.ATSCCodes.ServiceType.TV_DIGITAL_picture_and_EAS_and_CC_and_can_contain_TS_and_I_or_SI_and_AC_3
+                                                    programNode.SubItems(2).Text = ("Digital TV")
+                                                Case MyClasses.DTVStream.ATSCCodes.ServiceType.Audio_Service
+                                                    programNode.SubItems(2).Text = ("Audio Service")
+                                                    If programNode.ImageIndex = 2 Then
+                                                        programNode.ImageIndex = 34
+                                                        programNode.SelectedImageIndex = 34
+                                                    ElseIf programNode.ImageIndex = 3 Then
+                                                        programNode.ImageIndex = 35
+                                                        programNode.SelectedImageIndex = 35
                                                     End If
-                                                Case &H4
-                                                    pno.SubItems(2).Text = ("Data Only Service")
-                                                Case &H5
-                                                    pno.SubItems(2).Text = ("Software Download Service")
+                                                Case MyClasses.DTVStream.ATSCCodes.ServiceType.Data_Only_Service
+                                                    programNode.SubItems(2).Text = ("Data Only Service")
+                                                Case MyClasses.DTVStream.ATSCCodes.ServiceType.Software_Download_Service
+                                                    programNode.SubItems(2).Text = ("Software Download Service")
                                             End Select
-                                            Dim Index1 As Integer = pno.Text.IndexOf(":")
-                                            If Index1 = -1 Then
-                                                If ts.ShortName.Length > 0 Then
-                                                    pno.Text &= ": " & ts.ShortName
+                                            Dim colonIndex As Integer = programNode.Text.IndexOf(":")
+                                            If colonIndex = -1 Then
+                                                If channel.ShortName.Length > 0 Then
+                                                    programNode.Text &= ": " & channel.ShortName
                                                 End If
                                             Else
-                                                Dim oldServiceName As String = pno.Text.Substring(Index1 + 2)
-                                                If Not ts.ShortName = oldServiceName Then
-                                                    pno.Text = pno.Text.Remove(Index1)
-                                                    pno.Text &= ": " & ts.ShortName
+                                                Dim oldServiceName As String = programNode.Text.Substring(colonIndex + 2)
+                                                If Not channel.ShortName = oldServiceName Then
+                                                    programNode.Text = programNode.Text.Remove(colonIndex)
+                                                    programNode.Text &= ": " & channel.ShortName
                                                 End If
                                             End If
                                             Exit For
@@ -1135,11 +1134,11 @@ NIT:
                         If Me.Nodes.IndexOfKey("CVCT") <> -1 Then Me.Nodes("CVCT").Remove()
                     End If
                 End If
-CVCT:
+MGT:
                 If Not Stream.MGT Is Nothing AndAlso Stream.MGT.IsCompleted AndAlso patCompleted Then
-                    Dim MGTNode As TreeListView.TreeListNode
+                    Dim MGTNode As TreeListNode
                     If Me.Nodes.IndexOfKey("MGT") = -1 Then
-                        MGTNode = New TreeListView.TreeListNode()
+                        MGTNode = New TreeListNode()
                         MGTNode.Text = "MGT"
                         MGTNode.Name = "MGT"
                         MGTNode.ImageIndex = 1
@@ -1156,10 +1155,10 @@ CVCT:
                     Else
                         MGTNode = Me.Nodes("MGT")
                         ' Delete
-                        For Each MGTtable As TreeListNode In MGTNode.Nodes
-                            Dim pid As UInt16 = CUShort(MGTtable.SubItems(0).Text)
+                        For Each tableNode As TreeListNode In MGTNode.Nodes
+                            Dim pid As UInt16 = CUShort(tableNode.SubItems(0).Text)
                             If Stream.MGT.MGTTables.GetByPID(pid).Count = 0 Then
-                                nodeRemove.Add(MGTtable.Index)
+                                nodeRemove.Add(tableNode.Index)
                             End If
                         Next
                         nodeRemove.Sort()
@@ -1171,20 +1170,20 @@ CVCT:
 
                     End If
                     If Stream.MGT.MGTTables.Count > 0 Then
-                        For Each mgtPid As MyClasses.DTVStream.ATSCTables.MGT.MGTTable In Stream.MGT.MGTTables
+                        For Each listedTable As MyClasses.DTVStream.ATSCTables.MGT.MGTTable In Stream.MGT.MGTTables
                             ' set MGT subnodes (Type item)
                             Dim MGTChildNode As TreeListNode = Nothing
-                            If mgtPid.TableType <> &H4 AndAlso mgtPid.TableType <> &H5 Then
+                            If listedTable.TableType <> &H4 AndAlso listedTable.TableType <> &H5 Then
                                 ' decode Table type
-                                If mgtPid.TableType >= &H100 AndAlso mgtPid.TableType <= &H17F Then
+                                If listedTable.TableType >= &H100 AndAlso listedTable.TableType <= &H17F Then
                                     ' EIT slots, numbered from 0: table type 0x100 is "EIT-0", key "EIT0".
-                                    MGTChildNode = MGTNode.Nodes("EIT" & (mgtPid.TableType - &H100))
-                                    If MGTChildNode Is Nothing Then MGTChildNode = New TreeListView.TreeListNode With {.Text = "EIT-" & (mgtPid.TableType - &H100), .Name = "EIT" & (mgtPid.TableType - &H100)}
-                                ElseIf mgtPid.TableType >= &H200 AndAlso mgtPid.TableType <= &H27F Then
+                                    MGTChildNode = MGTNode.Nodes("EIT" & (listedTable.TableType - &H100))
+                                    If MGTChildNode Is Nothing Then MGTChildNode = New TreeListNode With {.Text = "EIT-" & (listedTable.TableType - &H100), .Name = "EIT" & (listedTable.TableType - &H100)}
+                                ElseIf listedTable.TableType >= &H200 AndAlso listedTable.TableType <= &H27F Then
 
-                                ElseIf mgtPid.TableType >= &H301 AndAlso mgtPid.TableType <= &H3FF Then
+                                ElseIf listedTable.TableType >= &H301 AndAlso listedTable.TableType <= &H3FF Then
 
-                                ElseIf mgtPid.TableType >= &H301 Then
+                                ElseIf listedTable.TableType >= &H301 Then
 
                                 End If
                             End If
@@ -1197,7 +1196,7 @@ CVCT:
                                     With MGTChildNode
                                         .SubItems.Add("") 'PID
                                         .SubItems(0).TextAlign = HorizontalAlignment.Center
-                                        .SubItems(0).Text = CStr(mgtPid.TableTypePID)
+                                        .SubItems(0).Text = CStr(listedTable.TableTypePID)
                                         .SubItems.Add("") 'rate
                                         .SubItems(1).TextAlign = HorizontalAlignment.Center
                                         .SubItems.Add("") 'details
@@ -1205,19 +1204,19 @@ CVCT:
                                     Select Case lSortOrder
                                         Case SortOrdering.PIDDescending
 
-                                            For Each sMgtpid As TreeListNode In MGTNode.Nodes
-                                                Dim pid2 As UInt16 = CUShort(sMgtpid.SubItems(0).Text)
-                                                If mgtPid.TableTypePID > pid2 Then
-                                                    MGTNode.Nodes.Insert(sMgtpid.Index, MGTChildNode)
+                                            For Each sibling As TreeListNode In MGTNode.Nodes
+                                                Dim pid2 As UInt16 = CUShort(sibling.SubItems(0).Text)
+                                                If listedTable.TableTypePID > pid2 Then
+                                                    MGTNode.Nodes.Insert(sibling.Index, MGTChildNode)
                                                     GoTo LoopNewMGT
                                                 End If
                                             Next
                                             MGTNode.Nodes.Add(MGTChildNode)
                                         Case Else
-                                            For Each sMgtpid As TreeListNode In MGTNode.Nodes
-                                                Dim pid2 As UInt16 = CUShort(sMgtpid.SubItems(0).Text)
-                                                If mgtPid.TableTypePID < pid2 Then
-                                                    MGTNode.Nodes.Insert(sMgtpid.Index, MGTChildNode)
+                                            For Each sibling As TreeListNode In MGTNode.Nodes
+                                                Dim pid2 As UInt16 = CUShort(sibling.SubItems(0).Text)
+                                                If listedTable.TableTypePID < pid2 Then
+                                                    MGTNode.Nodes.Insert(sibling.Index, MGTChildNode)
                                                     GoTo LoopNewMGT
                                                 End If
                                             Next
@@ -1231,14 +1230,14 @@ LoopNewMGT:                             If Not ExpandNodesRoot.Contains("MGT") T
 
                                 ' Update
                                 Dim foreColor As Color = Color.Black
-                                If mgtPid.Rate = 0 Then
+                                If listedTable.Rate = 0 Then
                                     foreColor = Color.Gray
                                 End If
                                 MGTChildNode.ForeColor = foreColor
-                                For Each sb As TreeListView.ContainerListViewObject.ContainerListViewSubItem In MGTChildNode.SubItems
+                                For Each sb As ContainerListViewObject.ContainerListViewSubItem In MGTChildNode.SubItems
                                     sb.ForeColor = foreColor
                                 Next
-                                MGTChildNode.SubItems(1).Text = Format(mgtPid.Rate / 1000000, "0.000")
+                                MGTChildNode.SubItems(1).Text = Format(listedTable.Rate / 1000000, "0.000")
                             End If
                         Next
                     End If
@@ -1249,7 +1248,7 @@ LoopNewMGT:                             If Not ExpandNodesRoot.Contains("MGT") T
                 ' Decodificato ma non ancora utilizzato
                 If Stream.STTPresent AndAlso patCompleted Then
                     If Me.Nodes.IndexOfKey("STT") = -1 Then
-                        newNode = New TreeListView.TreeListNode
+                        newNode = New TreeListNode
                         newNode.Text = "STT"
                         newNode.Name = "STT"
                         newNode.ImageIndex = 1
@@ -1272,28 +1271,28 @@ LoopNewMGT:                             If Not ExpandNodesRoot.Contains("MGT") T
                 Stream.Ghosts.Sort(MyClasses.DTVStream.Collections.GhostCollection.SortingType.Ascending)
             End If
             For Each element As MyClasses.DTVStream.Ghost In Stream.Ghosts
-                Dim parent As TreeListNode = Nothing
+                Dim ghostNode As TreeListNode = Nothing
                 For Each g As TreeListNode In Me.Nodes
                     ' Ghost keys are "GHT" + four-digit PID, e.g. PID 35 gives "GHT0035". The
                     ' drag handler rebuilds the same key.
                     If g.Name = "GHT" & Format(element.PID, "0000") Then
-                        parent = g
+                        ghostNode = g
                         Exit For
                     End If
                 Next
-                If parent Is Nothing Then
-                    parent = New TreeListView.TreeListNode
-                    parent.Text = "Unreferenced"
-                    parent.Name = "GHT" & Format(element.PID, "0000")
-                    parent.ImageIndex = 40
-                    parent.SelectedImageIndex = 40
-                    parent.SubItems.Add(CStr(element.PID))
-                    parent.SubItems(0).TextAlign = HorizontalAlignment.Center
+                If ghostNode Is Nothing Then
+                    ghostNode = New TreeListNode
+                    ghostNode.Text = "Unreferenced"
+                    ghostNode.Name = "GHT" & Format(element.PID, "0000")
+                    ghostNode.ImageIndex = 40
+                    ghostNode.SelectedImageIndex = 40
+                    ghostNode.SubItems.Add(CStr(element.PID))
+                    ghostNode.SubItems(0).TextAlign = HorizontalAlignment.Center
                     ' The ghost rate is written only when its node is created.
-                    parent.SubItems.Add(Format(element.Rate / 1000000, "0.000"))
-                    parent.SubItems(1).TextAlign = HorizontalAlignment.Center
-                    parent.UseItemStyleForSubItems = False
-                    Me.Nodes.Add(parent)
+                    ghostNode.SubItems.Add(Format(element.Rate / 1000000, "0.000"))
+                    ghostNode.SubItems(1).TextAlign = HorizontalAlignment.Center
+                    ghostNode.UseItemStyleForSubItems = False
+                    Me.Nodes.Add(ghostNode)
                 End If
             Next
         Else
@@ -1330,15 +1329,15 @@ LoopNewMGT:                             If Not ExpandNodesRoot.Contains("MGT") T
             ' Modifica alla larghezza della colonna dello Stream Container
             ' + 2 lane sopra il bordo + 2 lane sotto.
             Me.PerformeAutoSizeOfColumn(3)
-            Dim PatWidth As Integer
+            Dim rateWidth As Integer
             If Not Me.Columns(2).Hidden Then
-                PatWidth = Me.Columns(2).Width
+                rateWidth = Me.Columns(2).Width
             End If
             ' Stretches column 3 so the columns fill the control, keeping 4 pixels for the
             ' border. For example, width 448, column 0 at 202, PID at 38 and rates hidden
             ' gives 448 - 202 - 38 - 0 - 4 = 204.
             If Me.Columns(3).Bounds.Right < Me.Width - 4 Then
-                Me.Columns(3).Width = Me.Width - Me.Columns(0).Width - Me.Columns(1).Width - PatWidth - 4
+                Me.Columns(3).Width = Me.Width - Me.Columns(0).Width - Me.Columns(1).Width - rateWidth - 4
             End If
         End If
         Me.Cursor = Cursors.Default
@@ -1366,18 +1365,18 @@ LoopNewMGT:                             If Not ExpandNodesRoot.Contains("MGT") T
         ' Skips the resize raised from the constructor, which happens before OldWidth is set
         ' and before any column exists.
         If bResizeEnable AndAlso OldWidth <> 0 AndAlso Me.Width <> 0 Then
-            Dim resizingAlgoritm As Double
+            Dim widthRatio As Double
             ' Column 0 scales by how much the width left after the PID column and border
             ' changed. For example, Fixed3D going from 448 to 548 with PID 38: (548 - 42) /
             ' (448 - 42) is about 1.246, so 202 becomes 252.
             If MyBase.BorderStyle = Enums.BorderStyle_PA.Fixed3D Then
-                resizingAlgoritm = (Me.Width - ContainerColumnHeader2.Width - 4) / (OldWidth - ContainerColumnHeader2.Width - 4)
+                widthRatio = (Me.Width - ContainerColumnHeader2.Width - 4) / (OldWidth - ContainerColumnHeader2.Width - 4)
             ElseIf MyBase.BorderStyle = Enums.BorderStyle_PA.FixedSingle Then
-                resizingAlgoritm = (Me.Width - ContainerColumnHeader2.Width - 2) / (OldWidth - ContainerColumnHeader2.Width - 2)
+                widthRatio = (Me.Width - ContainerColumnHeader2.Width - 2) / (OldWidth - ContainerColumnHeader2.Width - 2)
             End If
             ' With any other border style the ratio stays 0, so column 0 takes its auto width,
             ' or 0 when the tree is empty.
-            Dim newWidth As Integer = CInt(Me.Columns(0).Width * resizingAlgoritm)
+            Dim newWidth As Integer = CInt(Me.Columns(0).Width * widthRatio)
 
             If Nodes.Count Then
                 ' Keeps column 0 at least as wide as its content needs.
@@ -1395,7 +1394,7 @@ LoopNewMGT:                             If Not ExpandNodesRoot.Contains("MGT") T
     ''' <summary>
     ''' Only forwards the stream's AfterSet as InputChanged; the tree is not refreshed here.
     ''' </summary>
-    Private Sub InputStream_PacketsChanged() Handles Stream.AfterSet
+    Private Sub InputStream_AfterSet() Handles Stream.AfterSet
         RaiseEvent InputChanged(Me)
     End Sub
 
@@ -1405,7 +1404,7 @@ LoopNewMGT:                             If Not ExpandNodesRoot.Contains("MGT") T
         RaiseEvent RateChanged(Me)
     End Sub
 
-    Private Sub StreamView_ItemDrag(ByVal sender As Object, ByVal e As TreeListView.EventArgClasses.TreeListViewItemDragEventArgs) Handles Me.ItemDrag
+    Private Sub StreamView_ItemDrag(ByVal sender As Object, ByVal e As EventArgClasses.TreeListViewItemDragEventArgs) Handles Me.ItemDrag
         If e.Button = MouseButtons.Left Then
             ' The node decides what is dragged. "PMT" drags the program's PMT, image 20 or 21
             ' drags a private-data stream, and "GHT" drags an unreferenced PID. Each payload
