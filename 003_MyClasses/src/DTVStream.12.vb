@@ -1,5 +1,3 @@
-Imports MyClasses.Collections
-Imports MyClasses.DVBPSI
 Imports System.ComponentModel
 Imports System.Security.Cryptography
 

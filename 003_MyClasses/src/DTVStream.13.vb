@@ -1,5 +1,4 @@
 Option Explicit On
-Imports MyClasses.Hardware
 Imports System.ComponentModel
 Imports System.Runtime.Serialization.Formatters.Binary
 Partial Public Class DTVStream

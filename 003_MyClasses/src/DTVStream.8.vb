@@ -3,7 +3,6 @@ Imports MyClasses.DTVStream.DVBTables
 Imports MyClasses.DTVStream.MPEGTables
 Imports MyClasses.DTVStream.ATSCTables
 Imports MyClasses.DTVStream.Descriptors
-Imports BigEndianBitConverter
 Partial Public Class DTVStream
     Partial Public Class Collections
         Partial Public Class PacketCollection
