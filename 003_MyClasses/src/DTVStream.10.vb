@@ -80,10 +80,10 @@ Partial Public Class DTVStream
                 Dim result As New Collections.PacketCollection
                 ' Section numbers are Bytes counted from 0, and each section carries the index of
                 ' the last one.
-                For fd As Byte = 0 To sections.Count - 1
-                    sections(fd)(6) = fd
-                    sections(fd)(7) = CByte(sections.Count - 1)
-                    result.AddRange(Collections.PacketCollection.BuildSection(sections(fd), 1, result.Count))
+                For i As Byte = 0 To sections.Count - 1
+                    sections(i)(6) = i
+                    sections(i)(7) = CByte(sections.Count - 1)
+                    result.AddRange(Collections.PacketCollection.BuildSection(sections(i), 1, result.Count))
                 Next
                 Return result
             End Function
@@ -532,9 +532,9 @@ Partial Public Class DTVStream
                     ' without marking the table complete and without reading any program.
                     Array.ConstrainedCopy(BytesTable, _SectionLength + 3 - 4, crcFromStream, 0, 4)
                     Array.Reverse(crcFromStream)
-                    Dim bytesToCrc1(_SectionLength + 3 - 4 - 1) As Byte
-                    Array.ConstrainedCopy(BytesTable, 0, bytesToCrc1, 0, _SectionLength + 3 - 4)
-                    Dim newCrc() As Byte = Collections.PacketCollection.GetCRC32(bytesToCrc1)
+                    Dim bytesToCrc(_SectionLength + 3 - 4 - 1) As Byte
+                    Array.ConstrainedCopy(BytesTable, 0, bytesToCrc, 0, _SectionLength + 3 - 4)
+                    Dim newCrc() As Byte = Collections.PacketCollection.GetCRC32(bytesToCrc)
                     For n As Integer = 0 To 3
                         If newCrc(n) <> crcFromStream(n) Then Exit Sub ' bei CRC-Fehler : Ende
                     Next
@@ -543,18 +543,18 @@ Partial Public Class DTVStream
                     _IsTableCompleted = True
 
                     'Verarbeitung / Array kopieren
-                    Dim bytesToCrc(_SectionLength - 5 - 4 - 1) As Byte
+                    Dim entryBytes(_SectionLength - 5 - 4 - 1) As Byte
                     ' Entries start at offset 8, after 3 bytes of table id and length and 5 header
                     ' bytes. The count is the section length minus 9. Example: length 17 gives 8
                     ' bytes, which is two entries.
-                    Array.ConstrainedCopy(bytesToCrc1, 8, bytesToCrc, 0, bytesToCrc.Length)
+                    Array.ConstrainedCopy(bytesToCrc, 8, entryBytes, 0, entryBytes.Length)
 
-                    If bytesToCrc.Length >= 4 Then
+                    If entryBytes.Length >= 4 Then
                         ' Each entry is 4 bytes: the program number, then a 13-bit PID under three
                         ' reserved bits. Trailing bytes too few for a full entry are skipped.
-                        For pr As UInt16 = 0 To CType(bytesToCrc.Length \ 4 - 1, UInt16)
-                            Dim ProgNum As UInt16 = MyMath.FormatUInt16(bytesToCrc(pr * 4), bytesToCrc(1 + pr * 4))
-                            Dim ProgPID As UInt16 = CUShort(MyMath.FormatUInt16(bytesToCrc(2 + pr * 4), bytesToCrc(3 + pr * 4)) And &H1FFF)
+                        For pr As UInt16 = 0 To CType(entryBytes.Length \ 4 - 1, UInt16)
+                            Dim ProgNum As UInt16 = MyMath.FormatUInt16(entryBytes(pr * 4), entryBytes(1 + pr * 4))
+                            Dim ProgPID As UInt16 = CUShort(MyMath.FormatUInt16(entryBytes(2 + pr * 4), entryBytes(3 + pr * 4)) And &H1FFF)
                             ' Program number 0 only sets the NIT flag. Its PID is not kept, and
                             ' GetPackets always writes PID 16 for it.
                             If ProgNum = 0 Then
@@ -637,10 +637,10 @@ Partial Public Class DTVStream
                 currentdata(2) = MyMath.GetBytesFromUInt16(currentSectionLength, False)
                 sections.Add(currentdata)
                 Dim result As New Collections.PacketCollection
-                For fd As Byte = 0 To sections.Count - 1
-                    sections(fd)(6) = fd
-                    sections(fd)(7) = CByte(sections.Count - 1)
-                    result.AddRange(Collections.PacketCollection.BuildSection(sections(fd), 0, result.Count))
+                For i As Byte = 0 To sections.Count - 1
+                    sections(i)(6) = i
+                    sections(i)(7) = CByte(sections.Count - 1)
+                    result.AddRange(Collections.PacketCollection.BuildSection(sections(i), 0, result.Count))
                 Next
                 Return result
             End Function

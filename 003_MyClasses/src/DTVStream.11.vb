@@ -233,8 +233,8 @@ Partial Public Class DTVStream
                 End Function
 
                 Public Function Contains(ByVal ECM As ECM) As Boolean
-                    For Each _ECM As ECM In MyBase.List
-                        If _ECM.PID = ECM.PID AndAlso _ECM.CASystemId = ECM.CASystemId Then Return True
+                    For Each ECMToCompare As ECM In MyBase.List
+                        If ECMToCompare.PID = ECM.PID AndAlso ECMToCompare.CASystemId = ECM.CASystemId Then Return True
                     Next
                     Return False
                 End Function
@@ -517,8 +517,8 @@ Partial Public Class DTVStream
 
                     Dim xI As Integer = 14
                     While xI + 12 <= BytesTable.Length - 4
-                        Dim lProgramEvent As New EventInformationSection.ProgramEvent
-                        lProgramEvent.EventId = MyMath.FormatUInt16(BytesTable(xI), BytesTable(xI + 1))
+                        Dim ProgEvent As New EventInformationSection.ProgramEvent
+                        ProgEvent.EventId = MyMath.FormatUInt16(BytesTable(xI), BytesTable(xI + 1))
                         xI += 2
 
                         Dim Days As UInt16 = MyMath.FormatUInt16(BytesTable(xI), BytesTable(xI + 1))
@@ -534,16 +534,16 @@ Partial Public Class DTVStream
                         Dim Minutes As Integer = Hex(BytesTable(xI + 1))
                         Dim Seconds As Integer = Hex(BytesTable(xI + 2))
                         xI += 3
-                        lProgramEvent.StartTime = New DateTime(Year, Month, D, Hour, Minutes, Seconds)
+                        ProgEvent.StartTime = New DateTime(Year, Month, D, Hour, Minutes, Seconds)
 
                         Hour = Hex(BytesTable(xI))
                         Minutes = Hex(BytesTable(xI + 1))
                         Seconds = Hex(BytesTable(xI + 2))
-                        lProgramEvent.Duration = New TimeSpan(Hour, Minutes, Seconds)
+                        ProgEvent.Duration = New TimeSpan(Hour, Minutes, Seconds)
                         xI += 3
 
-                        lProgramEvent.RunningStatus = (BytesTable(xI) And &HE0) >> 5
-                        lProgramEvent.FreeCAmode = ((BytesTable(xI) And &H10) >> 4) <> 0
+                        ProgEvent.RunningStatus = (BytesTable(xI) And &HE0) >> 5
+                        ProgEvent.FreeCAmode = ((BytesTable(xI) And &H10) >> 4) <> 0
                         Dim DescriptorsLength As UInt16 = MyMath.FormatUInt16(BytesTable(xI), BytesTable(xI + 1)) And 4095
                         xI += 2
 
@@ -555,12 +555,12 @@ Partial Public Class DTVStream
                                 Array.Resize(Descrtmp, BytesTable(xI + 1))
                                 Array.Copy(BytesTable, xI + 2, Descrtmp, 0, BytesTable(xI + 1))
                                 Dim tmpDesc As Object = Descriptors.Descriptor.ReturnNewDescriptor(BytesTable(xI), Descrtmp)
-                                If tmpDesc IsNot Nothing Then lProgramEvent.Descriptors.Add(tmpDesc)
+                                If tmpDesc IsNot Nothing Then ProgEvent.Descriptors.Add(tmpDesc)
                                 xI += BytesTable(xI + 1) + 2
                             Loop
                             xI = LastByte
                         End If
-                        lProgramEvents.Add(lProgramEvent)
+                        lProgramEvents.Add(ProgEvent)
                     End While
                 End If
 

@@ -378,8 +378,8 @@ Partial Public Class DTVStream
                 ' + 6 bytes, so it must stay at or below 182. Example: no transmitters gives 19
                 ' and uses 25 bytes.
                 Dim SectionLength As Byte = 19
-                For iiii As Integer = 0 To Me._TxInformations.Count - 1
-                    SectionLength += Me._TxInformations.Item(iiii).FunctionLoopLength + 3
+                For t As Integer = 0 To Me._TxInformations.Count - 1
+                    SectionLength += Me._TxInformations.Item(t).FunctionLoopLength + 3
                 Next
 
                 Dim PSIHeader(3) As Byte
@@ -421,24 +421,24 @@ Partial Public Class DTVStream
                 ' tIndex is a Byte, so writes must end below 256; the SectionLength limit keeps
                 ' them there.
                 Dim tIndex As Byte = 17
-                For iii As Integer = 0 To Me._TxInformations.Count - 1
-                    SectionData(tIndex) = GetBytesFromUInt16(Me._TxInformations.Item(iii).TxIdentifier, True)
-                    SectionData(tIndex + 1) = GetBytesFromUInt16(Me._TxInformations.Item(iii).TxIdentifier, False)
+                For t As Integer = 0 To Me._TxInformations.Count - 1
+                    SectionData(tIndex) = GetBytesFromUInt16(Me._TxInformations.Item(t).TxIdentifier, True)
+                    SectionData(tIndex + 1) = GetBytesFromUInt16(Me._TxInformations.Item(t).TxIdentifier, False)
                     ' FunctionLoopLength sums the FunctionLength values, which already include
                     ' each function's tag and length bytes.
-                    SectionData(tIndex + 2) = Me._TxInformations.Item(iii).FunctionLoopLength
+                    SectionData(tIndex + 2) = Me._TxInformations.Item(t).FunctionLoopLength
 
                     tIndex += 3
 
-                    For iiiii As Integer = 0 To Me._TxInformations.Item(iii).Functions.Count - 1
-                        SectionData(tIndex) = Me._TxInformations.Item(iii).Functions.Item(iiiii).FunctionTag
-                        SectionData(tIndex + 1) = Me._TxInformations.Item(iii).Functions.Item(iiiii).FunctionLength
+                    For f As Integer = 0 To Me._TxInformations.Item(t).Functions.Count - 1
+                        SectionData(tIndex) = Me._TxInformations.Item(t).Functions.Item(f).FunctionTag
+                        SectionData(tIndex + 1) = Me._TxInformations.Item(t).Functions.Item(f).FunctionLength
 
                         tIndex += 2
-                        For Offset As Integer = 0 To Me._TxInformations.Item(iii).Functions.Item(iiiii).Data.Length - 1
-                            SectionData(tIndex + Offset) = Me._TxInformations.Item(iii).Functions.Item(iiiii).Data(Offset)
+                        For Offset As Integer = 0 To Me._TxInformations.Item(t).Functions.Item(f).Data.Length - 1
+                            SectionData(tIndex + Offset) = Me._TxInformations.Item(t).Functions.Item(f).Data(Offset)
                         Next
-                        tIndex += Me._TxInformations.Item(iii).Functions.Item(iiiii).Data.Length
+                        tIndex += Me._TxInformations.Item(t).Functions.Item(f).Data.Length
                     Next
                 Next
 

@@ -318,21 +318,21 @@ Partial Public Class DTVStream
                         Dim NetworkDescriptorsEnd As Integer = Math.Min(_NetworkDescriptorsLength + 10, TableDataEnd)
                         Do While byteCounter + 2 <= NetworkDescriptorsEnd
                             Dim DescTag As Byte = BytesTable(byteCounter)
-                            Dim DescLenght As Byte = BytesTable(byteCounter + 1)
+                            Dim DescLength As Byte = BytesTable(byteCounter + 1)
                             ' A descriptor whose body would cross the end stops the loop, and the
                             ' bytes left are ignored.
-                            If byteCounter + 2 + DescLenght > NetworkDescriptorsEnd Then
+                            If byteCounter + 2 + DescLength > NetworkDescriptorsEnd Then
                                 Exit Do
                             End If
-                            Dim DescBytes As Byte() = New Byte(DescLenght - 1) {}
-                            Array.Copy(BytesTable, byteCounter + 2, DescBytes, 0, DescLenght)
+                            Dim DescBytes As Byte() = New Byte(DescLength - 1) {}
+                            Array.Copy(BytesTable, byteCounter + 2, DescBytes, 0, DescLength)
                             ' Unknown tags give Nothing and are skipped, but their bytes are still
                             ' stepped over.
-                            Dim __Desc As Object = Descriptors.Descriptor.ReturnNewDescriptor(DescTag, DescBytes)
-                            If __Desc IsNot Nothing Then
-                                _NetworkDescriptors.Add(DirectCast(__Desc, Descriptors.Descriptor))
+                            Dim NewDesc As Object = Descriptors.Descriptor.ReturnNewDescriptor(DescTag, DescBytes)
+                            If NewDesc IsNot Nothing Then
+                                _NetworkDescriptors.Add(DirectCast(NewDesc, Descriptors.Descriptor))
                             End If
-                            byteCounter += 2 + DescLenght
+                            byteCounter += 2 + DescLength
                         Loop
                     End If
                     'Resolve Transport Streams
@@ -353,17 +353,17 @@ Partial Public Class DTVStream
                             Dim TransportDescriptorsEnd As Integer = Math.Min(Counter + TransportDescriptorsLength, TableDataEnd)
                             Do While currentCount + 2 <= TransportDescriptorsEnd
                                 Dim DescTag As Byte = BytesTable(currentCount)
-                                Dim DescLenght As Byte = BytesTable(currentCount + 1)
-                                If currentCount + 2 + DescLenght > TransportDescriptorsEnd Then
+                                Dim DescLength As Byte = BytesTable(currentCount + 1)
+                                If currentCount + 2 + DescLength > TransportDescriptorsEnd Then
                                     Exit Do
                                 End If
-                                Dim DescBytes As Byte() = New Byte(DescLenght - 1) {}
-                                Array.Copy(BytesTable, currentCount + 2, DescBytes, 0, DescLenght)
-                                Dim __Desc As Descriptors.Descriptor = DirectCast(Descriptors.Descriptor.ReturnNewDescriptor(DescTag, DescBytes), Descriptors.Descriptor)
-                                If __Desc IsNot Nothing Then
-                                    NewTS.Descriptors.Add(__Desc)
+                                Dim DescBytes As Byte() = New Byte(DescLength - 1) {}
+                                Array.Copy(BytesTable, currentCount + 2, DescBytes, 0, DescLength)
+                                Dim NewDesc As Descriptors.Descriptor = DirectCast(Descriptors.Descriptor.ReturnNewDescriptor(DescTag, DescBytes), Descriptors.Descriptor)
+                                If NewDesc IsNot Nothing Then
+                                    NewTS.Descriptors.Add(NewDesc)
                                 End If
-                                currentCount += 2 + DescLenght
+                                currentCount += 2 + DescLength
                             Loop
                             ' Advancing by the declared length, not by currentCount, keeps the
                             ' next entry aligned even if a descriptor was cut short.

@@ -24,21 +24,21 @@ Partial Public Class DTVStream
                 Me.List.Clear()
             End Sub
             Public Sub AddRange(ByVal Packets As PacketCollection)
-                For Each a As Packet In Packets
-                    Me.List.Add(a)
+                For Each pk As Packet In Packets
+                    Me.List.Add(pk)
                 Next
             End Sub
             Public Function GetAllIndicesOf(ByVal PID As UInt16) As Integer()
-                Dim a(-1) As Integer
+                Dim indices(-1) As Integer
                 For b As Integer = 0 To Me.List.Count - 1
                     ' The PID is the low 13 bits of bytes 1 and 2. Returns an empty array when no
                     ' packet matches.
                     If (FormatUInt16(Me.List.Item(b)(1), Me.List.Item(b)(2)) And &H1FFF) = PID Then
-                        Array.Resize(a, a.Length + 1)
-                        a(a.Length - 1) = b
+                        Array.Resize(indices, indices.Length + 1)
+                        indices(indices.Length - 1) = b
                     End If
                 Next
-                Return a
+                Return indices
             End Function
             ''' <summary>
             ''' Numbers the continuity counters of the packets on this PID from 0 in their order
@@ -51,94 +51,94 @@ Partial Public Class DTVStream
                 Next
             End Sub
             Public Function GetBytes() As Byte()
-                Dim a(-1) As Byte
-                For Each b As Packet In Me.List
-                    Array.Resize(a, a.Length + b.GetBytes.Length)
-                    Array.Copy(b.GetBytes, 0, a, a.Length - b.GetBytes.Length, b.GetBytes.Length)
+                Dim bytes(-1) As Byte
+                For Each pk As Packet In Me.List
+                    Array.Resize(bytes, bytes.Length + pk.GetBytes.Length)
+                    Array.Copy(pk.GetBytes, 0, bytes, bytes.Length - pk.GetBytes.Length, pk.GetBytes.Length)
                 Next
-                Return a
+                Return bytes
             End Function
             Public Sub FromFile(ByVal Path As String)
                 Me.List.Clear()
-                Dim a() As Byte = IO.File.ReadAllBytes(Path)
+                Dim fileBytes() As Byte = IO.File.ReadAllBytes(Path)
                 ' Records are 256 bytes apart and only the first 188 bytes of each are used, so a
                 ' record counts once those 188 bytes are in the file.
-                For b As Integer = 0 To (a.Length + 68) \ 256 - 1
-                    Dim c(187) As Byte
-                    Array.Copy(a, b * 256, c, 0, 188)
+                For b As Integer = 0 To (fileBytes.Length + 68) \ 256 - 1
+                    Dim packetBytes(187) As Byte
+                    Array.Copy(fileBytes, b * 256, packetBytes, 0, 188)
                     ' Swaps each byte pair, so stored bytes 00 47 become 47 00.
-                    For d As Integer = 1 To c.Length - 1 Step 2
-                        Dim e As Byte = c(d - 1)
-                        c(d - 1) = c(d)
-                        c(d) = e
+                    For d As Integer = 1 To packetBytes.Length - 1 Step 2
+                        Dim tmp As Byte = packetBytes(d - 1)
+                        packetBytes(d - 1) = packetBytes(d)
+                        packetBytes(d) = tmp
                     Next
-                    Me.List.Add(New Packet(c))
+                    Me.List.Add(New Packet(packetBytes))
                 Next
             End Sub
             Public Sub FromTSFile(Path As String)
                 Me.List.Clear()
-                Dim a() As Byte = IO.File.ReadAllBytes(Path)
-                Dim b As Integer = 0
+                Dim fileBytes() As Byte = IO.File.ReadAllBytes(Path)
+                Dim pos As Integer = 0
                 ' Requiring a second 0x47 188 bytes later keeps a stray 0x47 inside a payload from
                 ' being taken as the start. A file with no such pair runs past its end and throws
                 ' IndexOutOfRangeException.
-                Do Until a(b) = &H47 AndAlso a(b + 188) = &H47
-                    b += 1
+                Do Until fileBytes(pos) = &H47 AndAlso fileBytes(pos + 188) = &H47
+                    pos += 1
                 Loop
                 Do
-                    Dim c(187) As Byte
-                    Array.Copy(a, b, c, 0, 188)
-                    Me.List.Add(New Packet(c))
-                    b += 188
-                Loop While b <= a.Length - 188 AndAlso a(b) = &H47
+                    Dim packetBytes(187) As Byte
+                    Array.Copy(fileBytes, pos, packetBytes, 0, 188)
+                    Me.List.Add(New Packet(packetBytes))
+                    pos += 188
+                Loop While pos <= fileBytes.Length - 188 AndAlso fileBytes(pos) = &H47
             End Sub
             Public Sub SortByPID()
                 'находим все pid
-                Dim d As New List(Of UInt16)
+                Dim pids As New List(Of UInt16)
                 ' Groups packets by ascending PID and keeps their original order within each PID.
-                For Each aa As Packet In Me.InnerList
-                    If Not d.Contains(aa.PID) Then d.Add(aa.PID)
+                For Each pk As Packet In Me.InnerList
+                    If Not pids.Contains(pk.PID) Then pids.Add(pk.PID)
                 Next
                 'сортируем
-                d.Sort()
-                Dim i As New PacketCollection
+                pids.Sort()
+                Dim sorted As New PacketCollection
                 'собираем
-                For Each pid As UInt16 In d
-                    For Each aa As Packet In Me.InnerList
-                        If aa.PID = pid Then i.Add(aa)
+                For Each pid As UInt16 In pids
+                    For Each pk As Packet In Me.InnerList
+                        If pk.PID = pid Then sorted.Add(pk)
                     Next
                 Next
                 ' InnerList is used directly, so the CollectionBase On* hooks are not called.
                 Me.InnerList.Clear()
-                Me.InnerList.AddRange(i)
+                Me.InnerList.AddRange(sorted)
             End Sub
             Public Shared Function GetSectionLengthBytes(ByVal SectionLength As UInt16, ByVal MSbyte As Boolean) As Byte
-                Dim a As UInt16
+                Dim result As UInt16
                 If MSbyte Then
                     ' 0xB0 sets section_syntax_indicator to 1, then a zero bit and two reserved
                     ' ones. The low nibble takes bits 8 to 11 of the 12-bit length. Example:
                     ' length 0x123 gives 0xB1 and 0x23.
-                    a = SectionLength And &HFF00
-                    a >>= 8
-                    a = a Or &HB0
+                    result = SectionLength And &HFF00
+                    result >>= 8
+                    result = result Or &HB0
                 Else
-                    a = SectionLength And &HFF
+                    result = SectionLength And &HFF
                 End If
-                Return CByte(a)
+                Return CByte(result)
             End Function
             Public Shared Function BuildSection(ByVal Data() As Byte, ByVal PID As UInt16, Optional ByVal FirstCounter As Integer = 0) As PacketCollection
-                Dim d As Byte
+                Dim packetCount As Byte
                 ' Up to 179 data bytes plus the 4-byte CRC fit in the 183 bytes of one packet.
                 If Data.Length <= 179 Then
-                    d = 1
+                    packetCount = 1
                 Else
                     ' The first packet gives 183 bytes to the section because byte 4 is the
                     ' pointer field; later packets give 184. The 4 CRC bytes are included.
                     ' Example: 400 data bytes make 404, and Ceiling((404 - 183) / 184) + 1 = 3
                     ' packets.
-                    d = Math.Ceiling((Data.Length + 4 - 183) / 184) + 1
+                    packetCount = Math.Ceiling((Data.Length + 4 - 183) / 184) + 1
                 End If
-                Dim e As New PacketCollection
+                Dim packets As New PacketCollection
                 Dim checksum() As Byte = GetCRC32(Data)
                 Array.Reverse(checksum)
                 ' Resize allocates a new array bound to the local Data, so the caller's array is
@@ -146,39 +146,39 @@ Partial Public Class DTVStream
                 Array.Resize(Data, Data.Length + 4)
                 Array.Copy(checksum, 0, Data, Data.Length - 4, 4)
                 Dim dataindex As UInt16
-                For a As Byte = 0 To d - 1
+                For a As Byte = 0 To packetCount - 1
                     ' Bytes past the end of the section stay 0xFF as stuffing.
-                    Dim c(187) As Byte
+                    Dim packetBytes(187) As Byte
                     For b As Byte = 0 To 187
-                        c(b) = &HFF
+                        packetBytes(b) = &HFF
                     Next
-                    e.Add(New Packet(c))
-                    e(a)(0) = &H47
-                    e(a)(2) = GetBytesFromUInt16(PID, False)
+                    packets.Add(New Packet(packetBytes))
+                    packets(a)(0) = &H47
+                    packets(a)(2) = GetBytesFromUInt16(PID, False)
                     ' 16 sets adaptation_field_control to payload only. The continuity counter
                     ' runs on from FirstCounter, the packets the table already has on this PID,
                     ' and wraps in the low nibble.
-                    e(a)(3) = 16 Or ((FirstCounter + a) And &HF)
+                    packets(a)(3) = 16 Or ((FirstCounter + a) And &HF)
                     If a = 0 Then
                         ' 0x40 sets payload_unit_start_indicator on the first packet only. Byte 4
                         ' is a zero pointer field.
-                        e(a)(1) = GetBytesFromUInt16(PID, True) Or &H40
-                        e(a)(4) = 0
+                        packets(a)(1) = GetBytesFromUInt16(PID, True) Or &H40
+                        packets(a)(4) = 0
                         For b As Byte = 5 To 187
-                            e(a)(b) = Data(dataindex)
+                            packets(a)(b) = Data(dataindex)
                             dataindex += 1US
                             If dataindex = Data.Length Then Exit For
                         Next
                     Else
-                        e(a)(1) = GetBytesFromUInt16(PID, True)
+                        packets(a)(1) = GetBytesFromUInt16(PID, True)
                         For b As Byte = 4 To 187
-                            e(a)(b) = Data(dataindex)
+                            packets(a)(b) = Data(dataindex)
                             dataindex += 1US
                             If dataindex = Data.Length Then Exit For
                         Next
                     End If
                 Next
-                Return e
+                Return packets
             End Function
             Public Shared Function GetCRC32(ByVal data() As Byte) As Byte()
                 Dim crc, xor1 As UInt32
@@ -537,8 +537,8 @@ Partial Public Class DTVStream
                                 pm.AddTablePart(Me._Packets(X), checkContinuityCounter)
                             End If
                         ElseIf Me._Packets(X).PayloadUnitStartIndicator AndAlso Me._Packets(X)(5) = &HCB Then
-                            Dim num As UInt16 = BigEndianBitConverter.ToUInt16(Me._Packets(X).GetBytes, 8)
-                            If Me._EITs(pid, num) Is Nothing Then Me._EITs.Add(New ATSCTables.EIT(pid, num))
+                            Dim sourceId As UInt16 = BigEndianBitConverter.ToUInt16(Me._Packets(X).GetBytes, 8)
+                            If Me._EITs(pid, sourceId) Is Nothing Then Me._EITs.Add(New ATSCTables.EIT(pid, sourceId))
                         End If
                     End If
                 Next

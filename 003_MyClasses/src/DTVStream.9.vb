@@ -365,14 +365,14 @@ Partial Public Class DTVStream
         ''' 8187 is taken as well. Packets keep their stream order.
         ''' </summary>
         Public Function GetSiTablePackets() As PacketCollection
-            Dim Packets As New PacketCollection
+            Dim SiPackets As New PacketCollection
 
             For Each pk As Packet In _Packets
-                If pk.PID < 32 Then Packets.Add(pk)
-                If _Standard = DTVStandard.ATSC AndAlso pk.PID = 8187 Then Packets.Add(pk)
+                If pk.PID < 32 Then SiPackets.Add(pk)
+                If _Standard = DTVStandard.ATSC AndAlso pk.PID = 8187 Then SiPackets.Add(pk)
             Next pk
 
-            Return Packets
+            Return SiPackets
         End Function
     End Class
 
