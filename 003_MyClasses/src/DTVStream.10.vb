@@ -16,7 +16,7 @@ Partial Public Class DTVStream
                 If IncrementVersion = True Then
                     ' The version is a 5-bit field, so 31 wraps to 0. An empty table returns
                     ' before this point and leaves the version unchanged.
-                    If _VersionNumber = 31 Then _VersionNumber = 0 Else _VersionNumber += CByte(1)
+                    If _VersionNumber = 31 Then _VersionNumber = 0 Else _VersionNumber += 1
                 End If
                 Dim sections As New List(Of Byte())
                 ' The section length counts the 5 bytes after the length field plus the 4-byte
@@ -89,7 +89,7 @@ Partial Public Class DTVStream
             End Function
 
             Public Overloads Function Clone() As CAT
-                Return DirectCast(IClone(), MyClasses.DTVStream.MPEGTables.CAT)
+                Return DirectCast(IClone(), CAT)
             End Function
             Private Overloads Function IClone() As Object Implements System.ICloneable.Clone
                 Dim ret As New CAT
@@ -503,19 +503,19 @@ Partial Public Class DTVStream
                         BeginWriteFrom = _SectionLength + 3US
                     End If
                 Else
-                    Dim remainingBytes As Integer = CInt(_SectionLength) + 3 - CInt(InsertedBytes)
+                    Dim remainingBytes As Integer = _SectionLength + 3 - InsertedBytes
                     ' Continuation packets are dropped when no section is open, when the section
                     ' is already whole, or when the copy would run past the buffer.
                     If _SectionLength = 0 OrElse BytesTable Is Nothing OrElse remainingBytes <= 0 OrElse _
-                        CInt(BeginWriteFrom) + Math.Min(remainingBytes, 184) > BytesTable.Length Then
+                        BeginWriteFrom + Math.Min(remainingBytes, 184) > BytesTable.Length Then
                         'Keine begonnene Sektion : Paket ignorieren
                         Exit Sub
                     End If
                     If _SectionLength + 3 - InsertedBytes >= 184 Then
                         'Sektion musste begonnen werden und wird jetzt fortgesetzt
                         Array.Copy(Packet.GetBytes, 4, BytesTable, BeginWriteFrom, 184)
-                        InsertedBytes += CUShort(184)
-                        BeginWriteFrom += CUShort(184)
+                        InsertedBytes += 184
+                        BeginWriteFrom += 184
                     Else
                         'Sektion kann vollendet werden
                         Array.Copy(Packet.GetBytes, 4, BytesTable, BeginWriteFrom, _SectionLength + 3 - InsertedBytes)
@@ -584,7 +584,7 @@ Partial Public Class DTVStream
                 If _AssociationTable.Count = 0 Then Return New Collections.PacketCollection
 
                 If IncrementVersion = True Then
-                    If _VersionNumber = 31 Then _VersionNumber = 0 Else _VersionNumber += CByte(1)
+                    If _VersionNumber = 31 Then _VersionNumber = 0 Else _VersionNumber += 1
                 End If
                 Dim sections As New List(Of Byte())
                 Dim currentSectionLength As UInt16 = 9
@@ -671,7 +671,7 @@ Partial Public Class DTVStream
                 Return ret
             End Function
             Public Function Clone() As PAT
-                Return CType(IClone(), DTVStream.MPEGTables.PAT)
+                Return CType(IClone(), PAT)
             End Function
 
             ''' <summary>
@@ -722,7 +722,7 @@ Partial Public Class DTVStream
                 ''' </summary>
                 ''' <param name="newProgAssociation">element to add</param>
                 ''' <remarks></remarks>
-                Sub Add(ByVal newProgAssociation As MyClasses.DTVStream.MPEGTables.PAT.ProgramAssociationCls)
+                Sub Add(ByVal newProgAssociation As ProgramAssociationCls)
                     List.Add(newProgAssociation)
                     OnAdd()
                 End Sub

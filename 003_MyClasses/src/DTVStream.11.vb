@@ -550,8 +550,8 @@ Partial Public Class DTVStream
                         If DescriptorsLength > 0 Then
                             Dim Descrtmp() As Byte = Array.CreateInstance(GetType(Byte), 0)
                             Dim LastByte As UInt16 = xI + DescriptorsLength
-                            Dim EndOfDescriptors As Integer = Math.Min(CInt(LastByte), BytesTable.Length - 4)
-                            Do While xI + 2 <= EndOfDescriptors AndAlso xI + 2 + CInt(BytesTable(xI + 1)) <= EndOfDescriptors
+                            Dim EndOfDescriptors As Integer = Math.Min(LastByte, BytesTable.Length - 4)
+                            Do While xI + 2 <= EndOfDescriptors AndAlso xI + 2 + BytesTable(xI + 1) <= EndOfDescriptors
                                 Array.Resize(Descrtmp, BytesTable(xI + 1))
                                 Array.Copy(BytesTable, xI + 2, Descrtmp, 0, BytesTable(xI + 1))
                                 Dim tmpDesc As Object = Descriptors.Descriptor.ReturnNewDescriptor(BytesTable(xI), Descrtmp)

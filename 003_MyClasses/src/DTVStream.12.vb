@@ -127,7 +127,7 @@ Partial Public Class DTVStream
 
                 Dim Ret As New Collections.PacketCollection
                 For iSection As Byte = 0 To Sections.Count - 1
-                    Ret.AddRange(DTVStream.Collections.PacketCollection.BuildSection(Sections(iSection), 18, Ret.Count))
+                    Ret.AddRange(Collections.PacketCollection.BuildSection(Sections(iSection), 18, Ret.Count))
                 Next
 
                 Return Ret

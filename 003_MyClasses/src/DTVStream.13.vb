@@ -480,7 +480,7 @@ Partial Public Class DTVStream
                 Dim Table As New NIT
                 Table = DirectCast(MemberwiseClone(), NIT)
                 ' Descriptors and streams are copied; the other fields come from MemberwiseClone.
-                Table._NetworkDescriptors = DirectCast(_NetworkDescriptors.Clone(), Collections.DescriptorCollection)
+                Table._NetworkDescriptors = _NetworkDescriptors.Clone()
                 Table._TransportStreams = _TransportStreams.Clone
                 Return Table
             End Function

@@ -467,7 +467,7 @@ Partial Public Class DTVStream
                         i += 5
 
                         If ESDescrLength > 0 Then
-                            Dim k As Integer = CInt(i)
+                            Dim k As Integer = i
                             Dim esInfoEnd As Integer = i + ESDescrLength
                             If esInfoEnd > BytesTable.Length - 4 Then Exit Sub
                             Do While k < esInfoEnd
