@@ -54,8 +54,7 @@ Friend Module Cloning
                 End If
             Else
                 ' If the field is not inherited from ICloneable, call this function
-                Dim copy_val As New Object()
-                copy_val = fld.GetValue(orig)
+                Dim copy_val As Object = fld.GetValue(orig)
                 Clone(fld.GetValue(orig), copy_val, copies)
                 fld.SetValue(copy, copy_val)
             End If
@@ -78,8 +77,7 @@ Friend Module Cloning
                 End If
             Else
                 ' If the field is not inherited from ICloneable, call this function
-                Dim copy_val As New Object()
-                copy_val = pfld.GetValue(orig)
+                Dim copy_val As Object = pfld.GetValue(orig)
                 Clone(pfld.GetValue(orig), copy_val, copies)
                 pfld.SetValue(copy, copy_val)
             End If

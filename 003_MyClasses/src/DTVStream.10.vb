@@ -92,11 +92,9 @@ Partial Public Class DTVStream
                 Return DirectCast(IClone(), CAT)
             End Function
             Private Overloads Function IClone() As Object Implements System.ICloneable.Clone
-                Dim ret As New CAT
-
                 ' MemberwiseClone shares reference fields, so the EMM list is replaced by its own
                 ' clone and the tag is cloned when present.
-                ret = DirectCast(Me.MemberwiseClone(), CAT)
+                Dim ret As CAT = DirectCast(Me.MemberwiseClone(), CAT)
                 ret._AccessTable = _AccessTable.Clone
 
                 If _Tag IsNot Nothing Then
@@ -660,9 +658,7 @@ Partial Public Class DTVStream
             End Sub
 
             Private Function IClone() As Object Implements System.ICloneable.Clone
-                Dim ret As New PAT
-
-                ret = DirectCast(Me.MemberwiseClone(), PAT)
+                Dim ret As PAT = DirectCast(Me.MemberwiseClone(), PAT)
                 ' Assigning through the WithEvents field hooks this clone's ProgramAdded and
                 ' ProgramRemoved handlers to the new collection. The memberwise copy alone would
                 ' leave them unhooked.

@@ -177,8 +177,7 @@ Partial Public Class DTVStream
                 End Property
 
                 Public Function Clone(ByVal newParentPMT As PMT) As PMT.ProgramClockReference
-                    Dim nPCR As New ProgramClockReference(newParentPMT)
-                    nPCR = MemberwiseClone()
+                    Dim nPCR As ProgramClockReference = MemberwiseClone()
                     nPCR._ParentPMT = newParentPMT
 
                     Dim tmpTag As Object

@@ -138,8 +138,7 @@ Partial Public Class DTVStream
             End Function
 
             Private Function IClone() As Object Implements ICloneable.Clone
-                Dim Cloned As New EventInformationSection
-                Cloned = MyBase.MemberwiseClone()
+                Dim Cloned As EventInformationSection = MyBase.MemberwiseClone()
 
                 ' MemberwiseClone shares reference fields, so the event list is replaced by a deep
                 ' copy. Without this, edits to the clone's events would change this section.
@@ -278,8 +277,7 @@ Partial Public Class DTVStream
                 End Function
 
                 Private Function IClone() As Object Implements ICloneable.Clone
-                    Dim Cloned As New ProgramEvent
-                    Cloned = MyBase.MemberwiseClone()
+                    Dim Cloned As ProgramEvent = MyBase.MemberwiseClone()
 
                     ' Descriptors are copied so the clone's list is independent. The other fields
                     ' are value types copied by MemberwiseClone.
@@ -552,8 +550,7 @@ Partial Public Class DTVStream
                                 Array.Reverse(data)
                                 Dim timeOffset As Short = BitConverter.ToInt16(data, 0)
 
-                                Dim newFunction As New TimeOffsetFunction(timeOffset)
-                                Me.List.Add(newFunction)
+                                Me.List.Add(New TimeOffsetFunction(timeOffset))
                             Case 1
                                 If data.Length < 3 Then Exit Select
                                 ' The 3 big-endian bytes are laid out little-endian in bData. Byte
@@ -570,14 +567,12 @@ Partial Public Class DTVStream
 
                                 Dim frequencyOffset As Integer = BitConverter.ToInt32(bData, 0)
 
-                                Dim newFunction As New TransmitterInformations.FrequencyOffsetFunction(frequencyOffset)
-                                Me.List.Add(newFunction)
+                                Me.List.Add(New TransmitterInformations.FrequencyOffsetFunction(frequencyOffset))
                             Case 2
                                 If data.Length < 2 Then Exit Select
                                 Dim txPower As UInt16 = FormatUInt16(data(0), data(1))
 
-                                Dim newFunction As New TransmitterPowerFunction(txPower)
-                                Me.List.Add(newFunction)
+                                Me.List.Add(New TransmitterPowerFunction(txPower))
                             Case 3
                                 ' Each byte becomes one character through Chr, which maps bytes
                                 ' above 127 through the current ANSI code page.
@@ -585,8 +580,7 @@ Partial Public Class DTVStream
                                 For x As Integer = 0 To data.Length - 1
                                     str &= Chr(data(x))
                                 Next
-                                Dim newFunction As New PrivateDataFunction(str)
-                                Me.List.Add(newFunction)
+                                Me.List.Add(New PrivateDataFunction(str))
                         End Select
                     End Sub
                 End Class

@@ -108,10 +108,9 @@ Partial Public Class DTVStream
                     Return DirectCast(IClone(), TransportStream)
                 End Function
                 Private Overloads Function IClone() As Object Implements ICloneable.Clone
-                    Dim ts As New TransportStream
                     ' MemberwiseClone shares the descriptor collection, so it is replaced by a
                     ' copy to keep the clone independent.
-                    ts = DirectCast(MemberwiseClone(), TransportStream)
+                    Dim ts As TransportStream = DirectCast(MemberwiseClone(), TransportStream)
                     ts.lDescriptors = lDescriptors.Clone()
                     Return ts
                 End Function
@@ -337,9 +336,6 @@ Partial Public Class DTVStream
                     End If
                     'Resolve Transport Streams
                     Dim Counter As Integer = 12 + _NetworkDescriptorsLength
-                    If Counter <= TableDataEnd Then
-                        Dim TransportStreamLoopLength As UShort = MyMath.FormatUInt16(BytesTable(10 + _NetworkDescriptorsLength), BytesTable(11 + _NetworkDescriptorsLength)) And &HFFF
-                    End If
                     ' Each entry needs its 6 fixed bytes: stream id, original network id and a
                     ' 12-bit descriptors length.
                     Do While Counter + 6 <= TableDataEnd
@@ -396,7 +392,7 @@ Partial Public Class DTVStream
                 End If
 
                 Dim Sections As New List(Of Byte())
-                Dim SectionLength As New UShort
+                Dim SectionLength As UShort
                 ' Counts the bytes after the length field that are always present: section bytes 3
                 ' to 9 (7 bytes) plus the 4-byte CRC, which is not written here.
                 SectionLength = 11
@@ -477,8 +473,7 @@ Partial Public Class DTVStream
                 Return DirectCast(IClone(), NIT)
             End Function
             Private Overloads Function IClone() As Object Implements ICloneable.Clone
-                Dim Table As New NIT
-                Table = DirectCast(MemberwiseClone(), NIT)
+                Dim Table As NIT = DirectCast(MemberwiseClone(), NIT)
                 ' Descriptors and streams are copied; the other fields come from MemberwiseClone.
                 Table._NetworkDescriptors = _NetworkDescriptors.Clone()
                 Table._TransportStreams = _TransportStreams.Clone

@@ -211,14 +211,13 @@ Partial Public Class DTVStream
                 End Function
 
                 Private Function IClone() As Object Implements ICloneable.Clone
-                    Dim clsIClone As New ServiceDescriptionCls
-                    clsIClone = Me.MemberwiseClone
+                    Dim clsIClone As ServiceDescriptionCls = Me.MemberwiseClone
                     ' MemberwiseClone would share the descriptor collection, so it is replaced by
                     ' a copy.
                     clsIClone.lDescriptors = Me.lDescriptors.Clone
 
                     If Me.lTag IsNot Nothing Then
-                        Dim CloneTag As New Object
+                        Dim CloneTag As Object = Nothing
                         Cloning.Clone(Me.lTag, CloneTag)
                         clsIClone.lTag = CloneTag
                     End If
@@ -489,8 +488,7 @@ Partial Public Class DTVStream
             End Function
 
             Private Function IClone() As Object Implements ICloneable.Clone
-                Dim RetVal As New SDT
-                RetVal = Me.MemberwiseClone
+                Dim RetVal As SDT = Me.MemberwiseClone
                 With RetVal
                     ' Assigning through the WithEvents field hooks this clone's ServiceAdded and
                     ' ServiceRemoved handlers to the new collection. MemberwiseClone leaves
@@ -623,7 +621,6 @@ Partial Public Class DTVStream
 
             Public Sub [Set](ByVal packet As Packet)
                 Dim bytes As Byte() = packet.GetBytes
-                Dim SectionLength As UInt16 = MyMath.FormatUInt16(bytes(6) And &HF, bytes(7))
                 ' Packet bytes 8-9 are the MJD of the UTC time and 10-12 its time in BCD.
                 Me._UTCtime = GetDateFromMJD(MyMath.FormatUInt16(bytes(8), bytes(9))).Add(New TimeSpan(CInt(Hex(bytes(10))), CInt(Hex(bytes(11))), CInt(Hex(bytes(12)))))
 

@@ -570,8 +570,7 @@ Partial Public Class DTVStream
         Public Shared Function IsFirstPacketOfTVCT(ByVal packet As Packet) As Boolean
             ' The start flag is not tested here, only the sync byte, PID, adaptation field
             ' control and table id.
-            Dim Header As UInt16 = BigEndianBitConverter.ToUInt16(packet._Bytes, 1)
-            Dim pid As UInt16 = Header And &H1FFF
+            Dim pid As UInt16 = BigEndianBitConverter.ToUInt16(packet._Bytes, 1) And &H1FFF
 
             If packet._Bytes(0) = &H47 And
                 pid = 8187 And
@@ -581,8 +580,7 @@ Partial Public Class DTVStream
         End Function
 
         Public Shared Function IsFirstPacketOfCVCT(ByVal packet As Packet) As Boolean
-            Dim Header As UInt16 = BigEndianBitConverter.ToUInt16(packet._Bytes, 1)
-            Dim pid As UInt16 = Header And &H1FFF
+            Dim pid As UInt16 = BigEndianBitConverter.ToUInt16(packet._Bytes, 1) And &H1FFF
 
             If packet._Bytes(0) = &H47 And
                 pid = 8187 And

@@ -156,8 +156,7 @@ Partial Public Class DTVStream
                     Return IClone()
                 End Function
                 Private Function IClone() As Object Implements ICloneable.Clone
-                    Dim NewProgAs As New ProgramAssociationCls
-                    NewProgAs = MemberwiseClone()
+                    Dim NewProgAs As ProgramAssociationCls = MemberwiseClone()
                     If lTag IsNot Nothing Then
                         Dim NewTag As Object = Nothing
                         Cloning.Clone(lTag, NewTag)
@@ -451,8 +450,7 @@ Partial Public Class DTVStream
                                 If TypeOf (descrObj) Is ConditionalAccessDescriptor Then
                                     'Add ECM
                                     Dim cad As ConditionalAccessDescriptor = descrObj
-                                    Dim ECMp As New PMT.ECM(cad.CA_PID, cad.CASystemId)
-                                    _ECMs.Add(ECMp)
+                                    _ECMs.Add(New PMT.ECM(cad.CA_PID, cad.CASystemId))
                                 End If
                             End If
                             k += 2 + lenDescr
@@ -485,8 +483,7 @@ Partial Public Class DTVStream
                                     If TypeOf (descr) Is ConditionalAccessDescriptor Then
                                         'Add ECM
                                         Dim cad As ConditionalAccessDescriptor = CType(descr, ConditionalAccessDescriptor)
-                                        Dim ECMp As New PMT.ECM(cad.CA_PID, cad.CASystemId)
-                                        progDefinition._ECMs.Add(ECMp)
+                                        progDefinition._ECMs.Add(New PMT.ECM(cad.CA_PID, cad.CASystemId))
                                     End If
                                 End If
                                 k += lenDescr + 2
@@ -566,8 +563,7 @@ Partial Public Class DTVStream
                 pmtb(1) = GetBytesFromUInt16(pmtb.Length + 1, True) Or &HB0
                 pmtb(2) = GetBytesFromUInt16(pmtb.Length + 1, False)
 
-                Dim sect As Collections.PacketCollection = Collections.PacketCollection.BuildSection(pmtb, PID)
-                pmtpc.AddRange(sect)
+                pmtpc.AddRange(Collections.PacketCollection.BuildSection(pmtb, PID))
                 Return pmtpc
             End Function
             Public Function ContainsSameElementaryStreams(ByVal PMT As PMT) As Boolean
@@ -584,8 +580,7 @@ Partial Public Class DTVStream
                 Return IClone()
             End Function
             Private Function IClone() As Object Implements ICloneable.Clone
-                Dim NewPMT As New PMT
-                NewPMT = MemberwiseClone()
+                Dim NewPMT As PMT = MemberwiseClone()
 
                 NewPMT._PCR = _PCR.Clone(NewPMT)
                 NewPMT._ProgramInfo = _ProgramInfo.Clone
