@@ -26,7 +26,7 @@ Partial Public Class DTVStream
                 Dim currentdata(7) As Byte
 
                 ' Table id 1. Bytes 3 and 4 are always written as 0xFF here.
-                currentdata(0) = &H1
+                currentdata(0) = TableId.CAT
                 'currentdata(1) : skrivs senare
                 'currentdata(2) : skrivs senare
                 currentdata(3) = &HFF
@@ -39,7 +39,7 @@ Partial Public Class DTVStream
 
                 For Each emmItem As EMM In _AccessTable
                     Dim currentemm(5) As Byte
-                    currentemm(0) = &H9
+                    currentemm(0) = Descriptors.ConditionalAccessDescriptor.DESCRIPTOR_TAG
                     currentemm(1) = emmItem.DescriptorLength
                     ' CA descriptor layout: tag 9, the length, a 2-byte system id, then the 13-bit
                     ' CA PID with the three reserved bits set. Private data follows when the
@@ -83,7 +83,7 @@ Partial Public Class DTVStream
                 For i As Byte = 0 To sections.Count - 1
                     sections(i)(6) = i
                     sections(i)(7) = CByte(sections.Count - 1)
-                    result.AddRange(Collections.PacketCollection.BuildSection(sections(i), 1, result.Count))
+                    result.AddRange(Collections.PacketCollection.BuildSection(sections(i), TablePID.CAT, result.Count))
                 Next
                 Return result
             End Function
@@ -589,7 +589,7 @@ Partial Public Class DTVStream
                 Dim currentdata(7) As Byte
 
                 ' Table id 0, followed by the transport stream id in bytes 3 and 4.
-                currentdata(0) = &H0
+                currentdata(0) = TableId.PAT
                 'currentdata(1) : skrivs senare
                 'currentdata(2) : skrivs senare
                 currentdata(3) = MyMath.GetBytesFromUInt16(_TransportStreamId, True)
@@ -602,7 +602,7 @@ Partial Public Class DTVStream
                 If _NITreferenced = True Then
                     ' The NIT entry goes first: program number 0 with PID 16 and the three
                     ' reserved bits set.
-                    Dim temp() As Byte = New Byte() {0, 0, MyMath.GetBytesFromUInt16(16US, True) Or &HE0, MyMath.GetBytesFromUInt16(16US, False)}
+                    Dim temp() As Byte = New Byte() {0, 0, MyMath.GetBytesFromUInt16(TablePID.NIT, True) Or &HE0, MyMath.GetBytesFromUInt16(TablePID.NIT, False)}
                     Array.Resize(currentdata, currentdata.Length + 4)
                     Array.Copy(temp, 0, currentdata, currentdata.Length - 4, 4)
                     currentSectionLength += CType(temp.Length, UInt16)
@@ -638,7 +638,7 @@ Partial Public Class DTVStream
                 For i As Byte = 0 To sections.Count - 1
                     sections(i)(6) = i
                     sections(i)(7) = CByte(sections.Count - 1)
-                    result.AddRange(Collections.PacketCollection.BuildSection(sections(i), 0, result.Count))
+                    result.AddRange(Collections.PacketCollection.BuildSection(sections(i), TablePID.PAT, result.Count))
                 Next
                 Return result
             End Function

@@ -12,22 +12,22 @@ Partial Public Class DTVStream
                 Public Function GetAudio() As PMT.ProgramDefinition()
                     Dim MyArray As List(Of PMT.ProgramDefinition) = New List(Of PMT.ProgramDefinition)
                     For Each Definition As PMT.ProgramDefinition In MyBase.List
-                        If Definition.StreamType = &H3 Or _
-                            Definition.StreamType = &H4 Then MyArray.Add(Definition)
+                        If Definition.StreamType = StreamType.ISO_IEC_11172_3_Audio Or _
+                            Definition.StreamType = StreamType.ISO_IEC_13818_3_Audio Then MyArray.Add(Definition)
                     Next
                     Return MyArray.ToArray
                 End Function
                 Public Function GetPrivateData() As PMT.ProgramDefinition()
                     Dim MyArray As List(Of PMT.ProgramDefinition) = New List(Of PMT.ProgramDefinition)
                     For Each Definition As PMT.ProgramDefinition In MyBase.List
-                        If Definition.StreamType = &H6 Then MyArray.Add(Definition)
+                        If Definition.StreamType = StreamType.ITUT_REC_H_222_0_ISO_IEC_13818_1_PES_packets_containing_private_data Then MyArray.Add(Definition)
                     Next
                     Return MyArray.ToArray
                 End Function
                 Public Function GetOtherTypes() As PMT.ProgramDefinition()
                     Dim MyArray As List(Of PMT.ProgramDefinition) = New List(Of PMT.ProgramDefinition)
                     For Each Definition As PMT.ProgramDefinition In MyBase.List
-                        If Definition.StreamType = &H5 OrElse (Definition.StreamType > &H6 And Not Definition.StreamType = &H1B) Then
+                        If Definition.StreamType = StreamType.ITUT_REC_H_222_0_ISO_IEC_13818_1_private_sections OrElse (Definition.StreamType > &H6 And Not Definition.StreamType = StreamType.ITUT_REC_H_264_ISO_IEC_14496_10) Then
                             MyArray.Add(Definition)
                         End If
                     Next

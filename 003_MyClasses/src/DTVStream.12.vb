@@ -30,7 +30,7 @@ Partial Public Class DTVStream
                 Dim CurrentSection(13) As Byte
 
                 'Header
-                CurrentSection(0) = &H4E
+                CurrentSection(0) = TableId.EIT_ACTUAL_PF
 
                 'BytesLen will be fixed in loop
 
@@ -127,7 +127,7 @@ Partial Public Class DTVStream
 
                 Dim Ret As New Collections.PacketCollection
                 For iSection As Byte = 0 To Sections.Count - 1
-                    Ret.AddRange(Collections.PacketCollection.BuildSection(Sections(iSection), 18, Ret.Count))
+                    Ret.AddRange(Collections.PacketCollection.BuildSection(Sections(iSection), TablePID.EIT, Ret.Count))
                 Next
 
                 Return Ret

@@ -399,7 +399,7 @@ Partial Public Class DTVStream
                 Dim Section As Byte()
                 Section = DirectCast(Array.CreateInstance(GetType(Byte), 10), Byte())
 
-                Section(0) = &H40            'Table ID
+                Section(0) = TableId.NIT_ACTUAL            'Table ID
                 Section(3) = GetBytesFromUInt16(_NetworkID, True)
                 Section(4) = GetBytesFromUInt16(_NetworkID, False)
                 ' Sets reserved bits 6 and 7, puts the version in bits 1 to 5, and sets
@@ -465,7 +465,7 @@ Partial Public Class DTVStream
                 For i As Byte = 0 To Sections.Count - 1
                     Sections(i)(6) = i
                     Sections(i)(7) = Sections.Count - 1
-                    NewPackets.AddRange(Collections.PacketCollection.BuildSection(Sections(i), 16, NewPackets.Count))
+                    NewPackets.AddRange(Collections.PacketCollection.BuildSection(Sections(i), TablePID.NIT, NewPackets.Count))
                 Next
                 Return NewPackets
             End Function

@@ -411,7 +411,7 @@ Partial Public Class DTVStream
                 ' plus the 4 CRC bytes give the starting 12.
                 Dim Index As UInt16 = 12
                 Dim Header As Byte() = Array.CreateInstance(GetType(Byte), 11)
-                Header(0) = &H42
+                Header(0) = TableId.SDT_ACTUAL
                 Header(3) = MyMath.GetBytesFromUInt16(Me._TransportStreamId, True)
                 Header(4) = MyMath.GetBytesFromUInt16(Me._TransportStreamId, False)
                 ' Sets the two reserved bits, puts the version in bits 1-5 and sets

@@ -470,52 +470,52 @@ Partial Public Class DTVStream
             ' applied, so rated PIDs from 0x20 up become ghosts.
             If Me._Packets Is Nothing = False AndAlso Me._Packets.Count Then
                 For X As Integer = 0 To packets.Count - 1
-                    If Me._Packets(X).PID = 0 Then
+                    If Me._Packets(X).PID = TablePID.PAT Then
                         If Me._PAT Is Nothing Then Me._PAT = New PAT
                         If Me._PAT.IsCompleted Then
                         Else
                             Me._PAT.AddTablePart(Me._Packets(X), checkContinuityCounter)
                         End If
-                    ElseIf Me._Packets(X).PID = 1 Then
+                    ElseIf Me._Packets(X).PID = TablePID.CAT Then
                         If Me._CAT Is Nothing Then Me._CAT = New CAT
                         If Me._CAT.IsCompleted Then
                         Else
                             Me._CAT.AddTablePart(Me._Packets(X), checkContinuityCounter)
                         End If
-                    ElseIf Me._Packets(X).PID = &H10US Then
+                    ElseIf Me._Packets(X).PID = TablePID.NIT Then
                         If Me._NIT Is Nothing Then Me._NIT = New NIT
                         ' Byte 5 is the table_id only when the pointer field is 0 and no
                         ' adaptation field comes before it. Only table_id 0x40 starts an NIT.
                         ' Continuation packets are always passed on, and IsCompleted stops further
                         ' parts.
-                        If If(Me._Packets(X).PayloadUnitStartIndicator, Me._Packets(X)(5) = &H40, True) Then
+                        If If(Me._Packets(X).PayloadUnitStartIndicator, Me._Packets(X)(5) = TableId.NIT_ACTUAL, True) Then
                             If Me._NIT.IsCompleted Then
                             Else
                                 Me._NIT.AddTablePart(Me._Packets(X), checkContinuityCounter)
                             End If
                         End If
-                    ElseIf Me._Packets(X).PID = &H11US Then
+                    ElseIf Me._Packets(X).PID = TablePID.SDT Then
                         If Me._SDT Is Nothing Then Me._SDT = New SDT
-                        If If(Me._Packets(X).PayloadUnitStartIndicator, Me._Packets(X)(5) = &H42, True) Then
+                        If If(Me._Packets(X).PayloadUnitStartIndicator, Me._Packets(X)(5) = TableId.SDT_ACTUAL, True) Then
                             If Me._SDT.IsCompleted Then
                             Else
                                 Me._SDT.AddTablePart(Me._Packets(X), checkContinuityCounter)
                             End If
                         End If
-                    ElseIf Me._Packets(X).PID = &H1FFBUS Then
+                    ElseIf Me._Packets(X).PID = TablePID.BASE_PID Then
                         ' A start packet opens a table only if its table_id matches and that table
                         ' is not created yet. A continuation packet goes to the first of MGT, TVCT
                         ' and CVCT that is started and still incomplete, in that order.
-                        If If(Me._Packets(X).PayloadUnitStartIndicator, Me._Packets(X)(5) = &HC7 AndAlso Me._MGT Is Nothing, Me._MGT Is Nothing = False AndAlso Me._MGT.IsCompleted = False) Then
+                        If If(Me._Packets(X).PayloadUnitStartIndicator, Me._Packets(X)(5) = TableId.MGT AndAlso Me._MGT Is Nothing, Me._MGT Is Nothing = False AndAlso Me._MGT.IsCompleted = False) Then
                             If Me._MGT Is Nothing Then Me._MGT = New MGT
                             Me._MGT.AddTablePart(Me._Packets(X), checkContinuityCounter)
-                        ElseIf If(Me._Packets(X).PayloadUnitStartIndicator, Me._Packets(X)(5) = &HC8 AndAlso Me._TVCT Is Nothing, Me._TVCT Is Nothing = False AndAlso Me._TVCT.IsCompleted = False) Then
+                        ElseIf If(Me._Packets(X).PayloadUnitStartIndicator, Me._Packets(X)(5) = TableId.TVCT AndAlso Me._TVCT Is Nothing, Me._TVCT Is Nothing = False AndAlso Me._TVCT.IsCompleted = False) Then
                             If Me._TVCT Is Nothing Then Me._TVCT = New TVCT
                             Me._TVCT.AddTablePart(Me._Packets(X), checkContinuityCounter)
-                        ElseIf If(Me._Packets(X).PayloadUnitStartIndicator, Me._Packets(X)(5) = &HC9 AndAlso Me._CVCT Is Nothing, Me._CVCT Is Nothing = False AndAlso Me._CVCT.IsCompleted = False) Then
+                        ElseIf If(Me._Packets(X).PayloadUnitStartIndicator, Me._Packets(X)(5) = TableId.CVCT AndAlso Me._CVCT Is Nothing, Me._CVCT Is Nothing = False AndAlso Me._CVCT.IsCompleted = False) Then
                             If Me._CVCT Is Nothing Then Me._CVCT = New CVCT
                             Me._CVCT.AddTablePart(Me._Packets(X), checkContinuityCounter)
-                        ElseIf If(Me._Packets(X).PayloadUnitStartIndicator, Me._Packets(X)(5) = &HCD, False) Then
+                        ElseIf If(Me._Packets(X).PayloadUnitStartIndicator, Me._Packets(X)(5) = TableId.STT, False) Then
                             Me._STTPresent = True
                         End If
                     Else
@@ -523,7 +523,7 @@ Partial Public Class DTVStream
                         ' A PMT is recognised by table_id 2 on any PID not handled above, without
                         ' looking at the PAT. Continuation packets are taken only for PIDs that
                         ' already hold a PMT.
-                        If If(Me._Packets(X).PayloadUnitStartIndicator = True, Me._Packets(X)(5) = &H2, Me._PMTs.GetByPID(pid).Count <> 0) Then
+                        If If(Me._Packets(X).PayloadUnitStartIndicator = True, Me._Packets(X)(5) = TableId.PMT, Me._PMTs.GetByPID(pid).Count <> 0) Then
                             Dim pm As PMT
                             If Me._PMTs.GetByPID(pid).Count = 0 Then
                                 pm = New PMT
@@ -536,7 +536,7 @@ Partial Public Class DTVStream
                             Else
                                 pm.AddTablePart(Me._Packets(X), checkContinuityCounter)
                             End If
-                        ElseIf Me._Packets(X).PayloadUnitStartIndicator AndAlso Me._Packets(X)(5) = &HCB Then
+                        ElseIf Me._Packets(X).PayloadUnitStartIndicator AndAlso Me._Packets(X)(5) = TableId.ATSC_EIT Then
                             Dim sourceId As UInt16 = BigEndianBitConverter.ToUInt16(Me._Packets(X).GetBytes, 8)
                             If Me._EITs(pid, sourceId) Is Nothing Then Me._EITs.Add(New ATSCTables.EIT(pid, sourceId))
                         End If
@@ -545,8 +545,8 @@ Partial Public Class DTVStream
                 ' These flags come only from the rates of PIDs 18 and 21. Without rates both stay
                 ' False.
                 If rates Is Nothing = False Then
-                    Me._EITPresent = If(rates(18) > 0, True, False)
-                    Me._MIPPresent = If(rates(21) > 0, True, False)
+                    Me._EITPresent = If(rates(TablePID.EIT) > 0, True, False)
+                    Me._MIPPresent = If(rates(TablePID.MIP) > 0, True, False)
                 End If
             End If
             Dim israte As Boolean = False
@@ -602,7 +602,7 @@ Partial Public Class DTVStream
                 ' carries the PSIP base tables and is not reported as a ghost.
                 For X As UInt16 = &H20US To &H1FFEUS
                     If rates(X) > 0 AndAlso IsPIDPresent(X) = False Then
-                        If X = &H1FFBUS AndAlso Me._Standard = DTVStandard.ATSC Then Continue For
+                        If X = TablePID.BASE_PID AndAlso Me._Standard = DTVStandard.ATSC Then Continue For
                         Dim rate As UInt32 = rates(X)
                         Me._Ghosts.Add(New Ghost(X, rates(X)))
                         If rate <> Me._Rates(X) Then israte = True

@@ -170,43 +170,43 @@ Partial Public Class DTVStream
 
             If _Packets IsNot Nothing AndAlso _Packets.Count <> 0 Then
                 For i As Integer = 0 To Packets.Count - 1
-                    If _Packets(i).PID = 0 Then
+                    If _Packets(i).PID = TablePID.PAT Then
                         If _PAT Is Nothing Then _PAT = New PAT
                         If Not _PAT.IsCompleted Then _PAT.AddTablePart(_Packets(i), True)
-                    ElseIf _Packets(i).PID = 1 Then
+                    ElseIf _Packets(i).PID = TablePID.CAT Then
                         If _CAT Is Nothing Then _CAT = New CAT
                         If Not _CAT.IsCompleted Then _CAT.AddTablePart(_Packets(i), True)
-                    ElseIf _Packets(i).PID = 16 Then
+                    ElseIf _Packets(i).PID = TablePID.NIT Then
                         If _NIT Is Nothing Then _NIT = New NIT
                         ' Byte 5 is read as the table id, the byte after a pointer field of
                         ' zero. Only a start packet of the actual-network NIT (&H40) begins
                         ' the table; continuation packets are all passed on.
-                        If ((_Packets(i).PayloadUnitStartIndicator AndAlso _Packets(i)(5) = &H40) OrElse Not _Packets(i).PayloadUnitStartIndicator) AndAlso Not _NIT.IsCompleted Then
+                        If ((_Packets(i).PayloadUnitStartIndicator AndAlso _Packets(i)(5) = TableId.NIT_ACTUAL) OrElse Not _Packets(i).PayloadUnitStartIndicator) AndAlso Not _NIT.IsCompleted Then
                             _NIT.AddTablePart(_Packets(i), True)
                         End If
-                    ElseIf _Packets(i).PID = 17 Then
+                    ElseIf _Packets(i).PID = TablePID.SDT Then
                         If _SDT Is Nothing Then _SDT = New SDT
-                        If ((_Packets(i).PayloadUnitStartIndicator AndAlso _Packets(i)(5) = &H42) OrElse Not _Packets(i).PayloadUnitStartIndicator) AndAlso Not _SDT.IsCompleted Then
+                        If ((_Packets(i).PayloadUnitStartIndicator AndAlso _Packets(i)(5) = TableId.SDT_ACTUAL) OrElse Not _Packets(i).PayloadUnitStartIndicator) AndAlso Not _SDT.IsCompleted Then
                             _SDT.AddTablePart(_Packets(i), False)
                         End If
-                    ElseIf _Packets(i).PID = 20 Then
+                    ElseIf _Packets(i).PID = TablePID.TOT Then
                         If _TOT Is Nothing Then _TOT = New TOT
                         ' Set is called for every TOT start packet, with no completion check.
-                        If _Packets(i).PayloadUnitStartIndicator AndAlso _Packets(i)(5) = &H73 Then
+                        If _Packets(i).PayloadUnitStartIndicator AndAlso _Packets(i)(5) = TableId.TOT Then
                             _TOT.Set(_Packets(i))
                         End If
-                    ElseIf _Packets(i).PID = 8187 Then
+                    ElseIf _Packets(i).PID = TablePID.BASE_PID Then
                         ' PID 8187 carries MGT, TVCT and CVCT. A start packet opens a table
                         ' only if that table does not exist yet. A continuation packet goes to
                         ' the first of MGT, TVCT and CVCT, in that order, that exists and is
                         ' not completed.
-                        If (_Packets(i).PayloadUnitStartIndicator AndAlso _Packets(i)(5) = &HC7 AndAlso _MGT Is Nothing) OrElse (Not _Packets(i).PayloadUnitStartIndicator AndAlso _MGT IsNot Nothing AndAlso Not _MGT.IsCompleted) Then
+                        If (_Packets(i).PayloadUnitStartIndicator AndAlso _Packets(i)(5) = TableId.MGT AndAlso _MGT Is Nothing) OrElse (Not _Packets(i).PayloadUnitStartIndicator AndAlso _MGT IsNot Nothing AndAlso Not _MGT.IsCompleted) Then
                             If _MGT Is Nothing Then _MGT = New MGT
                             _MGT.AddTablePart(_Packets(i), True)
-                        ElseIf (_Packets(i).PayloadUnitStartIndicator AndAlso _Packets(i)(5) = &HC8 AndAlso _TVCT Is Nothing) OrElse (Not _Packets(i).PayloadUnitStartIndicator AndAlso _TVCT IsNot Nothing AndAlso Not _TVCT.IsCompleted) Then
+                        ElseIf (_Packets(i).PayloadUnitStartIndicator AndAlso _Packets(i)(5) = TableId.TVCT AndAlso _TVCT Is Nothing) OrElse (Not _Packets(i).PayloadUnitStartIndicator AndAlso _TVCT IsNot Nothing AndAlso Not _TVCT.IsCompleted) Then
                             If _TVCT Is Nothing Then _TVCT = New TVCT
                             _TVCT.AddTablePart(_Packets(i), True)
-                        ElseIf (_Packets(i).PayloadUnitStartIndicator AndAlso _Packets(i)(5) = &HC9 AndAlso _CVCT Is Nothing) OrElse (Not _Packets(i).PayloadUnitStartIndicator AndAlso _CVCT IsNot Nothing AndAlso Not _CVCT.IsCompleted) Then
+                        ElseIf (_Packets(i).PayloadUnitStartIndicator AndAlso _Packets(i)(5) = TableId.CVCT AndAlso _CVCT Is Nothing) OrElse (Not _Packets(i).PayloadUnitStartIndicator AndAlso _CVCT IsNot Nothing AndAlso Not _CVCT.IsCompleted) Then
                             If _CVCT Is Nothing Then _CVCT = New CVCT
                             _CVCT.AddTablePart(_Packets(i), True)
                         End If
@@ -217,7 +217,7 @@ Partial Public Class DTVStream
                         ' id 2 creates one PMT for that PID, and later start packets on the
                         ' same PID are ignored. Continuation packets reach only a PMT that
                         ' already exists.
-                        If _Packets(i).PayloadUnitStartIndicator AndAlso _Packets(i)(5) = &H2 AndAlso _PMTs.GetByPID(PID).Count = 0 Then
+                        If _Packets(i).PayloadUnitStartIndicator AndAlso _Packets(i)(5) = TableId.PMT AndAlso _PMTs.GetByPID(PID).Count = 0 Then
                             Dim NewPMT As New PMT
                             NewPMT.PID = PID
                             NewPMT.AddTablePart(_Packets(i), True)
@@ -369,7 +369,7 @@ Partial Public Class DTVStream
 
             For Each pk As Packet In _Packets
                 If pk.PID < 32 Then SiPackets.Add(pk)
-                If _Standard = DTVStandard.ATSC AndAlso pk.PID = 8187 Then SiPackets.Add(pk)
+                If _Standard = DTVStandard.ATSC AndAlso pk.PID = TablePID.BASE_PID Then SiPackets.Add(pk)
             Next pk
 
             Return SiPackets
@@ -445,8 +445,8 @@ Partial Public Class DTVStream
         Public Shared Function IsFirstPacketOfPAT(ByVal packet As Packet) As Boolean
             If packet._Bytes(0) = &H47 And _
                 packet.PayloadUnitStartIndicator And _
-                packet.PID = 0 And _
-                packet._Bytes(5) = 0 Then Return True
+                packet.PID = TablePID.PAT And _
+                packet._Bytes(5) = TableId.PAT Then Return True
             Return False
         End Function
 
@@ -458,7 +458,7 @@ Partial Public Class DTVStream
               packet.PayloadUnitStartIndicator And _
               packet._Bytes(1) = &H40 And _
               packet._Bytes(2) = &H1 And _
-              packet._Bytes(5) = 1 Then Return True
+              packet._Bytes(5) = TableId.CAT Then Return True
             Return False
         End Function
 
@@ -466,7 +466,7 @@ Partial Public Class DTVStream
             If packet._Bytes(0) = &H47 And _
                 packet.PayloadUnitStartIndicator And _
                 packet.PID > &H1F And _
-                packet._Bytes(5) = &H2 Then Return True
+                packet._Bytes(5) = TableId.PMT Then Return True
             Return False
         End Function
 
@@ -478,81 +478,81 @@ Partial Public Class DTVStream
             If packet.PID = PID And
                 PacketProgramNumber = ProgramNumber And
                 packet._Bytes(0) = &H47 And
-                packet._Bytes(5) = &H2 Then Return True
+                packet._Bytes(5) = TableId.PMT Then Return True
             Return False
         End Function
 
         Public Shared Function IsFirstPacketOfNITActual(ByVal packet As Packet) As Boolean
             If packet._Bytes(0) = &H47 And _
                packet.PayloadUnitStartIndicator And _
-               packet.PID = 16 And _
-               packet._Bytes(5) = &H40 Then Return True
+               packet.PID = TablePID.NIT And _
+               packet._Bytes(5) = TableId.NIT_ACTUAL Then Return True
             Return False
         End Function
 
         Public Shared Function IsFirstPacketOfNITOther(ByVal packet As Packet) As Boolean
             If packet._Bytes(0) = &H47 And _
                packet.PayloadUnitStartIndicator And _
-               packet.PID = 16 And _
-               packet._Bytes(5) = &H41 Then Return True
+               packet.PID = TablePID.NIT And _
+               packet._Bytes(5) = TableId.NIT_OTHER Then Return True
             Return False
         End Function
 
         Public Shared Function IsFirstPacketOfSDTActual(ByVal packet As Packet) As Boolean
             If packet._Bytes(0) = &H47 And _
                    packet.PayloadUnitStartIndicator And _
-                   packet.PID = 17 AndAlso _
-                   packet._Bytes(5) = &H42 Then Return True
+                   packet.PID = TablePID.SDT AndAlso _
+                   packet._Bytes(5) = TableId.SDT_ACTUAL Then Return True
             Return False
         End Function
 
         Public Shared Function IsFirstPacketOfSDTOther(ByVal packet As Packet) As Boolean
             If packet._Bytes(0) = &H47 And _
                packet.PayloadUnitStartIndicator And _
-               packet.PID = 17 AndAlso _
-               packet._Bytes(5) = &H46 Then Return True
+               packet.PID = TablePID.SDT AndAlso _
+               packet._Bytes(5) = TableId.SDT_OTHER Then Return True
             Return False
         End Function
 
         Public Shared Function IsFirstPacketOfEITActualPF(ByVal packet As Packet) As Boolean
             If packet._Bytes(0) = &H47 And _
                 packet.PayloadUnitStartIndicator And _
-                packet.PID = 18 AndAlso _
-                packet._Bytes(5) = &H4E Then Return True
+                packet.PID = TablePID.EIT AndAlso _
+                packet._Bytes(5) = TableId.EIT_ACTUAL_PF Then Return True
             Return False
         End Function
 
         Public Shared Function IsFirstPacketOfEITOtherPF(ByVal packet As Packet) As Boolean
             If packet._Bytes(0) = &H47 And _
                 packet.PayloadUnitStartIndicator And _
-                packet.PID = 18 AndAlso _
-                packet._Bytes(5) = &H4F Then Return True
+                packet.PID = TablePID.EIT AndAlso _
+                packet._Bytes(5) = TableId.EIT_OTHER_PF Then Return True
             Return False
         End Function
 
         Public Shared Function IsFirstPacketOfEITActualSchedule(ByVal packet As Packet) As Boolean
             If packet._Bytes(0) = &H47 And _
                packet.PayloadUnitStartIndicator And _
-               packet.PID = 18 AndAlso _
-               packet._Bytes(5) >= &H50 AndAlso _
-               packet._Bytes(5) <= &H5F Then Return True
+               packet.PID = TablePID.EIT AndAlso _
+               packet._Bytes(5) >= TableId.EIT_ACTUAL_SCHEDULE_1 AndAlso _
+               packet._Bytes(5) <= TableId.EIT_ACTUAL_SCHEDULE_16 Then Return True
             Return False
         End Function
 
         Public Shared Function IsFirstPacketOfEITOtherSchedule(ByVal packet As Packet) As Boolean
             If packet._Bytes(0) = &H47 And _
                packet.PayloadUnitStartIndicator And _
-               packet.PID = 18 AndAlso _
-               packet._Bytes(5) >= &H60 AndAlso _
-               packet._Bytes(5) <= &H6F Then Return True
+               packet.PID = TablePID.EIT AndAlso _
+               packet._Bytes(5) >= TableId.EIT_OTHER_SCHEDULE_1 AndAlso _
+               packet._Bytes(5) <= TableId.EIT_OTHER_SCHEDULE_16 Then Return True
             Return False
         End Function
 
         Public Shared Function IsFirstPacketOfTOT(ByVal packet As Packet) As Boolean
             If packet._Bytes(0) = &H47 And _
                 packet.PayloadUnitStartIndicator And _
-                packet.PID = 20 AndAlso _
-                packet._Bytes(5) = &H73 Then Return True
+                packet.PID = TablePID.TOT AndAlso _
+                packet._Bytes(5) = TableId.TOT Then Return True
             Return False
         End Function
 
@@ -561,9 +561,9 @@ Partial Public Class DTVStream
             ' is the table id.
             If packet._Bytes(0) = &H47 And _
                packet.PayloadUnitStartIndicator And _
-               packet.PID = 8187 And
+               packet.PID = TablePID.MGT And
                packet.AdaptationFieldControl = 1 And
-               packet._Bytes(5) = &HC7 Then Return True
+               packet._Bytes(5) = TableId.MGT Then Return True
             Return False
         End Function
 
@@ -573,9 +573,9 @@ Partial Public Class DTVStream
             Dim pid As UInt16 = BigEndianBitConverter.ToUInt16(packet._Bytes, 1) And &H1FFF
 
             If packet._Bytes(0) = &H47 And
-                pid = 8187 And
+                pid = TablePID.TVCT And
                 packet.AdaptationFieldControl = 1 And
-                packet._Bytes(5) = &HC8 Then Return True
+                packet._Bytes(5) = TableId.TVCT Then Return True
             Return False
         End Function
 
@@ -583,9 +583,9 @@ Partial Public Class DTVStream
             Dim pid As UInt16 = BigEndianBitConverter.ToUInt16(packet._Bytes, 1) And &H1FFF
 
             If packet._Bytes(0) = &H47 And
-                pid = 8187 And
+                pid = TablePID.CVCT And
                 packet.AdaptationFieldControl = 1 And
-                packet._Bytes(5) = &HC9 Then Return True
+                packet._Bytes(5) = TableId.CVCT Then Return True
             Return False
         End Function
 

@@ -437,7 +437,7 @@ Partial Public Class DTVStream
                         If progInfoEnd > BytesTable.Length - 4 Then Exit Sub
                         Do While k < progInfoEnd
                             Dim descrNum As Byte = BytesTable(k)
-                            If descrNum = 9 Then
+                            If descrNum = ConditionalAccessDescriptor.DESCRIPTOR_TAG Then
                                 _ContainsCrypted = True
                             End If
                             Dim lenDescr As Byte = BytesTable(k + 1)
@@ -469,7 +469,7 @@ Partial Public Class DTVStream
                             Dim esInfoEnd As Integer = i + ESDescrLength
                             If esInfoEnd > BytesTable.Length - 4 Then Exit Sub
                             Do While k < esInfoEnd
-                                If BytesTable(k) = 9 Then
+                                If BytesTable(k) = ConditionalAccessDescriptor.DESCRIPTOR_TAG Then
                                     _ContainsCrypted = True
                                 End If
                                 Dim lenDescr As Byte = BytesTable(k + 1)
@@ -517,7 +517,7 @@ Partial Public Class DTVStream
                     End If
                 End If
                 Dim pmtb(11) As Byte
-                pmtb(0) = &H2
+                pmtb(0) = TableId.PMT
                 'pmtb(1) as lenght bytes
                 'pmtb(2) as lenght bytes
                 pmtb(3) = GetBytesFromUInt16(ProgramNumber, True)
@@ -663,7 +663,7 @@ Partial Public Class DTVStream
                 End Function
                 Public Function GetVideo() As ProgramDefinition
                     For Each progD As ProgramDefinition In List
-                        If progD.StreamType = &H1 Or progD.StreamType = &H2 Or progD.StreamType = &H1B Then Return progD
+                        If progD.StreamType = StreamType.ITUT_A_ISO_IEC_11172_2_Video Or progD.StreamType = StreamType.ITUT_REC_H_262_ISO_IEC_13818_2_Video_or_ISO_IEC_11172_2_Constrained_parameter_video_stream Or progD.StreamType = StreamType.ITUT_REC_H_264_ISO_IEC_14496_10 Then Return progD
                     Next
                     Return Nothing
                 End Function
