@@ -54,15 +54,15 @@ Friend Module Cloning
                 End If
             Else
                 ' If the field is not inherited from ICloneable, call this function
-                Dim copy_val As Object = fld.GetValue(orig)
-                Clone(fld.GetValue(orig), copy_val, copies)
-                fld.SetValue(copy, copy_val)
+                Dim fieldCopy As Object = fld.GetValue(orig)
+                Clone(fld.GetValue(orig), fieldCopy, copies)
+                fld.SetValue(copy, fieldCopy)
             End If
         Next
 
         ' Public instance fields only: constants and other statics belong to no copy.
-        Dim public_fields As FieldInfo() = orig.GetType.GetFields(BindingFlags.Public Or BindingFlags.Instance)
-        For Each pfld As FieldInfo In public_fields
+        Dim publicFields As FieldInfo() = orig.GetType.GetFields(BindingFlags.Public Or BindingFlags.Instance)
+        For Each pfld As FieldInfo In publicFields
             If (pfld.FieldType.GetInterface("ICloneable") IsNot Nothing) Then
                 ' If the field inherits from ICloneable, use native cloning function
                 If pfld.FieldType IsNot copy.GetType.DeclaringType Then
@@ -77,9 +77,9 @@ Friend Module Cloning
                 End If
             Else
                 ' If the field is not inherited from ICloneable, call this function
-                Dim copy_val As Object = pfld.GetValue(orig)
-                Clone(pfld.GetValue(orig), copy_val, copies)
-                pfld.SetValue(copy, copy_val)
+                Dim fieldCopy As Object = pfld.GetValue(orig)
+                Clone(pfld.GetValue(orig), fieldCopy, copies)
+                pfld.SetValue(copy, fieldCopy)
             End If
 
         Next

@@ -211,17 +211,17 @@ Partial Public Class DTVStream
                 End Function
 
                 Private Function IClone() As Object Implements ICloneable.Clone
-                    Dim clsIClone As ServiceDescriptionCls = Me.MemberwiseClone
+                    Dim Copy As ServiceDescriptionCls = Me.MemberwiseClone
                     ' MemberwiseClone would share the descriptor collection, so it is replaced by
                     ' a copy.
-                    clsIClone.lDescriptors = Me.lDescriptors.Clone
+                    Copy.lDescriptors = Me.lDescriptors.Clone
 
                     If Me.lTag IsNot Nothing Then
                         Dim CloneTag As Object = Nothing
                         Cloning.Clone(Me.lTag, CloneTag)
-                        clsIClone.lTag = CloneTag
+                        Copy.lTag = CloneTag
                     End If
-                    Return clsIClone
+                    Return Copy
                 End Function
             End Class
 #End Region
@@ -573,14 +573,14 @@ Partial Public Class DTVStream
                 End Function
 
                 Private Function IClone() As Object Implements System.ICloneable.Clone
-                    Dim clsIClone As New ServiceDescriptionCollection
+                    Dim Copy As New ServiceDescriptionCollection
 
                     ' Each service is cloned, so the copy shares no service objects with the
                     ' original.
                     For Each service As ServiceDescriptionCls In Me.InnerList
-                        clsIClone.InnerList.Add(service.Clone)
+                        Copy.InnerList.Add(service.Clone)
                     Next
-                    Return clsIClone
+                    Return Copy
                 End Function
             End Class
         End Class

@@ -549,14 +549,14 @@ Partial Public Class DTVStream
                     Me._MIPPresent = If(rates(TablePID.MIP) > 0, True, False)
                 End If
             End If
-            Dim israte As Boolean = False
+            Dim ratesChanged As Boolean = False
             If rates Is Nothing = False Then
                 For Each pm As PMT In Me._PMTs
                     Dim pcrpidrated As Boolean = False
                     For Each progdefinition As PMT.ProgramDefinition In pm.ProgramDefinitions
                         Dim rate As UInt32 = rates(progdefinition.ElementaryPID)
                         progdefinition.Rate = rate
-                        If rate <> Me._Rates(progdefinition.ElementaryPID) Then israte = True
+                        If rate <> Me._Rates(progdefinition.ElementaryPID) Then ratesChanged = True
                         If progdefinition.ElementaryPID = pm.PCR.PID Then pcrpidrated = True
 
                         ' ECM rates are set only for PMTs that report crypted content.
@@ -564,7 +564,7 @@ Partial Public Class DTVStream
                             For Each cm As PMT.ECM In progdefinition.ECMs
                                 rate = rates(cm.PID)
                                 cm.Rate = rate
-                                If rate <> Me._Rates(cm.PID) Then israte = True
+                                If rate <> Me._Rates(cm.PID) Then ratesChanged = True
                             Next
                         End If
                     Next
@@ -572,14 +572,14 @@ Partial Public Class DTVStream
                     If pcrpidrated = False Then
                         Dim rate As UInt32 = rates(pm.PCR.PID)
                         pm.PCR.Rate = rate
-                        If rate <> Me._Rates(pm.PCR.PID) Then israte = True
+                        If rate <> Me._Rates(pm.PCR.PID) Then ratesChanged = True
                     End If
 
                     If pm.ContainsCrypted Then
                         For Each cm As PMT.ECM In pm.ECMs
                             Dim rate As UInt32 = rates(cm.PID)
                             cm.Rate = rate
-                            If rate <> Me._Rates(cm.PID) Then israte = True
+                            If rate <> Me._Rates(cm.PID) Then ratesChanged = True
                         Next
                     End If
                 Next
@@ -588,14 +588,14 @@ Partial Public Class DTVStream
                     For Each emmEntry As CAT.EMM In Me._CAT.AccessTable
                         Dim rate As UInt32 = rates(emmEntry.CA_PID)
                         emmEntry.Rate = rate
-                        If rate <> Me._Rates(emmEntry.CA_PID) Then israte = True
+                        If rate <> Me._Rates(emmEntry.CA_PID) Then ratesChanged = True
                     Next
                 End If
                 If Me._MGT Is Nothing = False AndAlso Me._MGT.IsCompleted Then
                     For Each mgtable As MGT.MGTTable In Me._MGT.MGTTables
                         Dim rate As UInt32 = rates(mgtable.TableTypePID)
                         mgtable.Rate = rate
-                        If rate <> Me._Rates(mgtable.TableTypePID) Then israte = True
+                        If rate <> Me._Rates(mgtable.TableTypePID) Then ratesChanged = True
                     Next
                 End If
                 ' The range skips PIDs below 0x20 and the null PID 0x1FFF. Under ATSC, 0x1FFB
@@ -605,7 +605,7 @@ Partial Public Class DTVStream
                         If X = TablePID.BASE_PID AndAlso Me._Standard = DTVStandard.ATSC Then Continue For
                         Dim rate As UInt32 = rates(X)
                         Me._Ghosts.Add(New Ghost(X, rates(X)))
-                        If rate <> Me._Rates(X) Then israte = True
+                        If rate <> Me._Rates(X) Then ratesChanged = True
                     End If
                 Next
                 ' The array is kept by reference, not copied. The next call must pass a new array;
@@ -613,12 +613,12 @@ Partial Public Class DTVStream
                 ' and reports no change.
                 Me._Rates = rates
             End If
-            Me._IsRateChanged = israte
+            Me._IsRateChanged = ratesChanged
             ' With RaiseEvents False both events are suppressed, but IsRateChanged is still
             ' updated.
             If Me._RaiseEvents Then
                 RaiseEvent AfterSet()
-                If israte Then RaiseEvent RateChanged()
+                If ratesChanged Then RaiseEvent RateChanged()
             End If
         End Sub
     End Class
