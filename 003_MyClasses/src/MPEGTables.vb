@@ -156,8 +156,7 @@ Partial Public Class DTVStream
                     Return IClone()
                 End Function
                 Private Function IClone() As Object Implements ICloneable.Clone
-                    Dim NewProgAs As New ProgramAssociationCls
-                    NewProgAs = MemberwiseClone()
+                    Dim NewProgAs As ProgramAssociationCls = MemberwiseClone()
                     If lTag IsNot Nothing Then
                         Dim NewTag As Object = Nothing
                         Cloning.Clone(lTag, NewTag)
@@ -438,7 +437,7 @@ Partial Public Class DTVStream
                         If progInfoEnd > BytesTable.Length - 4 Then Exit Sub
                         Do While k < progInfoEnd
                             Dim descrNum As Byte = BytesTable(k)
-                            If descrNum = 9 Then
+                            If descrNum = ConditionalAccessDescriptor.DESCRIPTOR_TAG Then
                                 _ContainsCrypted = True
                             End If
                             Dim lenDescr As Byte = BytesTable(k + 1)
@@ -451,8 +450,7 @@ Partial Public Class DTVStream
                                 If TypeOf (descrObj) Is ConditionalAccessDescriptor Then
                                     'Add ECM
                                     Dim cad As ConditionalAccessDescriptor = descrObj
-                                    Dim ECMp As New PMT.ECM(cad.CA_PID, cad.CASystemId)
-                                    _ECMs.Add(ECMp)
+                                    _ECMs.Add(New PMT.ECM(cad.CA_PID, cad.CASystemId))
                                 End If
                             End If
                             k += 2 + lenDescr
@@ -467,11 +465,11 @@ Partial Public Class DTVStream
                         i += 5
 
                         If ESDescrLength > 0 Then
-                            Dim k As Integer = CInt(i)
+                            Dim k As Integer = i
                             Dim esInfoEnd As Integer = i + ESDescrLength
                             If esInfoEnd > BytesTable.Length - 4 Then Exit Sub
                             Do While k < esInfoEnd
-                                If BytesTable(k) = 9 Then
+                                If BytesTable(k) = ConditionalAccessDescriptor.DESCRIPTOR_TAG Then
                                     _ContainsCrypted = True
                                 End If
                                 Dim lenDescr As Byte = BytesTable(k + 1)
@@ -485,8 +483,7 @@ Partial Public Class DTVStream
                                     If TypeOf (descr) Is ConditionalAccessDescriptor Then
                                         'Add ECM
                                         Dim cad As ConditionalAccessDescriptor = CType(descr, ConditionalAccessDescriptor)
-                                        Dim ECMp As New PMT.ECM(cad.CA_PID, cad.CASystemId)
-                                        progDefinition._ECMs.Add(ECMp)
+                                        progDefinition._ECMs.Add(New PMT.ECM(cad.CA_PID, cad.CASystemId))
                                     End If
                                 End If
                                 k += lenDescr + 2
@@ -520,7 +517,7 @@ Partial Public Class DTVStream
                     End If
                 End If
                 Dim pmtb(11) As Byte
-                pmtb(0) = &H2
+                pmtb(0) = TableId.PMT
                 'pmtb(1) as lenght bytes
                 'pmtb(2) as lenght bytes
                 pmtb(3) = GetBytesFromUInt16(ProgramNumber, True)
@@ -566,8 +563,7 @@ Partial Public Class DTVStream
                 pmtb(1) = GetBytesFromUInt16(pmtb.Length + 1, True) Or &HB0
                 pmtb(2) = GetBytesFromUInt16(pmtb.Length + 1, False)
 
-                Dim sect As Collections.PacketCollection = Collections.PacketCollection.BuildSection(pmtb, PID)
-                pmtpc.AddRange(sect)
+                pmtpc.AddRange(Collections.PacketCollection.BuildSection(pmtb, PID))
                 Return pmtpc
             End Function
             Public Function ContainsSameElementaryStreams(ByVal PMT As PMT) As Boolean
@@ -584,8 +580,7 @@ Partial Public Class DTVStream
                 Return IClone()
             End Function
             Private Function IClone() As Object Implements ICloneable.Clone
-                Dim NewPMT As New PMT
-                NewPMT = MemberwiseClone()
+                Dim NewPMT As PMT = MemberwiseClone()
 
                 NewPMT._PCR = _PCR.Clone(NewPMT)
                 NewPMT._ProgramInfo = _ProgramInfo.Clone
@@ -668,7 +663,7 @@ Partial Public Class DTVStream
                 End Function
                 Public Function GetVideo() As ProgramDefinition
                     For Each progD As ProgramDefinition In List
-                        If progD.StreamType = &H1 Or progD.StreamType = &H2 Or progD.StreamType = &H1B Then Return progD
+                        If progD.StreamType = StreamType.ITUT_A_ISO_IEC_11172_2_Video Or progD.StreamType = StreamType.ITUT_REC_H_262_ISO_IEC_13818_2_Video_or_ISO_IEC_11172_2_Constrained_parameter_video_stream Or progD.StreamType = StreamType.ITUT_REC_H_264_ISO_IEC_14496_10 Then Return progD
                     Next
                     Return Nothing
                 End Function

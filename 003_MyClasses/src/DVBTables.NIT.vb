@@ -1,5 +1,4 @@
 Option Explicit On
-Imports MyClasses.Hardware
 Imports System.ComponentModel
 Imports System.Runtime.Serialization.Formatters.Binary
 Partial Public Class DTVStream
@@ -109,10 +108,9 @@ Partial Public Class DTVStream
                     Return DirectCast(IClone(), TransportStream)
                 End Function
                 Private Overloads Function IClone() As Object Implements ICloneable.Clone
-                    Dim ts As New TransportStream
                     ' MemberwiseClone shares the descriptor collection, so it is replaced by a
                     ' copy to keep the clone independent.
-                    ts = DirectCast(MemberwiseClone(), TransportStream)
+                    Dim ts As TransportStream = DirectCast(MemberwiseClone(), TransportStream)
                     ts.lDescriptors = lDescriptors.Clone()
                     Return ts
                 End Function
@@ -319,28 +317,25 @@ Partial Public Class DTVStream
                         Dim NetworkDescriptorsEnd As Integer = Math.Min(_NetworkDescriptorsLength + 10, TableDataEnd)
                         Do While byteCounter + 2 <= NetworkDescriptorsEnd
                             Dim DescTag As Byte = BytesTable(byteCounter)
-                            Dim DescLenght As Byte = BytesTable(byteCounter + 1)
+                            Dim DescLength As Byte = BytesTable(byteCounter + 1)
                             ' A descriptor whose body would cross the end stops the loop, and the
                             ' bytes left are ignored.
-                            If byteCounter + 2 + DescLenght > NetworkDescriptorsEnd Then
+                            If byteCounter + 2 + DescLength > NetworkDescriptorsEnd Then
                                 Exit Do
                             End If
-                            Dim DescBytes As Byte() = New Byte(DescLenght - 1) {}
-                            Array.Copy(BytesTable, byteCounter + 2, DescBytes, 0, DescLenght)
+                            Dim DescBytes As Byte() = New Byte(DescLength - 1) {}
+                            Array.Copy(BytesTable, byteCounter + 2, DescBytes, 0, DescLength)
                             ' Unknown tags give Nothing and are skipped, but their bytes are still
                             ' stepped over.
-                            Dim __Desc As Object = Descriptors.Descriptor.ReturnNewDescriptor(DescTag, DescBytes)
-                            If __Desc IsNot Nothing Then
-                                _NetworkDescriptors.Add(DirectCast(__Desc, Descriptors.Descriptor))
+                            Dim NewDesc As Object = Descriptors.Descriptor.ReturnNewDescriptor(DescTag, DescBytes)
+                            If NewDesc IsNot Nothing Then
+                                _NetworkDescriptors.Add(DirectCast(NewDesc, Descriptors.Descriptor))
                             End If
-                            byteCounter += 2 + DescLenght
+                            byteCounter += 2 + DescLength
                         Loop
                     End If
                     'Resolve Transport Streams
                     Dim Counter As Integer = 12 + _NetworkDescriptorsLength
-                    If Counter <= TableDataEnd Then
-                        Dim TransportStreamLoopLength As UShort = MyMath.FormatUInt16(BytesTable(10 + _NetworkDescriptorsLength), BytesTable(11 + _NetworkDescriptorsLength)) And &HFFF
-                    End If
                     ' Each entry needs its 6 fixed bytes: stream id, original network id and a
                     ' 12-bit descriptors length.
                     Do While Counter + 6 <= TableDataEnd
@@ -354,17 +349,17 @@ Partial Public Class DTVStream
                             Dim TransportDescriptorsEnd As Integer = Math.Min(Counter + TransportDescriptorsLength, TableDataEnd)
                             Do While currentCount + 2 <= TransportDescriptorsEnd
                                 Dim DescTag As Byte = BytesTable(currentCount)
-                                Dim DescLenght As Byte = BytesTable(currentCount + 1)
-                                If currentCount + 2 + DescLenght > TransportDescriptorsEnd Then
+                                Dim DescLength As Byte = BytesTable(currentCount + 1)
+                                If currentCount + 2 + DescLength > TransportDescriptorsEnd Then
                                     Exit Do
                                 End If
-                                Dim DescBytes As Byte() = New Byte(DescLenght - 1) {}
-                                Array.Copy(BytesTable, currentCount + 2, DescBytes, 0, DescLenght)
-                                Dim __Desc As Descriptors.Descriptor = DirectCast(Descriptors.Descriptor.ReturnNewDescriptor(DescTag, DescBytes), Descriptors.Descriptor)
-                                If __Desc IsNot Nothing Then
-                                    NewTS.Descriptors.Add(__Desc)
+                                Dim DescBytes As Byte() = New Byte(DescLength - 1) {}
+                                Array.Copy(BytesTable, currentCount + 2, DescBytes, 0, DescLength)
+                                Dim NewDesc As Descriptors.Descriptor = DirectCast(Descriptors.Descriptor.ReturnNewDescriptor(DescTag, DescBytes), Descriptors.Descriptor)
+                                If NewDesc IsNot Nothing Then
+                                    NewTS.Descriptors.Add(NewDesc)
                                 End If
-                                currentCount += 2 + DescLenght
+                                currentCount += 2 + DescLength
                             Loop
                             ' Advancing by the declared length, not by currentCount, keeps the
                             ' next entry aligned even if a descriptor was cut short.
@@ -397,14 +392,14 @@ Partial Public Class DTVStream
                 End If
 
                 Dim Sections As New List(Of Byte())
-                Dim SectionLength As New UShort
+                Dim SectionLength As UShort
                 ' Counts the bytes after the length field that are always present: section bytes 3
                 ' to 9 (7 bytes) plus the 4-byte CRC, which is not written here.
                 SectionLength = 11
                 Dim Section As Byte()
                 Section = DirectCast(Array.CreateInstance(GetType(Byte), 10), Byte())
 
-                Section(0) = &H40            'Table ID
+                Section(0) = TableId.NIT_ACTUAL            'Table ID
                 Section(3) = GetBytesFromUInt16(_NetworkID, True)
                 Section(4) = GetBytesFromUInt16(_NetworkID, False)
                 ' Sets reserved bits 6 and 7, puts the version in bits 1 to 5, and sets
@@ -470,7 +465,7 @@ Partial Public Class DTVStream
                 For i As Byte = 0 To Sections.Count - 1
                     Sections(i)(6) = i
                     Sections(i)(7) = Sections.Count - 1
-                    NewPackets.AddRange(Collections.PacketCollection.BuildSection(Sections(i), 16, NewPackets.Count))
+                    NewPackets.AddRange(Collections.PacketCollection.BuildSection(Sections(i), TablePID.NIT, NewPackets.Count))
                 Next
                 Return NewPackets
             End Function
@@ -478,10 +473,9 @@ Partial Public Class DTVStream
                 Return DirectCast(IClone(), NIT)
             End Function
             Private Overloads Function IClone() As Object Implements ICloneable.Clone
-                Dim Table As New NIT
-                Table = DirectCast(MemberwiseClone(), NIT)
+                Dim Table As NIT = DirectCast(MemberwiseClone(), NIT)
                 ' Descriptors and streams are copied; the other fields come from MemberwiseClone.
-                Table._NetworkDescriptors = DirectCast(_NetworkDescriptors.Clone(), Collections.DescriptorCollection)
+                Table._NetworkDescriptors = _NetworkDescriptors.Clone()
                 Table._TransportStreams = _TransportStreams.Clone
                 Return Table
             End Function

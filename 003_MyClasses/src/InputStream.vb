@@ -3,7 +3,6 @@ Imports MyClasses.DTVStream.DVBTables
 Imports MyClasses.DTVStream.MPEGTables
 Imports MyClasses.DTVStream.ATSCTables
 Imports MyClasses.DTVStream.Descriptors
-Imports BigEndianBitConverter
 Partial Public Class DTVStream
     Partial Public Class Collections
         Partial Public Class PacketCollection
@@ -25,21 +24,21 @@ Partial Public Class DTVStream
                 Me.List.Clear()
             End Sub
             Public Sub AddRange(ByVal Packets As PacketCollection)
-                For Each a As Packet In Packets
-                    Me.List.Add(a)
+                For Each pk As Packet In Packets
+                    Me.List.Add(pk)
                 Next
             End Sub
             Public Function GetAllIndicesOf(ByVal PID As UInt16) As Integer()
-                Dim a(-1) As Integer
+                Dim indices(-1) As Integer
                 For b As Integer = 0 To Me.List.Count - 1
                     ' The PID is the low 13 bits of bytes 1 and 2. Returns an empty array when no
                     ' packet matches.
                     If (FormatUInt16(Me.List.Item(b)(1), Me.List.Item(b)(2)) And &H1FFF) = PID Then
-                        Array.Resize(a, a.Length + 1)
-                        a(a.Length - 1) = b
+                        Array.Resize(indices, indices.Length + 1)
+                        indices(indices.Length - 1) = b
                     End If
                 Next
-                Return a
+                Return indices
             End Function
             ''' <summary>
             ''' Numbers the continuity counters of the packets on this PID from 0 in their order
@@ -52,94 +51,94 @@ Partial Public Class DTVStream
                 Next
             End Sub
             Public Function GetBytes() As Byte()
-                Dim a(-1) As Byte
-                For Each b As Packet In Me.List
-                    Array.Resize(a, a.Length + b.GetBytes.Length)
-                    Array.Copy(b.GetBytes, 0, a, a.Length - b.GetBytes.Length, b.GetBytes.Length)
+                Dim bytes(-1) As Byte
+                For Each pk As Packet In Me.List
+                    Array.Resize(bytes, bytes.Length + pk.GetBytes.Length)
+                    Array.Copy(pk.GetBytes, 0, bytes, bytes.Length - pk.GetBytes.Length, pk.GetBytes.Length)
                 Next
-                Return a
+                Return bytes
             End Function
             Public Sub FromFile(ByVal Path As String)
                 Me.List.Clear()
-                Dim a() As Byte = IO.File.ReadAllBytes(Path)
+                Dim fileBytes() As Byte = IO.File.ReadAllBytes(Path)
                 ' Records are 256 bytes apart and only the first 188 bytes of each are used, so a
                 ' record counts once those 188 bytes are in the file.
-                For b As Integer = 0 To (a.Length + 68) \ 256 - 1
-                    Dim c(187) As Byte
-                    Array.Copy(a, b * 256, c, 0, 188)
+                For b As Integer = 0 To (fileBytes.Length + 68) \ 256 - 1
+                    Dim packetBytes(187) As Byte
+                    Array.Copy(fileBytes, b * 256, packetBytes, 0, 188)
                     ' Swaps each byte pair, so stored bytes 00 47 become 47 00.
-                    For d As Integer = 1 To c.Length - 1 Step 2
-                        Dim e As Byte = c(d - 1)
-                        c(d - 1) = c(d)
-                        c(d) = e
+                    For d As Integer = 1 To packetBytes.Length - 1 Step 2
+                        Dim tmp As Byte = packetBytes(d - 1)
+                        packetBytes(d - 1) = packetBytes(d)
+                        packetBytes(d) = tmp
                     Next
-                    Me.List.Add(New Packet(c))
+                    Me.List.Add(New Packet(packetBytes))
                 Next
             End Sub
             Public Sub FromTSFile(Path As String)
                 Me.List.Clear()
-                Dim a() As Byte = IO.File.ReadAllBytes(Path)
-                Dim b As Integer = 0
+                Dim fileBytes() As Byte = IO.File.ReadAllBytes(Path)
+                Dim pos As Integer = 0
                 ' Requiring a second 0x47 188 bytes later keeps a stray 0x47 inside a payload from
                 ' being taken as the start. A file with no such pair runs past its end and throws
                 ' IndexOutOfRangeException.
-                Do Until a(b) = &H47 AndAlso a(b + 188) = &H47
-                    b += 1
+                Do Until fileBytes(pos) = &H47 AndAlso fileBytes(pos + 188) = &H47
+                    pos += 1
                 Loop
                 Do
-                    Dim c(187) As Byte
-                    Array.Copy(a, b, c, 0, 188)
-                    Me.List.Add(New Packet(c))
-                    b += 188
-                Loop While b <= a.Length - 188 AndAlso a(b) = &H47
+                    Dim packetBytes(187) As Byte
+                    Array.Copy(fileBytes, pos, packetBytes, 0, 188)
+                    Me.List.Add(New Packet(packetBytes))
+                    pos += 188
+                Loop While pos <= fileBytes.Length - 188 AndAlso fileBytes(pos) = &H47
             End Sub
             Public Sub SortByPID()
                 'находим все pid
-                Dim d As New List(Of UInt16)
+                Dim pids As New List(Of UInt16)
                 ' Groups packets by ascending PID and keeps their original order within each PID.
-                For Each aa As Packet In Me.InnerList
-                    If Not d.Contains(aa.PID) Then d.Add(aa.PID)
+                For Each pk As Packet In Me.InnerList
+                    If Not pids.Contains(pk.PID) Then pids.Add(pk.PID)
                 Next
                 'сортируем
-                d.Sort()
-                Dim i As New PacketCollection
+                pids.Sort()
+                Dim sorted As New PacketCollection
                 'собираем
-                For Each pid As UInt16 In d
-                    For Each aa As Packet In Me.InnerList
-                        If aa.PID = pid Then i.Add(aa)
+                For Each pid As UInt16 In pids
+                    For Each pk As Packet In Me.InnerList
+                        If pk.PID = pid Then sorted.Add(pk)
                     Next
                 Next
                 ' InnerList is used directly, so the CollectionBase On* hooks are not called.
                 Me.InnerList.Clear()
-                Me.InnerList.AddRange(i)
+                Me.InnerList.AddRange(sorted)
             End Sub
             Public Shared Function GetSectionLengthBytes(ByVal SectionLength As UInt16, ByVal MSbyte As Boolean) As Byte
-                Dim a As UInt16
+                Dim result As UInt16
                 If MSbyte Then
                     ' 0xB0 sets section_syntax_indicator to 1, then a zero bit and two reserved
                     ' ones. The low nibble takes bits 8 to 11 of the 12-bit length. Example:
                     ' length 0x123 gives 0xB1 and 0x23.
-                    a = SectionLength And &HFF00
-                    a >>= 8
-                    a = a Or &HB0
+                    result = SectionLength And &HFF00
+                    result >>= 8
+                    result = result Or &HB0
                 Else
-                    a = SectionLength And &HFF
+                    result = SectionLength And &HFF
                 End If
-                Return CByte(a)
+                Return CByte(result)
             End Function
             Public Shared Function BuildSection(ByVal Data() As Byte, ByVal PID As UInt16, Optional ByVal FirstCounter As Integer = 0) As PacketCollection
-                Dim d As Byte
+                Dim packetCount As Byte
                 ' Up to 179 data bytes plus the 4-byte CRC fit in the 183 bytes of one packet.
                 If Data.Length <= 179 Then
-                    d = 1
+                    packetCount = 1
                 Else
                     ' The first packet gives 183 bytes to the section because byte 4 is the
                     ' pointer field; later packets give 184. The 4 CRC bytes are included.
                     ' Example: 400 data bytes make 404, and Ceiling((404 - 183) / 184) + 1 = 3
                     ' packets.
-                    d = Math.Ceiling((Data.Length + 4 - 183) / 184) + 1
+                    packetCount = Math.Ceiling((Data.Length + 4 - 183) / 184) + 1
                 End If
-                Dim e As New PacketCollection
+                Dim packets As New PacketCollection
                 Dim checksum() As Byte = GetCRC32(Data)
                 Array.Reverse(checksum)
                 ' Resize allocates a new array bound to the local Data, so the caller's array is
@@ -147,39 +146,39 @@ Partial Public Class DTVStream
                 Array.Resize(Data, Data.Length + 4)
                 Array.Copy(checksum, 0, Data, Data.Length - 4, 4)
                 Dim dataindex As UInt16
-                For a As Byte = 0 To d - 1
+                For a As Byte = 0 To packetCount - 1
                     ' Bytes past the end of the section stay 0xFF as stuffing.
-                    Dim c(187) As Byte
+                    Dim packetBytes(187) As Byte
                     For b As Byte = 0 To 187
-                        c(b) = &HFF
+                        packetBytes(b) = &HFF
                     Next
-                    e.Add(New Packet(c))
-                    e(a)(0) = &H47
-                    e(a)(2) = GetBytesFromUInt16(PID, False)
+                    packets.Add(New Packet(packetBytes))
+                    packets(a)(0) = &H47
+                    packets(a)(2) = GetBytesFromUInt16(PID, False)
                     ' 16 sets adaptation_field_control to payload only. The continuity counter
                     ' runs on from FirstCounter, the packets the table already has on this PID,
                     ' and wraps in the low nibble.
-                    e(a)(3) = 16 Or ((FirstCounter + a) And &HF)
+                    packets(a)(3) = 16 Or ((FirstCounter + a) And &HF)
                     If a = 0 Then
                         ' 0x40 sets payload_unit_start_indicator on the first packet only. Byte 4
                         ' is a zero pointer field.
-                        e(a)(1) = GetBytesFromUInt16(PID, True) Or &H40
-                        e(a)(4) = 0
+                        packets(a)(1) = GetBytesFromUInt16(PID, True) Or &H40
+                        packets(a)(4) = 0
                         For b As Byte = 5 To 187
-                            e(a)(b) = Data(dataindex)
+                            packets(a)(b) = Data(dataindex)
                             dataindex += 1US
                             If dataindex = Data.Length Then Exit For
                         Next
                     Else
-                        e(a)(1) = GetBytesFromUInt16(PID, True)
+                        packets(a)(1) = GetBytesFromUInt16(PID, True)
                         For b As Byte = 4 To 187
-                            e(a)(b) = Data(dataindex)
+                            packets(a)(b) = Data(dataindex)
                             dataindex += 1US
                             If dataindex = Data.Length Then Exit For
                         Next
                     End If
                 Next
-                Return e
+                Return packets
             End Function
             Public Shared Function GetCRC32(ByVal data() As Byte) As Byte()
                 Dim crc, xor1 As UInt32
@@ -471,52 +470,52 @@ Partial Public Class DTVStream
             ' applied, so rated PIDs from 0x20 up become ghosts.
             If Me._Packets Is Nothing = False AndAlso Me._Packets.Count Then
                 For X As Integer = 0 To packets.Count - 1
-                    If Me._Packets(X).PID = 0 Then
+                    If Me._Packets(X).PID = TablePID.PAT Then
                         If Me._PAT Is Nothing Then Me._PAT = New PAT
                         If Me._PAT.IsCompleted Then
                         Else
                             Me._PAT.AddTablePart(Me._Packets(X), checkContinuityCounter)
                         End If
-                    ElseIf Me._Packets(X).PID = 1 Then
+                    ElseIf Me._Packets(X).PID = TablePID.CAT Then
                         If Me._CAT Is Nothing Then Me._CAT = New CAT
                         If Me._CAT.IsCompleted Then
                         Else
                             Me._CAT.AddTablePart(Me._Packets(X), checkContinuityCounter)
                         End If
-                    ElseIf Me._Packets(X).PID = &H10US Then
+                    ElseIf Me._Packets(X).PID = TablePID.NIT Then
                         If Me._NIT Is Nothing Then Me._NIT = New NIT
                         ' Byte 5 is the table_id only when the pointer field is 0 and no
                         ' adaptation field comes before it. Only table_id 0x40 starts an NIT.
                         ' Continuation packets are always passed on, and IsCompleted stops further
                         ' parts.
-                        If If(Me._Packets(X).PayloadUnitStartIndicator, Me._Packets(X)(5) = &H40, True) Then
+                        If If(Me._Packets(X).PayloadUnitStartIndicator, Me._Packets(X)(5) = TableId.NIT_ACTUAL, True) Then
                             If Me._NIT.IsCompleted Then
                             Else
                                 Me._NIT.AddTablePart(Me._Packets(X), checkContinuityCounter)
                             End If
                         End If
-                    ElseIf Me._Packets(X).PID = &H11US Then
+                    ElseIf Me._Packets(X).PID = TablePID.SDT Then
                         If Me._SDT Is Nothing Then Me._SDT = New SDT
-                        If If(Me._Packets(X).PayloadUnitStartIndicator, Me._Packets(X)(5) = &H42, True) Then
+                        If If(Me._Packets(X).PayloadUnitStartIndicator, Me._Packets(X)(5) = TableId.SDT_ACTUAL, True) Then
                             If Me._SDT.IsCompleted Then
                             Else
                                 Me._SDT.AddTablePart(Me._Packets(X), checkContinuityCounter)
                             End If
                         End If
-                    ElseIf Me._Packets(X).PID = &H1FFBUS Then
+                    ElseIf Me._Packets(X).PID = TablePID.BASE_PID Then
                         ' A start packet opens a table only if its table_id matches and that table
                         ' is not created yet. A continuation packet goes to the first of MGT, TVCT
                         ' and CVCT that is started and still incomplete, in that order.
-                        If If(Me._Packets(X).PayloadUnitStartIndicator, Me._Packets(X)(5) = &HC7 AndAlso Me._MGT Is Nothing, Me._MGT Is Nothing = False AndAlso Me._MGT.IsCompleted = False) Then
+                        If If(Me._Packets(X).PayloadUnitStartIndicator, Me._Packets(X)(5) = TableId.MGT AndAlso Me._MGT Is Nothing, Me._MGT Is Nothing = False AndAlso Me._MGT.IsCompleted = False) Then
                             If Me._MGT Is Nothing Then Me._MGT = New MGT
                             Me._MGT.AddTablePart(Me._Packets(X), checkContinuityCounter)
-                        ElseIf If(Me._Packets(X).PayloadUnitStartIndicator, Me._Packets(X)(5) = &HC8 AndAlso Me._TVCT Is Nothing, Me._TVCT Is Nothing = False AndAlso Me._TVCT.IsCompleted = False) Then
+                        ElseIf If(Me._Packets(X).PayloadUnitStartIndicator, Me._Packets(X)(5) = TableId.TVCT AndAlso Me._TVCT Is Nothing, Me._TVCT Is Nothing = False AndAlso Me._TVCT.IsCompleted = False) Then
                             If Me._TVCT Is Nothing Then Me._TVCT = New TVCT
                             Me._TVCT.AddTablePart(Me._Packets(X), checkContinuityCounter)
-                        ElseIf If(Me._Packets(X).PayloadUnitStartIndicator, Me._Packets(X)(5) = &HC9 AndAlso Me._CVCT Is Nothing, Me._CVCT Is Nothing = False AndAlso Me._CVCT.IsCompleted = False) Then
+                        ElseIf If(Me._Packets(X).PayloadUnitStartIndicator, Me._Packets(X)(5) = TableId.CVCT AndAlso Me._CVCT Is Nothing, Me._CVCT Is Nothing = False AndAlso Me._CVCT.IsCompleted = False) Then
                             If Me._CVCT Is Nothing Then Me._CVCT = New CVCT
                             Me._CVCT.AddTablePart(Me._Packets(X), checkContinuityCounter)
-                        ElseIf If(Me._Packets(X).PayloadUnitStartIndicator, Me._Packets(X)(5) = &HCD, False) Then
+                        ElseIf If(Me._Packets(X).PayloadUnitStartIndicator, Me._Packets(X)(5) = TableId.STT, False) Then
                             Me._STTPresent = True
                         End If
                     Else
@@ -524,7 +523,7 @@ Partial Public Class DTVStream
                         ' A PMT is recognised by table_id 2 on any PID not handled above, without
                         ' looking at the PAT. Continuation packets are taken only for PIDs that
                         ' already hold a PMT.
-                        If If(Me._Packets(X).PayloadUnitStartIndicator = True, Me._Packets(X)(5) = &H2, Me._PMTs.GetByPID(pid).Count <> 0) Then
+                        If If(Me._Packets(X).PayloadUnitStartIndicator = True, Me._Packets(X)(5) = TableId.PMT, Me._PMTs.GetByPID(pid).Count <> 0) Then
                             Dim pm As PMT
                             If Me._PMTs.GetByPID(pid).Count = 0 Then
                                 pm = New PMT
@@ -537,27 +536,27 @@ Partial Public Class DTVStream
                             Else
                                 pm.AddTablePart(Me._Packets(X), checkContinuityCounter)
                             End If
-                        ElseIf Me._Packets(X).PayloadUnitStartIndicator AndAlso Me._Packets(X)(5) = &HCB Then
-                            Dim num As UInt16 = BigEndianBitConverter.ToUInt16(Me._Packets(X).GetBytes, 8)
-                            If Me._EITs(pid, num) Is Nothing Then Me._EITs.Add(New ATSCTables.EIT(pid, num))
+                        ElseIf Me._Packets(X).PayloadUnitStartIndicator AndAlso Me._Packets(X)(5) = TableId.ATSC_EIT Then
+                            Dim sourceId As UInt16 = BigEndianBitConverter.ToUInt16(Me._Packets(X).GetBytes, 8)
+                            If Me._EITs(pid, sourceId) Is Nothing Then Me._EITs.Add(New ATSCTables.EIT(pid, sourceId))
                         End If
                     End If
                 Next
                 ' These flags come only from the rates of PIDs 18 and 21. Without rates both stay
                 ' False.
                 If rates Is Nothing = False Then
-                    Me._EITPresent = If(rates(18) > 0, True, False)
-                    Me._MIPPresent = If(rates(21) > 0, True, False)
+                    Me._EITPresent = If(rates(TablePID.EIT) > 0, True, False)
+                    Me._MIPPresent = If(rates(TablePID.MIP) > 0, True, False)
                 End If
             End If
-            Dim israte As Boolean = False
+            Dim ratesChanged As Boolean = False
             If rates Is Nothing = False Then
                 For Each pm As PMT In Me._PMTs
                     Dim pcrpidrated As Boolean = False
                     For Each progdefinition As PMT.ProgramDefinition In pm.ProgramDefinitions
                         Dim rate As UInt32 = rates(progdefinition.ElementaryPID)
                         progdefinition.Rate = rate
-                        If rate <> Me._Rates(progdefinition.ElementaryPID) Then israte = True
+                        If rate <> Me._Rates(progdefinition.ElementaryPID) Then ratesChanged = True
                         If progdefinition.ElementaryPID = pm.PCR.PID Then pcrpidrated = True
 
                         ' ECM rates are set only for PMTs that report crypted content.
@@ -565,7 +564,7 @@ Partial Public Class DTVStream
                             For Each cm As PMT.ECM In progdefinition.ECMs
                                 rate = rates(cm.PID)
                                 cm.Rate = rate
-                                If rate <> Me._Rates(cm.PID) Then israte = True
+                                If rate <> Me._Rates(cm.PID) Then ratesChanged = True
                             Next
                         End If
                     Next
@@ -573,14 +572,14 @@ Partial Public Class DTVStream
                     If pcrpidrated = False Then
                         Dim rate As UInt32 = rates(pm.PCR.PID)
                         pm.PCR.Rate = rate
-                        If rate <> Me._Rates(pm.PCR.PID) Then israte = True
+                        If rate <> Me._Rates(pm.PCR.PID) Then ratesChanged = True
                     End If
 
                     If pm.ContainsCrypted Then
                         For Each cm As PMT.ECM In pm.ECMs
                             Dim rate As UInt32 = rates(cm.PID)
                             cm.Rate = rate
-                            If rate <> Me._Rates(cm.PID) Then israte = True
+                            If rate <> Me._Rates(cm.PID) Then ratesChanged = True
                         Next
                     End If
                 Next
@@ -589,24 +588,24 @@ Partial Public Class DTVStream
                     For Each emmEntry As CAT.EMM In Me._CAT.AccessTable
                         Dim rate As UInt32 = rates(emmEntry.CA_PID)
                         emmEntry.Rate = rate
-                        If rate <> Me._Rates(emmEntry.CA_PID) Then israte = True
+                        If rate <> Me._Rates(emmEntry.CA_PID) Then ratesChanged = True
                     Next
                 End If
                 If Me._MGT Is Nothing = False AndAlso Me._MGT.IsCompleted Then
                     For Each mgtable As MGT.MGTTable In Me._MGT.MGTTables
                         Dim rate As UInt32 = rates(mgtable.TableTypePID)
                         mgtable.Rate = rate
-                        If rate <> Me._Rates(mgtable.TableTypePID) Then israte = True
+                        If rate <> Me._Rates(mgtable.TableTypePID) Then ratesChanged = True
                     Next
                 End If
                 ' The range skips PIDs below 0x20 and the null PID 0x1FFF. Under ATSC, 0x1FFB
                 ' carries the PSIP base tables and is not reported as a ghost.
                 For X As UInt16 = &H20US To &H1FFEUS
                     If rates(X) > 0 AndAlso IsPIDPresent(X) = False Then
-                        If X = &H1FFBUS AndAlso Me._Standard = DTVStandard.ATSC Then Continue For
+                        If X = TablePID.BASE_PID AndAlso Me._Standard = DTVStandard.ATSC Then Continue For
                         Dim rate As UInt32 = rates(X)
                         Me._Ghosts.Add(New Ghost(X, rates(X)))
-                        If rate <> Me._Rates(X) Then israte = True
+                        If rate <> Me._Rates(X) Then ratesChanged = True
                     End If
                 Next
                 ' The array is kept by reference, not copied. The next call must pass a new array;
@@ -614,12 +613,12 @@ Partial Public Class DTVStream
                 ' and reports no change.
                 Me._Rates = rates
             End If
-            Me._IsRateChanged = israte
+            Me._IsRateChanged = ratesChanged
             ' With RaiseEvents False both events are suppressed, but IsRateChanged is still
             ' updated.
             If Me._RaiseEvents Then
                 RaiseEvent AfterSet()
-                If israte Then RaiseEvent RateChanged()
+                If ratesChanged Then RaiseEvent RateChanged()
             End If
         End Sub
     End Class

@@ -1,5 +1,3 @@
-Imports MyClasses.Collections
-Imports MyClasses.DVBPSI
 Imports System.ComponentModel
 Imports System.Security.Cryptography
 
@@ -32,7 +30,7 @@ Partial Public Class DTVStream
                 Dim CurrentSection(13) As Byte
 
                 'Header
-                CurrentSection(0) = &H4E
+                CurrentSection(0) = TableId.EIT_ACTUAL_PF
 
                 'BytesLen will be fixed in loop
 
@@ -129,7 +127,7 @@ Partial Public Class DTVStream
 
                 Dim Ret As New Collections.PacketCollection
                 For iSection As Byte = 0 To Sections.Count - 1
-                    Ret.AddRange(DTVStream.Collections.PacketCollection.BuildSection(Sections(iSection), 18, Ret.Count))
+                    Ret.AddRange(Collections.PacketCollection.BuildSection(Sections(iSection), TablePID.EIT, Ret.Count))
                 Next
 
                 Return Ret
@@ -140,8 +138,7 @@ Partial Public Class DTVStream
             End Function
 
             Private Function IClone() As Object Implements ICloneable.Clone
-                Dim Cloned As New EventInformationSection
-                Cloned = MyBase.MemberwiseClone()
+                Dim Cloned As EventInformationSection = MyBase.MemberwiseClone()
 
                 ' MemberwiseClone shares reference fields, so the event list is replaced by a deep
                 ' copy. Without this, edits to the clone's events would change this section.
@@ -280,8 +277,7 @@ Partial Public Class DTVStream
                 End Function
 
                 Private Function IClone() As Object Implements ICloneable.Clone
-                    Dim Cloned As New ProgramEvent
-                    Cloned = MyBase.MemberwiseClone()
+                    Dim Cloned As ProgramEvent = MyBase.MemberwiseClone()
 
                     ' Descriptors are copied so the clone's list is independent. The other fields
                     ' are value types copied by MemberwiseClone.
@@ -380,8 +376,8 @@ Partial Public Class DTVStream
                 ' + 6 bytes, so it must stay at or below 182. Example: no transmitters gives 19
                 ' and uses 25 bytes.
                 Dim SectionLength As Byte = 19
-                For iiii As Integer = 0 To Me._TxInformations.Count - 1
-                    SectionLength += Me._TxInformations.Item(iiii).FunctionLoopLength + 3
+                For t As Integer = 0 To Me._TxInformations.Count - 1
+                    SectionLength += Me._TxInformations.Item(t).FunctionLoopLength + 3
                 Next
 
                 Dim PSIHeader(3) As Byte
@@ -423,24 +419,24 @@ Partial Public Class DTVStream
                 ' tIndex is a Byte, so writes must end below 256; the SectionLength limit keeps
                 ' them there.
                 Dim tIndex As Byte = 17
-                For iii As Integer = 0 To Me._TxInformations.Count - 1
-                    SectionData(tIndex) = GetBytesFromUInt16(Me._TxInformations.Item(iii).TxIdentifier, True)
-                    SectionData(tIndex + 1) = GetBytesFromUInt16(Me._TxInformations.Item(iii).TxIdentifier, False)
+                For t As Integer = 0 To Me._TxInformations.Count - 1
+                    SectionData(tIndex) = GetBytesFromUInt16(Me._TxInformations.Item(t).TxIdentifier, True)
+                    SectionData(tIndex + 1) = GetBytesFromUInt16(Me._TxInformations.Item(t).TxIdentifier, False)
                     ' FunctionLoopLength sums the FunctionLength values, which already include
                     ' each function's tag and length bytes.
-                    SectionData(tIndex + 2) = Me._TxInformations.Item(iii).FunctionLoopLength
+                    SectionData(tIndex + 2) = Me._TxInformations.Item(t).FunctionLoopLength
 
                     tIndex += 3
 
-                    For iiiii As Integer = 0 To Me._TxInformations.Item(iii).Functions.Count - 1
-                        SectionData(tIndex) = Me._TxInformations.Item(iii).Functions.Item(iiiii).FunctionTag
-                        SectionData(tIndex + 1) = Me._TxInformations.Item(iii).Functions.Item(iiiii).FunctionLength
+                    For f As Integer = 0 To Me._TxInformations.Item(t).Functions.Count - 1
+                        SectionData(tIndex) = Me._TxInformations.Item(t).Functions.Item(f).FunctionTag
+                        SectionData(tIndex + 1) = Me._TxInformations.Item(t).Functions.Item(f).FunctionLength
 
                         tIndex += 2
-                        For Offset As Integer = 0 To Me._TxInformations.Item(iii).Functions.Item(iiiii).Data.Length - 1
-                            SectionData(tIndex + Offset) = Me._TxInformations.Item(iii).Functions.Item(iiiii).Data(Offset)
+                        For Offset As Integer = 0 To Me._TxInformations.Item(t).Functions.Item(f).Data.Length - 1
+                            SectionData(tIndex + Offset) = Me._TxInformations.Item(t).Functions.Item(f).Data(Offset)
                         Next
-                        tIndex += Me._TxInformations.Item(iii).Functions.Item(iiiii).Data.Length
+                        tIndex += Me._TxInformations.Item(t).Functions.Item(f).Data.Length
                     Next
                 Next
 
@@ -554,8 +550,7 @@ Partial Public Class DTVStream
                                 Array.Reverse(data)
                                 Dim timeOffset As Short = BitConverter.ToInt16(data, 0)
 
-                                Dim newFunction As New TimeOffsetFunction(timeOffset)
-                                Me.List.Add(newFunction)
+                                Me.List.Add(New TimeOffsetFunction(timeOffset))
                             Case 1
                                 If data.Length < 3 Then Exit Select
                                 ' The 3 big-endian bytes are laid out little-endian in bData. Byte
@@ -572,14 +567,12 @@ Partial Public Class DTVStream
 
                                 Dim frequencyOffset As Integer = BitConverter.ToInt32(bData, 0)
 
-                                Dim newFunction As New TransmitterInformations.FrequencyOffsetFunction(frequencyOffset)
-                                Me.List.Add(newFunction)
+                                Me.List.Add(New TransmitterInformations.FrequencyOffsetFunction(frequencyOffset))
                             Case 2
                                 If data.Length < 2 Then Exit Select
                                 Dim txPower As UInt16 = FormatUInt16(data(0), data(1))
 
-                                Dim newFunction As New TransmitterPowerFunction(txPower)
-                                Me.List.Add(newFunction)
+                                Me.List.Add(New TransmitterPowerFunction(txPower))
                             Case 3
                                 ' Each byte becomes one character through Chr, which maps bytes
                                 ' above 127 through the current ANSI code page.
@@ -587,8 +580,7 @@ Partial Public Class DTVStream
                                 For x As Integer = 0 To data.Length - 1
                                     str &= Chr(data(x))
                                 Next
-                                Dim newFunction As New PrivateDataFunction(str)
-                                Me.List.Add(newFunction)
+                                Me.List.Add(New PrivateDataFunction(str))
                         End Select
                     End Sub
                 End Class

@@ -16,7 +16,7 @@ Partial Public Class DTVStream
                 If IncrementVersion = True Then
                     ' The version is a 5-bit field, so 31 wraps to 0. An empty table returns
                     ' before this point and leaves the version unchanged.
-                    If _VersionNumber = 31 Then _VersionNumber = 0 Else _VersionNumber += CByte(1)
+                    If _VersionNumber = 31 Then _VersionNumber = 0 Else _VersionNumber += 1
                 End If
                 Dim sections As New List(Of Byte())
                 ' The section length counts the 5 bytes after the length field plus the 4-byte
@@ -26,7 +26,7 @@ Partial Public Class DTVStream
                 Dim currentdata(7) As Byte
 
                 ' Table id 1. Bytes 3 and 4 are always written as 0xFF here.
-                currentdata(0) = &H1
+                currentdata(0) = TableId.CAT
                 'currentdata(1) : skrivs senare
                 'currentdata(2) : skrivs senare
                 currentdata(3) = &HFF
@@ -39,7 +39,7 @@ Partial Public Class DTVStream
 
                 For Each emmItem As EMM In _AccessTable
                     Dim currentemm(5) As Byte
-                    currentemm(0) = &H9
+                    currentemm(0) = Descriptors.ConditionalAccessDescriptor.DESCRIPTOR_TAG
                     currentemm(1) = emmItem.DescriptorLength
                     ' CA descriptor layout: tag 9, the length, a 2-byte system id, then the 13-bit
                     ' CA PID with the three reserved bits set. Private data follows when the
@@ -80,23 +80,21 @@ Partial Public Class DTVStream
                 Dim result As New Collections.PacketCollection
                 ' Section numbers are Bytes counted from 0, and each section carries the index of
                 ' the last one.
-                For fd As Byte = 0 To sections.Count - 1
-                    sections(fd)(6) = fd
-                    sections(fd)(7) = CByte(sections.Count - 1)
-                    result.AddRange(Collections.PacketCollection.BuildSection(sections(fd), 1, result.Count))
+                For i As Byte = 0 To sections.Count - 1
+                    sections(i)(6) = i
+                    sections(i)(7) = CByte(sections.Count - 1)
+                    result.AddRange(Collections.PacketCollection.BuildSection(sections(i), TablePID.CAT, result.Count))
                 Next
                 Return result
             End Function
 
             Public Overloads Function Clone() As CAT
-                Return DirectCast(IClone(), MyClasses.DTVStream.MPEGTables.CAT)
+                Return DirectCast(IClone(), CAT)
             End Function
             Private Overloads Function IClone() As Object Implements System.ICloneable.Clone
-                Dim ret As New CAT
-
                 ' MemberwiseClone shares reference fields, so the EMM list is replaced by its own
                 ' clone and the tag is cloned when present.
-                ret = DirectCast(Me.MemberwiseClone(), CAT)
+                Dim ret As CAT = DirectCast(Me.MemberwiseClone(), CAT)
                 ret._AccessTable = _AccessTable.Clone
 
                 If _Tag IsNot Nothing Then
@@ -503,19 +501,19 @@ Partial Public Class DTVStream
                         BeginWriteFrom = _SectionLength + 3US
                     End If
                 Else
-                    Dim remainingBytes As Integer = CInt(_SectionLength) + 3 - CInt(InsertedBytes)
+                    Dim remainingBytes As Integer = _SectionLength + 3 - InsertedBytes
                     ' Continuation packets are dropped when no section is open, when the section
                     ' is already whole, or when the copy would run past the buffer.
                     If _SectionLength = 0 OrElse BytesTable Is Nothing OrElse remainingBytes <= 0 OrElse _
-                        CInt(BeginWriteFrom) + Math.Min(remainingBytes, 184) > BytesTable.Length Then
+                        BeginWriteFrom + Math.Min(remainingBytes, 184) > BytesTable.Length Then
                         'Keine begonnene Sektion : Paket ignorieren
                         Exit Sub
                     End If
                     If _SectionLength + 3 - InsertedBytes >= 184 Then
                         'Sektion musste begonnen werden und wird jetzt fortgesetzt
                         Array.Copy(Packet.GetBytes, 4, BytesTable, BeginWriteFrom, 184)
-                        InsertedBytes += CUShort(184)
-                        BeginWriteFrom += CUShort(184)
+                        InsertedBytes += 184
+                        BeginWriteFrom += 184
                     Else
                         'Sektion kann vollendet werden
                         Array.Copy(Packet.GetBytes, 4, BytesTable, BeginWriteFrom, _SectionLength + 3 - InsertedBytes)
@@ -532,9 +530,9 @@ Partial Public Class DTVStream
                     ' without marking the table complete and without reading any program.
                     Array.ConstrainedCopy(BytesTable, _SectionLength + 3 - 4, crcFromStream, 0, 4)
                     Array.Reverse(crcFromStream)
-                    Dim bytesToCrc1(_SectionLength + 3 - 4 - 1) As Byte
-                    Array.ConstrainedCopy(BytesTable, 0, bytesToCrc1, 0, _SectionLength + 3 - 4)
-                    Dim newCrc() As Byte = Collections.PacketCollection.GetCRC32(bytesToCrc1)
+                    Dim bytesToCrc(_SectionLength + 3 - 4 - 1) As Byte
+                    Array.ConstrainedCopy(BytesTable, 0, bytesToCrc, 0, _SectionLength + 3 - 4)
+                    Dim newCrc() As Byte = Collections.PacketCollection.GetCRC32(bytesToCrc)
                     For n As Integer = 0 To 3
                         If newCrc(n) <> crcFromStream(n) Then Exit Sub ' bei CRC-Fehler : Ende
                     Next
@@ -543,18 +541,18 @@ Partial Public Class DTVStream
                     _IsTableCompleted = True
 
                     'Verarbeitung / Array kopieren
-                    Dim bytesToCrc(_SectionLength - 5 - 4 - 1) As Byte
+                    Dim entryBytes(_SectionLength - 5 - 4 - 1) As Byte
                     ' Entries start at offset 8, after 3 bytes of table id and length and 5 header
                     ' bytes. The count is the section length minus 9. Example: length 17 gives 8
                     ' bytes, which is two entries.
-                    Array.ConstrainedCopy(bytesToCrc1, 8, bytesToCrc, 0, bytesToCrc.Length)
+                    Array.ConstrainedCopy(bytesToCrc, 8, entryBytes, 0, entryBytes.Length)
 
-                    If bytesToCrc.Length >= 4 Then
+                    If entryBytes.Length >= 4 Then
                         ' Each entry is 4 bytes: the program number, then a 13-bit PID under three
                         ' reserved bits. Trailing bytes too few for a full entry are skipped.
-                        For pr As UInt16 = 0 To CType(bytesToCrc.Length \ 4 - 1, UInt16)
-                            Dim ProgNum As UInt16 = MyMath.FormatUInt16(bytesToCrc(pr * 4), bytesToCrc(1 + pr * 4))
-                            Dim ProgPID As UInt16 = CUShort(MyMath.FormatUInt16(bytesToCrc(2 + pr * 4), bytesToCrc(3 + pr * 4)) And &H1FFF)
+                        For pr As UInt16 = 0 To CType(entryBytes.Length \ 4 - 1, UInt16)
+                            Dim ProgNum As UInt16 = MyMath.FormatUInt16(entryBytes(pr * 4), entryBytes(1 + pr * 4))
+                            Dim ProgPID As UInt16 = CUShort(MyMath.FormatUInt16(entryBytes(2 + pr * 4), entryBytes(3 + pr * 4)) And &H1FFF)
                             ' Program number 0 only sets the NIT flag. Its PID is not kept, and
                             ' GetPackets always writes PID 16 for it.
                             If ProgNum = 0 Then
@@ -584,14 +582,14 @@ Partial Public Class DTVStream
                 If _AssociationTable.Count = 0 Then Return New Collections.PacketCollection
 
                 If IncrementVersion = True Then
-                    If _VersionNumber = 31 Then _VersionNumber = 0 Else _VersionNumber += CByte(1)
+                    If _VersionNumber = 31 Then _VersionNumber = 0 Else _VersionNumber += 1
                 End If
                 Dim sections As New List(Of Byte())
                 Dim currentSectionLength As UInt16 = 9
                 Dim currentdata(7) As Byte
 
                 ' Table id 0, followed by the transport stream id in bytes 3 and 4.
-                currentdata(0) = &H0
+                currentdata(0) = TableId.PAT
                 'currentdata(1) : skrivs senare
                 'currentdata(2) : skrivs senare
                 currentdata(3) = MyMath.GetBytesFromUInt16(_TransportStreamId, True)
@@ -604,7 +602,7 @@ Partial Public Class DTVStream
                 If _NITreferenced = True Then
                     ' The NIT entry goes first: program number 0 with PID 16 and the three
                     ' reserved bits set.
-                    Dim temp() As Byte = New Byte() {0, 0, MyMath.GetBytesFromUInt16(16US, True) Or &HE0, MyMath.GetBytesFromUInt16(16US, False)}
+                    Dim temp() As Byte = New Byte() {0, 0, MyMath.GetBytesFromUInt16(TablePID.NIT, True) Or &HE0, MyMath.GetBytesFromUInt16(TablePID.NIT, False)}
                     Array.Resize(currentdata, currentdata.Length + 4)
                     Array.Copy(temp, 0, currentdata, currentdata.Length - 4, 4)
                     currentSectionLength += CType(temp.Length, UInt16)
@@ -637,10 +635,10 @@ Partial Public Class DTVStream
                 currentdata(2) = MyMath.GetBytesFromUInt16(currentSectionLength, False)
                 sections.Add(currentdata)
                 Dim result As New Collections.PacketCollection
-                For fd As Byte = 0 To sections.Count - 1
-                    sections(fd)(6) = fd
-                    sections(fd)(7) = CByte(sections.Count - 1)
-                    result.AddRange(Collections.PacketCollection.BuildSection(sections(fd), 0, result.Count))
+                For i As Byte = 0 To sections.Count - 1
+                    sections(i)(6) = i
+                    sections(i)(7) = CByte(sections.Count - 1)
+                    result.AddRange(Collections.PacketCollection.BuildSection(sections(i), TablePID.PAT, result.Count))
                 Next
                 Return result
             End Function
@@ -660,9 +658,7 @@ Partial Public Class DTVStream
             End Sub
 
             Private Function IClone() As Object Implements System.ICloneable.Clone
-                Dim ret As New PAT
-
-                ret = DirectCast(Me.MemberwiseClone(), PAT)
+                Dim ret As PAT = DirectCast(Me.MemberwiseClone(), PAT)
                 ' Assigning through the WithEvents field hooks this clone's ProgramAdded and
                 ' ProgramRemoved handlers to the new collection. The memberwise copy alone would
                 ' leave them unhooked.
@@ -671,7 +667,7 @@ Partial Public Class DTVStream
                 Return ret
             End Function
             Public Function Clone() As PAT
-                Return CType(IClone(), DTVStream.MPEGTables.PAT)
+                Return CType(IClone(), PAT)
             End Function
 
             ''' <summary>
@@ -722,7 +718,7 @@ Partial Public Class DTVStream
                 ''' </summary>
                 ''' <param name="newProgAssociation">element to add</param>
                 ''' <remarks></remarks>
-                Sub Add(ByVal newProgAssociation As MyClasses.DTVStream.MPEGTables.PAT.ProgramAssociationCls)
+                Sub Add(ByVal newProgAssociation As ProgramAssociationCls)
                     List.Add(newProgAssociation)
                     OnAdd()
                 End Sub

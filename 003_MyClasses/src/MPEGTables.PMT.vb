@@ -12,22 +12,22 @@ Partial Public Class DTVStream
                 Public Function GetAudio() As PMT.ProgramDefinition()
                     Dim MyArray As List(Of PMT.ProgramDefinition) = New List(Of PMT.ProgramDefinition)
                     For Each Definition As PMT.ProgramDefinition In MyBase.List
-                        If Definition.StreamType = &H3 Or _
-                            Definition.StreamType = &H4 Then MyArray.Add(Definition)
+                        If Definition.StreamType = StreamType.ISO_IEC_11172_3_Audio Or _
+                            Definition.StreamType = StreamType.ISO_IEC_13818_3_Audio Then MyArray.Add(Definition)
                     Next
                     Return MyArray.ToArray
                 End Function
                 Public Function GetPrivateData() As PMT.ProgramDefinition()
                     Dim MyArray As List(Of PMT.ProgramDefinition) = New List(Of PMT.ProgramDefinition)
                     For Each Definition As PMT.ProgramDefinition In MyBase.List
-                        If Definition.StreamType = &H6 Then MyArray.Add(Definition)
+                        If Definition.StreamType = StreamType.ITUT_REC_H_222_0_ISO_IEC_13818_1_PES_packets_containing_private_data Then MyArray.Add(Definition)
                     Next
                     Return MyArray.ToArray
                 End Function
                 Public Function GetOtherTypes() As PMT.ProgramDefinition()
                     Dim MyArray As List(Of PMT.ProgramDefinition) = New List(Of PMT.ProgramDefinition)
                     For Each Definition As PMT.ProgramDefinition In MyBase.List
-                        If Definition.StreamType = &H5 OrElse (Definition.StreamType > &H6 And Not Definition.StreamType = &H1B) Then
+                        If Definition.StreamType = StreamType.ITUT_REC_H_222_0_ISO_IEC_13818_1_private_sections OrElse (Definition.StreamType > &H6 And Not Definition.StreamType = StreamType.ITUT_REC_H_264_ISO_IEC_14496_10) Then
                             MyArray.Add(Definition)
                         End If
                     Next
@@ -177,8 +177,7 @@ Partial Public Class DTVStream
                 End Property
 
                 Public Function Clone(ByVal newParentPMT As PMT) As PMT.ProgramClockReference
-                    Dim nPCR As New ProgramClockReference(newParentPMT)
-                    nPCR = MemberwiseClone()
+                    Dim nPCR As ProgramClockReference = MemberwiseClone()
                     nPCR._ParentPMT = newParentPMT
 
                     Dim tmpTag As Object
@@ -233,8 +232,8 @@ Partial Public Class DTVStream
                 End Function
 
                 Public Function Contains(ByVal ECM As ECM) As Boolean
-                    For Each _ECM As ECM In MyBase.List
-                        If _ECM.PID = ECM.PID AndAlso _ECM.CASystemId = ECM.CASystemId Then Return True
+                    For Each ECMToCompare As ECM In MyBase.List
+                        If ECMToCompare.PID = ECM.PID AndAlso ECMToCompare.CASystemId = ECM.CASystemId Then Return True
                     Next
                     Return False
                 End Function
@@ -517,8 +516,8 @@ Partial Public Class DTVStream
 
                     Dim xI As Integer = 14
                     While xI + 12 <= BytesTable.Length - 4
-                        Dim lProgramEvent As New EventInformationSection.ProgramEvent
-                        lProgramEvent.EventId = MyMath.FormatUInt16(BytesTable(xI), BytesTable(xI + 1))
+                        Dim ProgEvent As New EventInformationSection.ProgramEvent
+                        ProgEvent.EventId = MyMath.FormatUInt16(BytesTable(xI), BytesTable(xI + 1))
                         xI += 2
 
                         Dim Days As UInt16 = MyMath.FormatUInt16(BytesTable(xI), BytesTable(xI + 1))
@@ -534,33 +533,33 @@ Partial Public Class DTVStream
                         Dim Minutes As Integer = Hex(BytesTable(xI + 1))
                         Dim Seconds As Integer = Hex(BytesTable(xI + 2))
                         xI += 3
-                        lProgramEvent.StartTime = New DateTime(Year, Month, D, Hour, Minutes, Seconds)
+                        ProgEvent.StartTime = New DateTime(Year, Month, D, Hour, Minutes, Seconds)
 
                         Hour = Hex(BytesTable(xI))
                         Minutes = Hex(BytesTable(xI + 1))
                         Seconds = Hex(BytesTable(xI + 2))
-                        lProgramEvent.Duration = New TimeSpan(Hour, Minutes, Seconds)
+                        ProgEvent.Duration = New TimeSpan(Hour, Minutes, Seconds)
                         xI += 3
 
-                        lProgramEvent.RunningStatus = (BytesTable(xI) And &HE0) >> 5
-                        lProgramEvent.FreeCAmode = ((BytesTable(xI) And &H10) >> 4) <> 0
+                        ProgEvent.RunningStatus = (BytesTable(xI) And &HE0) >> 5
+                        ProgEvent.FreeCAmode = ((BytesTable(xI) And &H10) >> 4) <> 0
                         Dim DescriptorsLength As UInt16 = MyMath.FormatUInt16(BytesTable(xI), BytesTable(xI + 1)) And 4095
                         xI += 2
 
                         If DescriptorsLength > 0 Then
                             Dim Descrtmp() As Byte = Array.CreateInstance(GetType(Byte), 0)
                             Dim LastByte As UInt16 = xI + DescriptorsLength
-                            Dim EndOfDescriptors As Integer = Math.Min(CInt(LastByte), BytesTable.Length - 4)
-                            Do While xI + 2 <= EndOfDescriptors AndAlso xI + 2 + CInt(BytesTable(xI + 1)) <= EndOfDescriptors
+                            Dim EndOfDescriptors As Integer = Math.Min(LastByte, BytesTable.Length - 4)
+                            Do While xI + 2 <= EndOfDescriptors AndAlso xI + 2 + BytesTable(xI + 1) <= EndOfDescriptors
                                 Array.Resize(Descrtmp, BytesTable(xI + 1))
                                 Array.Copy(BytesTable, xI + 2, Descrtmp, 0, BytesTable(xI + 1))
                                 Dim tmpDesc As Object = Descriptors.Descriptor.ReturnNewDescriptor(BytesTable(xI), Descrtmp)
-                                If tmpDesc IsNot Nothing Then lProgramEvent.Descriptors.Add(tmpDesc)
+                                If tmpDesc IsNot Nothing Then ProgEvent.Descriptors.Add(tmpDesc)
                                 xI += BytesTable(xI + 1) + 2
                             Loop
                             xI = LastByte
                         End If
-                        lProgramEvents.Add(lProgramEvent)
+                        lProgramEvents.Add(ProgEvent)
                     End While
                 End If
 

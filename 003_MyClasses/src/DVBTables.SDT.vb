@@ -211,18 +211,17 @@ Partial Public Class DTVStream
                 End Function
 
                 Private Function IClone() As Object Implements ICloneable.Clone
-                    Dim clsIClone As New ServiceDescriptionCls
-                    clsIClone = Me.MemberwiseClone
+                    Dim Copy As ServiceDescriptionCls = Me.MemberwiseClone
                     ' MemberwiseClone would share the descriptor collection, so it is replaced by
                     ' a copy.
-                    clsIClone.lDescriptors = Me.lDescriptors.Clone
+                    Copy.lDescriptors = Me.lDescriptors.Clone
 
                     If Me.lTag IsNot Nothing Then
-                        Dim CloneTag As New Object
+                        Dim CloneTag As Object = Nothing
                         Cloning.Clone(Me.lTag, CloneTag)
-                        clsIClone.lTag = CloneTag
+                        Copy.lTag = CloneTag
                     End If
-                    Return clsIClone
+                    Return Copy
                 End Function
             End Class
 #End Region
@@ -412,7 +411,7 @@ Partial Public Class DTVStream
                 ' plus the 4 CRC bytes give the starting 12.
                 Dim Index As UInt16 = 12
                 Dim Header As Byte() = Array.CreateInstance(GetType(Byte), 11)
-                Header(0) = &H42
+                Header(0) = TableId.SDT_ACTUAL
                 Header(3) = MyMath.GetBytesFromUInt16(Me._TransportStreamId, True)
                 Header(4) = MyMath.GetBytesFromUInt16(Me._TransportStreamId, False)
                 ' Sets the two reserved bits, puts the version in bits 1-5 and sets
@@ -489,8 +488,7 @@ Partial Public Class DTVStream
             End Function
 
             Private Function IClone() As Object Implements ICloneable.Clone
-                Dim RetVal As New SDT
-                RetVal = Me.MemberwiseClone
+                Dim RetVal As SDT = Me.MemberwiseClone
                 With RetVal
                     ' Assigning through the WithEvents field hooks this clone's ServiceAdded and
                     ' ServiceRemoved handlers to the new collection. MemberwiseClone leaves
@@ -575,14 +573,14 @@ Partial Public Class DTVStream
                 End Function
 
                 Private Function IClone() As Object Implements System.ICloneable.Clone
-                    Dim clsIClone As New ServiceDescriptionCollection
+                    Dim Copy As New ServiceDescriptionCollection
 
                     ' Each service is cloned, so the copy shares no service objects with the
                     ' original.
                     For Each service As ServiceDescriptionCls In Me.InnerList
-                        clsIClone.InnerList.Add(service.Clone)
+                        Copy.InnerList.Add(service.Clone)
                     Next
-                    Return clsIClone
+                    Return Copy
                 End Function
             End Class
         End Class
@@ -623,7 +621,6 @@ Partial Public Class DTVStream
 
             Public Sub [Set](ByVal packet As Packet)
                 Dim bytes As Byte() = packet.GetBytes
-                Dim SectionLength As UInt16 = MyMath.FormatUInt16(bytes(6) And &HF, bytes(7))
                 ' Packet bytes 8-9 are the MJD of the UTC time and 10-12 its time in BCD.
                 Me._UTCtime = GetDateFromMJD(MyMath.FormatUInt16(bytes(8), bytes(9))).Add(New TimeSpan(CInt(Hex(bytes(10))), CInt(Hex(bytes(11))), CInt(Hex(bytes(12)))))
 
