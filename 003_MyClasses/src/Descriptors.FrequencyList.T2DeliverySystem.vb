@@ -1,5 +1,3 @@
-Imports MyMath
-
 Partial Public Class DTVStream
     Partial Public Class Descriptors
         Partial Public Class ServiceLocationDescriptor

@@ -2,8 +2,6 @@ Option Explicit On
 Option Strict On
 Option Compare Binary
 
-Imports MyMath
-
 Partial Public Class DTVStream
 
     Partial Public Class Descriptors
