@@ -209,11 +209,11 @@ Partial Public Class DTVStream
 
             Public Shared Function ReturnNewDescriptor(ByVal DescriptorTag As Byte, ByVal Data As Byte()) As Object
                 Select Case DescriptorTag
-                    Case &H2
+                    Case VideoStreamDescriptor.DESCRIPTOR_TAG
                         Return New DTVStream.Descriptors.VideoStreamDescriptor(Data)
-                    Case &H5
+                    Case RegistrationDescriptor.DESCRIPTOR_TAG
                         Return New DTVStream.Descriptors.RegistrationDescriptor(Data)
-                    Case &H6
+                    Case DataStreamAlignmentDescriptor.DESCRIPTOR_TAG
                         Return New DTVStream.Descriptors.DataStreamAlignmentDescriptor(Data)
                     Case ConditionalAccessDescriptor.DESCRIPTOR_TAG
                         Return New DTVStream.Descriptors.ConditionalAccessDescriptor(Data)
@@ -221,13 +221,13 @@ Partial Public Class DTVStream
                         Return New DTVStream.Descriptors.ISO639LanguageDescriptor(Data)
                     Case SmoothingBufferDescriptor.DESCRIPTOR_TAG
                         Return New DTVStream.Descriptors.SmoothingBufferDescriptor(Data)
-                    Case &H13
+                    Case CarouselIdentifierDescriptor.DESCRIPTOR_TAG
                         Return New DTVStream.Descriptors.CarouselIdentifierDescriptor(Data)
-                    Case &H14
+                    Case AssociationTagDescriptor.DESCRIPTOR_TAG
                         Return New DTVStream.Descriptors.AssociationTagDescriptor(Data)
                     Case NetworkNameDescriptor.DESCRIPTOR_TAG
                         Return New DTVStream.Descriptors.NetworkNameDescriptor(Data)
-                    Case &H41
+                    Case ServiceListDescriptor.DESCRIPTOR_TAG
                         Return New DTVStream.Descriptors.ServiceListDescriptor(Data)
                     Case SatelliteDeliverySystemDescriptor.DESCRIPTOR_TAG
                         Return New DTVStream.Descriptors.SatelliteDeliverySystemDescriptor(Data)
@@ -241,27 +241,27 @@ Partial Public Class DTVStream
                         End If
                     Case StreamIdentifierDescriptor.DESCRIPTOR_TAG
                         Return New DTVStream.Descriptors.StreamIdentifierDescriptor(Data)
-                    Case &H53
+                    Case CAIdentifierDescriptor.DESCRIPTOR_TAG
                         Return New DTVStream.Descriptors.CAIdentifierDescriptor(Data)
-                    Case &H58
+                    Case LocalTimeOffsetDescriptor.DESCRIPTOR_TAG
                         Return New DTVStream.Descriptors.LocalTimeOffsetDescriptor(Data)
-                    Case &H5A
+                    Case TerrestrialDeliverySystemDescriptor.DESCRIPTOR_TAG
                         Return New DTVStream.Descriptors.TerrestrialDeliverySystemDescriptor(Data)
-                    Case &H62
+                    Case FrequencyListDescriptor.DESCRIPTOR_TAG
                         Return New DTVStream.Descriptors.FrequencyListDescriptor(Data)
-                    Case &H66
+                    Case MHPDataBroadcastIdDescriptor.DESCRIPTOR_TAG
                         Return New DTVStream.Descriptors.MHPDataBroadcastIdDescriptor(Data)
-                    Case &H6F
+                    Case ApplicationSignallingDescriptor.DESCRIPTOR_TAG
                         Return New DTVStream.Descriptors.ApplicationSignallingDescriptor(Data)
-                    Case &H7F
+                    Case T2DeliverySystemDescriptor.DESCRIPTOR_TAG
                         Return New DTVStream.Descriptors.T2DeliverySystemDescriptor(Data)
-                    Case &H83
+                    Case LogicalChannelDescriptor.DESCRIPTOR_TAG
                         If Data.Length < 4 Then
                             Return Nothing
                         Else
                             Return New DTVStream.Descriptors.LogicalChannelDescriptor(Data)
                         End If
-                    Case &HA1
+                    Case ServiceLocationDescriptor.DESCRIPTOR_TAG
                         If Data.Length < 4 Then
                             Return Nothing
                         Else

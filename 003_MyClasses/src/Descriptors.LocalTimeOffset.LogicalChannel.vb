@@ -54,7 +54,7 @@ Partial Public Class DTVStream
             End Property
 
             Public Sub New(Data() As Byte)
-                MyBase.New(20, Data)
+                MyBase.New(DESCRIPTOR_TAG, Data)
 
                 ' Layout: tag in bytes 0-1, use in 2-3, selector length in 4. Only for use 0 are
                 ' the transaction id and the timeout read from bytes 5-8 and 9-12.
@@ -68,7 +68,7 @@ Partial Public Class DTVStream
             End Sub
 
             Public Sub New(AssociationTag As UInt16)
-                MyBase.New(20, New Byte() {})
+                MyBase.New(DESCRIPTOR_TAG, New Byte() {})
 
                 Me.lAssociationTag = AssociationTag
                 lUse = &H1
@@ -82,7 +82,7 @@ Partial Public Class DTVStream
             End Sub
 
             Public Sub New(AssociationTag As UInt16, TransactionId As UInt32, Timeout As UInt32)
-                MyBase.New(20, New Byte() {})
+                MyBase.New(DESCRIPTOR_TAG, New Byte() {})
 
                 Me.lAssociationTag = AssociationTag
                 lUse = &H0
@@ -111,7 +111,7 @@ Partial Public Class DTVStream
             End Sub
 
             Public Sub New(AssociationTag As UInt16, Use As UInt16, SelectorBytes() As Byte)
-                MyBase.New(20, New Byte() {})
+                MyBase.New(DESCRIPTOR_TAG, New Byte() {})
 
                 Me.lAssociationTag = AssociationTag
                 Me.lUse = Use

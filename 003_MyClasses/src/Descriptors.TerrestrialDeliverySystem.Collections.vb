@@ -6,7 +6,7 @@ Partial Public Class DTVStream
             Inherits Descriptor
 
             Public Sub New(ByVal ServiceType As Byte, ByVal ServiceProviderName As String, ByVal ServiceName As String)
-                MyBase.New(&H48, New Byte() {})
+                MyBase.New(DESCRIPTOR_TAG, New Byte() {})
                 Me._ServiceType = ServiceType
                 Me._ServiceProviderName = ServiceProviderName
                 Me._ServiceName = ServiceName
@@ -246,7 +246,7 @@ Partial Public Class DTVStream
             Public Const DESCRIPTOR_TAG As Byte = &H2
 
             Public Sub New(ByVal Data As Byte())
-                MyBase.New(&H2, Data)
+                MyBase.New(DESCRIPTOR_TAG, Data)
             End Sub
 
             ''' <summary>

@@ -16,7 +16,7 @@ Partial Public Class DTVStream
             End Property
             Private WithEvents _Elements As ServiceLocationElementCollection
             Public Sub New(ByVal Data As Byte())
-                MyBase.New(&HA1, Data)
+                MyBase.New(DESCRIPTOR_TAG, Data)
                 _PcrPID = BigEndianBitConverter.ToUInt16(Data, 0) And 8191
                 Dim ElementsCount As Byte = Data(2)
                 Dim Elements As New ServiceLocationElementCollection
