@@ -698,7 +698,7 @@ Partial Public Class DTVStream
                 SectionData(2) = MyMath.GetBytesFromUInt16(CType((SectionData.Length + 1), UInt16), False) 'assign LSB of table length
 
                 ' 8187 (0x1FFB) is the PSIP base PID that carries the MGT.
-                NewPackets.AddRange(DTVStream.Collections.PacketCollection.BuildSection(SectionData, 8187))
+                NewPackets.AddRange(DTVStream.Collections.PacketCollection.BuildSection(SectionData, CUShort(TablePID.MGT)))
 
                 Return NewPackets
             End Function

@@ -307,7 +307,7 @@
                 Dim LengthBytes() As Byte = BigEndianBitConverter.GetBytes(Stream.Length + 1)
                 LengthBytes(2) = CByte(LengthBytes(2) Or 240)
                 Array.Copy(LengthBytes, 2, Stream, 1, 2)
-                Result.AddRange(DTVStream.Collections.PacketCollection.BuildSection(Stream, 8187))
+                Result.AddRange(DTVStream.Collections.PacketCollection.BuildSection(Stream, TablePID.CVCT))
                 Return Result
             End Function
             Public Function Clone() As CVCT
@@ -331,7 +331,7 @@
                     End If
                 End If
                 Result = CType(Array.CreateInstance(GetType(Byte), 10), Byte())
-                Result(0) = 201
+                Result(0) = TableId.CVCT
                 Result(3) = BigEndianBitConverter.GetBytes(_TransportStreamId)(0)
                 Result(4) = BigEndianBitConverter.GetBytes(_TransportStreamId)(1)
                 Result(5) = CByte(_VersionNumber << 1 Or 193)

@@ -199,7 +199,7 @@ Partial Public Class DTVStream
                     End If
                 End If
                 Dim res As Byte() = Array.CreateInstance(GetType(Byte), 10)
-                res(0) = 200
+                res(0) = TableId.TVCT
 
                 res(3) = BigEndianBitConverter.GetBytes(_TransportStreamId)(0)
                 res(4) = BigEndianBitConverter.GetBytes(_TransportStreamId)(1)
