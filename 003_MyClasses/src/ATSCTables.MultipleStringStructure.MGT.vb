@@ -16,8 +16,7 @@ Partial Public Class DTVStream
                 Return DirectCast(DirectCast(Me, ICloneable).Clone, MultipleStringStructure)
             End Function
             Private Function ICloneable_Clone() As Object Implements ICloneable.Clone
-                Dim Copy As New MultipleStringStructure
-                Copy = DirectCast(MyBase.MemberwiseClone, MultipleStringStructure)
+                Dim Copy As MultipleStringStructure = DirectCast(MyBase.MemberwiseClone, MultipleStringStructure)
                 ' MemberwiseClone alone would share _Strings, so it is replaced with a cloned
                 ' collection and the copy gets its own strings.
                 Copy._Strings = Me._Strings.Clone()
@@ -52,11 +51,10 @@ Partial Public Class DTVStream
                     Return DirectCast(DirectCast(Me, ICloneable).Clone, MSSString)
                 End Function
                 Private Function ICloneable_Clone() As Object Implements ICloneable.Clone
-                    Dim Copy As New MSSString
                     ' MemberwiseClone copies the reference to the ISO639LanguageCode array, so the
                     ' copy and the original share its characters until one of them is given a new
                     ' array.
-                    Copy = DirectCast(MyBase.MemberwiseClone, MSSString)
+                    Dim Copy As MSSString = DirectCast(MyBase.MemberwiseClone, MSSString)
                     Copy._Segments = Me._Segments.Clone()
 
                     Return Copy
@@ -99,8 +97,6 @@ Partial Public Class DTVStream
                         Return DirectCast(DirectCast(Me, ICloneable).Clone, MSSStringSegment)
                     End Function
                     Private Function IClone() As Object Implements ICloneable.Clone
-                        Dim Copy As New MSSStringSegment
-
                         ' This is only a shallow copy. CompressedStringBytes is the same List in
                         ' both segments, so editing the bytes of one changes the other.
                         Return DirectCast(MyBase.MemberwiseClone, MSSStringSegment)
@@ -311,8 +307,7 @@ Partial Public Class DTVStream
                     Return DirectCast(DirectCast(Me, ICloneable).Clone, MGTTable)
                 End Function
                 Private Function IClone() As Object Implements ICloneable.Clone
-                    Dim Copy As New MGTTable
-                    Copy = DirectCast(MyBase.MemberwiseClone, MGTTable)
+                    Dim Copy As MGTTable = DirectCast(MyBase.MemberwiseClone, MGTTable)
                     ' The copy gets the result of _Descriptors.Clone instead of the original's
                     ' collection reference.
                     Copy._Descriptors = Me._Descriptors.Clone()
@@ -706,8 +701,7 @@ Partial Public Class DTVStream
                 Return DirectCast(DirectCast(Me, ICloneable).Clone, MGT)
             End Function
             Private Function IClone() As Object Implements ICloneable.Clone
-                Dim Copy As New MGT
-                Copy = DirectCast(MyBase.MemberwiseClone, MGT)
+                Dim Copy As MGT = DirectCast(MyBase.MemberwiseClone, MGT)
                 Copy._Descriptors = Me._Descriptors.Clone()
                 ' Assigning the WithEvents field hooks the cloned collection's TableAdded to the
                 ' copy, so adding a table to the copy marks the copy completed, not the original.

@@ -314,8 +314,7 @@
                 Return CType(IClone(), CVCT)
             End Function
             Private Function IClone() As Object Implements ICloneable.Clone
-                Dim Result As New CVCT
-                Result = CType(MemberwiseClone(), CVCT)
+                Dim Result As CVCT = CType(MemberwiseClone(), CVCT)
                 Result._AdditionalDescriptors = _AdditionalDescriptors.Clone
                 Result._Channels = _Channels.Clone
                 Return Result

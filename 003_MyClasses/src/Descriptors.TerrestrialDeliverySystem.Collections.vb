@@ -373,16 +373,15 @@ Partial Public Class DTVStream
             End Function
             Private Function IClone() As Object Implements System.ICloneable.Clone
                 Dim output As New DescriptorCollection
-                Dim cloneObj As Object, cloneObj2
+                Dim cloneObj2
                 For Each obj As Object In Me.InnerList
-                    cloneObj = obj
                     ' Items implementing ICloneable are cloned through their own late-bound Clone;
                     ' others go through Cloning.Clone. Items are added to InnerList directly, so
                     ' the copy raises no DescriptorAdded and starts with no subscribers.
-                    If cloneObj.GetType.GetInterface("ICloneable") IsNot Nothing Then
-                        output.InnerList.Add(cloneObj.Clone)
+                    If obj.GetType.GetInterface("ICloneable") IsNot Nothing Then
+                        output.InnerList.Add(obj.Clone)
                     Else
-                        Cloning.Clone(cloneObj, cloneObj2)
+                        Cloning.Clone(obj, cloneObj2)
                         output.InnerList.Add(cloneObj2)
                     End If
                 Next

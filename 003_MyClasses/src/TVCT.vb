@@ -184,8 +184,7 @@ Partial Public Class DTVStream
                 Return IClone()
             End Function
             Private Function IClone() As Object Implements ICloneable.Clone
-                Dim res As New TVCT
-                res = CType(MemberwiseClone(), TVCT)
+                Dim res As TVCT = CType(MemberwiseClone(), TVCT)
                 res._AdditionalDescriptors = _AdditionalDescriptors.Clone()
                 res._Channels = _Channels.Clone()
                 Return res
@@ -339,8 +338,7 @@ Partial Public Class DTVStream
                     Return IClone()
                 End Function
                 Private Function IClone() As Object Implements ICloneable.Clone
-                    Dim res As New TVCTChannel
-                    res = CType(MemberwiseClone(), TVCTChannel)
+                    Dim res As TVCTChannel = CType(MemberwiseClone(), TVCTChannel)
                     res._Descriptors = _Descriptors.Clone()
                     Return res
                 End Function
