@@ -446,7 +446,7 @@ Partial Public Class DTVStream
                     ' The masked value is always even, so dividing by 2 is exact. Example: byte
                     ' 0xC7 And 0x3E = 6, which gives version 3.
                     _VersionNumber = CType(((byData(10) And &H3E) / 2), Byte) '00111110 (mask for version number & '00001111 / 00000010 (excludes first bit)
-                    _ProtocolVersion = CType(byData(13), Byte)
+                    _ProtocolVersion = byData(13)
 
                     ' The first packet spends 4 header bytes and a pointer byte, so at most 183
                     ' section bytes fit in it. SectionLength + 3 is the whole section, and adding
@@ -622,7 +622,7 @@ Partial Public Class DTVStream
                 SectionData(0) = CByte(TableId.MGT) '0xC7
                 ' The version is shifted into bits 1 to 5, and 193 (11000001) sets the two
                 ' reserved bits and the current/next bit. Example: version 3 gives 6 Or 193 = 199.
-                SectionData(5) = CType((_VersionNumber << CType(1, Byte)) Or CType(193, Byte), Byte) '11XXXXX1
+                SectionData(5) = (_VersionNumber << 1) Or CType(193, Byte) '11XXXXX1
                 SectionData(6) = CByte(&H0) 'section number (0)
                 SectionData(7) = CByte(&H0) 'last section number (0)
                 SectionData(8) = _ProtocolVersion 'protocol version

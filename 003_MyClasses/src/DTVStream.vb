@@ -344,7 +344,7 @@
                         Result(Position + 14) = CByte(BigEndianBitConverter.GetBytes(.MajorChannelNumber)(0) << 2 Or BigEndianBitConverter.GetBytes(.MajorChannelNumber)(1) >> 6 Or 240)
                         Result(Position + 15) = CByte(BigEndianBitConverter.GetBytes(.MajorChannelNumber)(1) << 2 Or BigEndianBitConverter.GetBytes(.MinorChannelNumber)(0) And 3)
                         Result(Position + 16) = BigEndianBitConverter.GetBytes(.MinorChannelNumber)(1)
-                        Result(Position + 17) = CByte(.ModulationMode)
+                        Result(Position + 17) = .ModulationMode
                         Array.Copy(BigEndianBitConverter.GetBytes(.CarrierFrequency), 0, Result, Position + 18, 4)
                         Array.Copy(BigEndianBitConverter.GetBytes(.ChannelTSID), 0, Result, Position + 22, 2)
                         Array.Copy(BigEndianBitConverter.GetBytes(.ProgramNumber), 0, Result, Position + 24, 2)

@@ -142,7 +142,7 @@ Partial Public Class DTVStream
                 ' Byte 4 holds bandwidth in bits 7-5, priority in bit 4, time slicing in bit 3 and
                 ' MPE-FEC in bit 2, and bits 1-0 are always 1. For example, 7MHz, Low, hierarchy 0
                 ' and both flags True give &H3F.
-                prData = CByte(CByte(BandWidth) << 5) Or CByte(CByte(Priority) << 4)
+                prData = (CByte(BandWidth) << 5) Or (CByte(Priority) << 4)
                 ' Hierarchy value 0 always turns bit 4 on, overriding a Low priority set on the
                 ' line above.
                 If HierarchyInformation = 0 Then prData = prData Or &H10
