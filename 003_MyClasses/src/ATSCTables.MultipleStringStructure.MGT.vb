@@ -618,7 +618,7 @@ Partial Public Class DTVStream
 
                 Dim SectionData As Byte()
                 ' Bytes 3 and 4 (the table id extension) are left at 0.
-                SectionData = CType(Array.CreateInstance(GetType(Byte), 11), Byte())
+                SectionData = New Byte(10) {}
                 SectionData(0) = CByte(TableId.MGT) '0xC7
                 ' The version is shifted into bits 1 to 5, and 193 (11000001) sets the two
                 ' reserved bits and the current/next bit. Example: version 3 gives 6 Or 193 = 199.

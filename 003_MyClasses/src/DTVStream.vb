@@ -329,7 +329,7 @@
                         _VersionNumber += 1
                     End If
                 End If
-                Result = CType(Array.CreateInstance(GetType(Byte), 10), Byte())
+                Result = New Byte(9) {}
                 Result(0) = TableId.CVCT
                 Result(3) = BigEndianBitConverter.GetBytes(_TransportStreamId)(0)
                 Result(4) = BigEndianBitConverter.GetBytes(_TransportStreamId)(1)

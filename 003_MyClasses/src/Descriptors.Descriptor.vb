@@ -273,7 +273,7 @@ Partial Public Class DTVStream
             End Function
 
             Private _DescriptorTag As Byte
-            Friend _Data As Byte() = CType(Array.CreateInstance(GetType(Byte), 0), Byte())
+            Friend _Data As Byte() = New Byte() {}
             Public Sub New(ByVal DescriptorTag As Byte, ByVal Data As Byte())
                 _DescriptorTag = DescriptorTag
                 _Data = Data

@@ -308,7 +308,7 @@ Partial Public Class DTVStream
                 ''' Starts as an empty array rather than Nothing, so the frequency loops in
                 ''' SetDataFromValues always have an array to walk.
                 ''' </summary>
-                Private _CenterFrequency() As UInteger = CType(Array.CreateInstance(GetType(UInteger), 0), UInteger())
+                Private _CenterFrequency() As UInteger = New UInteger() {}
                 Private _SubCellInfoLoopLength As Byte
                 Private _SubCells As New Generic.List(Of T2SubCell)
 

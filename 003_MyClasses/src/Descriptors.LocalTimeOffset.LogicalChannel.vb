@@ -15,7 +15,7 @@ Partial Public Class DTVStream
                 End Get
             End Property
 
-            Private lSelectorBytes() As Byte = System.Array.CreateInstance(GetType(Byte), 0)
+            Private lSelectorBytes() As Byte = New Byte() {}
             Public ReadOnly Property SelectorLength() As Byte
                 Get
                     ' With use 0 the selector is the 4-byte transaction id plus the 4-byte

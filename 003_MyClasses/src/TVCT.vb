@@ -197,7 +197,7 @@ Partial Public Class DTVStream
                         _VersionNumber += 1
                     End If
                 End If
-                Dim res As Byte() = Array.CreateInstance(GetType(Byte), 10)
+                Dim res As Byte() = New Byte(9) {}
                 res(0) = TableId.TVCT
 
                 res(3) = BigEndianBitConverter.GetBytes(_TransportStreamId)(0)
