@@ -223,7 +223,7 @@ Partial Public Class DTVStream
                         Array.Copy(BigEndianBitConverter.GetBytes(.CarrierFrequency), 0, res, spos + 18, 4)
                         Array.Copy(BigEndianBitConverter.GetBytes(.ChannelTSID), 0, res, spos + 22, 2)
                         Array.Copy(BigEndianBitConverter.GetBytes(.ProgramNumber), 0, res, spos + 24, 2)
-                        res(spos + 26) = (.ETMLocation << 6) Or (If(.AccessControlled, 1, 0) << 5) Or (If(.Hidden, 1, 0) << 4) Or +12 Or (If(.HideGuide, 1, 0) << 1) Or +1
+                        res(spos + 26) = (.ETMLocation << 6) Or (If(.AccessControlled, 1, 0) << 5) Or (If(.Hidden, 1, 0) << 4) Or 12 Or (If(.HideGuide, 1, 0) << 1) Or 1
                         res(spos + 27) = 192 Or (.ServiceType And 63)
                         Array.Copy(BigEndianBitConverter.GetBytes(.SourceId), 0, res, spos + 28, 2)
                         Dim DescriptorsLength As Byte() = BigEndianBitConverter.GetBytes(.DescriptorsLength)
