@@ -279,12 +279,12 @@ Partial Public Class DTVStream
                 ''' </summary>
                 Public ReadOnly Property TableTypeDescriptorsLength() As UInt16
                     Get
-                        Dim TempNum As UInt16
+                        Dim Result As UInt16
                         For Each Descriptor As Descriptors.Descriptor In _Descriptors
-                            TempNum += CType((2 + Descriptor.DescriptorLength), UInt16)
+                            Result += CType((2 + Descriptor.DescriptorLength), UInt16)
                         Next
 
-                        Return TempNum
+                        Return Result
                     End Get
                 End Property
                 Private _Descriptors As New DTVStream.Collections.DescriptorCollection
@@ -413,12 +413,12 @@ Partial Public Class DTVStream
             ''' </summary>
             Public ReadOnly Property DescriptorsLength() As UInt16
                 Get
-                    Dim TempNum As UInt16
+                    Dim Result As UInt16
                     For Each Descriptor As Descriptors.Descriptor In _Descriptors
-                        TempNum += CType((2 + Descriptor.DescriptorLength), UInt16)
+                        Result += CType((2 + Descriptor.DescriptorLength), UInt16)
                     Next
 
-                    Return TempNum
+                    Return Result
                 End Get
             End Property
             Private _Descriptors As New DTVStream.Collections.DescriptorCollection
@@ -434,19 +434,19 @@ Partial Public Class DTVStream
                 End Get
             End Property
             Public Sub AddTablePart(ByVal packet As DTVStream.Packet, Optional ByVal CheckContinuityCounter As Boolean = True)
-                Dim byData As Byte() = packet.GetBytes
+                Dim PacketBytes As Byte() = packet.GetBytes
                 ' The continuity counter is the low 4 bits of the fourth header byte, so it runs
                 ' from 0 to 15.
-                Dim byCC As Byte = CType((byData(3) And &HF), Byte)
+                Dim ContinuityCounter As Byte = CType((PacketBytes(3) And &HF), Byte)
 
                 If DTVStream.Packet.IsFirstPacketOfTable(packet) Then
                     'this is the first packet containing table data for a new table
 
-                    SectionLength = CType((MyMath.FormatUInt16(byData(6), byData(7)) And &HFFF), UInt16)
+                    SectionLength = CType((MyMath.FormatUInt16(PacketBytes(6), PacketBytes(7)) And &HFFF), UInt16)
                     ' The masked value is always even, so dividing by 2 is exact. Example: byte
                     ' 0xC7 And 0x3E = 6, which gives version 3.
-                    _VersionNumber = CType(((byData(10) And &H3E) / 2), Byte) '00111110 (mask for version number & '00001111 / 00000010 (excludes first bit)
-                    _ProtocolVersion = byData(13)
+                    _VersionNumber = CType(((PacketBytes(10) And &H3E) / 2), Byte) '00111110 (mask for version number & '00001111 / 00000010 (excludes first bit)
+                    _ProtocolVersion = PacketBytes(13)
 
                     ' The first packet spends 4 header bytes and a pointer byte, so at most 183
                     ' section bytes fit in it. SectionLength + 3 is the whole section, and adding
@@ -458,10 +458,10 @@ Partial Public Class DTVStream
                         ReDim Preserve SectionStream(182)
                         ' Section data is read from offset 5, so this assumes the section starts
                         ' right after the pointer byte and the packet has no adaptation field.
-                        Array.Copy(byData, 5, SectionStream, 0, 183)
+                        Array.Copy(PacketBytes, 5, SectionStream, 0, 183)
                     Else
                         ReDim Preserve SectionStream(SectionLength + 2)
-                        Array.Copy(byData, 5, SectionStream, 0, (SectionLength + 3))
+                        Array.Copy(PacketBytes, 5, SectionStream, 0, (SectionLength + 3))
                     End If
                 Else
                     'this is a following packet containing table data for an existing table
@@ -470,8 +470,8 @@ Partial Public Class DTVStream
                         ' LastProcessedContinuityCounter widens to Integer here, so -1 + 1 and 14
                         ' + 1 compare without overflow. A repeated counter, as from a duplicate
                         ' packet, fails both tests and is dropped.
-                        Dim IncrementedContinuityCounter As Boolean = (byCC = LastProcessedContinuityCounter + 1)
-                        Dim ExceptionForRollover As Boolean = (byCC = 0 And LastProcessedContinuityCounter = 15)
+                        Dim IncrementedContinuityCounter As Boolean = (ContinuityCounter = LastProcessedContinuityCounter + 1)
+                        Dim ExceptionForRollover As Boolean = (ContinuityCounter = 0 And LastProcessedContinuityCounter = 15)
                         ' A dropped packet leaves LastProcessedContinuityCounter unchanged, so
                         ' after a gap every later continuation packet is also dropped until a new
                         ' first packet arrives.
@@ -484,16 +484,16 @@ Partial Public Class DTVStream
                     ' the third, so stuffing after the section is never copied.
                     If SectionLength + 3 - SectionStream.Length >= 184 Then
                         ReDim Preserve SectionStream(SectionStream.Length + 183)
-                        Array.Copy(byData, 4, SectionStream, SectionStream.Length - 184, 184)
+                        Array.Copy(PacketBytes, 4, SectionStream, SectionStream.Length - 184, 184)
                     Else
                         Dim NewDataLength As Integer = SectionLength + 3 - SectionStream.Length
                         ReDim Preserve SectionStream(SectionStream.Length + (NewDataLength - 1))
-                        Array.Copy(byData, 4, SectionStream, SectionStream.Length - NewDataLength, NewDataLength)
+                        Array.Copy(PacketBytes, 4, SectionStream, SectionStream.Length - NewDataLength, NewDataLength)
                     End If
                 End If
                 ' This is recorded for first packets too, so the next continuation packet is
                 ' checked against the packet that opened the section.
-                LastProcessedContinuityCounter = CType(byCC, SByte)
+                LastProcessedContinuityCounter = CType(ContinuityCounter, SByte)
 
                 ' Parsing starts only on an exact match with the declared section size. A partial
                 ' section just waits for more packets.
@@ -534,46 +534,46 @@ Partial Public Class DTVStream
                     ' Parsing must stop before the trailing 4 CRC bytes.
                     Dim DataEnd As Integer = SectionStream.Length - 4
                     Dim NumTablesDefined As UInt16 = MyMath.FormatUInt16(SectionStream(9), SectionStream(10))
-                    Dim index_SectionStream As Integer = 11
+                    Dim Position As Integer = 11
                     If Not NumTablesDefined = 0 Then
                         ' Entries are added until the collection holds NumTablesDefined tables.
                         While _MGTTables.Count < NumTablesDefined
-                            If index_SectionStream + 11 > DataEnd Then Exit Sub
+                            If Position + 11 > DataEnd Then Exit Sub
                             Dim NewTable As New MGTTable
 
                             ' Each table entry is 11 bytes: type (2), PID (13 bits of 2 bytes),
                             ' version (5 bits of 1 byte), NumberBytes (4) and a 12-bit descriptors
                             ' length (2).
-                            NewTable.TableType = MyMath.FormatUInt16(SectionStream(index_SectionStream), SectionStream(index_SectionStream + 1))
-                            NewTable.TableTypePID = CType((MyMath.FormatUInt16(SectionStream(index_SectionStream + 2), SectionStream(index_SectionStream + 3)) And &H1FFF), UInt16)
-                            NewTable.TableTypeVersionNumber = CType((SectionStream(index_SectionStream + 4) And (&H1F)), Byte)
-                            NewTable.NumberBytes = MyMath.FormatUInt32(SectionStream(index_SectionStream + 5), SectionStream(index_SectionStream + 6), SectionStream(index_SectionStream + 7), SectionStream(index_SectionStream + 8))
-                            Dim TableTypeDescriptorsLength As UInt16 = CType((MyMath.FormatUInt16(SectionStream(index_SectionStream + 9), SectionStream(index_SectionStream + 10)) And &HFFF), UInt16)
-                            index_SectionStream += 11
+                            NewTable.TableType = MyMath.FormatUInt16(SectionStream(Position), SectionStream(Position + 1))
+                            NewTable.TableTypePID = CType((MyMath.FormatUInt16(SectionStream(Position + 2), SectionStream(Position + 3)) And &H1FFF), UInt16)
+                            NewTable.TableTypeVersionNumber = CType((SectionStream(Position + 4) And (&H1F)), Byte)
+                            NewTable.NumberBytes = MyMath.FormatUInt32(SectionStream(Position + 5), SectionStream(Position + 6), SectionStream(Position + 7), SectionStream(Position + 8))
+                            Dim TableTypeDescriptorsLength As UInt16 = CType((MyMath.FormatUInt16(SectionStream(Position + 9), SectionStream(Position + 10)) And &HFFF), UInt16)
+                            Position += 11
                             ' When any bound check fails, the tables already added are kept and
                             ' the entry being built is discarded.
-                            If index_SectionStream + TableTypeDescriptorsLength > DataEnd Then Exit Sub
+                            If Position + TableTypeDescriptorsLength > DataEnd Then Exit Sub
                             If Not TableTypeDescriptorsLength = 0 Then
-                                Dim DescriptorRunningLength As Integer = index_SectionStream
+                                Dim DescriptorPosition As Integer = Position
                                 Do
                                     ' Each descriptor needs its tag and length bytes, and its
                                     ' payload must end within the declared descriptors length.
-                                    If DescriptorRunningLength + 2 > index_SectionStream + TableTypeDescriptorsLength Then Exit Sub
-                                    Dim Tag As Byte = SectionStream(DescriptorRunningLength)
-                                    Dim TagLength As Byte = SectionStream(DescriptorRunningLength + 1)
-                                    If DescriptorRunningLength + 2 + TagLength > index_SectionStream + TableTypeDescriptorsLength Then Exit Sub
+                                    If DescriptorPosition + 2 > Position + TableTypeDescriptorsLength Then Exit Sub
+                                    Dim Tag As Byte = SectionStream(DescriptorPosition)
+                                    Dim TagLength As Byte = SectionStream(DescriptorPosition + 1)
+                                    If DescriptorPosition + 2 + TagLength > Position + TableTypeDescriptorsLength Then Exit Sub
                                     ' A zero TagLength yields an empty payload array.
                                     Dim TagPayload As Byte() = New Byte(TagLength - 1) {}
-                                    Array.Copy(SectionStream, (DescriptorRunningLength + 2), TagPayload, 0, TagLength)
+                                    Array.Copy(SectionStream, (DescriptorPosition + 2), TagPayload, 0, TagLength)
 
                                     Dim NewDescriptor As Object = DTVStream.Descriptors.Descriptor.ReturnNewDescriptor(Tag, TagPayload)
                                     ' Descriptors for which ReturnNewDescriptor gives Nothing are
                                     ' left out, but their bytes are still stepped over.
                                     If Not NewDescriptor Is Nothing Then NewTable.Descriptors.Add(DirectCast(NewDescriptor, Descriptors.Descriptor))
 
-                                    DescriptorRunningLength += (2 + TagLength)
-                                Loop Until DescriptorRunningLength >= (TableTypeDescriptorsLength + index_SectionStream)
-                                index_SectionStream += TableTypeDescriptorsLength
+                                    DescriptorPosition += (2 + TagLength)
+                                Loop Until DescriptorPosition >= (TableTypeDescriptorsLength + Position)
+                                Position += TableTypeDescriptorsLength
                             End If
 
                             _MGTTables.Add(NewTable)
@@ -582,25 +582,25 @@ Partial Public Class DTVStream
 
                     ' The MGT-level descriptors length follows the last table entry and is masked
                     ' to 12 bits.
-                    If index_SectionStream + 2 > DataEnd Then Exit Sub
-                    Dim DescriptorsLength As UInt16 = CType((MyMath.FormatUInt16(SectionStream(index_SectionStream), SectionStream(index_SectionStream + 1)) And &HFFF), UInt16)
-                    index_SectionStream += 2
-                    If index_SectionStream + DescriptorsLength > DataEnd Then Exit Sub
+                    If Position + 2 > DataEnd Then Exit Sub
+                    Dim DescriptorsLength As UInt16 = CType((MyMath.FormatUInt16(SectionStream(Position), SectionStream(Position + 1)) And &HFFF), UInt16)
+                    Position += 2
+                    If Position + DescriptorsLength > DataEnd Then Exit Sub
                     If Not DescriptorsLength = 0 Then
-                        Dim DescriptorRunningLength As Integer = index_SectionStream
+                        Dim DescriptorPosition As Integer = Position
                         Do
-                            If DescriptorRunningLength + 2 > index_SectionStream + DescriptorsLength Then Exit Sub
-                            Dim Tag As Byte = SectionStream(DescriptorRunningLength)
-                            Dim TagLength As Byte = SectionStream(DescriptorRunningLength + 1)
-                            If DescriptorRunningLength + 2 + TagLength > index_SectionStream + DescriptorsLength Then Exit Sub
+                            If DescriptorPosition + 2 > Position + DescriptorsLength Then Exit Sub
+                            Dim Tag As Byte = SectionStream(DescriptorPosition)
+                            Dim TagLength As Byte = SectionStream(DescriptorPosition + 1)
+                            If DescriptorPosition + 2 + TagLength > Position + DescriptorsLength Then Exit Sub
                             Dim TagPayload As Byte() = New Byte(TagLength - 1) {}
-                            Array.Copy(SectionStream, (DescriptorRunningLength + 2), TagPayload, 0, TagLength)
+                            Array.Copy(SectionStream, (DescriptorPosition + 2), TagPayload, 0, TagLength)
 
                             Dim NewDescriptor As Object = DTVStream.Descriptors.Descriptor.ReturnNewDescriptor(Tag, TagPayload)
                             If Not NewDescriptor Is Nothing Then _Descriptors.Add(DirectCast(NewDescriptor, Descriptors.Descriptor))
 
-                            DescriptorRunningLength += (2 + TagLength)
-                        Loop Until DescriptorRunningLength >= (DescriptorsLength + index_SectionStream)
+                            DescriptorPosition += (2 + TagLength)
+                        Loop Until DescriptorPosition >= (DescriptorsLength + Position)
                     End If
                 End If
             End Sub

@@ -174,9 +174,9 @@ Partial Public Class DTVStream
             Public Function GetPackets(ByVal IncrementVersion As Boolean) As DTVStream.Collections.PacketCollection
                 Dim res As New DTVStream.Collections.PacketCollection
                 Dim stream As Byte() = GetStream(IncrementVersion)
-                Dim len As Byte() = BigEndianBitConverter.GetBytes(stream.Length + 1)
-                len(2) = len(2) Or 240
-                Array.Copy(len, 2, stream, 1, 2)
+                Dim LengthBytes As Byte() = BigEndianBitConverter.GetBytes(stream.Length + 1)
+                LengthBytes(2) = LengthBytes(2) Or 240
+                Array.Copy(LengthBytes, 2, stream, 1, 2)
                 res.AddRange(DTVStream.Collections.PacketCollection.BuildSection(stream, TablePID.TVCT))
                 Return res
             End Function
@@ -207,54 +207,54 @@ Partial Public Class DTVStream
 
                 res(9) = _Channels.Count
 
-                Dim spos As Integer = res.Length
+                Dim Position As Integer = res.Length
 
                 For Each ch As TVCTChannel In _Channels
 
                     ReDim Preserve res(res.Length - 1 + 32 + ch.DescriptorsLength)
 
                     With ch
-                        Dim _shortname As Byte() = System.Text.Encoding.BigEndianUnicode.GetBytes(.ShortName)
-                        Array.Copy(_shortname, 0, res, spos, _shortname.Length)
-                        res(spos + 14) = (BigEndianBitConverter.GetBytes(.MajorChannelNumber)(0) << 2) Or (BigEndianBitConverter.GetBytes(.MajorChannelNumber)(1) >> 6) Or 240
-                        res(spos + 15) = (BigEndianBitConverter.GetBytes(.MajorChannelNumber)(1) << 2) Or (BigEndianBitConverter.GetBytes(.MinorChannelNumber)(0) And 3)
-                        res(spos + 16) = BigEndianBitConverter.GetBytes(.MinorChannelNumber)(1)
-                        res(spos + 17) = .ModulationMode
-                        Array.Copy(BigEndianBitConverter.GetBytes(.CarrierFrequency), 0, res, spos + 18, 4)
-                        Array.Copy(BigEndianBitConverter.GetBytes(.ChannelTSID), 0, res, spos + 22, 2)
-                        Array.Copy(BigEndianBitConverter.GetBytes(.ProgramNumber), 0, res, spos + 24, 2)
-                        res(spos + 26) = (.ETMLocation << 6) Or (If(.AccessControlled, 1, 0) << 5) Or (If(.Hidden, 1, 0) << 4) Or 12 Or (If(.HideGuide, 1, 0) << 1) Or 1
-                        res(spos + 27) = 192 Or (.ServiceType And 63)
-                        Array.Copy(BigEndianBitConverter.GetBytes(.SourceId), 0, res, spos + 28, 2)
-                        Dim DescriptorsLength As Byte() = BigEndianBitConverter.GetBytes(.DescriptorsLength)
-                        DescriptorsLength(0) = DescriptorsLength(0) Or 252
-                        Array.Copy(DescriptorsLength, 0, res, spos + 30, 2)
+                        Dim ShortNameBytes As Byte() = System.Text.Encoding.BigEndianUnicode.GetBytes(.ShortName)
+                        Array.Copy(ShortNameBytes, 0, res, Position, ShortNameBytes.Length)
+                        res(Position + 14) = (BigEndianBitConverter.GetBytes(.MajorChannelNumber)(0) << 2) Or (BigEndianBitConverter.GetBytes(.MajorChannelNumber)(1) >> 6) Or 240
+                        res(Position + 15) = (BigEndianBitConverter.GetBytes(.MajorChannelNumber)(1) << 2) Or (BigEndianBitConverter.GetBytes(.MinorChannelNumber)(0) And 3)
+                        res(Position + 16) = BigEndianBitConverter.GetBytes(.MinorChannelNumber)(1)
+                        res(Position + 17) = .ModulationMode
+                        Array.Copy(BigEndianBitConverter.GetBytes(.CarrierFrequency), 0, res, Position + 18, 4)
+                        Array.Copy(BigEndianBitConverter.GetBytes(.ChannelTSID), 0, res, Position + 22, 2)
+                        Array.Copy(BigEndianBitConverter.GetBytes(.ProgramNumber), 0, res, Position + 24, 2)
+                        res(Position + 26) = (.ETMLocation << 6) Or (If(.AccessControlled, 1, 0) << 5) Or (If(.Hidden, 1, 0) << 4) Or 12 Or (If(.HideGuide, 1, 0) << 1) Or 1
+                        res(Position + 27) = 192 Or (.ServiceType And 63)
+                        Array.Copy(BigEndianBitConverter.GetBytes(.SourceId), 0, res, Position + 28, 2)
+                        Dim DescriptorsLengthBytes As Byte() = BigEndianBitConverter.GetBytes(.DescriptorsLength)
+                        DescriptorsLengthBytes(0) = DescriptorsLengthBytes(0) Or 252
+                        Array.Copy(DescriptorsLengthBytes, 0, res, Position + 30, 2)
                     End With
-                    spos += 32
+                    Position += 32
                     For Each d As DTVStream.Descriptors.Descriptor In ch.Descriptors
-                        res(spos) = d.DescriptorTag
-                        res(spos + 1) = d.DescriptorLength
-                        Array.Copy(d.Data, 0, res, spos + 2, d.DescriptorLength)
-                        spos += 2 + res(spos + 1)
+                        res(Position) = d.DescriptorTag
+                        res(Position + 1) = d.DescriptorLength
+                        Array.Copy(d.Data, 0, res, Position + 2, d.DescriptorLength)
+                        Position += 2 + res(Position + 1)
                     Next
                 Next
 
                 ReDim Preserve res(res.Length + 1)
                 Dim AdditionalDescriptorsLengthBytes As Byte() = BigEndianBitConverter.GetBytes(AdditionalDescriptorsLength)
                 AdditionalDescriptorsLengthBytes(0) = AdditionalDescriptorsLengthBytes(0) Or 252
-                Array.Copy(AdditionalDescriptorsLengthBytes, 0, res, spos, 2)
-                spos += 2
+                Array.Copy(AdditionalDescriptorsLengthBytes, 0, res, Position, 2)
+                Position += 2
                 For Each d As DTVStream.Descriptors.Descriptor In _AdditionalDescriptors
                     ReDim Preserve res(res.Length + 2 + d.DescriptorLength - 1)
-                    res(spos) = d.DescriptorTag
-                    res(spos + 1) = d.DescriptorLength
-                    Array.Copy(d.Data, 0, res, spos + 2, d.DescriptorLength)
-                    spos += 2 + res(spos + 1)
+                    res(Position) = d.DescriptorTag
+                    res(Position + 1) = d.DescriptorLength
+                    Array.Copy(d.Data, 0, res, Position + 2, d.DescriptorLength)
+                    Position += 2 + res(Position + 1)
                 Next
 
                 Return res
             End Function
-            Private Sub _Channels_ChannedAdded() Handles _Channels.ChannelAdded
+            Private Sub _Channels_ChannelAdded() Handles _Channels.ChannelAdded
                 _IsCompleted = True
             End Sub
             Public Class TVCTChannelCollection
