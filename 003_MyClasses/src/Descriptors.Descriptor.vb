@@ -739,13 +739,13 @@ Partial Public Class DTVStream
 
                 If Data.Length > 0 Then _ServiceType = Data(0)
                 If Data.Length < 2 Then Exit Sub
-                Dim SLength As Byte = Data(1)
-                If 2 + SLength > Data.Length Then SLength = CByte(Data.Length - 2)
-                _ServiceProviderName = Encoding.GetEncoding(20269).GetString(Data, 2, SLength)
-                If 2 + SLength >= Data.Length Then Exit Sub
-                Dim SNLength As Byte = Data(2 + SLength)
-                If 3 + SLength + SNLength > Data.Length Then SNLength = CByte(Data.Length - 3 - SLength)
-                _ServiceName = Encoding.GetEncoding(20269).GetString(Data, 3 + SLength, SNLength)
+                Dim ProviderNameLength As Byte = Data(1)
+                If 2 + ProviderNameLength > Data.Length Then ProviderNameLength = CByte(Data.Length - 2)
+                _ServiceProviderName = Encoding.GetEncoding(20269).GetString(Data, 2, ProviderNameLength)
+                If 2 + ProviderNameLength >= Data.Length Then Exit Sub
+                Dim NameLength As Byte = Data(2 + ProviderNameLength)
+                If 3 + ProviderNameLength + NameLength > Data.Length Then NameLength = CByte(Data.Length - 3 - ProviderNameLength)
+                _ServiceName = Encoding.GetEncoding(20269).GetString(Data, 3 + ProviderNameLength, NameLength)
             End Sub
 
 

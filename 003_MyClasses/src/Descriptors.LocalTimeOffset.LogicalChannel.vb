@@ -268,11 +268,11 @@ Partial Public Class DTVStream
                 _LocalTimeOffsetPolarity = (Data(3) And &H1) <> 0
                 ' The offset is read as two BCD bytes for hours and minutes, so 0x01 0x30 gives
                 ' 1:30.
-                Dim tab3 As Byte = (Data(4) And &HF0) >> 4
-                Dim tab2 As Byte = Data(4) And &HF
-                Dim tac3 As Byte = (Data(5) And &HF0) >> 4
-                Dim tac2 As Byte = Data(5) And &HF
-                _LocalTimeOffset = New TimeSpan(tab3 * 10 + tab2, tac3 * 10 + tac2, 0)
+                Dim HourTens As Byte = (Data(4) And &HF0) >> 4
+                Dim HourUnits As Byte = Data(4) And &HF
+                Dim MinuteTens As Byte = (Data(5) And &HF0) >> 4
+                Dim MinuteUnits As Byte = Data(5) And &HF
+                _LocalTimeOffset = New TimeSpan(HourTens * 10 + HourUnits, MinuteTens * 10 + MinuteUnits, 0)
                 ' Bytes 6-7 are the MJD of the time of change, 8-10 its time in BCD and 11-12 the
                 ' next offset in BCD.
                 If Data.Length >= 13 Then

@@ -23,13 +23,13 @@ Partial Public Class DTVStream
                 Private Function ICloneable_Clone() As Object Implements ICloneable.Clone
                     ' Same copy rule as the service list entry: a new object with the same
                     ' three values, and Tag is copied only when set.
-                    Dim c As New Service(_ServiceId, _VisibleServiceFlag, _LogicalChannelNumber)
-                    Dim Temp As Object
+                    Dim Copy As New Service(_ServiceId, _VisibleServiceFlag, _LogicalChannelNumber)
+                    Dim TagCopy As Object
                     If _Tag IsNot Nothing Then
-                        Cloning.Clone(_Tag, Temp)
-                        c._Tag = Temp
+                        Cloning.Clone(_Tag, TagCopy)
+                        Copy._Tag = TagCopy
                     End If
-                    Return c
+                    Return Copy
                 End Function
             End Class
 
@@ -138,9 +138,9 @@ Partial Public Class DTVStream
                     If DescriptorLength = 4 Then Return New Byte() {}
                     ' Bytes after the four-byte format identifier: a length of 7 copies 3
                     ' bytes starting at offset 4.
-                    Dim inf(DescriptorLength - 4 - 1) As Byte
-                    Array.Copy(Data, 4, inf, 0, inf.Length)
-                    Return inf
+                    Dim Info(DescriptorLength - 4 - 1) As Byte
+                    Array.Copy(Data, 4, Info, 0, Info.Length)
+                    Return Info
                 End Get
             End Property
         End Class
@@ -229,14 +229,14 @@ Partial Public Class DTVStream
                     Return DirectCast(DirectCast(Me, ICloneable).Clone, ServiceCollection)
                 End Function
                 Private Function ICloneable_Clone() As Object Implements ICloneable.Clone
-                    Dim v As New ServiceCollection
+                    Dim Copy As New ServiceCollection
                     ' Copying into InnerList raises no ServiceAdded and attaches no
                     ' ServiceIdChanged handlers, so a cloned collection is not tied to any
                     ' descriptor's bytes.
                     For Each item As Service In Me.InnerList
-                        v.InnerList.Add(item.Clone)
+                        Copy.InnerList.Add(item.Clone)
                     Next
-                    Return v
+                    Return Copy
                 End Function
                 Public Event Cleared()
             End Class
@@ -283,15 +283,15 @@ Partial Public Class DTVStream
                 Private Function ICloneable_Clone() As Object Implements ICloneable.Clone
                     ' The clone starts with no event subscribers; only the id, the type and a
                     ' copy of Tag carry over.
-                    Dim c As New Service(_ServiceId, _ServiceType)
-                    Dim Temp As Object
+                    Dim Copy As New Service(_ServiceId, _ServiceType)
+                    Dim TagCopy As Object
                     ' A Nothing Tag stays Nothing on the clone; otherwise Cloning.Clone
                     ' supplies a copy rather than sharing the reference.
                     If _Tag IsNot Nothing Then
-                        Cloning.Clone(_Tag, Temp)
-                        c._Tag = Temp
+                        Cloning.Clone(_Tag, TagCopy)
+                        Copy._Tag = TagCopy
                     End If
-                    Return c
+                    Return Copy
                 End Function
             End Class
 

@@ -373,7 +373,7 @@ Partial Public Class DTVStream
             End Function
             Private Function IClone() As Object Implements System.ICloneable.Clone
                 Dim output As New DescriptorCollection
-                Dim cloneObj2
+                Dim copy
                 For Each obj As Object In Me.InnerList
                     ' Items implementing ICloneable are cloned through their own late-bound Clone;
                     ' others go through Cloning.Clone. Items are added to InnerList directly, so
@@ -381,8 +381,8 @@ Partial Public Class DTVStream
                     If obj.GetType.GetInterface("ICloneable") IsNot Nothing Then
                         output.InnerList.Add(obj.Clone)
                     Else
-                        Cloning.Clone(obj, cloneObj2)
-                        output.InnerList.Add(cloneObj2)
+                        Cloning.Clone(obj, copy)
+                        output.InnerList.Add(copy)
                     End If
                 Next
                 Return output

@@ -22,13 +22,13 @@ Partial Public Class DTVStream
                 Dim Elements As New ServiceLocationElementCollection
                 For i As Integer = 0 To ElementsCount - 1
                     If 9 + i * 6 > Data.Length Then Exit For
-                    Dim e As New ServiceLocationElement
-                    e.StreamType = Data(3 + i * 6)
-                    e.ElementaryPID = BigEndianBitConverter.ToUInt16(Data, 4 + i * 6) And 8191
+                    Dim Element As New ServiceLocationElement
+                    Element.StreamType = Data(3 + i * 6)
+                    Element.ElementaryPID = BigEndianBitConverter.ToUInt16(Data, 4 + i * 6) And 8191
                     For x As Integer = 0 To 2
-                        e.ISO639LanguageCode(x) = Chr(Data(6 + i * 6 + x))
+                        Element.ISO639LanguageCode(x) = Chr(Data(6 + i * 6 + x))
                     Next
-                    Elements.Add(e)
+                    Elements.Add(Element)
                 Next
                 _Elements = Elements
             End Sub
