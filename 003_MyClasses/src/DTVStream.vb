@@ -307,15 +307,14 @@
                 Dim LengthBytes() As Byte = BigEndianBitConverter.GetBytes(Stream.Length + 1)
                 LengthBytes(2) = CByte(LengthBytes(2) Or 240)
                 Array.Copy(LengthBytes, 2, Stream, 1, 2)
-                Result.AddRange(DTVStream.Collections.PacketCollection.BuildSection(Stream, 8187))
+                Result.AddRange(DTVStream.Collections.PacketCollection.BuildSection(Stream, TablePID.CVCT))
                 Return Result
             End Function
             Public Function Clone() As CVCT
                 Return CType(IClone(), CVCT)
             End Function
             Private Function IClone() As Object Implements ICloneable.Clone
-                Dim Result As New CVCT
-                Result = CType(MemberwiseClone(), CVCT)
+                Dim Result As CVCT = CType(MemberwiseClone(), CVCT)
                 Result._AdditionalDescriptors = _AdditionalDescriptors.Clone
                 Result._Channels = _Channels.Clone
                 Return Result
@@ -330,8 +329,8 @@
                         _VersionNumber += 1
                     End If
                 End If
-                Result = CType(Array.CreateInstance(GetType(Byte), 10), Byte())
-                Result(0) = 201
+                Result = New Byte(9) {}
+                Result(0) = TableId.CVCT
                 Result(3) = BigEndianBitConverter.GetBytes(_TransportStreamId)(0)
                 Result(4) = BigEndianBitConverter.GetBytes(_TransportStreamId)(1)
                 Result(5) = CByte(_VersionNumber << 1 Or 193)
@@ -345,7 +344,7 @@
                         Result(Position + 14) = CByte(BigEndianBitConverter.GetBytes(.MajorChannelNumber)(0) << 2 Or BigEndianBitConverter.GetBytes(.MajorChannelNumber)(1) >> 6 Or 240)
                         Result(Position + 15) = CByte(BigEndianBitConverter.GetBytes(.MajorChannelNumber)(1) << 2 Or BigEndianBitConverter.GetBytes(.MinorChannelNumber)(0) And 3)
                         Result(Position + 16) = BigEndianBitConverter.GetBytes(.MinorChannelNumber)(1)
-                        Result(Position + 17) = CByte(.ModulationMode)
+                        Result(Position + 17) = .ModulationMode
                         Array.Copy(BigEndianBitConverter.GetBytes(.CarrierFrequency), 0, Result, Position + 18, 4)
                         Array.Copy(BigEndianBitConverter.GetBytes(.ChannelTSID), 0, Result, Position + 22, 2)
                         Array.Copy(BigEndianBitConverter.GetBytes(.ProgramNumber), 0, Result, Position + 24, 2)

@@ -16,19 +16,19 @@ Partial Public Class DTVStream
             End Property
             Private WithEvents _Elements As ServiceLocationElementCollection
             Public Sub New(ByVal Data As Byte())
-                MyBase.New(&HA1, Data)
+                MyBase.New(DESCRIPTOR_TAG, Data)
                 _PcrPID = BigEndianBitConverter.ToUInt16(Data, 0) And 8191
                 Dim ElementsCount As Byte = Data(2)
                 Dim Elements As New ServiceLocationElementCollection
                 For i As Integer = 0 To ElementsCount - 1
                     If 9 + i * 6 > Data.Length Then Exit For
-                    Dim e As New ServiceLocationElement
-                    e.StreamType = Data(3 + i * 6)
-                    e.ElementaryPID = BigEndianBitConverter.ToUInt16(Data, 4 + i * 6) And 8191
+                    Dim Element As New ServiceLocationElement
+                    Element.StreamType = Data(3 + i * 6)
+                    Element.ElementaryPID = BigEndianBitConverter.ToUInt16(Data, 4 + i * 6) And 8191
                     For x As Integer = 0 To 2
-                        e.ISO639LanguageCode(x) = Chr(Data(6 + i * 6 + x))
+                        Element.ISO639LanguageCode(x) = Chr(Data(6 + i * 6 + x))
                     Next
-                    Elements.Add(e)
+                    Elements.Add(Element)
                 Next
                 _Elements = Elements
             End Sub

@@ -6,7 +6,7 @@ Partial Public Class DTVStream
             Inherits Descriptor
 
             Public Sub New(ByVal ServiceType As Byte, ByVal ServiceProviderName As String, ByVal ServiceName As String)
-                MyBase.New(&H48, New Byte() {})
+                MyBase.New(DESCRIPTOR_TAG, New Byte() {})
                 Me._ServiceType = ServiceType
                 Me._ServiceProviderName = ServiceProviderName
                 Me._ServiceName = ServiceName
@@ -142,7 +142,7 @@ Partial Public Class DTVStream
                 ' Byte 4 holds bandwidth in bits 7-5, priority in bit 4, time slicing in bit 3 and
                 ' MPE-FEC in bit 2, and bits 1-0 are always 1. For example, 7MHz, Low, hierarchy 0
                 ' and both flags True give &H3F.
-                prData = CByte(CByte(BandWidth) << 5) Or CByte(CByte(Priority) << 4)
+                prData = (CByte(BandWidth) << 5) Or (CByte(Priority) << 4)
                 ' Hierarchy value 0 always turns bit 4 on, overriding a Low priority set on the
                 ' line above.
                 If HierarchyInformation = 0 Then prData = prData Or &H10
@@ -246,7 +246,7 @@ Partial Public Class DTVStream
             Public Const DESCRIPTOR_TAG As Byte = &H2
 
             Public Sub New(ByVal Data As Byte())
-                MyBase.New(&H2, Data)
+                MyBase.New(DESCRIPTOR_TAG, Data)
             End Sub
 
             ''' <summary>
@@ -373,17 +373,16 @@ Partial Public Class DTVStream
             End Function
             Private Function IClone() As Object Implements System.ICloneable.Clone
                 Dim output As New DescriptorCollection
-                Dim cloneObj As Object, cloneObj2
+                Dim copy
                 For Each obj As Object In Me.InnerList
-                    cloneObj = obj
                     ' Items implementing ICloneable are cloned through their own late-bound Clone;
                     ' others go through Cloning.Clone. Items are added to InnerList directly, so
                     ' the copy raises no DescriptorAdded and starts with no subscribers.
-                    If cloneObj.GetType.GetInterface("ICloneable") IsNot Nothing Then
-                        output.InnerList.Add(cloneObj.Clone)
+                    If obj.GetType.GetInterface("ICloneable") IsNot Nothing Then
+                        output.InnerList.Add(obj.Clone)
                     Else
-                        Cloning.Clone(cloneObj, cloneObj2)
-                        output.InnerList.Add(cloneObj2)
+                        Cloning.Clone(obj, copy)
+                        output.InnerList.Add(copy)
                     End If
                 Next
                 Return output

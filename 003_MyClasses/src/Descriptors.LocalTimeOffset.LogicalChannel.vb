@@ -15,7 +15,7 @@ Partial Public Class DTVStream
                 End Get
             End Property
 
-            Private lSelectorBytes() As Byte = System.Array.CreateInstance(GetType(Byte), 0)
+            Private lSelectorBytes() As Byte = New Byte() {}
             Public ReadOnly Property SelectorLength() As Byte
                 Get
                     ' With use 0 the selector is the 4-byte transaction id plus the 4-byte
@@ -54,7 +54,7 @@ Partial Public Class DTVStream
             End Property
 
             Public Sub New(Data() As Byte)
-                MyBase.New(20, Data)
+                MyBase.New(DESCRIPTOR_TAG, Data)
 
                 ' Layout: tag in bytes 0-1, use in 2-3, selector length in 4. Only for use 0 are
                 ' the transaction id and the timeout read from bytes 5-8 and 9-12.
@@ -68,7 +68,7 @@ Partial Public Class DTVStream
             End Sub
 
             Public Sub New(AssociationTag As UInt16)
-                MyBase.New(20, New Byte() {})
+                MyBase.New(DESCRIPTOR_TAG, New Byte() {})
 
                 Me.lAssociationTag = AssociationTag
                 lUse = &H1
@@ -82,7 +82,7 @@ Partial Public Class DTVStream
             End Sub
 
             Public Sub New(AssociationTag As UInt16, TransactionId As UInt32, Timeout As UInt32)
-                MyBase.New(20, New Byte() {})
+                MyBase.New(DESCRIPTOR_TAG, New Byte() {})
 
                 Me.lAssociationTag = AssociationTag
                 lUse = &H0
@@ -111,7 +111,7 @@ Partial Public Class DTVStream
             End Sub
 
             Public Sub New(AssociationTag As UInt16, Use As UInt16, SelectorBytes() As Byte)
-                MyBase.New(20, New Byte() {})
+                MyBase.New(DESCRIPTOR_TAG, New Byte() {})
 
                 Me.lAssociationTag = AssociationTag
                 Me.lUse = Use
@@ -268,11 +268,11 @@ Partial Public Class DTVStream
                 _LocalTimeOffsetPolarity = (Data(3) And &H1) <> 0
                 ' The offset is read as two BCD bytes for hours and minutes, so 0x01 0x30 gives
                 ' 1:30.
-                Dim tab3 As Byte = (Data(4) And &HF0) >> 4
-                Dim tab2 As Byte = Data(4) And &HF
-                Dim tac3 As Byte = (Data(5) And &HF0) >> 4
-                Dim tac2 As Byte = Data(5) And &HF
-                _LocalTimeOffset = New TimeSpan(tab3 * 10 + tab2, tac3 * 10 + tac2, 0)
+                Dim HourTens As Byte = (Data(4) And &HF0) >> 4
+                Dim HourUnits As Byte = Data(4) And &HF
+                Dim MinuteTens As Byte = (Data(5) And &HF0) >> 4
+                Dim MinuteUnits As Byte = Data(5) And &HF
+                _LocalTimeOffset = New TimeSpan(HourTens * 10 + HourUnits, MinuteTens * 10 + MinuteUnits, 0)
                 ' Bytes 6-7 are the MJD of the time of change, 8-10 its time in BCD and 11-12 the
                 ' next offset in BCD.
                 If Data.Length >= 13 Then
