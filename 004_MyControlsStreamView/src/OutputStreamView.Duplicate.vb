@@ -1,28 +1,15 @@
 Imports MyClasses
 Imports MyClasses.DTVStream
 Imports System.Windows.Forms
-Imports MyClasses.MetaData
 Imports MyClasses.DTVStream.Descriptors
 Imports MyClasses.DTVStream.DVBTables
 Imports MyClasses.DTVStream.ATSCTables
-Imports MyClasses.DTVStream.SCTE35
-Imports MyClasses.DTVStream.SCTE27
-Imports MyClasses.DTVStream.ARIBTables
 Imports MyClasses.DTVStream.MPEGTables
 Imports MyClasses.DTVStream.DVBTables.SDT
 Imports MyClasses.DTVStream.ATSCTables.TVCT
 Imports MyClasses.DTVStream.ATSCTables.CVCT
 Imports MyClasses.DTVStream.ATSCTables.EIT
-Imports MyClasses.DTVStream.ATSCTables.ETT.EventTextCls
 Imports MyClasses.DTVStream.ATSCTables.STT
-Imports MyClasses.DTVStream.RatingTables
-Imports MyClasses.DTVStream.OpenCableTables
-Imports MyClasses.DTVStream.AC3
-Imports MyClasses.DTVStream.Teletext
-Imports MyClasses.DTVStream.Teletext.SubTitle
-Imports MyClasses.DTVStream.Subtitle
-Imports MyClasses.DTVStream.Cea608
-Imports MyClasses.DTVStream.TeletextPacket
 
 Partial Public Class OutputStreamView
     Inherits StreamView

@@ -1,4 +1,3 @@
-Imports DTVStream
 Imports System.Windows.Forms.VisualStyles
 Imports System.Windows.Forms.VisualStyles.VisualStyleElement
 Imports System.Drawing.Design

@@ -1,18 +1,7 @@
 Imports MyClasses.DTVStream
-Imports MyClasses.DTVStream.utility
 Imports MyClasses.DTVStream.MPEGTables
-Imports MyClasses.DTVStream.MPEGTables.BATv2
 Imports MyClasses.DTVStream.MPEGTables.PMT
-Imports MyClasses.DTVStream.MPEGTables.PMT.service_type
-Imports MyClasses.DTVStream.MPEGTables.Scanning
-Imports MyClasses.DTVStream.MPEGTables.NIT.ProgramDefinition
-Imports MyClasses.DTVStream.MPEGTables.NIT.ProgramDefinition.LCNEntry
-Imports MyClasses.DTVStream.MPEGTables.Descriptors
-Imports MyClasses.DTVStream.MPEGTables.Descriptors.Image
-Imports MyClasses.DTVStream.MPEGTables.Descriptors.Image.BAT_Facility_Image_Icon_Descriptor
-Imports MyClasses.DTVStream.MPEGTables.Descriptors.Image.NIT_Facility_Image_Icon_Descriptor
 Imports MyControls.TreeListView
-Imports MyControls.StreamView.utility
 Imports MyControls.StreamView.StreamView
 
 Partial Public Class OutputStreamView
