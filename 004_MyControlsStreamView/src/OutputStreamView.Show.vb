@@ -1458,7 +1458,7 @@ Partial Public Class OutputStreamView
 
             ' The collision flags and the conflicting PID list are rebuilt from scratch on every
             ' call.
-            _PidCollisison = False
+            _PidCollision = False
             _ProgramNumberCollision = False
             _SourceIdCollision = False
             _LcnCollision = False
@@ -1506,7 +1506,7 @@ Partial Public Class OutputStreamView
                             If itm.FullPath.Split(New Char() {"\"c}).Length > 2 OrElse itm.SubItems.Item(Me.FromSubItemIndex).Text <> patNode.SubItems.Item(Me.FromSubItemIndex).Text Then
                                 patNode.SubItems.Item(Me.PidSubItemIndex).BackColor = Color.Red
                                 itm.SubItems.Item(Me.PidSubItemIndex).BackColor = Color.Red
-                                Me._PidCollisison = True
+                                Me._PidCollision = True
                             End If
                         Next
                     Else
@@ -1585,7 +1585,7 @@ Partial Public Class OutputStreamView
                                 If issue Then
                                     progDefNode.SubItems.Item(Me.PidSubItemIndex).BackColor = Color.Red
                                     itm.SubItems.Item(Me.PidSubItemIndex).BackColor = Color.Red
-                                    Me._PidCollisison = True
+                                    Me._PidCollision = True
                                 End If
 
                             Next
@@ -1610,7 +1610,7 @@ Partial Public Class OutputStreamView
                                     If itemGrandParent.Name <> patNode.Name AndAlso patNode.Tag.DuplicateOf IsNot itemGrandParent AndAlso itemGrandParent.Tag.DuplicateOf IsNot patNode Then
                                         scrambleNode.SubItems.Item(Me.PidSubItemIndex).BackColor = Color.Red
                                         itm.SubItems.Item(Me.PidSubItemIndex).BackColor = Color.Red
-                                        Me._PidCollisison = True
+                                        Me._PidCollision = True
                                     End If
                                 Next
                                 pfieldnodes.Item(fidx).Nodes.Add(scrambleNode)
@@ -1710,7 +1710,7 @@ Partial Public Class OutputStreamView
                                 For Each conflNode As TreeListView.TreeListNode In pfieldnodes.Item(fidx).Nodes
                                     conflNode.SubItems.Item(Me.PidSubItemIndex).BackColor = Color.Red
                                 Next
-                                Me._PidCollisison = True
+                                Me._PidCollision = True
                             End If
                         Next
                         pfieldnodes.Item(fidx).Nodes.Add(catNode)

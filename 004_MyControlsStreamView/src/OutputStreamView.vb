@@ -55,7 +55,7 @@ Partial Public Class OutputStreamView
     Private _ResizeColumnsOnResize As Boolean = False
     Private _ShowDetailsColumn As Boolean = True
     Private _Editable As Boolean = True
-    Private _PidCollisison As Boolean
+    Private _PidCollision As Boolean
     Private _ProgramNumberCollision As Boolean
     Private _SourceIdCollision As Boolean
     Private _LcnCollision As Boolean
@@ -147,7 +147,7 @@ Partial Public Class OutputStreamView
 
     Public ReadOnly Property PidCollision() As Boolean
         Get
-            Return _PidCollisison
+            Return _PidCollision
         End Get
     End Property
 
