@@ -22,27 +22,27 @@ Partial Public Class OutputStreamView
 
         Dim item As TreeListNode = aE.Item
         ' -1 means no sub-item was edited, so the node's own text (the service name) changed.
-        Dim edSbItInd As Integer = -1
+        Dim editedSubItemIndex As Integer = -1
         If aE.Item.EditedSubItem IsNot Nothing Then
-            edSbItInd = aE.Item.EditedSubItem.Index
+            editedSubItemIndex = aE.Item.EditedSubItem.Index
         End If
 
         ' A DVB provider cell filled in with no previous value only gets the "Provider: "
         ' prefix. Nothing in the stream is changed and no event is raised.
-        If aE.OldValue Is Nothing AndAlso Stream.Standard = DTVStandard.DVB AndAlso edSbItInd = 4 AndAlso Not item.SubItems(DetailsSubItemIndex).Text.Length = 0 Then
+        If aE.OldValue Is Nothing AndAlso Stream.Standard = DTVStandard.DVB AndAlso editedSubItemIndex = 4 AndAlso Not item.SubItems(DetailsSubItemIndex).Text.Length = 0 Then
             item.SubItems(DetailsSubItemIndex).Text = "Provider: " & item.SubItems(DetailsSubItemIndex).Text
             Exit Sub
         End If
 
         ' Every branch below needs the previous value to locate the object being changed, but for
         ' a DVB LCN typed into an empty cell, which is new.
-        If aE.OldValue Is Nothing AndAlso Not (Stream.Standard = DTVStandard.DVB AndAlso edSbItInd = LcnSubItemIndex AndAlso item.SubItems(LcnSubItemIndex).Text.Length > 0) Then Exit Sub
+        If aE.OldValue Is Nothing AndAlso Not (Stream.Standard = DTVStandard.DVB AndAlso editedSubItemIndex = LcnSubItemIndex AndAlso item.SubItems(LcnSubItemIndex).Text.Length > 0) Then Exit Sub
 
-        ' Despite its name, this holds the previous cell value, whichever column was edited.
+        ' This holds the previous cell value, whichever column was edited.
         ' For program number, LCN and source id edits it is the old number. An empty or
         ' non-numeric old value leaves it at 0.
-        Dim oldPID As UShort
-        UInt16.TryParse(aE.OldValue, oldPID)
+        Dim oldValue As UShort
+        UInt16.TryParse(aE.OldValue, oldValue)
 
         Dim editedType As EditedItemType
 
@@ -50,7 +50,7 @@ Partial Public Class OutputStreamView
 
         ' The main branch is chosen by the edited column. The node kind then comes from the
         ' first three characters of item.Name.
-        If edSbItInd = -1 Then
+        If editedSubItemIndex = -1 Then
 
             editedType = EditedItemType.ServiceName
 
@@ -62,13 +62,13 @@ Partial Public Class OutputStreamView
                 Exit Sub
             End If
 
-            Dim provName As String = item.Tag.From
+            Dim source As String = item.Tag.From
 
             ' Program number plus PID can match PMTs from several sources. The source recorded
             ' in Tag.From picks the one this node shows.
             For Each curPmt As PMT In OutputStream.PMTs.GetByProgramN(item.SubItems(ProgSubItemIndex).Text).GetByPID(pid)
 
-                If curPmt.Tag.From = provName Then
+                If curPmt.Tag.From = source Then
 
                     changedObj = curPmt
 
@@ -80,7 +80,7 @@ Partial Public Class OutputStreamView
 
             Next
 
-        ElseIf edSbItInd = PidSubItemIndex Then
+        ElseIf editedSubItemIndex = PidSubItemIndex Then
 
             editedType = EditedItemType.PID
 
@@ -103,7 +103,7 @@ Partial Public Class OutputStreamView
                 MsgBox("PID value should be different from 8187.", MsgBoxStyle.Information)
                 item.SubItems(PidSubItemIndex).Text = aE.OldValue
                 Exit Sub
-            ElseIf Stream.IsPIDPresent(newPid) AndAlso newPid <> oldPID Then
+            ElseIf Stream.IsPIDPresent(newPid) AndAlso newPid <> oldValue Then
                 MsgBox("PID " & CStr(newPid) & " already presents on the output stream.", MsgBoxStyle.Exclamation)
                 item.SubItems(PidSubItemIndex).Text = aE.OldValue
                 Exit Sub
@@ -116,22 +116,22 @@ Partial Public Class OutputStreamView
                 Case "PMT"
 
                     Dim progNumber As UShort = item.SubItems(ProgSubItemIndex).Text
-                    Dim fromPid As String = item.SubItems(FromSubItemIndex).Text
+                    Dim source As String = item.SubItems(FromSubItemIndex).Text
                     ' The From cell can list several comma-separated sources. Only the first
                     ' is used to find the PMT.
-                    If fromPid.Contains(",") Then
-                        fromPid = fromPid.Split(",")(0)
+                    If source.Contains(",") Then
+                        source = source.Split(",")(0)
                     End If
 
-                    Dim editedPmt As PMT = GetPMTsFrom(fromPid).GetByProgramN(progNumber).GetByPID(oldPID)(0)
+                    Dim editedPmt As PMT = GetPMTsFrom(source).GetByProgramN(progNumber).GetByPID(oldValue)(0)
 
                     ' The PAT entry for the same source must follow the PMT's new PID, or the
                     ' PAT would point at the old one.
-                    Dim pmtAss As PAT.ProgramAssociationCollection = Stream.PAT.AssociationTable.GetByPID(oldPID).GetByProgramNumber(progNumber)
+                    Dim associations As PAT.ProgramAssociationCollection = Stream.PAT.AssociationTable.GetByPID(oldValue).GetByProgramNumber(progNumber)
 
-                    For Each assocCls As PAT.ProgramAssociationCls In pmtAss
-                        If assocCls.Tag.From = fromPid Then
-                            assocCls.PID = newPid
+                    For Each association As PAT.ProgramAssociationCls In associations
+                        If association.Tag.From = source Then
+                            association.PID = newPid
                             Exit For
                         End If
                     Next
@@ -149,7 +149,7 @@ Partial Public Class OutputStreamView
                     ' A sibling elementary stream may not take the new PID; such a clash
                     ' reverts the cell silently. The PCR node is skipped because the PCR may
                     ' share a stream's PID (see below).
-                    If Not newPid = oldPID Then
+                    If Not newPid = oldValue Then
                         For Each child As TreeListNode In item.ParentNode.Nodes
                             If child IsNot item AndAlso Not child.Text = "PCR" Then
                                 If CUShort(child.SubItems(PidSubItemIndex).Text) = newPid Then
@@ -163,23 +163,23 @@ Partial Public Class OutputStreamView
                     ' The program number is read from the second path segment, from its eighth
                     ' character on.
                     Dim progNumber As UShort = item.FullPath.Split("\")(1).Substring(7)
-                    Dim fromPid As String = item.ParentNode.SubItems(FromSubItemIndex).Text
-                    If fromPid.Contains(",") Then
-                        fromPid = fromPid.Split(",")(0)
+                    Dim source As String = item.ParentNode.SubItems(FromSubItemIndex).Text
+                    If source.Contains(",") Then
+                        source = source.Split(",")(0)
                     End If
 
-                    For Each curPmt As PMT In GetPMTsFrom(fromPid)
+                    For Each curPmt As PMT In GetPMTsFrom(source)
 
                         If curPmt.ProgramNumber = progNumber Then
 
-                            Dim progDef As ProgramDefinition = curPmt.ProgramDefinitions.GetByPID(oldPID)
+                            Dim progDef As ProgramDefinition = curPmt.ProgramDefinitions.GetByPID(oldValue)
                             progDef.ElementaryPID = newPid
 
                             changedObj = progDef
 
                             ' When the PCR was carried on this elementary stream's PID, it
                             ' moves with the stream.
-                            If curPmt.PCR.PID = oldPID Then
+                            If curPmt.PCR.PID = oldValue Then
                                 curPmt.PCR.PID = newPid
                             End If
 
@@ -193,7 +193,7 @@ Partial Public Class OutputStreamView
 
                     ' Unlike the elementary-stream check, the PCR may not take the PID of any
                     ' other sibling.
-                    If Not newPid = oldPID Then
+                    If Not newPid = oldValue Then
                         For Each child As TreeListNode In item.ParentNode.Nodes
                             If child IsNot item Then
                                 If CUShort(child.SubItems(PidSubItemIndex).Text) = newPid Then
@@ -205,12 +205,12 @@ Partial Public Class OutputStreamView
                     End If
 
                     Dim progNumber As UShort = item.ParentNode.SubItems(ProgSubItemIndex).Text
-                    Dim fromPid As String = item.ParentNode.SubItems(FromSubItemIndex).Text
-                    If fromPid.Contains(",") Then
-                        fromPid = fromPid.Split(",")(0)
+                    Dim source As String = item.ParentNode.SubItems(FromSubItemIndex).Text
+                    If source.Contains(",") Then
+                        source = source.Split(",")(0)
                     End If
 
-                    For Each curPmt As PMT In GetPMTsFrom(fromPid)
+                    For Each curPmt As PMT In GetPMTsFrom(source)
 
                         If curPmt.ProgramNumber = progNumber Then
 
@@ -226,7 +226,7 @@ Partial Public Class OutputStreamView
 
                 Case "ECM"
 
-                    If Not newPid = oldPID Then
+                    If Not newPid = oldValue Then
                         For Each child As TreeListNode In item.ParentNode.Nodes
                             If child IsNot item Then
                                 If CUShort(child.SubItems(PidSubItemIndex).Text) = newPid Then
@@ -241,15 +241,15 @@ Partial Public Class OutputStreamView
                     ' three segments means it is a program-level ECM under the PMT.
                     Dim split As String() = item.FullPath.Split("\")
                     Dim progNumber As UShort = split(1).Substring(7)
-                    Dim fromPid As String = Nothing
+                    Dim source As String = Nothing
 
                     If split.Length = 4 Then
-                        fromPid = item.ParentNode.ParentNode.SubItems(FromSubItemIndex).Text
+                        source = item.ParentNode.ParentNode.SubItems(FromSubItemIndex).Text
                     ElseIf split.Length = 3 Then
-                        fromPid = item.ParentNode.SubItems(FromSubItemIndex).Text
+                        source = item.ParentNode.SubItems(FromSubItemIndex).Text
                     End If
 
-                    For Each curPmt As PMT In GetPMTsFrom(fromPid)
+                    For Each curPmt As PMT In GetPMTsFrom(source)
 
                         If curPmt.ProgramNumber = progNumber Then
 
@@ -264,7 +264,7 @@ Partial Public Class OutputStreamView
 
                                     For Each ecmItem As ECM In progDef.ECMs
 
-                                        If ecmItem.PID = oldPID Then
+                                        If ecmItem.PID = oldValue Then
 
                                             ecmItem.PID = newPid
 
@@ -278,7 +278,7 @@ Partial Public Class OutputStreamView
 
                                             Dim caDesc As ConditionalAccessDescriptor = desc
 
-                                            If caDesc.CA_PID = oldPID Then
+                                            If caDesc.CA_PID = oldValue Then
 
                                                 caDesc.CA_PID = newPid
 
@@ -302,7 +302,7 @@ Partial Public Class OutputStreamView
                                 ' info loop are renumbered the same way.
                                 For Each ecmItem As ECM In curPmt.ECMs
 
-                                    If ecmItem.PID = oldPID Then
+                                    If ecmItem.PID = oldValue Then
 
                                         ecmItem.PID = newPid
 
@@ -316,7 +316,7 @@ Partial Public Class OutputStreamView
 
                                         Dim caDesc As ConditionalAccessDescriptor = desc
 
-                                        If caDesc.CA_PID = oldPID Then
+                                        If caDesc.CA_PID = oldValue Then
 
                                             caDesc.CA_PID = newPid
 
@@ -340,7 +340,7 @@ Partial Public Class OutputStreamView
 
                 Case "EMM"
 
-                    If Not newPid = oldPID Then
+                    If Not newPid = oldValue Then
                         For Each child As TreeListNode In item.ParentNode.Nodes
                             If child IsNot item Then
                                 If CUShort(child.SubItems(PidSubItemIndex).Text) = newPid Then
@@ -356,7 +356,7 @@ Partial Public Class OutputStreamView
                     ' old PID, so all EMMs on that PID end up on the new one.
                     For Each caDesc As ConditionalAccessDescriptor In Stream.CAT.AccessTable
 
-                        If caDesc.CA_PID = oldPID Then
+                        If caDesc.CA_PID = oldValue Then
 
                             caDesc.CA_PID = newPid
 
@@ -368,7 +368,7 @@ Partial Public Class OutputStreamView
 
                     Next
 
-                    Dim emms As CAT.EMMCollection = Stream.CAT.AccessTable.GetByPID(oldPID)
+                    Dim emms As CAT.EMMCollection = Stream.CAT.AccessTable.GetByPID(oldValue)
 
                     For Each caDesc As ConditionalAccessDescriptor In emms
 
@@ -379,7 +379,7 @@ Partial Public Class OutputStreamView
             End Select
 
 
-        ElseIf edSbItInd = ProgSubItemIndex Then
+        ElseIf editedSubItemIndex = ProgSubItemIndex Then
 
             editedType = EditedItemType.ProgramNumber
 
@@ -404,11 +404,11 @@ Partial Public Class OutputStreamView
                 ' picks the PMT with the old number from this node's source.
                 For Each curPmt As PMT In Stream.PMTs
 
-                    If curPmt.ProgramNumber = progNum AndAlso Not curPmt.ProgramNumber = oldPID Then
+                    If curPmt.ProgramNumber = progNum AndAlso Not curPmt.ProgramNumber = oldValue Then
                         MsgBox("Program Number " & CStr(progNum) & " already presents on the output stream.", MsgBoxStyle.Exclamation)
                         item.SubItems(ProgSubItemIndex).Text = aE.OldValue
                         Exit Sub
-                    ElseIf curPmt.ProgramNumber = oldPID Then
+                    ElseIf curPmt.ProgramNumber = oldValue Then
 
                         If curPmt.Tag.From = item.Tag.From Then
 
@@ -433,14 +433,14 @@ Partial Public Class OutputStreamView
 
                 Case DTVStandard.DVB
 
-                    If edSbItInd = LcnSubItemIndex Then
+                    If editedSubItemIndex = LcnSubItemIndex Then
 
                         editedType = EditedItemType.LCN
 
-                        Dim newPid As UShort
+                        Dim pid As UShort
                         ' The PID cell is only used to find the PMT; the edited value is the
                         ' LCN.
-                        If Not UInt16.TryParse(item.SubItems(PidSubItemIndex).Text, newPid) Then
+                        If Not UInt16.TryParse(item.SubItems(PidSubItemIndex).Text, pid) Then
                             item.SubItems(LcnSubItemIndex).Text = If(aE.OldValue, "")
                             Exit Sub
                         Else
@@ -464,19 +464,19 @@ Partial Public Class OutputStreamView
                                     Exit Sub
                                 End If
 
-                                Dim fromPid As String = item.SubItems(FromSubItemIndex).Text
-                                If fromPid.Contains(",") Then
-                                    fromPid = fromPid.Split(",")(0)
+                                Dim source As String = item.SubItems(FromSubItemIndex).Text
+                                If source.Contains(",") Then
+                                    source = source.Split(",")(0)
                                 End If
 
                                 ' The PMT is found by program number, PID and first source.
                                 ' Its Tag.LCN is updated before the NIT so that changedObj can
                                 ' be matched against service tags.
-                                Dim pmts As MyClasses.DTVStream.Collections.PMTCollection = OutputStream.PMTs.GetByProgramN(item.SubItems(ProgSubItemIndex).Text).GetByPID(newPid)
+                                Dim pmts As MyClasses.DTVStream.Collections.PMTCollection = OutputStream.PMTs.GetByProgramN(item.SubItems(ProgSubItemIndex).Text).GetByPID(pid)
 
                                 For Each assocPMT As PMT In pmts
 
-                                    If assocPMT.Tag.From = fromPid Then
+                                    If assocPMT.Tag.From = source Then
 
                                         changedObj = assocPMT
                                         assocPMT.Tag.LCN = CType(newLcn, UInt16)
@@ -487,16 +487,16 @@ Partial Public Class OutputStreamView
 
                                 Next
 
-                                Dim tsDesc As Descriptors.LogicalChannelDescriptor = Nothing
-                                Dim srvDesc As Descriptors.LogicalChannelDescriptor.Service = Nothing
+                                Dim lcnDesc As Descriptors.LogicalChannelDescriptor = Nothing
+                                Dim lcnService As Descriptors.LogicalChannelDescriptor.Service = Nothing
 
                                 ' With no NIT transport stream yet, one is created holding an
                                 ' empty logical channel descriptor for the new entry.
                                 If Stream.NIT.TransportStreams.Count = 0 AndAlso Not newLcn = 0 Then
 
                                     Stream.NIT.TransportStreams.Add(New DVBTables.NIT.TransportStream)
-                                    tsDesc = New Descriptors.LogicalChannelDescriptor
-                                    Stream.NIT.TransportStreams(0).Descriptors.Add(tsDesc)
+                                    lcnDesc = New Descriptors.LogicalChannelDescriptor
+                                    Stream.NIT.TransportStreams(0).Descriptors.Add(lcnDesc)
 
                                 ElseIf Stream.NIT.TransportStreams.Count > 0 Then
 
@@ -505,15 +505,15 @@ Partial Public Class OutputStreamView
                                     ' with this same PMT object.
                                     For Each desc As Descriptor In Stream.NIT.TransportStreams(0).Descriptors
                                         If TypeOf desc Is Descriptors.LogicalChannelDescriptor Then
-                                            tsDesc = desc
-                                            For Each srv As Descriptors.LogicalChannelDescriptor.Service In tsDesc.Services
-                                                If srv.LogicalChannelNumber = oldPID AndAlso srv.Tag Is changedObj Then
-                                                    srvDesc = srv
+                                            lcnDesc = desc
+                                            For Each srv As Descriptors.LogicalChannelDescriptor.Service In lcnDesc.Services
+                                                If srv.LogicalChannelNumber = oldValue AndAlso srv.Tag Is changedObj Then
+                                                    lcnService = srv
                                                     If newLcn = 0 Then
                                                         ' A zero LCN deletes the service entry. The loop is
                                                         ' left right after Remove, so enumeration never
                                                         ' continues over the changed collection.
-                                                        tsDesc.Services.Remove(srv)
+                                                        lcnDesc.Services.Remove(srv)
                                                     End If
                                                     Exit For
                                                 End If
@@ -521,9 +521,9 @@ Partial Public Class OutputStreamView
                                         End If
                                     Next
 
-                                    If tsDesc Is Nothing Then
-                                        tsDesc = New Descriptors.LogicalChannelDescriptor
-                                        Stream.NIT.TransportStreams(0).Descriptors.Add(tsDesc)
+                                    If lcnDesc Is Nothing Then
+                                        lcnDesc = New Descriptors.LogicalChannelDescriptor
+                                        Stream.NIT.TransportStreams(0).Descriptors.Add(lcnDesc)
                                     End If
 
                                 End If
@@ -531,38 +531,38 @@ Partial Public Class OutputStreamView
                                 ' No existing entry was found, so a new service is added for
                                 ' the PMT's program number and tagged with the PMT for later
                                 ' lookups; a zero LCN with no transport stream has none to clear.
-                                If srvDesc Is Nothing AndAlso tsDesc IsNot Nothing Then
+                                If lcnService Is Nothing AndAlso lcnDesc IsNot Nothing Then
 
-                                    srvDesc = New Descriptors.LogicalChannelDescriptor.Service(changedObj.ProgramNumber, CType(1, Byte), newLcn)
-                                    srvDesc.Tag = changedObj
-                                    tsDesc.Services.Add(srvDesc)
+                                    lcnService = New Descriptors.LogicalChannelDescriptor.Service(changedObj.ProgramNumber, CType(1, Byte), newLcn)
+                                    lcnService.Tag = changedObj
+                                    lcnDesc.Services.Add(lcnService)
 
-                                ElseIf srvDesc IsNot Nothing Then
+                                ElseIf lcnService IsNot Nothing Then
 
-                                    srvDesc.LogicalChannelNumber = newLcn
+                                    lcnService.LogicalChannelNumber = newLcn
 
                                 End If
 
                             End If
                         End If
-                    ElseIf edSbItInd = DetailsSubItemIndex Then
+                    ElseIf editedSubItemIndex = DetailsSubItemIndex Then
 
                         editedType = EditedItemType.ProviderName
 
-                        Dim newPid As UShort
+                        Dim pid As UShort
 
                         ' As with LCN, the PID cell only locates the PMT; the edited column is
                         ' the provider name.
-                        If Not UInt16.TryParse(item.SubItems(PidSubItemIndex).Text, newPid) Then
+                        If Not UInt16.TryParse(item.SubItems(PidSubItemIndex).Text, pid) Then
                             item.SubItems(DetailsSubItemIndex).Text = "Provider: " & aE.OldValue
                             Exit Sub
                         Else
 
-                            Dim provName As String = item.Tag.From
+                            Dim source As String = item.Tag.From
 
-                            For Each curPmt As PMT In OutputStream.PMTs.GetByProgramN(item.SubItems(ProgSubItemIndex).Text).GetByPID(newPid)
+                            For Each curPmt As PMT In OutputStream.PMTs.GetByProgramN(item.SubItems(ProgSubItemIndex).Text).GetByPID(pid)
 
-                                If curPmt.Tag.From = provName Then
+                                If curPmt.Tag.From = source Then
 
                                     changedObj = curPmt
 
@@ -580,7 +580,7 @@ Partial Public Class OutputStreamView
 
                 Case DTVStandard.ATSC
 
-                    If edSbItInd = SourceIdSubItemIndex Then
+                    If editedSubItemIndex = SourceIdSubItemIndex Then
 
                         editedType = EditedItemType.SourceId
 
@@ -608,7 +608,7 @@ Partial Public Class OutputStreamView
 
                                     ' The new source id may not be used by another channel.
                                     ' The channel that held the old id is excluded.
-                                    If chan.SourceId = newSourceId AndAlso Not chan.SourceId = oldPID Then
+                                    If chan.SourceId = newSourceId AndAlso Not chan.SourceId = oldValue Then
                                         MsgBox("Source Id " & CStr(newSourceId) & " already presents on the output stream.", MsgBoxStyle.Exclamation)
                                         item.SubItems(SourceIdSubItemIndex).Text = aE.OldValue
                                         Exit Sub
@@ -620,12 +620,12 @@ Partial Public Class OutputStreamView
                                 ' after "PMT", then the rest.
                                 Dim pid As UInt16 = item.Name.Substring(3, 4)
                                 Dim progNum As UInt16 = item.Name.Substring(7)
-                                Dim fromPid As String = item.SubItems(FromSubItemIndex).Text
-                                If fromPid.Contains(",") Then
-                                    fromPid = fromPid.Split(",")(0)
+                                Dim source As String = item.SubItems(FromSubItemIndex).Text
+                                If source.Contains(",") Then
+                                    source = source.Split(",")(0)
                                 End If
 
-                                Dim selectedPmt As PMT = GetPMTsFrom(fromPid).GetByProgramN(progNum).GetByPID(pid)(0)
+                                Dim selectedPmt As PMT = GetPMTsFrom(source).GetByProgramN(progNum).GetByPID(pid)(0)
 
                                 ' The virtual channel is found by reference: its Tag must be
                                 ' the very PMT object found above.
@@ -641,7 +641,7 @@ Partial Public Class OutputStreamView
                             ElseIf Stream.CVCT IsNot Nothing AndAlso Stream.CVCT.IsCompleted Then
 
                                 For Each chan As CVCT.CVCTChannel In Stream.CVCT.Channels
-                                    If chan.SourceId = newSourceId AndAlso Not chan.SourceId = oldPID Then
+                                    If chan.SourceId = newSourceId AndAlso Not chan.SourceId = oldValue Then
                                         MsgBox("Source Id " & CStr(newSourceId) & " already presents on the output stream.", MsgBoxStyle.Exclamation)
                                         item.SubItems(SourceIdSubItemIndex).Text = aE.OldValue
                                         Exit Sub
@@ -650,12 +650,12 @@ Partial Public Class OutputStreamView
 
                                 Dim pid As UInt16 = item.Name.Substring(3, 4)
                                 Dim progNum As UInt16 = item.Name.Substring(7)
-                                Dim fromPid As String = item.SubItems(FromSubItemIndex).Text
-                                If fromPid.Contains(",") Then
-                                    fromPid = fromPid.Split(",")(0)
+                                Dim source As String = item.SubItems(FromSubItemIndex).Text
+                                If source.Contains(",") Then
+                                    source = source.Split(",")(0)
                                 End If
 
-                                Dim selectedPmt As PMT = GetPMTsFrom(fromPid).GetByProgramN(progNum).GetByPID(pid)(0)
+                                Dim selectedPmt As PMT = GetPMTsFrom(source).GetByProgramN(progNum).GetByPID(pid)(0)
 
                                 For Each tChan As CVCT.CVCTChannel In Stream.CVCT.Channels
                                     If tChan.Tag Is selectedPmt Then
@@ -670,7 +670,7 @@ Partial Public Class OutputStreamView
 
                         End If
 
-                    ElseIf edSbItInd = MajorChannelSubItemIndex Then
+                    ElseIf editedSubItemIndex = MajorChannelSubItemIndex Then
 
                         editedType = EditedItemType.MajorChannelNumber
 
@@ -696,12 +696,12 @@ Partial Public Class OutputStreamView
 
                                 Dim pid As UInt16 = item.Name.Substring(3, 4)
                                 Dim progNum As UInt16 = item.Name.Substring(7)
-                                Dim fromPid As String = item.SubItems(FromSubItemIndex).Text
-                                If fromPid.Contains(",") Then
-                                    fromPid = fromPid.Split(",")(0)
+                                Dim source As String = item.SubItems(FromSubItemIndex).Text
+                                If source.Contains(",") Then
+                                    source = source.Split(",")(0)
                                 End If
 
-                                Dim selectedPmt As PMT = GetPMTsFrom(fromPid).GetByProgramN(progNum).GetByPID(pid)(0)
+                                Dim selectedPmt As PMT = GetPMTsFrom(source).GetByProgramN(progNum).GetByPID(pid)(0)
 
                                 For Each tChan As TVCT.TVCTChannel In Stream.TVCT.Channels
                                     If tChan.Tag Is selectedPmt Then
@@ -716,12 +716,12 @@ Partial Public Class OutputStreamView
 
                                 Dim pid As UInt16 = item.Name.Substring(3, 4)
                                 Dim progNum As UInt16 = item.Name.Substring(7)
-                                Dim fromPid As String = item.SubItems(FromSubItemIndex).Text
-                                If fromPid.Contains(",") Then
-                                    fromPid = fromPid.Split(",")(0)
+                                Dim source As String = item.SubItems(FromSubItemIndex).Text
+                                If source.Contains(",") Then
+                                    source = source.Split(",")(0)
                                 End If
 
-                                Dim selectedPmt As PMT = GetPMTsFrom(fromPid).GetByProgramN(progNum).GetByPID(pid)(0)
+                                Dim selectedPmt As PMT = GetPMTsFrom(source).GetByProgramN(progNum).GetByPID(pid)(0)
 
                                 For Each tChan As CVCT.CVCTChannel In Stream.CVCT.Channels
                                     If tChan.Tag Is selectedPmt Then
@@ -737,7 +737,7 @@ Partial Public Class OutputStreamView
                         End If
 
 
-                    ElseIf edSbItInd = MinorChannelSubItemIndex Then
+                    ElseIf editedSubItemIndex = MinorChannelSubItemIndex Then
 
                         editedType = EditedItemType.MinorChannelNumber
 
@@ -760,12 +760,12 @@ Partial Public Class OutputStreamView
 
                                 Dim pid As UInt16 = item.Name.Substring(3, 4)
                                 Dim progNum As UInt16 = item.Name.Substring(7)
-                                Dim fromPid As String = item.SubItems(FromSubItemIndex).Text
-                                If fromPid.Contains(",") Then
-                                    fromPid = fromPid.Split(",")(0)
+                                Dim source As String = item.SubItems(FromSubItemIndex).Text
+                                If source.Contains(",") Then
+                                    source = source.Split(",")(0)
                                 End If
 
-                                Dim selectedPmt As PMT = GetPMTsFrom(fromPid).GetByProgramN(progNum).GetByPID(pid)(0)
+                                Dim selectedPmt As PMT = GetPMTsFrom(source).GetByProgramN(progNum).GetByPID(pid)(0)
 
                                 For Each tChan As TVCT.TVCTChannel In Stream.TVCT.Channels
                                     If tChan.Tag Is selectedPmt Then
@@ -780,12 +780,12 @@ Partial Public Class OutputStreamView
 
                                 Dim pid As UInt16 = item.Name.Substring(3, 4)
                                 Dim progNum As UInt16 = item.Name.Substring(7)
-                                Dim fromPid As String = item.SubItems(FromSubItemIndex).Text
-                                If fromPid.Contains(",") Then
-                                    fromPid = fromPid.Split(",")(0)
+                                Dim source As String = item.SubItems(FromSubItemIndex).Text
+                                If source.Contains(",") Then
+                                    source = source.Split(",")(0)
                                 End If
 
-                                Dim selectedPmt As PMT = GetPMTsFrom(fromPid).GetByProgramN(progNum).GetByPID(pid)(0)
+                                Dim selectedPmt As PMT = GetPMTsFrom(source).GetByProgramN(progNum).GetByPID(pid)(0)
 
                                 For Each tChan As CVCT.CVCTChannel In Stream.CVCT.Channels
                                     If tChan.Tag Is selectedPmt Then
@@ -808,7 +808,7 @@ Partial Public Class OutputStreamView
 
         ' changedObj stays Nothing when no matching table object was found or the node kind is
         ' not handled. Listeners must allow for that.
-        RaiseEvent AfterEdit(changedObj, editedType, oldPID)
+        RaiseEvent AfterEdit(changedObj, editedType, oldValue)
 
         ' The edited object is cleared only after listeners have been notified.
         MyBase.SetEditedObject(Nothing)
