@@ -141,7 +141,7 @@ Partial Public Class OutputStreamView
                         If Me.ExpandNodesRoot.IndexOf("PAT") = -1 Then Me.ExpandNodesRoot.Add("PAT")
                     End If
 
-                    Dim cPat As Boolean = False
+                    Dim hasPmt As Boolean = False
 
                     ' A program is shown active only if a PMT with its program number has the same
                     ' From value. Otherwise it turns gray and uses image 3.
@@ -150,14 +150,14 @@ Partial Public Class OutputStreamView
                     For Each idx As Integer In indices
                         Dim pPmt As PMT = Stream.PMTs.Item(idx)
                         If pPmt.Tag IsNot Nothing AndAlso pPmt.Tag.From = serv.Tag.From Then
-                            cPat = True
+                            hasPmt = True
                             Exit For
                         End If
                     Next
 
                     Dim nodeForeColor As Color
 
-                    If cPat Then
+                    If hasPmt Then
                         nodeForeColor = Color.Black
                     Else
                         nodeForeColor = Color.Gray
@@ -256,35 +256,35 @@ Partial Public Class OutputStreamView
 
                     If streamPmt.ProgramDefinitions.Count > 0 Then
 
-                        Dim delIdx As New List(Of UShort)
+                        Dim esPIDs As New List(Of UShort)
 
                         For Each pd As PMT.ProgramDefinition In streamPmt.ProgramDefinitions
-                            delIdx.Add(pd.ElementaryPID)
+                            esPIDs.Add(pd.ElementaryPID)
                         Next
 
                         ' The PCR PID is added once, even when no elementary stream carries it.
                         ' When GetByPID returns Nothing for a PID, that PID is
                         ' skipped.
-                        If Not delIdx.Contains(streamPmt.PCR.PID) Then delIdx.Add(streamPmt.PCR.PID)
+                        If Not esPIDs.Contains(streamPmt.PCR.PID) Then esPIDs.Add(streamPmt.PCR.PID)
 
                         ' PIDs are re-sorted only when the ordering changed since the last call.
                         ' Otherwise they keep the PMT order.
                         If Me.OldSorting <> Me._Sorting Then
-                            delIdx.Sort()
-                            If Sorting = SortOrdering.PIDDescending Then delIdx.Reverse()
+                            esPIDs.Sort()
+                            If Sorting = SortOrdering.PIDDescending Then esPIDs.Reverse()
                         End If
 
-                        For i As Integer = 0 To delIdx.Count - 1
-                            Dim idx As UShort = delIdx.Item(i)
-                            Dim progdeff As PMT.ProgramDefinition = streamPmt.ProgramDefinitions.GetByPID(idx)
+                        For i As Integer = 0 To esPIDs.Count - 1
+                            Dim pid As UShort = esPIDs.Item(i)
+                            Dim progDef As PMT.ProgramDefinition = streamPmt.ProgramDefinitions.GetByPID(pid)
 
-                            If progdeff Is Nothing Then Continue For
+                            If progDef Is Nothing Then Continue For
 
-                            Dim ePID As UShort = progdeff.ElementaryPID
-                            Dim esType As Byte = progdeff.StreamType
+                            Dim ePID As UShort = progDef.ElementaryPID
+                            Dim esType As Byte = progDef.StreamType
                             Dim desc As String = ""
                             Dim nodeText As String
-                            Dim iindx As Integer
+                            Dim imageIndex As Integer
 
                             ' The stream type picks the label, the description and a base image
                             ' index. Offsets are added later: +2 when the stream carries the PCR,
@@ -298,68 +298,68 @@ Partial Public Class OutputStreamView
                                 Case StreamType.ITUT_A_ISO_IEC_11172_2_Video
                                     nodeText = "Video"
                                     desc = "MPEG-1 stream"
-                                    iindx = 4
+                                    imageIndex = 4
                                 Case StreamType.ITUT_REC_H_262_ISO_IEC_13818_2_Video_or_ISO_IEC_11172_2_Constrained_parameter_video_stream
                                     nodeText = "Video"
                                     desc = "MPEG-2 stream"
-                                    iindx = 4
+                                    imageIndex = 4
                                 Case StreamType.ISO_IEC_11172_3_Audio
                                     nodeText = "Audio"
                                     desc = "MPEG-1 stream"
-                                    iindx = 12
+                                    imageIndex = 12
                                 Case StreamType.ISO_IEC_13818_3_Audio
                                     nodeText = "Audio"
                                     desc = "MPEG-2 stream"
-                                    iindx = 12
+                                    imageIndex = 12
                                 Case StreamType.ITUT_REC_H_222_0_ISO_IEC_13818_1_private_sections
                                     nodeText = "Private Sections"
-                                    iindx = 38
+                                    imageIndex = 38
                                 Case StreamType.ITUT_REC_H_222_0_ISO_IEC_13818_1_PES_packets_containing_private_data
                                     nodeText = "Data"
                                     desc = "PES carrying Private Data"
-                                    iindx = 20
+                                    imageIndex = 20
                                 Case StreamType.ISO_IEC_13818_6_type_A
                                     nodeText = "DSM-CC"
                                     desc = "Multiprotocol Encapsulation"
-                                    iindx = 36
+                                    imageIndex = 36
                                 Case StreamType.ISO_IEC_13818_6_type_B
                                     nodeText = "DSM-CC"
                                     desc = "User-Network Messages"
-                                    iindx = 36
+                                    imageIndex = 36
                                 Case StreamType.ISO_IEC_13818_6_type_C
                                     nodeText = "DSM-CC"
                                     desc = "Stream Descriptors"
-                                    iindx = 36
+                                    imageIndex = 36
                                 Case StreamType.ISO_IEC_13818_6_type_D
                                     nodeText = "DSM-CC"
                                     desc = "Sections of any types"
-                                    iindx = 36
+                                    imageIndex = 36
                                 Case StreamType.ISO_IEC_13818_7_Audio_with_ADTS_transport_syntax
                                     nodeText = "Audio"
                                     desc = "AAC stream"
-                                    iindx = 12
+                                    imageIndex = 12
                                 Case StreamType.ITUT_REC_H_264_ISO_IEC_14496_10
                                     nodeText = "Video"
                                     desc = "H.264 stream"
-                                    iindx = 4
+                                    imageIndex = 4
                                 Case StreamType.AC_3_Audio_stream
                                     nodeText = "Audio"
                                     desc = "AC-3 stream"
-                                    iindx = 12
+                                    imageIndex = 12
                                 Case StreamType.E_AC_3
                                     nodeText = "Audio"
                                     desc = "E-AC-3 stream"
-                                    iindx = 12
+                                    imageIndex = 12
                                 Case Else
                                     nodeText = "Other"
-                                    iindx = 30
+                                    imageIndex = 30
                             End Select
 
                             ' When the PCR travels on this elementary stream, the stream node
                             ' shows it, and no separate PCR node is added for the program.
                             If ePID = streamPmt.PCR.PID Then
                                 nodeText = nodeText & " with PCR"
-                                iindx += 2
+                                imageIndex += 2
                                 add_pcr = False
                             End If
 
@@ -369,7 +369,7 @@ Partial Public Class OutputStreamView
                             If streamPmt.ContainsCrypted Then
                                 If nodeText.Contains("Video") OrElse nodeText.Contains("Audio") Then
                                     desc = "Crypted " & desc
-                                    iindx += 4
+                                    imageIndex += 4
                                 End If
                             End If
 
@@ -395,19 +395,19 @@ Partial Public Class OutputStreamView
                                 For x As Integer = 0 To Me.DetailsSubItemIndex
                                     elmNode.SubItems.Add("")
                                 Next
-                                elmNode.SubItems.Item(Me.PidSubItemIndex).Text = progdeff.ElementaryPID
-                                If progdeff.Tag IsNot Nothing Then
-                                    elmNode.Tag = progdeff.Tag
-                                    If progdeff.Tag.From IsNot Nothing Then
-                                        elmNode.SubItems.Item(Me.FromSubItemIndex).Text = progdeff.Tag.From
+                                elmNode.SubItems.Item(Me.PidSubItemIndex).Text = progDef.ElementaryPID
+                                If progDef.Tag IsNot Nothing Then
+                                    elmNode.Tag = progDef.Tag
+                                    If progDef.Tag.From IsNot Nothing Then
+                                        elmNode.SubItems.Item(Me.FromSubItemIndex).Text = progDef.Tag.From
                                         ' A source PID is shown only when it is non-zero and
                                         ' differs from the output PID. For example, source PID 100
                                         ' remapped to 200 shows "In1, PID 100".
-                                        If progdeff.Tag.SourcePID <> 0 AndAlso progdeff.Tag.SourcePID <> progdeff.ElementaryPID Then
-                                            elmNode.SubItems.Item(Me.FromSubItemIndex).Text &= ", PID " & progdeff.Tag.SourcePID
+                                        If progDef.Tag.SourcePID <> 0 AndAlso progDef.Tag.SourcePID <> progDef.ElementaryPID Then
+                                            elmNode.SubItems.Item(Me.FromSubItemIndex).Text &= ", PID " & progDef.Tag.SourcePID
                                         End If
-                                    ElseIf progdeff.Tag.SourcePID <> 0 AndAlso progdeff.Tag.SourcePID <> progdeff.ElementaryPID Then
-                                        elmNode.SubItems.Item(Me.FromSubItemIndex).Text = "PID " & progdeff.Tag.SourcePID
+                                    ElseIf progDef.Tag.SourcePID <> 0 AndAlso progDef.Tag.SourcePID <> progDef.ElementaryPID Then
+                                        elmNode.SubItems.Item(Me.FromSubItemIndex).Text = "PID " & progDef.Tag.SourcePID
                                     End If
                                 End If
 
@@ -464,8 +464,8 @@ Partial Public Class OutputStreamView
 
                             ' A zero rate means the stream is inactive. It is drawn in gray with
                             ' the image one step further on.
-                            If progdeff.Rate = 0 Then
-                                iindx += 1
+                            If progDef.Rate = 0 Then
+                                imageIndex += 1
                                 nodeForeColor = Color.Gray
                             End If
 
@@ -475,14 +475,14 @@ Partial Public Class OutputStreamView
                                 si.ForeColor = nodeForeColor
                             Next
 
-                            elmNode.ImageIndex = iindx
-                            elmNode.SelectedImageIndex = iindx
+                            elmNode.ImageIndex = imageIndex
+                            elmNode.SelectedImageIndex = imageIndex
 
-                            If progdeff.ECMs.Count <> 0 Then
+                            If progDef.ECMs.Count <> 0 Then
 
-                                For Each ecm As PMT.ECM In progdeff.ECMs
+                                For Each ecm As PMT.ECM In progDef.ECMs
                                     Dim ecmPID As UShort = ecm.PID
-                                    Dim camid As UShort = ecm.CASystemId
+                                    Dim caSystemId As UShort = ecm.CASystemId
 
                                     Dim ecmNode As TreeListView.TreeListNode = Nothing
 
@@ -505,14 +505,14 @@ Partial Public Class OutputStreamView
                                         Next
 
                                         ecmNode.SubItems.Item(Me.PidSubItemIndex).Text = ecmPID
-                                        ecmNode.SubItems.Item(Me.DetailsSubItemIndex).Text = "System Id: " & camid
+                                        ecmNode.SubItems.Item(Me.DetailsSubItemIndex).Text = "System Id: " & caSystemId
                                         ecmNode.SubItems.Item(Me.DetailsSubItemIndex).TextAlign = HorizontalAlignment.Left
                                         ecmNode.UseItemStyleForSubItems = False
                                         elmNode.Nodes.Add(ecmNode)
                                     End If
                                     ' The ECM node is matched by PID only, so ECMs that share a
                                     ' PID share a node. The rate comes from the GetByPID result.
-                                    Dim ecmrate As UInteger = progdeff.ECMs.GetByPID(ecmPID).Rate
+                                    Dim ecmrate As UInteger = progDef.ECMs.GetByPID(ecmPID).Rate
 
 
                                     Dim ecmNodeForeColor As Color = Color.Black
@@ -662,13 +662,13 @@ Partial Public Class OutputStreamView
                                 If TypeOf desc Is ConditionalAccessDescriptor Then
                                     Dim conAccDesc As ConditionalAccessDescriptor = DirectCast(desc, ConditionalAccessDescriptor)
 
-                                    Dim cpid As UShort = conAccDesc.CA_PID
-                                    Dim camid As UShort = conAccDesc.CASystemId
+                                    Dim caPid As UShort = conAccDesc.CA_PID
+                                    Dim caSystemId As UShort = conAccDesc.CASystemId
 
                                     Dim ecmNode As TreeListView.TreeListNode = Nothing
 
                                     For Each n As TreeListView.TreeListNode In progNode.Nodes
-                                        If n.Name.Substring(0, 3) = "ECM" AndAlso CUShort(n.SubItems.Item(Me.PidSubItemIndex).Text) = cpid Then
+                                        If n.Name.Substring(0, 3) = "ECM" AndAlso CUShort(n.SubItems.Item(Me.PidSubItemIndex).Text) = caPid Then
                                             ecmNode = n
                                             Exit For
                                         End If
@@ -677,15 +677,15 @@ Partial Public Class OutputStreamView
                                     If ecmNode Is Nothing Then
                                         ecmNode = New TreeListView.TreeListNode
                                         ecmNode.Text = "ECM"
-                                        ecmNode.Name = "ECM" & Format(cpid, "0000")
+                                        ecmNode.Name = "ECM" & Format(caPid, "0000")
 
                                         For j As Integer = 0 To Me.DetailsSubItemIndex
                                             ecmNode.SubItems.Add("")
                                         Next
 
-                                        ecmNode.SubItems.Item(Me.PidSubItemIndex).Text = cpid
+                                        ecmNode.SubItems.Item(Me.PidSubItemIndex).Text = caPid
                                         ecmNode.SubItems.Item(Me.ProgSubItemIndex).TextAlign = HorizontalAlignment.Center
-                                        ecmNode.SubItems.Item(Me.DetailsSubItemIndex).Text = "System Id: " & camid
+                                        ecmNode.SubItems.Item(Me.DetailsSubItemIndex).Text = "System Id: " & caSystemId
                                         ecmNode.SubItems.Item(Me.DetailsSubItemIndex).TextAlign = HorizontalAlignment.Left
                                         ecmNode.UseItemStyleForSubItems = False
 
@@ -694,7 +694,7 @@ Partial Public Class OutputStreamView
 
                                     ' The rate is looked up in the PMT's own ECM list by the CA
                                     ' PID.
-                                    Dim ecmrate As UInteger = streamPmt.ECMs.GetByPID(cpid).Rate
+                                    Dim ecmrate As UInteger = streamPmt.ECMs.GetByPID(caPid).Rate
                                     Dim ecmNodeForeColor As Color = Color.Black
 
                                     If ecmrate = 0 Then
@@ -768,12 +768,12 @@ Partial Public Class OutputStreamView
                 If Me.OldSorting = Me._Sorting Then
                     For Each caNode As TreeListView.TreeListNode In Me.Nodes.Item("CAT").Nodes
 
-                        Dim cpid As UInt16 = System.Convert.ToUInt16(caNode.SubItems.Item(Me.PidSubItemIndex).Text)
-                        Dim camid As UInt16 = System.Convert.ToUInt16(caNode.Name.Substring(7))
+                        Dim caPid As UInt16 = System.Convert.ToUInt16(caNode.SubItems.Item(Me.PidSubItemIndex).Text)
+                        Dim caSystemId As UInt16 = System.Convert.ToUInt16(caNode.Name.Substring(7))
                         Dim CaFound As Boolean = False
 
                         For Each conAccDesc As ConditionalAccessDescriptor In Stream.CAT.AccessTable
-                            If conAccDesc.CA_PID = cpid AndAlso conAccDesc.CASystemId = camid Then
+                            If conAccDesc.CA_PID = caPid AndAlso conAccDesc.CASystemId = caSystemId Then
                                 CaFound = True
                                 Exit For
                             End If
@@ -794,63 +794,63 @@ Partial Public Class OutputStreamView
                 For Each emm As CAT.EMM In Stream.CAT.AccessTable
 
 
-                    Dim catnode As TreeListView.TreeListNode = Nothing
+                    Dim emmNode As TreeListView.TreeListNode = Nothing
 
                     For Each n As TreeListView.TreeListNode In Me.Nodes.Item("CAT").Nodes
                         ' EMM nodes are matched by both the CA PID and the system id.
                         If CUShort(n.SubItems.Item(Me.PidSubItemIndex).Text) = emm.CA_PID AndAlso CUShort(n.Name.Substring(7)) = emm.CASystemId Then
-                            catnode = n
+                            emmNode = n
                             Exit For
                         End If
                     Next
 
 
-                    If catnode Is Nothing Then
-                        catnode = New TreeListView.TreeListNode
-                        catnode.Text = "EMM"
-                        catnode.Name = "EMM" & emm.CA_PID.ToString.PadLeft(4) & emm.CASystemId.ToString
+                    If emmNode Is Nothing Then
+                        emmNode = New TreeListView.TreeListNode
+                        emmNode.Text = "EMM"
+                        emmNode.Name = "EMM" & emm.CA_PID.ToString.PadLeft(4) & emm.CASystemId.ToString
                         For j As Integer = 0 To Me.DetailsSubItemIndex
-                            catnode.SubItems.Add("")
+                            emmNode.SubItems.Add("")
                         Next
-                        catnode.SubItems.Item(Me.PidSubItemIndex).Text = emm.CA_PID
-                        catnode.SubItems.Item(Me.DetailsSubItemIndex).Text = "System Id: " & emm.CASystemId
-                        catnode.SubItems.Item(Me.DetailsSubItemIndex).TextAlign = HorizontalAlignment.Left
-                        catnode.ImageIndex = 24
-                        catnode.SelectedImageIndex = 24
-                        catnode.UseItemStyleForSubItems = False
-                        catnode.Tag = emm.Tag
-                        Me.Nodes.Item("CAT").Nodes.Add(catnode)
+                        emmNode.SubItems.Item(Me.PidSubItemIndex).Text = emm.CA_PID
+                        emmNode.SubItems.Item(Me.DetailsSubItemIndex).Text = "System Id: " & emm.CASystemId
+                        emmNode.SubItems.Item(Me.DetailsSubItemIndex).TextAlign = HorizontalAlignment.Left
+                        emmNode.ImageIndex = 24
+                        emmNode.SelectedImageIndex = 24
+                        emmNode.UseItemStyleForSubItems = False
+                        emmNode.Tag = emm.Tag
+                        Me.Nodes.Item("CAT").Nodes.Add(emmNode)
                         If Me.ExpandNodesRoot.IndexOf("CAT") = -1 Then Me.ExpandNodesRoot.Add("CAT")
                     End If
 
-                    Dim mynrate As UInteger = emm.Rate
+                    Dim emmRate As UInteger = emm.Rate
 
                     Dim nodeForeColor As Color = Color.Black
 
-                    If mynrate = 0 Then
+                    If emmRate = 0 Then
                         nodeForeColor = Color.Gray
-                        catnode.ImageIndex = 25
-                        catnode.SelectedImageIndex = 25
+                        emmNode.ImageIndex = 25
+                        emmNode.SelectedImageIndex = 25
                     Else
-                        catnode.ImageIndex = 24
-                        catnode.SelectedImageIndex = 24
+                        emmNode.ImageIndex = 24
+                        emmNode.SelectedImageIndex = 24
                     End If
 
-                    catnode.ForeColor = nodeForeColor
+                    emmNode.ForeColor = nodeForeColor
 
 
-                    For Each si As TreeListView.ContainerListViewObject.ContainerListViewSubItem In catnode.SubItems
+                    For Each si As TreeListView.ContainerListViewObject.ContainerListViewSubItem In emmNode.SubItems
                         si.ForeColor = nodeForeColor
                     Next
 
                     If emm.Tag IsNot Nothing Then
                         If emm.Tag.From IsNot Nothing Then
-                            catnode.SubItems.Item(Me.FromSubItemIndex).Text = emm.Tag.From
+                            emmNode.SubItems.Item(Me.FromSubItemIndex).Text = emm.Tag.From
                             If emm.Tag.SourcePID <> 0 AndAlso emm.Tag.SourcePID <> emm.CA_PID Then
-                                catnode.SubItems.Item(Me.FromSubItemIndex).Text &= ", PID " & emm.Tag.SourcePID
+                                emmNode.SubItems.Item(Me.FromSubItemIndex).Text &= ", PID " & emm.Tag.SourcePID
                             End If
                         ElseIf emm.Tag.SourcePID <> 0 AndAlso emm.Tag.SourcePID <> emm.CA_PID Then
-                            catnode.SubItems.Item(Me.FromSubItemIndex).Text = "PID " & emm.Tag.SourcePID
+                            emmNode.SubItems.Item(Me.FromSubItemIndex).Text = "PID " & emm.Tag.SourcePID
                         End If
                     End If
 
@@ -1076,19 +1076,19 @@ Partial Public Class OutputStreamView
                     If Stream.TOT IsNot Nothing AndAlso Me.Nodes.Item("PAT") IsNot Nothing AndAlso Stream.TOT.LocalOffsetTimeDescriptor IsNot Nothing Then
 
                         If Me.Nodes.IndexOfKey("TOT") = -1 Then
+                            Dim tdt_node As New TreeListView.TreeListNode
+                            tdt_node.Text = "TDT"
+                            tdt_node.Name = "TDT"
+                            tdt_node.ImageIndex = 1
+                            tdt_node.SelectedImageIndex = 1
+                            Me.Nodes.Add(tdt_node)
+
                             Dim tot_node As New TreeListView.TreeListNode
-                            tot_node.Text = "TDT"
-                            tot_node.Name = "TDT"
+                            tot_node.Text = "TOT"
+                            tot_node.Name = "TOT"
                             tot_node.ImageIndex = 1
                             tot_node.SelectedImageIndex = 1
                             Me.Nodes.Add(tot_node)
-
-                            Dim toff_node As New TreeListView.TreeListNode
-                            toff_node.Text = "TOT"
-                            toff_node.Name = "TOT"
-                            toff_node.ImageIndex = 1
-                            toff_node.SelectedImageIndex = 1
-                            Me.Nodes.Add(toff_node)
                         End If
 
                     Else
@@ -1409,36 +1409,36 @@ Partial Public Class OutputStreamView
                 End If
 
                 For Each g As Ghost In Stream.Ghosts
-                    Dim mp_node As TreeListView.TreeListNode = Nothing
+                    Dim ghost_node As TreeListView.TreeListNode = Nothing
 
                     For Each ch_node As TreeListView.TreeListNode In Me.Nodes
                         ' Unreferenced streams are root nodes named "GHT" plus the four-digit PID.
                         If ch_node.Name = "GHT" & Format(g.PID, "0000") Then
-                            mp_node = ch_node
+                            ghost_node = ch_node
                             Exit For
                         End If
                     Next
 
-                    If mp_node Is Nothing Then
-                        mp_node = New TreeListView.TreeListNode
-                        mp_node.Text = "Unreferenced"
-                        mp_node.Name = "GHT" & Format(g.PID, "0000")
-                        mp_node.ImageIndex = 40
-                        mp_node.SelectedImageIndex = 40
+                    If ghost_node Is Nothing Then
+                        ghost_node = New TreeListView.TreeListNode
+                        ghost_node.Text = "Unreferenced"
+                        ghost_node.Name = "GHT" & Format(g.PID, "0000")
+                        ghost_node.ImageIndex = 40
+                        ghost_node.SelectedImageIndex = 40
 
                         For x As Integer = 0 To Me.DetailsSubItemIndex
-                            mp_node.SubItems.Add("")
+                            ghost_node.SubItems.Add("")
                         Next
 
-                        mp_node.SubItems.Item(Me.PidSubItemIndex).Text = g.PID
-                        mp_node.SubItems.Item(Me.FromSubItemIndex).Text = g.Tag
+                        ghost_node.SubItems.Item(Me.PidSubItemIndex).Text = g.PID
+                        ghost_node.SubItems.Item(Me.FromSubItemIndex).Text = g.Tag
 
-                        mp_node.SubItems.Item(Me.PidSubItemIndex).TextAlign = HorizontalAlignment.Center
-                        mp_node.SubItems.Item(Me.FromSubItemIndex).TextAlign = HorizontalAlignment.Center
+                        ghost_node.SubItems.Item(Me.PidSubItemIndex).TextAlign = HorizontalAlignment.Center
+                        ghost_node.SubItems.Item(Me.FromSubItemIndex).TextAlign = HorizontalAlignment.Center
 
-                        mp_node.UseItemStyleForSubItems = False
+                        ghost_node.UseItemStyleForSubItems = False
 
-                        Me.Nodes.Add(mp_node)
+                        Me.Nodes.Add(ghost_node)
                     End If
                 Next
 
@@ -1698,24 +1698,24 @@ Partial Public Class OutputStreamView
             ' shares a PID with any non-EMM node turns the whole group red. EMMs that share a PID
             ' only with each other are not flagged.
             If Me.Nodes.Item("CAT") IsNot Nothing Then
-                For Each catNode As TreeListView.TreeListNode In Me.Nodes.Item("CAT").Nodes
-                    catNode.SubItems.Item(Me.PidSubItemIndex).BackColor = Color.Transparent
-                    strKey = catNode.SubItems.Item(Me.PidSubItemIndex).Text
+                For Each emmNode As TreeListView.TreeListNode In Me.Nodes.Item("CAT").Nodes
+                    emmNode.SubItems.Item(Me.PidSubItemIndex).BackColor = Color.Transparent
+                    strKey = emmNode.SubItems.Item(Me.PidSubItemIndex).Text
                     fidx = pfieldnodes.IndexOf(strKey)
 
                     If fidx <> -1 Then
                         For Each itm As TreeListView.TreeListNode In pfieldnodes.Item(fidx).Nodes
                             If Not itm.Name.StartsWith("EMM") Then
-                                catNode.SubItems.Item(Me.PidSubItemIndex).BackColor = Color.Red
+                                emmNode.SubItems.Item(Me.PidSubItemIndex).BackColor = Color.Red
                                 For Each conflNode As TreeListView.TreeListNode In pfieldnodes.Item(fidx).Nodes
                                     conflNode.SubItems.Item(Me.PidSubItemIndex).BackColor = Color.Red
                                 Next
                                 Me._PidCollision = True
                             End If
                         Next
-                        pfieldnodes.Item(fidx).Nodes.Add(catNode)
+                        pfieldnodes.Item(fidx).Nodes.Add(emmNode)
                     Else
-                        pfieldnodes.Add(catNode.SubItems.Item(Me.PidSubItemIndex).Text, catNode)
+                        pfieldnodes.Add(emmNode.SubItems.Item(Me.PidSubItemIndex).Text, emmNode)
                     End If
                 Next
             End If
