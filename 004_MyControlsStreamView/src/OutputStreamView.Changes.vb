@@ -320,27 +320,27 @@ Partial Public Class OutputStreamView
             Case "PCR"
                 'In questo caso la chiave di innesco punta direttamente al padre 
                 'che ne ha la cardinalità univoca
-                Dim helparent As TreeListNode = node.ParentNode
+                Dim pmtNode As TreeListNode = node.ParentNode
                 Dim _pid, _progNumber As UInt16
                 Dim _pmtFrom As String
-                _pid = helparent.SubItems(PidSubItemIndex).Text
-                _progNumber = helparent.SubItems(ProgSubItemIndex).Text
-                _pmtFrom = helparent.Tag.From
+                _pid = pmtNode.SubItems(PidSubItemIndex).Text
+                _progNumber = pmtNode.SubItems(ProgSubItemIndex).Text
+                _pmtFrom = pmtNode.Tag.From
                 'Assegno al valore di ritorno la PMT.PCR 
                 ret = GetPMT(_pid, _progNumber, _pmtFrom).PCR
             Case "ELM"
-                Dim helparent As TreeListNode = node.ParentNode
+                Dim pmtNode As TreeListNode = node.ParentNode
                 Dim _pid, _progNumber As UInt16
                 Dim _pmtFrom As String
-                _pid = helparent.SubItems(PidSubItemIndex).Text
-                _progNumber = helparent.SubItems(ProgSubItemIndex).Text
-                _pmtFrom = helparent.Tag.From
+                _pid = pmtNode.SubItems(PidSubItemIndex).Text
+                _progNumber = pmtNode.SubItems(ProgSubItemIndex).Text
+                _pmtFrom = pmtNode.Tag.From
                 Dim stream_pid As UInt16
                 stream_pid = node.SubItems(PidSubItemIndex).Text
                 ret = GetPMT(_pid, _progNumber, _pmtFrom).ProgramDefinitions.GetByPID(stream_pid)
             Case "ECM"
                 'Ho fisicamente una chiave dipendente (genealogia padre-nonno) e un diretto genitore. 
-                Dim reference As TreeListNode
+                Dim pmtNode As TreeListNode
                 'Il padre è sicuramente una volta EC e una volta EC+ES
                 '(i due nodi hanno medesimo set di dati)
                 Dim path() As String = node.FullPath.Split("\")
@@ -348,16 +348,16 @@ Partial Public Class OutputStreamView
                 ' the parent.
                 If path.Length = 4 Then
                     'ECM
-                    reference = node.ParentNode.ParentNode
+                    pmtNode = node.ParentNode.ParentNode
                 ElseIf path.Length = 3 Then
                     'EC ma è la medesima cosa
-                    reference = node.ParentNode
+                    pmtNode = node.ParentNode
                 End If
                 Dim _pid, _progNumber As UInt16
                 Dim _pmtFrom As String
-                _pid = reference.SubItems(PidSubItemIndex).Text
-                _progNumber = reference.SubItems(ProgSubItemIndex).Text
-                _pmtFrom = reference.Tag.From
+                _pid = pmtNode.SubItems(PidSubItemIndex).Text
+                _progNumber = pmtNode.SubItems(ProgSubItemIndex).Text
+                _pmtFrom = pmtNode.Tag.From
                 Dim ecm_pid As UInt16
                 ecm_pid = node.SubItems(PidSubItemIndex).Text
                 'Assegno al valore di ritorno la PMT.ECM

@@ -93,7 +93,7 @@ Partial Public Class OutputStreamView
 
             ' This is the program number in the input, recorded before PMTAdding, which may have
             ' renumbered vPmt. It is used below as the service id when matching the input tables.
-            Dim vPID As UShort = vPmt.Tag.OriginalProgramNumber
+            Dim vInputProgramNumber As UShort = vPmt.Tag.OriginalProgramNumber
             Dim vPIDs As New List(Of UShort)
 
             ' vPIDs collects every PID the new service occupies and is passed to PMTAdded. For
@@ -107,17 +107,17 @@ Partial Public Class OutputStreamView
                 vPIDs.Add(vPmt.PCR.PID)
             End If
 
-            Dim vPAss As New PAT.ProgramAssociationCls(vPmt.ProgramNumber, vPmt.PID)
+            Dim vAssociation As New PAT.ProgramAssociationCls(vPmt.ProgramNumber, vPmt.PID)
 
             Dim vTag As New ServiceTag
             vTag.From = vFrom
             vTag.OriginalProgramNumber = vPmt.Tag.OriginalProgramNumber
-            vPAss.Tag = vTag
+            vAssociation.Tag = vTag
 
             ' PAT, CAT, NIT, SDT, MGT and the VCTs are created on the first drop that needs
             ' them.
             If Stream.PAT Is Nothing Then Stream.PAT = New PAT
-            Stream.PAT.AssociationTable.Add(vPAss)
+            Stream.PAT.AssociationTable.Add(vAssociation)
 
             ' SourcePID is taken after PMTAdding, so it holds each elementary PID as the
             ' handlers left it.
@@ -185,7 +185,7 @@ Partial Public Class OutputStreamView
                                 If TypeOf Descr Is ServiceListDescriptor Then
                                     Dim vSLDesc As ServiceListDescriptor = Descr
                                     For Each Serv As ServiceListDescriptor.Service In vSLDesc.Services
-                                        If Serv.ServiceId = vPID Then
+                                        If Serv.ServiceId = vInputProgramNumber Then
                                             vService = New ServiceListDescriptor.Service(vPmt.ProgramNumber, Serv.ServiceType)
                                             vService.Tag = vPmt
                                             Exit For
@@ -194,7 +194,7 @@ Partial Public Class OutputStreamView
                                 ElseIf TypeOf Descr Is LogicalChannelDescriptor Then
                                     Dim vLCNDesc As LogicalChannelDescriptor = Descr
                                     For Each serv As LogicalChannelDescriptor.Service In vLCNDesc.Services
-                                        If serv.ServiceId = vPID Then
+                                        If serv.ServiceId = vInputProgramNumber Then
                                             vPmt.Tag.LCN = serv.LogicalChannelNumber
                                             vLCNService = New LogicalChannelDescriptor.Service(vPmt.ProgramNumber, serv.VisibleServiceFlag, serv.LogicalChannelNumber)
                                             vLCNService.Tag = vPmt
@@ -249,7 +249,7 @@ Partial Public Class OutputStreamView
                     If Stream.SDT Is Nothing Then Stream.SDT = New DVBTables.SDT
                     If Input.SDT IsNot Nothing Then
                         For Each vSDTvs As DVBTables.SDT.ServiceDescriptionCls In Input.SDT.Services
-                            If vSDTvs.ServiceId = vPID Then
+                            If vSDTvs.ServiceId = vInputProgramNumber Then
                                 For Each Desc As MyClasses.DTVStream.Descriptors.Descriptor In vSDTvs.Descriptors
                                     If TypeOf Desc Is ServiceDescriptor Then
                                         Dim vServDesc As ServiceDescriptor = Desc
@@ -286,7 +286,7 @@ Partial Public Class OutputStreamView
 
                     If Input.TVCT IsNot Nothing Then
                         If Stream.TVCT Is Nothing Then Stream.TVCT = New TVCT
-                        Dim vTChannel As TVCT.TVCTChannel = Input.TVCT.Channels.GetByProgramNumber(vPID)
+                        Dim vTChannel As TVCT.TVCTChannel = Input.TVCT.Channels.GetByProgramNumber(vInputProgramNumber)
                         If vTChannel IsNot Nothing Then
                             Dim vNewTChannel As TVCT.TVCTChannel = vTChannel.Clone
                             vNewTChannel.ProgramNumber = vPmt.ProgramNumber
@@ -307,7 +307,7 @@ Partial Public Class OutputStreamView
                         Stream.MGT.MGTTables.GetByTableType(MGT.TableArray.TableType.TVCT).NumberBytes = Stream.TVCT.SectionLength + 3
                     ElseIf Input.CVCT IsNot Nothing Then
                         If Stream.CVCT Is Nothing Then Stream.CVCT = New CVCT
-                        Dim vCChannel As CVCT.CVCTChannel = Input.CVCT.Channels.GetByProgramNumber(vPID)
+                        Dim vCChannel As CVCT.CVCTChannel = Input.CVCT.Channels.GetByProgramNumber(vInputProgramNumber)
                         If vCChannel IsNot Nothing Then
                             Dim vNewCChannel As CVCT.CVCTChannel = vCChannel.Clone
                             vNewCChannel.ProgramNumber = vPmt.ProgramNumber

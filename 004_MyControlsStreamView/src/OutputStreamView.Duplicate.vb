@@ -96,29 +96,29 @@ Partial Public Class OutputStreamView
                 ' descriptors, but the service descriptor is rebuilt with the same type and
                 ' provider name and the new name.
                 If Stream.SDT.IsCompleted Then
-                    Dim endDtService As SDT.ServiceDescriptionCls = Nothing
+                    Dim dupService As SDT.ServiceDescriptionCls = Nothing
                     For Each service As SDT.ServiceDescriptionCls In Stream.SDT.Services
                         If service.Tag Is PmtToDuplicate Then
-                            endDtService = service.Clone
-                            endDtService.ServiceId = DupPmt.ProgramNumber
-                            endDtService.Tag = DupPmt
+                            dupService = service.Clone
+                            dupService.ServiceId = DupPmt.ProgramNumber
+                            dupService.Tag = DupPmt
                             Exit For
                         End If
                     Next
-                    If endDtService IsNot Nothing AndAlso DupFileds IsNot Nothing AndAlso DupFileds.ServiceName IsNot Nothing AndAlso DupFileds.ServiceName.Length Then
-                        For Each d As Descriptor In endDtService.Descriptors
+                    If dupService IsNot Nothing AndAlso DupFileds IsNot Nothing AndAlso DupFileds.ServiceName IsNot Nothing AndAlso DupFileds.ServiceName.Length Then
+                        For Each d As Descriptor In dupService.Descriptors
                             If TypeOf d Is ServiceDescriptor Then
                                 Dim ServDesc As ServiceDescriptor = d
                                 ' The loop exits right after changing the collection, so the
                                 ' enumerator is never advanced over it.
-                                endDtService.Descriptors.Remove(ServDesc)
-                                endDtService.Descriptors.Add(New ServiceDescriptor(ServDesc.ServiceType, ServDesc.ServiceProviderName, DupFileds.ServiceName))
+                                dupService.Descriptors.Remove(ServDesc)
+                                dupService.Descriptors.Add(New ServiceDescriptor(ServDesc.ServiceType, ServDesc.ServiceProviderName, DupFileds.ServiceName))
                                 Exit For
                             End If
                         Next
                     End If
                     ' The copied entry is added with or without a new name.
-                    If endDtService IsNot Nothing Then Stream.SDT.Services.Add(endDtService)
+                    If dupService IsNot Nothing Then Stream.SDT.Services.Add(dupService)
                 End If
 
                 If Stream.NIT.IsCompleted Then

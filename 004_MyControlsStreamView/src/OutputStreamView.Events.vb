@@ -17,45 +17,45 @@ Partial Public Class OutputStreamView
             EditedObject.EndEdit(False)
             RaiseEvent CancelEdit()
         End If
-        Dim s As String
-        Dim ea As MouseEventArgs = e
-        Dim mytnl As TreeListNode = Me.GetItemAt(ea.Location)
+        Dim source As String
+        Dim mouseArgs As MouseEventArgs = e
+        Dim node As TreeListNode = Me.GetItemAt(mouseArgs.Location)
         ' Top-level nodes, whose path has no backslash, have no editable cells.
-        If mytnl Is Nothing OrElse mytnl.FullPath.Split("\").Length = 1 Then Exit Sub
+        If node Is Nothing OrElse node.FullPath.Split("\").Length = 1 Then Exit Sub
         ' For a node under a PMT the walk climbs levels - 2 parents to the second-level node,
         ' whose Tag supplies From; for a path like "PAT\A\PMT\B", 4 levels means 2 steps up.
-        If mytnl.FullPath.Contains("PMT") Then
-            Dim levels As Integer = mytnl.FullPath.Split("\").Length
-            Dim parent As TreeListNode = mytnl
+        If node.FullPath.Contains("PMT") Then
+            Dim levels As Integer = node.FullPath.Split("\").Length
+            Dim parent As TreeListNode = node
             For k As Integer = 1 To levels - 2
                 parent = parent.ParentNode
             Next
-            s = parent.Tag.From
+            source = parent.Tag.From
         Else
-            If mytnl.Tag IsNot Nothing AndAlso TypeOf mytnl.Tag Is PMT.DefinitonTag Then
-                s = mytnl.Tag.From
+            If node.Tag IsNot Nothing AndAlso TypeOf node.Tag Is PMT.DefinitonTag Then
+                source = node.Tag.From
             End If
         End If
-        Dim lvi As ContainerListViewObject.ContainerListViewSubItem = mytnl.GetSubItemAt(ea.Location)
+        Dim subItem As ContainerListViewObject.ContainerListViewSubItem = node.GetSubItemAt(mouseArgs.Location)
         ' Each BeforeEdit event gets this flag, and listeners set it to True to refuse the
         ' edit.
         Dim cancel As Object = False
         ' No subitem under the mouse means the name column; only second-level nodes get a
         ' service-name edit there, and only when _Editable is set.
-        If lvi Is Nothing Then
-            If mytnl.FullPath.Split("\").Length = 2 Then
-                RaiseEvent BeforeEditServiceName(s, cancel)
-                If _Editable AndAlso cancel = False Then BeginEditServiceName(mytnl)
+        If subItem Is Nothing Then
+            If node.FullPath.Split("\").Length = 2 Then
+                RaiseEvent BeforeEditServiceName(source, cancel)
+                If _Editable AndAlso cancel = False Then BeginEditServiceName(node)
             End If
-        ElseIf lvi.Index = PidSubItemIndex Then
+        ElseIf subItem.Index = PidSubItemIndex Then
             ' Empty PID or program-number cells cannot be edited.
-            If lvi.Text.Length Then
+            If subItem.Text.Length Then
                 RaiseEvent BeforeEditPID(Me.SelectedItem, cancel)
                 If Not cancel Then BeginEditPID(SelectedItems(0))
             End If
-        ElseIf lvi.Index = ProgSubItemIndex Then
-            If lvi.Text.Length Then
-                RaiseEvent BeforeEditProgN(s, cancel)
+        ElseIf subItem.Index = ProgSubItemIndex Then
+            If subItem.Text.Length Then
+                RaiseEvent BeforeEditProgN(source, cancel)
                 If Not cancel Then BeginEditProgramNumber(SelectedItems(0))
             End If
         Else
@@ -64,30 +64,30 @@ Partial Public Class OutputStreamView
             ' selected.
             Select Case Standard
                 Case DTVStandard.DVB
-                    If lvi.Index = LcnSubItemIndex Then
+                    If subItem.Index = LcnSubItemIndex Then
                         If Not TypeOf Me.SelectedItem Is PMT Then Exit Sub
-                        RaiseEvent BeforeEditLCN(s, cancel)
+                        RaiseEvent BeforeEditLCN(source, cancel)
                         If Not cancel Then BeginEditLCN(SelectedItems(0))
-                    ElseIf lvi.Index = DetailsSubItemIndex Then
+                    ElseIf subItem.Index = DetailsSubItemIndex Then
                         If Not TypeOf Me.SelectedItem Is PMT Then Exit Sub
-                        RaiseEvent BeforeEditProviderName(s, cancel)
+                        RaiseEvent BeforeEditProviderName(source, cancel)
                         If Not cancel Then BeginEditProviderName(SelectedItems(0))
                     End If
                 Case DTVStandard.ATSC
-                    If lvi.Index = SourceIdSubItemIndex Then
+                    If subItem.Index = SourceIdSubItemIndex Then
                         If TypeOf Me.SelectedItem Is PMT Then
-                            RaiseEvent BeforeEditSourceId(s, cancel)
+                            RaiseEvent BeforeEditSourceId(source, cancel)
                             If Not cancel Then BeginEditSourceId(SelectedItems(0))
                         End If
-                    ElseIf lvi.Index = MajorChannelSubItemIndex Then
+                    ElseIf subItem.Index = MajorChannelSubItemIndex Then
                         If TypeOf Me.SelectedItem Is PMT Then
-                            RaiseEvent BeforeEditMajorChannel(s, cancel)
+                            RaiseEvent BeforeEditMajorChannel(source, cancel)
                             If Not cancel Then BeginEditMajorChannelNumber(SelectedItems(0))
                         End If
 
-                    ElseIf lvi.Index = MinorChannelSubItemIndex Then
+                    ElseIf subItem.Index = MinorChannelSubItemIndex Then
                         If TypeOf Me.SelectedItem Is PMT Then
-                            RaiseEvent BeforeEditMinorChannel(s, cancel)
+                            RaiseEvent BeforeEditMinorChannel(source, cancel)
                             If Not cancel Then BeginEditMinorChannelNumber(SelectedItems(0))
                         End If
                     End If
@@ -139,11 +139,11 @@ Partial Public Class OutputStreamView
         ' Only items with image index 20 or 21 start a drag, and the selected item must then
         ' cast to PMT.ProgramDefinition.
         If e.Item(0).ImageIndex = 20 OrElse e.Item(0).ImageIndex = 21 Then
-            Dim el As PMT.ProgramDefinition = Me.SelectedItem
-            Dim it As New DragData
-            it.Element = el
+            Dim definition As PMT.ProgramDefinition = Me.SelectedItem
+            Dim data As New DragData
+            data.Element = definition
             ' Both Move and Copy are offered, so the drop target chooses the effect.
-            Me.DoDragDrop(it, DragDropEffects.Move Or DragDropEffects.Copy)
+            Me.DoDragDrop(data, DragDropEffects.Move Or DragDropEffects.Copy)
         End If
     End Sub
 

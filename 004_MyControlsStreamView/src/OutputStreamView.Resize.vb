@@ -72,14 +72,14 @@ Partial Public Class OutputStreamView
             Me.Columns(ProgColumnIndex).Width = ProgColumnWidth
             Me.Columns(LcnColumnIndex).Width = LcnColumnWidth
             Me.Columns(FromColumnIndex).Width = FromColumnWidth
-            Dim tot As Integer
+            Dim totalWidth As Integer
             ' Sums columns 0 to 5 with 4 pixels each for separators.
             For index As Integer = 0 To 5
-                tot += Me.Columns(index).Width + 4
+                totalWidth += Me.Columns(index).Width + 4
             Next
             ' Any overflow is taken from the tree column alone, and it still stops at its
             ' content width, so the total can stay wider than the control.
-            Dim difference As Integer = tot - Me.Width - 2
+            Dim difference As Integer = totalWidth - Me.Width - 2
             If difference > 0 Then
                 TreeColumnWidth -= difference
                 If AutoTreeColumnWidth > TreeColumnWidth Then
