@@ -327,8 +327,7 @@ Partial Public Class OutputStreamView
             ' is sized only when the first service arrives.
             Me.Nodes("PAT").Nodes(Me.Nodes("PAT").Nodes.Count - 1).Selected = True
             If Me.Nodes("PAT").Nodes.Count = 1 Then
-                Dim vAutoColumnWidth As Integer = GetAutoColumnWidth(0)
-                Me.Columns(OutputStreamView.TreeColumnIndex).Width = vAutoColumnWidth
+                Me.Columns(OutputStreamView.TreeColumnIndex).Width = GetAutoColumnWidth(0)
             End If
 
             RaiseEvent PMTAdded(vPmt, vPIDs)

@@ -21,14 +21,6 @@ Partial Public Class OutputStreamView
     ''' </summary>
     Public Sub DuplicatePMT(PmtToDuplicate As PMT, PID As UShort, ProgramNumber As UShort, Optional DupFileds As DuplicationFields = Nothing)
 
-        'Trova l'elemento relativo nella PAT
-        Dim pindex As Integer
-        For pindex = 0 To Stream.PAT.AssociationTable.Count - 1
-            If Stream.PAT.AssociationTable(pindex).ProgramNumber = PmtToDuplicate.ProgramNumber Then
-                Exit For
-            End If
-        Next
-
         Dim DupPmt As PMT = PmtToDuplicate.Clone
         ' The copy's own Tag.From is cleared. The source is recorded on each program definition
         ' below instead.

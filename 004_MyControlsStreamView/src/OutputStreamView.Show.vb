@@ -275,8 +275,7 @@ Partial Public Class OutputStreamView
                         End If
 
                         For i As Integer = 0 To esPIDs.Count - 1
-                            Dim pid As UShort = esPIDs.Item(i)
-                            Dim progDef As PMT.ProgramDefinition = streamPmt.ProgramDefinitions.GetByPID(pid)
+                            Dim progDef As PMT.ProgramDefinition = streamPmt.ProgramDefinitions.GetByPID(esPIDs.Item(i))
 
                             If progDef Is Nothing Then Continue For
 
@@ -609,8 +608,7 @@ Partial Public Class OutputStreamView
                             ElseIf Me.Sorting = SortOrdering.PIDDescending Then
 
                                 For k As Integer = 0 To progNode.Nodes.Count - 1
-                                    Dim temp As UShort = CUShort(progNode.Nodes.Item(k).SubItems.Item(Me.PidSubItemIndex).Text)
-                                    If streamPmt.PCR.PID > temp Then
+                                    If streamPmt.PCR.PID > CUShort(progNode.Nodes.Item(k).SubItems.Item(Me.PidSubItemIndex).Text) Then
                                         insIdx = k
                                         Exit For
                                     End If

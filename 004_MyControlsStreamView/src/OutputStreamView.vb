@@ -196,8 +196,7 @@ Partial Public Class OutputStreamView
             If SelectedItems.Count = 0 Then
                 Return Nothing
             End If
-            Dim Node As TreeListNode = SelectedItems(0)
-            Return GetDvbItemOf(Node)
+            Return GetDvbItemOf(SelectedItems(0))
         End Get
     End Property
 
