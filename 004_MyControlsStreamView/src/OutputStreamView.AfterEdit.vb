@@ -533,7 +533,7 @@ Partial Public Class OutputStreamView
                                 ' lookups; a zero LCN with no transport stream has none to clear.
                                 If lcnService Is Nothing AndAlso lcnDesc IsNot Nothing Then
 
-                                    lcnService = New Descriptors.LogicalChannelDescriptor.Service(changedObj.ProgramNumber, CType(1, Byte), newLcn)
+                                    lcnService = New Descriptors.LogicalChannelDescriptor.Service(changedObj.ProgramNumber, 1, newLcn)
                                     lcnService.Tag = changedObj
                                     lcnDesc.Services.Add(lcnService)
 

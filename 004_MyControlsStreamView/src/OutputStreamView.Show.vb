@@ -25,7 +25,7 @@ Partial Public Class OutputStreamView
 
             Dim selItemPath As String = Nothing
             ' The path is taken before Nodes.Clear, so it can be restored after the rebuild.
-            If Me.SelectedItems.Count > 0 Then selItemPath = CType(Me.SelectedItems(0), TreeListView.TreeListNode).FullPath
+            If Me.SelectedItems.Count > 0 Then selItemPath = Me.SelectedItems(0).FullPath
 
             Me.ExpandNodesRoot.Clear()
             Me.ExpandNodesSec.Clear()
@@ -1056,7 +1056,7 @@ Partial Public Class OutputStreamView
                         End If
                     End If
 
-                    If Me.Nodes.Item("PAT") IsNot Nothing AndAlso Stream.EITPresent AndAlso CLng(Stream.EITRate) > 0 Then
+                    If Me.Nodes.Item("PAT") IsNot Nothing AndAlso Stream.EITPresent AndAlso Stream.EITRate > 0 Then
                         If Me.Nodes.IndexOfKey("EIT") = -1 Then
                             Dim eit_node As New TreeListView.TreeListNode
                             eit_node.Text = "EIT"

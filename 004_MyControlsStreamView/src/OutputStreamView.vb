@@ -418,7 +418,7 @@ Redo1:
     Public Sub RemoveSelectedPMT()
         ' Needs at least one selected node, otherwise SelectedItems(0) throws; only nodes whose
         ' name starts with "PMT" are removed.
-        If CType(SelectedItems(0), TreeListNode).Name.StartsWith("PMT") Then
+        If SelectedItems(0).Name.StartsWith("PMT") Then
             RemovePMT(SelectedItem)
         End If
     End Sub
