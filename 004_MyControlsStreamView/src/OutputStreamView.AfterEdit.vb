@@ -99,7 +99,7 @@ Partial Public Class OutputStreamView
                 MsgBox("PID value must be equals or lower than 8190.", MsgBoxStyle.Information)
                 item.SubItems(PidSubItemIndex).Text = aE.OldValue
                 Exit Sub
-            ElseIf Standard = DTVStandard.ATSC AndAlso newPid = 8187 Then
+            ElseIf Standard = DTVStandard.ATSC AndAlso newPid = TablePID.BASE_PID Then
                 MsgBox("PID value should be different from 8187.", MsgBoxStyle.Information)
                 item.SubItems(PidSubItemIndex).Text = aE.OldValue
                 Exit Sub

@@ -175,7 +175,7 @@ Partial Public Class OutputStreamView
                         Next
                     Else
                         'No NIT. We must guess whether the service is or not a Tv:
-                        If PMT.ProgramDefinitions.GetVideo Is Nothing Then [type] = 2 'Digital audio-only stream
+                        If PMT.ProgramDefinitions.GetVideo Is Nothing Then [type] = DVBServiceType.Digital_Radio_Sound_Service 'Digital audio-only stream
                     End If
                     ' The new descriptor carries only the service name; the provider name is left
                     ' empty.
@@ -256,7 +256,7 @@ Partial Public Class OutputStreamView
                 Next
             Else
                 'No NIT. We must guess whether the service is or not a Tv:
-                If PMT.ProgramDefinitions.GetVideo Is Nothing Then [type] = 2 'Digital audio-only stream
+                If PMT.ProgramDefinitions.GetVideo Is Nothing Then [type] = DVBServiceType.Digital_Radio_Sound_Service 'Digital audio-only stream
             End If
             ' The new descriptor carries only the provider name; the service name is left empty.
             service.Descriptors.Add(New ServiceDescriptor([type], NewProviderName, ""))

@@ -212,7 +212,7 @@ Partial Public Class OutputStreamView
                         ' uses DVB service type 1 (digital television), or 2 (digital radio
                         ' sound) when there is no video and at least one audio stream.
                         Dim vServiceType As Byte = 1
-                        If vPmt.ProgramDefinitions.GetVideo Is Nothing AndAlso vPmt.ProgramDefinitions.GetAudio.Length > 0 Then vServiceType = 2
+                        If vPmt.ProgramDefinitions.GetVideo Is Nothing AndAlso vPmt.ProgramDefinitions.GetAudio.Length > 0 Then vServiceType = DVBServiceType.Digital_Radio_Sound_Service
                         vService = New ServiceListDescriptor.Service(vPmt.ProgramNumber, vServiceType)
                         vService.Tag = vPmt
                     End If
