@@ -23,7 +23,7 @@ Partial Public Class OutputStreamView
             vPmt.Tag = New PMT.PmtTag
             vPmt.Tag.From = vFrom
             vPmt.Tag.OriginalProgramNumber = vPmt.ProgramNumber
-            vPmt.PCR.Tag = New PMT.DefinitonTAG
+            vPmt.PCR.Tag = New PMT.DefinitonTag
             vPmt.PCR.Tag.SourcePID = vPmt.PCR.PID
 
             ' The MPEG2 value of Standard selects the DVB SDT and NIT; ATSC uses the MGT and
@@ -60,7 +60,7 @@ Partial Public Class OutputStreamView
                         Dim vEmm As CAT.EMM = Input.CAT.AccessTable.GetBySystemId(vEcm.CASystemId)
                         If vEmm IsNot Nothing Then
                             Dim vEmmA As CAT.EMM = vEmm.Clone
-                            vEmmA.Tag = New PMT.DefinitonTAG
+                            vEmmA.Tag = New PMT.DefinitonTag
                             vEmmA.Tag.From = vFrom
                             vEmmA.Tag.SourcePID = vEmmA.CA_PID
                             If Not vEMMs.Contains(vEmmA) Then vEMMs.Add(vEmmA)
@@ -73,7 +73,7 @@ Partial Public Class OutputStreamView
                         Dim vEmmSource As CAT.EMM = Input.CAT.AccessTable.GetBySystemId(vEcm.CASystemId)
                         If vEmmSource IsNot Nothing Then
                             Dim vEmm As CAT.EMM = vEmmSource.Clone
-                            vEmm.Tag = New PMT.DefinitonTAG
+                            vEmm.Tag = New PMT.DefinitonTag
                             vEmm.Tag.From = vFrom
                             vEmm.Tag.SourcePID = vEmm.CA_PID
                             If Not vEMMs.Contains(vEmm) Then vEMMs.Add(vEmm)
@@ -122,7 +122,7 @@ Partial Public Class OutputStreamView
             ' SourcePID is taken after PMTAdding, so it holds each elementary PID as the
             ' handlers left it.
             For Each vProgDef As PMT.ProgramDefinition In vPmt.ProgramDefinitions
-                vProgDef.Tag = New PMT.DefinitonTAG
+                vProgDef.Tag = New PMT.DefinitonTag
                 vProgDef.Tag.SourcePID = vProgDef.ElementaryPID
             Next
 
@@ -342,7 +342,7 @@ Partial Public Class OutputStreamView
             ' A clone that already carries a tag keeps its SourcePID; only untagged elements
             ' get the current PID as their source.
             If vProgDef.Tag Is Nothing Then
-                vProgDef.Tag = New PMT.DefinitonTAG
+                vProgDef.Tag = New PMT.DefinitonTag
                 vProgDef.Tag.SourcePID = vElement.ElementaryPID
             End If
 
@@ -361,7 +361,7 @@ Partial Public Class OutputStreamView
             If vElement.ParentPMT.PCR.PID = vElement.ElementaryPID Then
                 vPmt.PCR.PID = vElement.ParentPMT.PCR.PID
                 vPmt.PCR.Rate = vElement.ParentPMT.PCR.Rate
-                vPmt.PCR.Tag = New PMT.DefinitonTAG
+                vPmt.PCR.Tag = New PMT.DefinitonTag
                 vPmt.PCR.Tag.From = vFrom
                 vPmt.PCR.Tag.SourcePID = vElement.ParentPMT.PCR.PID
             End If
