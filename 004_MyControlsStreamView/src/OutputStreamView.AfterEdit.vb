@@ -487,15 +487,15 @@ Partial Public Class OutputStreamView
 
                                 Next
 
-                                Dim lcnDesc As Descriptors.LogicalChannelDescriptor = Nothing
-                                Dim lcnService As Descriptors.LogicalChannelDescriptor.Service = Nothing
+                                Dim lcnDesc As LogicalChannelDescriptor = Nothing
+                                Dim lcnService As LogicalChannelDescriptor.Service = Nothing
 
                                 ' With no NIT transport stream yet, one is created holding an
                                 ' empty logical channel descriptor for the new entry.
                                 If Stream.NIT.TransportStreams.Count = 0 AndAlso Not newLcn = 0 Then
 
                                     Stream.NIT.TransportStreams.Add(New DVBTables.NIT.TransportStream)
-                                    lcnDesc = New Descriptors.LogicalChannelDescriptor
+                                    lcnDesc = New LogicalChannelDescriptor
                                     Stream.NIT.TransportStreams(0).Descriptors.Add(lcnDesc)
 
                                 ElseIf Stream.NIT.TransportStreams.Count > 0 Then
@@ -504,9 +504,9 @@ Partial Public Class OutputStreamView
                                     ' A service matches on the old LCN and on being tagged
                                     ' with this same PMT object.
                                     For Each desc As Descriptor In Stream.NIT.TransportStreams(0).Descriptors
-                                        If TypeOf desc Is Descriptors.LogicalChannelDescriptor Then
+                                        If TypeOf desc Is LogicalChannelDescriptor Then
                                             lcnDesc = desc
-                                            For Each srv As Descriptors.LogicalChannelDescriptor.Service In lcnDesc.Services
+                                            For Each srv As LogicalChannelDescriptor.Service In lcnDesc.Services
                                                 If srv.LogicalChannelNumber = oldValue AndAlso srv.Tag Is changedObj Then
                                                     lcnService = srv
                                                     If newLcn = 0 Then
@@ -522,7 +522,7 @@ Partial Public Class OutputStreamView
                                     Next
 
                                     If lcnDesc Is Nothing Then
-                                        lcnDesc = New Descriptors.LogicalChannelDescriptor
+                                        lcnDesc = New LogicalChannelDescriptor
                                         Stream.NIT.TransportStreams(0).Descriptors.Add(lcnDesc)
                                     End If
 
@@ -533,7 +533,7 @@ Partial Public Class OutputStreamView
                                 ' lookups; a zero LCN with no transport stream has none to clear.
                                 If lcnService Is Nothing AndAlso lcnDesc IsNot Nothing Then
 
-                                    lcnService = New Descriptors.LogicalChannelDescriptor.Service(changedObj.ProgramNumber, 1, newLcn)
+                                    lcnService = New LogicalChannelDescriptor.Service(changedObj.ProgramNumber, 1, newLcn)
                                     lcnService.Tag = changedObj
                                     lcnDesc.Services.Add(lcnService)
 

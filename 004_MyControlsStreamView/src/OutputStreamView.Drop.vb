@@ -32,7 +32,7 @@ Partial Public Class OutputStreamView
                 If OriginationData.Input.SDT IsNot Nothing Then
                     For Each I As DVBTables.SDT.ServiceDescriptionCls In OriginationData.Input.SDT.Services
                         If I.ServiceId = vPmt.ProgramNumber Then
-                            For Each vDesc As Descriptors.Descriptor In I.Descriptors
+                            For Each vDesc As Descriptor In I.Descriptors
                                 If TypeOf vDesc Is ServiceDescriptor Then
                                     Dim vServDesc As ServiceDescriptor = vDesc
                                     ' An empty service name is not recorded, but the search
@@ -181,7 +181,7 @@ Partial Public Class OutputStreamView
                             ' searched, and the output NIT likewise keeps its service lists in
                             ' loop 0.
                             Dim vNITTS As NIT.TransportStream = Input.NIT.TransportStreams(0)
-                            For Each Descr As Descriptors.Descriptor In vNITTS.Descriptors
+                            For Each Descr As Descriptor In vNITTS.Descriptors
                                 If TypeOf Descr Is ServiceListDescriptor Then
                                     Dim vSLDesc As ServiceListDescriptor = Descr
                                     For Each Serv As ServiceListDescriptor.Service In vSLDesc.Services
@@ -223,7 +223,7 @@ Partial Public Class OutputStreamView
                         Dim vSLDesc As ServiceListDescriptor = Nothing, vLCNDesc As LogicalChannelDescriptor = Nothing
                         ' If the loop holds more than one descriptor of a kind, the last one
                         ' found receives the new entry.
-                        For Each Desc As MyClasses.DTVStream.Descriptors.Descriptor In Stream.NIT.TransportStreams(0).Descriptors
+                        For Each Desc As Descriptor In Stream.NIT.TransportStreams(0).Descriptors
                             If TypeOf Desc Is ServiceListDescriptor Then
                                 vSLDesc = Desc
                             ElseIf TypeOf Desc Is LogicalChannelDescriptor Then
@@ -250,7 +250,7 @@ Partial Public Class OutputStreamView
                     If Input.SDT IsNot Nothing Then
                         For Each vSDTvs As DVBTables.SDT.ServiceDescriptionCls In Input.SDT.Services
                             If vSDTvs.ServiceId = vInputProgramNumber Then
-                                For Each Desc As MyClasses.DTVStream.Descriptors.Descriptor In vSDTvs.Descriptors
+                                For Each Desc As Descriptor In vSDTvs.Descriptors
                                     If TypeOf Desc Is ServiceDescriptor Then
                                         Dim vServDesc As ServiceDescriptor = Desc
                                         ' With several service descriptors, the last one sets
@@ -261,10 +261,10 @@ Partial Public Class OutputStreamView
                                     End If
                                 Next
                                 Dim vNewServDescr As New DVBTables.SDT.ServiceDescriptionCls
-                                For Each vDescr As MyClasses.DTVStream.Descriptors.Descriptor In vSDTvs.Descriptors
+                                For Each vDescr As Descriptor In vSDTvs.Descriptors
                                     ' Each descriptor is recreated through ReturnNewDescriptor
                                     ' from its tag and raw data.
-                                    vNewServDescr.Descriptors.Add(MyClasses.DTVStream.Descriptors.Descriptor.ReturnNewDescriptor(vDescr.DescriptorTag, vDescr.Data))
+                                    vNewServDescr.Descriptors.Add(Descriptor.ReturnNewDescriptor(vDescr.DescriptorTag, vDescr.Data))
                                 Next
                                 vNewServDescr.EIT_PresentFollowingFlag = vSDTvs.EIT_PresentFollowingFlag
                                 vNewServDescr.EIT_ScheduleFlag = vSDTvs.EIT_ScheduleFlag
@@ -378,7 +378,7 @@ Partial Public Class OutputStreamView
             If vToPmt IsNot Nothing AndAlso Stream.SDT IsNot Nothing Then
                 For Each SDTvs As DVBTables.SDT.ServiceDescriptionCls In Stream.SDT.Services
                     If SDTvs.Tag Is vToPmt Then
-                        For Each Desc As MyClasses.DTVStream.Descriptors.Descriptor In SDTvs.Descriptors
+                        For Each Desc As Descriptor In SDTvs.Descriptors
                             If TypeOf Desc Is ServiceDescriptor Then
                                 vDvbServiceType = DirectCast(Desc, ServiceDescriptor).ServiceType
                             End If

@@ -656,7 +656,7 @@ Partial Public Class OutputStreamView
                     ' beside its streams.
                     If streamPmt.ContainsCrypted Then
                         If streamPmt.ProgramInfoLength > 0 Then
-                            For Each desc As MyClasses.DTVStream.Descriptors.Descriptor In streamPmt.ProgramInfo
+                            For Each desc As Descriptor In streamPmt.ProgramInfo
                                 If TypeOf desc Is ConditionalAccessDescriptor Then
                                     Dim conAccDesc As ConditionalAccessDescriptor = DirectCast(desc, ConditionalAccessDescriptor)
 
@@ -887,8 +887,8 @@ Partial Public Class OutputStreamView
                         End If
 
                         If Stream.NIT.TransportStreams.Count > 0 Then
-                            For Each ts As MyClasses.DTVStream.DVBTables.NIT.TransportStream In Stream.NIT.TransportStreams
-                                For Each desc As MyClasses.DTVStream.Descriptors.Descriptor In ts.Descriptors
+                            For Each ts As NIT.TransportStream In Stream.NIT.TransportStreams
+                                For Each desc As Descriptor In ts.Descriptors
 
                                     If TypeOf desc Is ServiceListDescriptor Then
                                         Dim serv_list_desc As ServiceListDescriptor = DirectCast(desc, ServiceListDescriptor)
@@ -982,11 +982,11 @@ Partial Public Class OutputStreamView
                             Me.Nodes.Add(sdt_node)
                         End If
 
-                        For Each serv As MyClasses.DTVStream.DVBTables.SDT.ServiceDescriptionCls In Stream.SDT.Services
+                        For Each serv As SDT.ServiceDescriptionCls In Stream.SDT.Services
 
                             Dim elmfound As Boolean = False
 
-                            For Each desc As MyClasses.DTVStream.Descriptors.Descriptor In serv.Descriptors
+                            For Each desc As Descriptor In serv.Descriptors
 
                                 If TypeOf desc Is ServiceDescriptor Then
 
@@ -1152,7 +1152,7 @@ Partial Public Class OutputStreamView
 
                         If Stream.MGT.MGTTables.Count > 0 Then
 
-                            For Each mgt_item As MyClasses.DTVStream.ATSCTables.MGT.MGTTable In Stream.MGT.MGTTables
+                            For Each mgt_item As MGT.MGTTable In Stream.MGT.MGTTables
 
                                 Dim evt_number As Integer
 
@@ -1264,11 +1264,11 @@ Partial Public Class OutputStreamView
                                     If tvctCh.ProgramNumber = program Then
 
                                         Select Case tvctCh.ServiceType
-                                            Case MyClasses.DTVStream.ATSCCodes.ServiceType.TV_ANALOG_picture_and_EAS_and_CC_and_can_contain_TS_and_I_or_SI_and_AC_3
+                                            Case ATSCCodes.ServiceType.TV_ANALOG_picture_and_EAS_and_CC_and_can_contain_TS_and_I_or_SI_and_AC_3
                                                 pat_node.SubItems.Item(Me.DetailsSubItemIndex).Text = "Analog TV"
-                                            Case MyClasses.DTVStream.ATSCCodes.ServiceType.TV_DIGITAL_picture_and_EAS_and_CC_and_can_contain_TS_and_I_or_SI_and_AC_3
+                                            Case ATSCCodes.ServiceType.TV_DIGITAL_picture_and_EAS_and_CC_and_can_contain_TS_and_I_or_SI_and_AC_3
                                                 pat_node.SubItems.Item(Me.DetailsSubItemIndex).Text = "Digital TV"
-                                            Case MyClasses.DTVStream.ATSCCodes.ServiceType.Audio_Service
+                                            Case ATSCCodes.ServiceType.Audio_Service
                                                 pat_node.SubItems.Item(Me.DetailsSubItemIndex).Text = "Audio Service"
                                                 If pat_node.ImageIndex = 2 Then
                                                     pat_node.ImageIndex = 34
@@ -1277,9 +1277,9 @@ Partial Public Class OutputStreamView
                                                     pat_node.ImageIndex = 35
                                                     pat_node.SelectedImageIndex = 35
                                                 End If
-                                            Case MyClasses.DTVStream.ATSCCodes.ServiceType.Data_Only_Service
+                                            Case ATSCCodes.ServiceType.Data_Only_Service
                                                 pat_node.SubItems.Item(Me.DetailsSubItemIndex).Text = "Data Only Service"
-                                            Case MyClasses.DTVStream.ATSCCodes.ServiceType.Software_Download_Service
+                                            Case ATSCCodes.ServiceType.Software_Download_Service
                                                 pat_node.SubItems.Item(Me.DetailsSubItemIndex).Text = "Software Download Service"
                                         End Select
 
@@ -1344,11 +1344,11 @@ Partial Public Class OutputStreamView
                                             If tvctCh.ProgramNumber = program Then
 
                                                 Select Case tvctCh.ServiceType
-                                                    Case MyClasses.DTVStream.ATSCCodes.ServiceType.TV_ANALOG_picture_and_EAS_and_CC_and_can_contain_TS_and_I_or_SI_and_AC_3
+                                                    Case ATSCCodes.ServiceType.TV_ANALOG_picture_and_EAS_and_CC_and_can_contain_TS_and_I_or_SI_and_AC_3
                                                         pat_node.SubItems.Item(Me.DetailsSubItemIndex).Text = "Analog TV"
-                                                    Case MyClasses.DTVStream.ATSCCodes.ServiceType.TV_DIGITAL_picture_and_EAS_and_CC_and_can_contain_TS_and_I_or_SI_and_AC_3
+                                                    Case ATSCCodes.ServiceType.TV_DIGITAL_picture_and_EAS_and_CC_and_can_contain_TS_and_I_or_SI_and_AC_3
                                                         pat_node.SubItems.Item(Me.DetailsSubItemIndex).Text = "Digital TV"
-                                                    Case MyClasses.DTVStream.ATSCCodes.ServiceType.Audio_Service
+                                                    Case ATSCCodes.ServiceType.Audio_Service
                                                         pat_node.SubItems.Item(Me.DetailsSubItemIndex).Text = "Audio Service"
                                                         If pat_node.ImageIndex = 2 Then
                                                             pat_node.ImageIndex = 34
@@ -1357,9 +1357,9 @@ Partial Public Class OutputStreamView
                                                             pat_node.ImageIndex = 35
                                                             pat_node.SelectedImageIndex = 35
                                                         End If
-                                                    Case MyClasses.DTVStream.ATSCCodes.ServiceType.Data_Only_Service
+                                                    Case ATSCCodes.ServiceType.Data_Only_Service
                                                         pat_node.SubItems.Item(Me.DetailsSubItemIndex).Text = "Data Only Service"
-                                                    Case MyClasses.DTVStream.ATSCCodes.ServiceType.Software_Download_Service
+                                                    Case ATSCCodes.ServiceType.Software_Download_Service
                                                         pat_node.SubItems.Item(Me.DetailsSubItemIndex).Text = "Software Download Service"
                                                 End Select
 

@@ -104,13 +104,13 @@ Partial Public Class OutputStreamView
         ProviderName = 7
     End Enum
 
-    Public Delegate Sub ElementaryStreamAddedEventHandler(TargetPMT As Global.MyClasses.DTVStream.MPEGTables.PMT, newProg As Global.MyClasses.DTVStream.MPEGTables.PMT.ProgramDefinition)
-    Public Delegate Sub ElementaryStreamAddingEventHandler(newProg As Global.MyClasses.DTVStream.MPEGTables.PMT.ProgramDefinition, From As String, TargetPMT As Global.MyClasses.DTVStream.MPEGTables.PMT, ByRef cancel As Boolean)
-    Public Delegate Sub GhostAddingEventHandler(Ghost As Global.MyClasses.DTVStream.Ghost, From As String, TargetPMT As Global.MyClasses.DTVStream.MPEGTables.PMT, ServiceType As Byte)
-    Public Delegate Sub PMTAddedEventHandler(newPMT As Global.MyClasses.DTVStream.MPEGTables.PMT, PIDsToEnable As List(Of UShort))
-    Public Delegate Sub PMTAddingEventHandler(From As String, newPMT As Global.MyClasses.DTVStream.MPEGTables.PMT, newEMMs As Global.MyClasses.DTVStream.MPEGTables.CAT.EMMCollection, ByRef cancel As Boolean)
+    Public Delegate Sub ElementaryStreamAddedEventHandler(TargetPMT As PMT, newProg As PMT.ProgramDefinition)
+    Public Delegate Sub ElementaryStreamAddingEventHandler(newProg As PMT.ProgramDefinition, From As String, TargetPMT As PMT, ByRef cancel As Boolean)
+    Public Delegate Sub GhostAddingEventHandler(Ghost As Ghost, From As String, TargetPMT As PMT, ServiceType As Byte)
+    Public Delegate Sub PMTAddedEventHandler(newPMT As PMT, PIDsToEnable As List(Of UShort))
+    Public Delegate Sub PMTAddingEventHandler(From As String, newPMT As PMT, newEMMs As CAT.EMMCollection, ByRef cancel As Boolean)
     Public Delegate Sub PMTRemovedEventHandler(From As String, PmtPID As UShort, PIDsToDisable As List(Of UShort))
-    Private Delegate Sub ShowStreamDelegate(newPMT As Global.MyClasses.DTVStream.MPEGTables.PMT, isNewPmtExpanded As Boolean)
+    Private Delegate Sub ShowStreamDelegate(newPMT As PMT, isNewPmtExpanded As Boolean)
 
     ''' <summary>
     ''' None is 0, so an uninitialised SortOrdering means no sorting.
