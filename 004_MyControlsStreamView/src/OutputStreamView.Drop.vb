@@ -30,9 +30,9 @@ Partial Public Class OutputStreamView
             ' the virtual channel tables.
             If Standard = DTVStandard.DVB Then
                 If OriginationData.Input.SDT IsNot Nothing Then
-                    For Each I As DVBTables.SDT.ServiceDescriptionCls In OriginationData.Input.SDT.Services
-                        If I.ServiceId = vPmt.ProgramNumber Then
-                            For Each vDesc As Descriptor In I.Descriptors
+                    For Each vSdtService As DVBTables.SDT.ServiceDescriptionCls In OriginationData.Input.SDT.Services
+                        If vSdtService.ServiceId = vPmt.ProgramNumber Then
+                            For Each vDesc As Descriptor In vSdtService.Descriptors
                                 If TypeOf vDesc Is ServiceDescriptor Then
                                     Dim vServDesc As ServiceDescriptor = vDesc
                                     ' An empty service name is not recorded, but the search

@@ -1046,9 +1046,9 @@ Partial Public Class OutputStreamView
 
                                 If Me.Nodes.Count > 0 Then
                                     For Each m_node As TreeListView.TreeListNode In Me.Nodes.Item("PAT").Nodes
-                                        Dim from_idx As Integer = m_node.SubItems.Item(Me.DetailsSubItemIndex).Text.IndexOf(":")
-                                        If from_idx <> -1 Then
-                                            m_node.SubItems.Item(Me.DetailsSubItemIndex).Text.Remove(from_idx)
+                                        Dim colon_idx As Integer = m_node.SubItems.Item(Me.DetailsSubItemIndex).Text.IndexOf(":")
+                                        If colon_idx <> -1 Then
+                                            m_node.SubItems.Item(Me.DetailsSubItemIndex).Text.Remove(colon_idx)
                                         End If
                                     Next
                                 End If
