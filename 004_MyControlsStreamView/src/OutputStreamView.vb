@@ -55,7 +55,7 @@ Partial Public Class OutputStreamView
     Private _ResizeColumnsOnResize As Boolean = False
     Private _ShowDetailsColumn As Boolean = True
     Private _Editable As Boolean = True
-    Private _PidCollisison As Boolean
+    Private _PidCollision As Boolean
     Private _ProgramNumberCollision As Boolean
     Private _SourceIdCollision As Boolean
     Private _LcnCollision As Boolean
@@ -147,7 +147,7 @@ Partial Public Class OutputStreamView
 
     Public ReadOnly Property PidCollision() As Boolean
         Get
-            Return _PidCollisison
+            Return _PidCollision
         End Get
     End Property
 
@@ -196,8 +196,7 @@ Partial Public Class OutputStreamView
             If SelectedItems.Count = 0 Then
                 Return Nothing
             End If
-            Dim Node As TreeListNode = SelectedItems(0)
-            Return GetDvbItemOf(Node)
+            Return GetDvbItemOf(SelectedItems(0))
         End Get
     End Property
 
@@ -419,7 +418,7 @@ Redo1:
     Public Sub RemoveSelectedPMT()
         ' Needs at least one selected node, otherwise SelectedItems(0) throws; only nodes whose
         ' name starts with "PMT" are removed.
-        If CType(SelectedItems(0), TreeListNode).Name.StartsWith("PMT") Then
+        If SelectedItems(0).Name.StartsWith("PMT") Then
             RemovePMT(SelectedItem)
         End If
     End Sub

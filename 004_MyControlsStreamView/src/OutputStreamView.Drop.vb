@@ -23,16 +23,16 @@ Partial Public Class OutputStreamView
             vPmt.Tag = New PMT.PmtTag
             vPmt.Tag.From = vFrom
             vPmt.Tag.OriginalProgramNumber = vPmt.ProgramNumber
-            vPmt.PCR.Tag = New PMT.DefinitonTAG
+            vPmt.PCR.Tag = New PMT.DefinitonTag
             vPmt.PCR.Tag.SourcePID = vPmt.PCR.PID
 
             ' The MPEG2 value of Standard selects the DVB SDT and NIT; ATSC uses the MGT and
             ' the virtual channel tables.
             If Standard = DTVStandard.DVB Then
                 If OriginationData.Input.SDT IsNot Nothing Then
-                    For Each I As DVBTables.SDT.ServiceDescriptionCls In OriginationData.Input.SDT.Services
-                        If I.ServiceId = vPmt.ProgramNumber Then
-                            For Each vDesc As Descriptors.Descriptor In I.Descriptors
+                    For Each vSdtService As DVBTables.SDT.ServiceDescriptionCls In OriginationData.Input.SDT.Services
+                        If vSdtService.ServiceId = vPmt.ProgramNumber Then
+                            For Each vDesc As Descriptor In vSdtService.Descriptors
                                 If TypeOf vDesc Is ServiceDescriptor Then
                                     Dim vServDesc As ServiceDescriptor = vDesc
                                     ' An empty service name is not recorded, but the search
@@ -60,7 +60,7 @@ Partial Public Class OutputStreamView
                         Dim vEmm As CAT.EMM = Input.CAT.AccessTable.GetBySystemId(vEcm.CASystemId)
                         If vEmm IsNot Nothing Then
                             Dim vEmmA As CAT.EMM = vEmm.Clone
-                            vEmmA.Tag = New PMT.DefinitonTAG
+                            vEmmA.Tag = New PMT.DefinitonTag
                             vEmmA.Tag.From = vFrom
                             vEmmA.Tag.SourcePID = vEmmA.CA_PID
                             If Not vEMMs.Contains(vEmmA) Then vEMMs.Add(vEmmA)
@@ -73,7 +73,7 @@ Partial Public Class OutputStreamView
                         Dim vEmmSource As CAT.EMM = Input.CAT.AccessTable.GetBySystemId(vEcm.CASystemId)
                         If vEmmSource IsNot Nothing Then
                             Dim vEmm As CAT.EMM = vEmmSource.Clone
-                            vEmm.Tag = New PMT.DefinitonTAG
+                            vEmm.Tag = New PMT.DefinitonTag
                             vEmm.Tag.From = vFrom
                             vEmm.Tag.SourcePID = vEmm.CA_PID
                             If Not vEMMs.Contains(vEmm) Then vEMMs.Add(vEmm)
@@ -93,7 +93,7 @@ Partial Public Class OutputStreamView
 
             ' This is the program number in the input, recorded before PMTAdding, which may have
             ' renumbered vPmt. It is used below as the service id when matching the input tables.
-            Dim vPID As UShort = vPmt.Tag.OriginalProgramNumber
+            Dim vInputProgramNumber As UShort = vPmt.Tag.OriginalProgramNumber
             Dim vPIDs As New List(Of UShort)
 
             ' vPIDs collects every PID the new service occupies and is passed to PMTAdded. For
@@ -107,22 +107,22 @@ Partial Public Class OutputStreamView
                 vPIDs.Add(vPmt.PCR.PID)
             End If
 
-            Dim vPAss As New PAT.ProgramAssociationCls(vPmt.ProgramNumber, vPmt.PID)
+            Dim vAssociation As New PAT.ProgramAssociationCls(vPmt.ProgramNumber, vPmt.PID)
 
             Dim vTag As New ServiceTag
             vTag.From = vFrom
             vTag.OriginalProgramNumber = vPmt.Tag.OriginalProgramNumber
-            vPAss.Tag = vTag
+            vAssociation.Tag = vTag
 
             ' PAT, CAT, NIT, SDT, MGT and the VCTs are created on the first drop that needs
             ' them.
             If Stream.PAT Is Nothing Then Stream.PAT = New PAT
-            Stream.PAT.AssociationTable.Add(vPAss)
+            Stream.PAT.AssociationTable.Add(vAssociation)
 
             ' SourcePID is taken after PMTAdding, so it holds each elementary PID as the
             ' handlers left it.
             For Each vProgDef As PMT.ProgramDefinition In vPmt.ProgramDefinitions
-                vProgDef.Tag = New PMT.DefinitonTAG
+                vProgDef.Tag = New PMT.DefinitonTag
                 vProgDef.Tag.SourcePID = vProgDef.ElementaryPID
             Next
 
@@ -181,11 +181,11 @@ Partial Public Class OutputStreamView
                             ' searched, and the output NIT likewise keeps its service lists in
                             ' loop 0.
                             Dim vNITTS As NIT.TransportStream = Input.NIT.TransportStreams(0)
-                            For Each Descr As Descriptors.Descriptor In vNITTS.Descriptors
+                            For Each Descr As Descriptor In vNITTS.Descriptors
                                 If TypeOf Descr Is ServiceListDescriptor Then
                                     Dim vSLDesc As ServiceListDescriptor = Descr
                                     For Each Serv As ServiceListDescriptor.Service In vSLDesc.Services
-                                        If Serv.ServiceId = vPID Then
+                                        If Serv.ServiceId = vInputProgramNumber Then
                                             vService = New ServiceListDescriptor.Service(vPmt.ProgramNumber, Serv.ServiceType)
                                             vService.Tag = vPmt
                                             Exit For
@@ -194,7 +194,7 @@ Partial Public Class OutputStreamView
                                 ElseIf TypeOf Descr Is LogicalChannelDescriptor Then
                                     Dim vLCNDesc As LogicalChannelDescriptor = Descr
                                     For Each serv As LogicalChannelDescriptor.Service In vLCNDesc.Services
-                                        If serv.ServiceId = vPID Then
+                                        If serv.ServiceId = vInputProgramNumber Then
                                             vPmt.Tag.LCN = serv.LogicalChannelNumber
                                             vLCNService = New LogicalChannelDescriptor.Service(vPmt.ProgramNumber, serv.VisibleServiceFlag, serv.LogicalChannelNumber)
                                             vLCNService.Tag = vPmt
@@ -212,7 +212,7 @@ Partial Public Class OutputStreamView
                         ' uses DVB service type 1 (digital television), or 2 (digital radio
                         ' sound) when there is no video and at least one audio stream.
                         Dim vServiceType As Byte = 1
-                        If vPmt.ProgramDefinitions.GetVideo Is Nothing AndAlso vPmt.ProgramDefinitions.GetAudio.Length > 0 Then vServiceType = 2
+                        If vPmt.ProgramDefinitions.GetVideo Is Nothing AndAlso vPmt.ProgramDefinitions.GetAudio.Length > 0 Then vServiceType = DVBServiceType.Digital_Radio_Sound_Service
                         vService = New ServiceListDescriptor.Service(vPmt.ProgramNumber, vServiceType)
                         vService.Tag = vPmt
                     End If
@@ -223,7 +223,7 @@ Partial Public Class OutputStreamView
                         Dim vSLDesc As ServiceListDescriptor = Nothing, vLCNDesc As LogicalChannelDescriptor = Nothing
                         ' If the loop holds more than one descriptor of a kind, the last one
                         ' found receives the new entry.
-                        For Each Desc As MyClasses.DTVStream.Descriptors.Descriptor In Stream.NIT.TransportStreams(0).Descriptors
+                        For Each Desc As Descriptor In Stream.NIT.TransportStreams(0).Descriptors
                             If TypeOf Desc Is ServiceListDescriptor Then
                                 vSLDesc = Desc
                             ElseIf TypeOf Desc Is LogicalChannelDescriptor Then
@@ -249,8 +249,8 @@ Partial Public Class OutputStreamView
                     If Stream.SDT Is Nothing Then Stream.SDT = New DVBTables.SDT
                     If Input.SDT IsNot Nothing Then
                         For Each vSDTvs As DVBTables.SDT.ServiceDescriptionCls In Input.SDT.Services
-                            If vSDTvs.ServiceId = vPID Then
-                                For Each Desc As MyClasses.DTVStream.Descriptors.Descriptor In vSDTvs.Descriptors
+                            If vSDTvs.ServiceId = vInputProgramNumber Then
+                                For Each Desc As Descriptor In vSDTvs.Descriptors
                                     If TypeOf Desc Is ServiceDescriptor Then
                                         Dim vServDesc As ServiceDescriptor = Desc
                                         ' With several service descriptors, the last one sets
@@ -261,10 +261,10 @@ Partial Public Class OutputStreamView
                                     End If
                                 Next
                                 Dim vNewServDescr As New DVBTables.SDT.ServiceDescriptionCls
-                                For Each vDescr As MyClasses.DTVStream.Descriptors.Descriptor In vSDTvs.Descriptors
+                                For Each vDescr As Descriptor In vSDTvs.Descriptors
                                     ' Each descriptor is recreated through ReturnNewDescriptor
                                     ' from its tag and raw data.
-                                    vNewServDescr.Descriptors.Add(MyClasses.DTVStream.Descriptors.Descriptor.ReturnNewDescriptor(vDescr.DescriptorTag, vDescr.Data))
+                                    vNewServDescr.Descriptors.Add(Descriptor.ReturnNewDescriptor(vDescr.DescriptorTag, vDescr.Data))
                                 Next
                                 vNewServDescr.EIT_PresentFollowingFlag = vSDTvs.EIT_PresentFollowingFlag
                                 vNewServDescr.EIT_ScheduleFlag = vSDTvs.EIT_ScheduleFlag
@@ -286,7 +286,7 @@ Partial Public Class OutputStreamView
 
                     If Input.TVCT IsNot Nothing Then
                         If Stream.TVCT Is Nothing Then Stream.TVCT = New TVCT
-                        Dim vTChannel As TVCT.TVCTChannel = Input.TVCT.Channels.GetByProgramNumber(vPID)
+                        Dim vTChannel As TVCT.TVCTChannel = Input.TVCT.Channels.GetByProgramNumber(vInputProgramNumber)
                         If vTChannel IsNot Nothing Then
                             Dim vNewTChannel As TVCT.TVCTChannel = vTChannel.Clone
                             vNewTChannel.ProgramNumber = vPmt.ProgramNumber
@@ -307,7 +307,7 @@ Partial Public Class OutputStreamView
                         Stream.MGT.MGTTables.GetByTableType(MGT.TableArray.TableType.TVCT).NumberBytes = Stream.TVCT.SectionLength + 3
                     ElseIf Input.CVCT IsNot Nothing Then
                         If Stream.CVCT Is Nothing Then Stream.CVCT = New CVCT
-                        Dim vCChannel As CVCT.CVCTChannel = Input.CVCT.Channels.GetByProgramNumber(vPID)
+                        Dim vCChannel As CVCT.CVCTChannel = Input.CVCT.Channels.GetByProgramNumber(vInputProgramNumber)
                         If vCChannel IsNot Nothing Then
                             Dim vNewCChannel As CVCT.CVCTChannel = vCChannel.Clone
                             vNewCChannel.ProgramNumber = vPmt.ProgramNumber
@@ -327,8 +327,7 @@ Partial Public Class OutputStreamView
             ' is sized only when the first service arrives.
             Me.Nodes("PAT").Nodes(Me.Nodes("PAT").Nodes.Count - 1).Selected = True
             If Me.Nodes("PAT").Nodes.Count = 1 Then
-                Dim vAutoColumnWidth As Integer = GetAutoColumnWidth(0)
-                Me.Columns(OutputStreamView.TreeColumnIndex).Width = vAutoColumnWidth
+                Me.Columns(OutputStreamView.TreeColumnIndex).Width = GetAutoColumnWidth(0)
             End If
 
             RaiseEvent PMTAdded(vPmt, vPIDs)
@@ -343,7 +342,7 @@ Partial Public Class OutputStreamView
             ' A clone that already carries a tag keeps its SourcePID; only untagged elements
             ' get the current PID as their source.
             If vProgDef.Tag Is Nothing Then
-                vProgDef.Tag = New PMT.DefinitonTAG
+                vProgDef.Tag = New PMT.DefinitonTag
                 vProgDef.Tag.SourcePID = vElement.ElementaryPID
             End If
 
@@ -362,7 +361,7 @@ Partial Public Class OutputStreamView
             If vElement.ParentPMT.PCR.PID = vElement.ElementaryPID Then
                 vPmt.PCR.PID = vElement.ParentPMT.PCR.PID
                 vPmt.PCR.Rate = vElement.ParentPMT.PCR.Rate
-                vPmt.PCR.Tag = New PMT.DefinitonTAG
+                vPmt.PCR.Tag = New PMT.DefinitonTag
                 vPmt.PCR.Tag.From = vFrom
                 vPmt.PCR.Tag.SourcePID = vElement.ParentPMT.PCR.PID
             End If
@@ -379,7 +378,7 @@ Partial Public Class OutputStreamView
             If vToPmt IsNot Nothing AndAlso Stream.SDT IsNot Nothing Then
                 For Each SDTvs As DVBTables.SDT.ServiceDescriptionCls In Stream.SDT.Services
                     If SDTvs.Tag Is vToPmt Then
-                        For Each Desc As MyClasses.DTVStream.Descriptors.Descriptor In SDTvs.Descriptors
+                        For Each Desc As Descriptor In SDTvs.Descriptors
                             If TypeOf Desc Is ServiceDescriptor Then
                                 vDvbServiceType = DirectCast(Desc, ServiceDescriptor).ServiceType
                             End If

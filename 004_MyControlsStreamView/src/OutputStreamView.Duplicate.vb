@@ -1,28 +1,15 @@
 Imports MyClasses
 Imports MyClasses.DTVStream
 Imports System.Windows.Forms
-Imports MyClasses.MetaData
 Imports MyClasses.DTVStream.Descriptors
 Imports MyClasses.DTVStream.DVBTables
 Imports MyClasses.DTVStream.ATSCTables
-Imports MyClasses.DTVStream.SCTE35
-Imports MyClasses.DTVStream.SCTE27
-Imports MyClasses.DTVStream.ARIBTables
 Imports MyClasses.DTVStream.MPEGTables
 Imports MyClasses.DTVStream.DVBTables.SDT
 Imports MyClasses.DTVStream.ATSCTables.TVCT
 Imports MyClasses.DTVStream.ATSCTables.CVCT
 Imports MyClasses.DTVStream.ATSCTables.EIT
-Imports MyClasses.DTVStream.ATSCTables.ETT.EventTextCls
 Imports MyClasses.DTVStream.ATSCTables.STT
-Imports MyClasses.DTVStream.RatingTables
-Imports MyClasses.DTVStream.OpenCableTables
-Imports MyClasses.DTVStream.AC3
-Imports MyClasses.DTVStream.Teletext
-Imports MyClasses.DTVStream.Teletext.SubTitle
-Imports MyClasses.DTVStream.Subtitle
-Imports MyClasses.DTVStream.Cea608
-Imports MyClasses.DTVStream.TeletextPacket
 
 Partial Public Class OutputStreamView
     Inherits StreamView
@@ -33,14 +20,6 @@ Partial Public Class OutputStreamView
     ''' Nothing, empty or zero leave the cloned value.
     ''' </summary>
     Public Sub DuplicatePMT(PmtToDuplicate As PMT, PID As UShort, ProgramNumber As UShort, Optional DupFileds As DuplicationFields = Nothing)
-
-        'Trova l'elemento relativo nella PAT
-        Dim pindex As Integer
-        For pindex = 0 To Stream.PAT.AssociationTable.Count - 1
-            If Stream.PAT.AssociationTable(pindex).ProgramNumber = PmtToDuplicate.ProgramNumber Then
-                Exit For
-            End If
-        Next
 
         Dim DupPmt As PMT = PmtToDuplicate.Clone
         ' The copy's own Tag.From is cleared. The source is recorded on each program definition
@@ -109,29 +88,29 @@ Partial Public Class OutputStreamView
                 ' descriptors, but the service descriptor is rebuilt with the same type and
                 ' provider name and the new name.
                 If Stream.SDT.IsCompleted Then
-                    Dim endDtService As SDT.ServiceDescriptionCls = Nothing
+                    Dim dupService As SDT.ServiceDescriptionCls = Nothing
                     For Each service As SDT.ServiceDescriptionCls In Stream.SDT.Services
                         If service.Tag Is PmtToDuplicate Then
-                            endDtService = service.Clone
-                            endDtService.ServiceId = DupPmt.ProgramNumber
-                            endDtService.Tag = DupPmt
+                            dupService = service.Clone
+                            dupService.ServiceId = DupPmt.ProgramNumber
+                            dupService.Tag = DupPmt
                             Exit For
                         End If
                     Next
-                    If endDtService IsNot Nothing AndAlso DupFileds IsNot Nothing AndAlso DupFileds.ServiceName IsNot Nothing AndAlso DupFileds.ServiceName.Length Then
-                        For Each d As Descriptor In endDtService.Descriptors
+                    If dupService IsNot Nothing AndAlso DupFileds IsNot Nothing AndAlso DupFileds.ServiceName IsNot Nothing AndAlso DupFileds.ServiceName.Length Then
+                        For Each d As Descriptor In dupService.Descriptors
                             If TypeOf d Is ServiceDescriptor Then
                                 Dim ServDesc As ServiceDescriptor = d
                                 ' The loop exits right after changing the collection, so the
                                 ' enumerator is never advanced over it.
-                                endDtService.Descriptors.Remove(ServDesc)
-                                endDtService.Descriptors.Add(New ServiceDescriptor(ServDesc.ServiceType, ServDesc.ServiceProviderName, DupFileds.ServiceName))
+                                dupService.Descriptors.Remove(ServDesc)
+                                dupService.Descriptors.Add(New ServiceDescriptor(ServDesc.ServiceType, ServDesc.ServiceProviderName, DupFileds.ServiceName))
                                 Exit For
                             End If
                         Next
                     End If
                     ' The copied entry is added with or without a new name.
-                    If endDtService IsNot Nothing Then Stream.SDT.Services.Add(endDtService)
+                    If dupService IsNot Nothing Then Stream.SDT.Services.Add(dupService)
                 End If
 
                 If Stream.NIT.IsCompleted Then
